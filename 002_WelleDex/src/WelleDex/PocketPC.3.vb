@@ -1,0 +1,396 @@
+Imports App.Encoding
+
+Namespace WelleDex
+Partial Public Class PocketPC
+    Private Sub SendFile()
+
+        Dim FileSizeHighWord As Integer
+        Dim BytesSent As Integer
+        Dim DataLength As Integer
+
+        ' Any runtime error goes to PROC_ERR.
+        On Error GoTo PROC_ERR
+        ' A break already set before the start counts as an error, not a plain exit.
+        If SerialNative.BreakOperationSignal = True Then GoTo PROC_ERR
+
+        ' SingleByteToSend is the start byte expected from the receiver. _eventMask is the number
+        ' of trailer bytes: 1 for a checksum, 2 for a CRC. XModem sends a single file.
+        If _activeProtocol = enumProtocol.pXModemChecksum Then
+            SerialNative.MaxPacketSize = 128
+            SerialNative.SingleByteToSend = &H15
+            _eventMask = 1
+            SerialNative.FileBlockOffsetTotal = 1
+        ElseIf _activeProtocol = enumProtocol.pXModemCRC Then
+            SerialNative.MaxPacketSize = 128
+            _eventMask = 2
+            SerialNative.SingleByteToSend = &H43
+            SerialNative.FileBlockOffsetTotal = 1
+        ElseIf _activeProtocol = enumProtocol.pXModem1K Then
+            SerialNative.MaxPacketSize = 1024
+            _eventMask = 2
+            SerialNative.SingleByteToSend = &H43
+            SerialNative.FileBlockOffsetTotal = 1
+        ElseIf _activeProtocol = enumProtocol.pYModem Then
+            SerialNative.MaxPacketSize = 1024
+            _eventMask = 2
+            SerialNative.SingleByteToSend = &H43
+
+            'G version of Ymodem is enabled
+        ElseIf _activeProtocol = enumProtocol.pYModemG Then
+            SerialNative.MaxPacketSize = 1024
+            _eventMask = 2
+            SerialNative.SingleByteToSend = &H47
+        End If
+
+        'Call the setup event
+        If _doInitHandler IsNot Nothing Then
+            _doInitHandler.Invoke()
+        End If
+
+        SerialNative.StatusText = Messages.GetString(764)
+
+        'Reset the Wait for reply timer
+        SerialNative.WaitForReplyTimeTotal = 0
+
+        'Reset the break loop signal
+        SerialNative.BreakOperationSignal = False
+        _awaitingAck = True
+        Do
+            If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+            DataLength = SerialNative.GetInputQueueLength()
+            If DataLength >= 1 Then
+                SerialNative.WriteBuffer(DataLength)
+                ' Only the newest byte is tested, so an older start byte followed by noise does
+                ' not start the transfer.
+                If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then
+                    SerialNative.WaitForReplyTimeTotal = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = False
+                    SerialNative.FileBlockOffsetNumber = 0
+                    Exit Do
+                    'Exit if we get a CAN message
+                ElseIf DataLength >= 5 Then
+                    ' Five CAN bytes (24) at the end of the input mean the receiver cancelled.
+                    If (SerialNative.TxBuffer(DataLength - 1) = 24 And SerialNative.TxBuffer(DataLength - 2) = 24 And SerialNative.TxBuffer(DataLength - 3) = 24 _
+                               And SerialNative.TxBuffer(DataLength - 4) = 24 And SerialNative.TxBuffer(DataLength - 5) = 24) Then
+                        SerialNative.BreakOperationSignal = False
+                        _awaitingAck = False
+                        GoTo PROC_ERR
+                    End If
+                ElseIf SerialNative.TxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pYModemG Then
+                    'this is old protocol do not let G work
+                    _activeProtocol = enumProtocol.pYModem
+                    ' The receiver asked with 'C', not 'G', so the transfer falls back to YModem
+                    ' with an acknowledgement after every block.
+                    Exit Do
+                ElseIf SerialNative.TxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pXModemChecksum Then
+                    ' A checksum sender that sees 'C' switches to 1K blocks with a two-byte CRC.
+                    _activeProtocol = enumProtocol.pXModem1K
+                    'upgrade this to 1k
+                    SerialNative.MaxPacketSize = 1024
+                    _eventMask = 2
+                    Exit Do
+                End If
+            End If
+            If _retryOnTimeout Then
+                ' While a retry is flagged, the transfer gives up once the elapsed total reaches
+                ' six times _totalBlocks. With 10 blocks that is 60.
+                If SerialNative.WaitForReplyTimeTotal / _totalBlocks >= 6 Then
+                    GoTo PROC_ERR
+                Else
+                    _retryOnTimeout = False
+                    _awaitingAck = True
+                    Sleep(10)
+                End If
+            Else
+                Sleep(10)
+            End If
+        Loop
+' Each file in the batch starts here, with packet numbering restarting at 1.
+REDOTHETRANSFER:
+        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+        SerialNative.PacketNumber = 1
+        _waitingForEvent = False
+        SerialNative.BreakOperationSignal = False
+        BytesSent = 0
+        Dim sourceFile As String
+
+        'Open the file
+        sourceFile = SerialNative.DestinationDirectory & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber)
+
+        ' Read access, no sharing, open existing only, normal attributes.
+        SerialNative.FileHandle = CreateFile(sourceFile, &H80000000, 0, 0, 3, 128, 0)
+
+        ' -1 is the invalid handle value. The file is reported and skipped. If it was the last
+        ' file, control falls through to the end-of-file signal below.
+        If SerialNative.FileHandle = -1 Then
+            If _hasErrorHandler IsNot Nothing Then
+                _hasErrorHandler.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber))
+            End If
+            SerialNative.FileBlockOffsetNumber = SerialNative.FileBlockOffsetNumber + 1
+            If SerialNative.FileBlockOffsetNumber < SerialNative.FileBlockOffsetTotal Then
+                CloseHandle(SerialNative.FileHandle)
+                GoTo REDOTHETRANSFER
+            End If
+        Else
+            'Get the length of the file 
+            SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHighWord)
+            SerialNative.CurrentFileSize = SerialNative.FileSizeTotal
+            SerialNative.CurrentFileName = SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber)
+            SerialNative.ReadBlockOffsetTotal = 0
+
+            If _startFileHandler IsNot Nothing Then
+                _startFileHandler.Invoke(SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber))
+            End If
+
+            'Calculate the number of blocks
+            SerialNative.BlockTotal = SerialNative.FileSizeTotal \ SerialNative.MaxPacketSize
+            If SerialNative.FileSizeTotal Mod SerialNative.MaxPacketSize <> 0 Then SerialNative.BlockTotal = SerialNative.BlockTotal + 1
+            ' Header byte: 1 (SOH) for 128-byte blocks, 2 (STX) for 1024-byte blocks.
+            If SerialNative.MaxPacketSize = 128 Then
+                SerialNative.ReceiveBuffer(0) = 1
+            Else
+                SerialNative.ReceiveBuffer(0) = 2
+            End If
+
+            ' YModem block 0 uses block number 0 and complement 255. It holds the file name, a
+            ' NUL, the size as decimal text and a NUL, with the rest of the 1024 bytes filled. For
+            ' a name "A.TXT" and size 1500, the name sits at 3..7, a NUL at 8, "1500" at 9..12, a
+            ' NUL at 13, and the fill runs from 14 for 1013 bytes up to offset 1026.
+            If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
+                'we have a file sothis is not the usual pakcet
+                SerialNative.ReceiveBuffer(1) = 0
+                SerialNative.ReceiveBuffer(2) = 255
+                Dim FnameH As String = SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber)
+                Dim nCnt As Integer
+                For nCnt = 1 To Len(FnameH)
+                    SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FnameH, nCnt, 1))
+                Next
+
+                SerialNative.ReceiveBuffer(3 + Len(FnameH)) = 0
+                Dim FnameL As String = "" & SerialNative.FileSizeTotal
+
+                For nCnt = 1 To Len(FnameL)
+                    SerialNative.ReceiveBuffer(3 + Len(FnameH) + nCnt) = Asc(Mid(FnameL, nCnt, 1))
+                Next
+
+                SerialNative.ReceiveBuffer(3 + Len(FnameH) + Len(FnameL) + 1) = 0
+
+                TableBuilder.ResetRange(3 + Len(FnameH) + 2 + Len(FnameL), 1024 - Len(FnameH) - Len(FnameL) - 2)
+                SerialNative.ComputeCrc16(3, SerialNative.MaxPacketSize, False)
+
+                SerialNative.ReceiveBuffer(3 + SerialNative.MaxPacketSize) = SerialNative.CrcHighByte
+                SerialNative.ReceiveBuffer(4 + SerialNative.MaxPacketSize) = SerialNative.CrcLowByte
+
+                ' The frame is a 3-byte header, the data, then one checksum byte or two CRC bytes.
+                ' For a 1024-byte CRC block that is 1024 + 4 + 1 = 1029 bytes, and for a 128-byte
+                ' checksum block 128 + 4 + 0 = 132.
+                SerialNative.WriteChunks(0, SerialNative.MaxPacketSize + 4 + (_eventMask - 1))
+            ElseIf _activeProtocol = enumProtocol.pYModemG Then
+                SerialNative.ClearReceiveQueue()
+            End If
+SendNextPacket:
+            Do
+                If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+                If SerialNative.PacketNumber > SerialNative.BlockTotal And Not SerialNative.BreakOperationSignal Then
+                    CloseHandle(SerialNative.FileHandle)
+                    Exit Do
+                End If
+                ' When _waitingForEvent is True the previous frame is still in ReceiveBuffer, so a
+                ' retry resends it unchanged without reading the file again or moving the packet
+                ' number.
+                If _waitingForEvent = False Then
+                    SerialNative.RetryCount = 0
+                    ' Block numbers wrap modulo 256 and byte 2 holds the ones' complement. Packet
+                    ' 257 is sent as 1 with 254.
+                    SerialNative.ReceiveBuffer(1) = SerialNative.PacketNumber Mod &H100
+                    SerialNative.ReceiveBuffer(2) = 255 - SerialNative.ReceiveBuffer(1)
+
+                    'Remember the position
+                    SerialNative.ReadBlockOffsetLastGood = SerialNative.ReadBlockOffsetTotal
+
+                    'Read a file block
+                    DataLength = SerialNative.ReadBlocks(3, SerialNative.MaxPacketSize, False)
+
+                    'Increment the file offset
+                    BytesSent = BytesSent + DataLength
+
+                    ' In 1K mode a short last block goes out as a 128-byte frame with the SOH
+                    ' header. A 1100-byte file sends 1024 bytes and then 76 bytes padded to 128.
+                    ' BlockTotal was already counted with 1024, so the number of blocks stays the
+                    ' same.
+                    If SerialNative.MaxPacketSize = 1024 And DataLength <= 128 Then
+                        SerialNative.MaxPacketSize = 128
+                        SerialNative.ReceiveBuffer(0) = 1
+                    End If
+
+                    'Pad until we filled the entirebuffer
+                    If DataLength < SerialNative.MaxPacketSize Then
+                        TableBuilder.ResetRange(3 + DataLength, SerialNative.MaxPacketSize - DataLength)
+                    End If
+
+                    If _activeProtocol = enumProtocol.pXModemChecksum Then
+                        'Calculate the checksum for small block
+                        SerialNative.ReceiveBuffer(3 + SerialNative.MaxPacketSize) = TableBuilder.ComputeChecksum(3, SerialNative.MaxPacketSize, False)
+                    Else
+                        SerialNative.ComputeCrc16(3, SerialNative.MaxPacketSize, False)
+                        SerialNative.ReceiveBuffer(3 + SerialNative.MaxPacketSize) = SerialNative.CrcHighByte
+                        SerialNative.ReceiveBuffer(4 + SerialNative.MaxPacketSize) = SerialNative.CrcLowByte
+                    End If
+                End If
+
+                ' Clearing the queue first keeps an old reply from being read as the answer to
+                ' this frame.
+                SerialNative.ClearReceiveQueue()
+                SerialNative.WriteChunks(0, SerialNative.MaxPacketSize + 4 + (_eventMask - 1))
+
+                ' Progress counts the block as sent before it is acknowledged.
+                SerialNative.ReadBlockOffsetTotal = BytesSent
+                If _oneBlockDoneHandler IsNot Nothing Then
+                    _oneBlockDoneHandler.Invoke()
+                End If
+
+                If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+
+                'Get the reply
+                If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+                ' YModem-G streams without waiting for a reply to each block.
+                If _activeProtocol <> enumProtocol.pYModemG Then
+
+                    'Wait for the REPLY for a while
+                    SerialNative.WaitForReplyTimeTotal = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = True
+                    Do
+                        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+                        DataLength = SerialNative.GetInputQueueLength()
+                        If DataLength >= 1 Then
+                            SerialNative.WriteBuffer(DataLength)
+
+                            'Look for an Ack
+                            If SerialNative.TxBuffer(0) = &H6 Then
+                                _waitingForEvent = False
+                                SerialNative.PacketNumber = SerialNative.PacketNumber + 1
+                                SerialNative.WaitForReplyTimeTotal = 0
+                                SerialNative.RetryCount = 0
+                                _retryOnTimeout = False
+                                _awaitingAck = False
+                                Exit Do
+                                'Is the other end waiting for us to resend ?
+                            ElseIf SerialNative.TxBuffer(0) = &H15 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then
+                                _waitingForEvent = True
+                                If TryRetry() = False Then GoTo PROC_ERR
+                                SerialNative.WaitForReplyTimeTotal = 0
+                                _awaitingAck = False
+                                Exit Do
+                            ElseIf SerialNative.TxBuffer(0) = &H18 Then
+                                SerialNative.WriteBuffer(5)
+                                If SerialNative.TxBuffer(0) = &H18 And SerialNative.TxBuffer(1) = &H18 And SerialNative.TxBuffer(2) = &H18 _
+                                            And SerialNative.TxBuffer(3) = &H18 And SerialNative.TxBuffer(4) = &H18 Then
+                                    'The other end dropped out
+                                    GoTo PROC_ERR
+                                End If
+                            End If
+                        End If
+                        If _retryOnTimeout = True Then
+                            If SerialNative.WaitForReplyTimeTotal / _totalBlocks >= 6 Then
+                                GoTo PROC_ERR
+                            Else
+                                _retryOnTimeout = False
+                                _awaitingAck = True
+                            End If
+                        End If
+                    Loop
+                Else
+                    SerialNative.PacketNumber = SerialNative.PacketNumber + 1
+                    _waitingForEvent = False
+                End If
+            Loop
+        End If
+
+SendAnotherPacket:
+        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+
+        ' EOT (4). Any reply other than ACK, or a timeout under the limit, sends EOT again.
+        SerialNative.ReceiveBuffer(0) = 4
+        SerialNative.ClearReceiveQueue()
+        SerialNative.WriteChunks(0, 1)
+
+        Sleep(10)
+
+        _retryOnTimeout = False
+        _awaitingAck = True
+
+        'Get the reply
+        Do
+            If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+            DataLength = SerialNative.GetInputQueueLength()
+            If DataLength >= 1 Then
+                SerialNative.WriteBuffer(DataLength)
+
+                'Look for an Ack
+                If SerialNative.TxBuffer(0) = &H6 Then
+                    SerialNative.WaitForReplyTimeTotal = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = False
+                    Exit Do
+                Else
+                    'Unexpected results ! File Transfer ERROR !!
+                    _retryOnTimeout = False
+                    _awaitingAck = False
+                    GoTo SendAnotherPacket
+                End If
+            End If
+
+            If _retryOnTimeout Then
+                If SerialNative.WaitForReplyTimeTotal / _totalBlocks >= 6 Then
+                    GoTo PROC_ERR
+                Else
+                    _retryOnTimeout = False
+                    _awaitingAck = True
+                    Sleep(10)
+                    GoTo SendAnotherPacket
+                End If
+            End If
+        Loop
+
+        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+
+        'Close the file
+        CloseHandle(SerialNative.FileHandle)
+        If _finishFileHandler IsNot Nothing Then
+            _finishFileHandler.Invoke(SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber))
+        End If
+        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+
+        ' Move on to the next file in the batch, if any.
+        SerialNative.FileBlockOffsetNumber = SerialNative.FileBlockOffsetNumber + 1
+        If SerialNative.FileBlockOffsetNumber < SerialNative.FileBlockOffsetTotal Then GoTo REDOTHETRANSFER
+
+        If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
+            TableBuilder.InitializeTables()
+        End If
+
+        _awaitingAck = False
+        SerialNative.TransferInProgress = False
+
+        _workerThread = Nothing
+
+        If _finishTransferHandler IsNot Nothing Then
+            _finishTransferHandler.Invoke()
+        End If
+        Exit Sub
+
+' PROC_ERR clears TransferInProgress and then falls into PROC_EXIT, so both paths release the
+' transfer.
+PROC_ERR:
+        SerialNative.TransferInProgress = False
+
+PROC_EXIT:
+        ReleaseTransfer()
+
+    End Sub
+
+
+End Class
+End Namespace

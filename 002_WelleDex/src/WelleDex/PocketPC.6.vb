@@ -1,0 +1,275 @@
+Imports System.Threading
+Imports App.Encoding
+
+
+Namespace WelleDex
+Partial Public Class PocketPC
+	Private _startFileHandler As StartFileEventHandler
+	Private _doInitHandler As DoInitEventHandler
+	Private _hasErrorHandler As HasErrorEventHandler
+	Private _oneBlockDoneHandler As OneBlockDoneEventHandler
+	Private _finishTransferHandler As FinishTransferEventHandler
+	Private _finishFileHandler As FinishFileEventHandler
+
+	Private Shared Function IsNameWithinFolder(ByVal name As String) As Boolean
+		If name Is Nothing Then Return True
+		If System.IO.Path.IsPathRooted(name) OrElse name.IndexOf(":"c) >= 0 Then Return False
+		For Each part As String In name.Split(New Char() {"\"c, "/"c})
+			If part.Length > 0 AndAlso part.Trim().Trim("."c).Trim().Length = 0 Then Return False
+		Next
+		Return True
+	End Function
+
+	''' <summary>
+	''' Main function for file transfer.
+	''' </summary>
+	Private Sub RunTransfer()
+		Dim nowrecived As Integer
+		' Any runtime error in this method jumps to st, so the transfer is always released rather
+		' than left half open.
+		On Error GoTo st
+		If SerialNative.StopRequested Then GoTo st
+
+		SerialNative.TimeoutCount = 0
+		Me._retryOnTimeout = False
+		Me._awaitingAck = True
+
+		If Not Me._doInitHandler Is Nothing Then Me._doInitHandler.Invoke()
+
+		Dim reply As Integer
+		Dim blockCount As Integer
+		Dim bytesrecived As Integer
+
+		While (True)
+			If SerialNative.StopRequested Then
+				Me.ReleaseTransfer()
+				Exit Sub
+			End If
+
+			bytesrecived = SerialPortDriver.ReceiveFrame()
+
+			If SerialNative.ReceivedCommand = 0 Then
+				Me._awaitingAck = False
+				SerialPortDriver.SplitWord(256)
+				SerialNative.HeaderBytes(3) = 71
+				SerialNative.SendCommand = 1
+				SerialPortDriver.SendHexEncodedFrame()
+				Exit While
+			End If
+			If SerialNative.ReceivedCommand = 16 Then
+				Me.ReleaseTransfer()
+				Exit Sub
+			End If
+			If Me._retryOnTimeout Then
+				' This is floating division, so 30 timeouts over 5 blocks gives 6.0 and the
+				' session is abandoned.
+				If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+				Me._retryOnTimeout = False
+				Me._awaitingAck = True
+				Sleep(10)
+			Else
+				Sleep(10)
+			End If
+		End While
+
+' Each file header and each acknowledged batch of blocks comes back here, so the timeout count
+' starts again from zero.
+reconnect:
+		SerialNative.TimeoutCount = 0
+		Me._retryOnTimeout = False
+		Me._awaitingAck = True
+
+		While (True)
+			If SerialNative.StopRequested Then
+				Me.ReleaseTransfer()
+				Exit Sub
+			End If
+
+			bytesrecived = SerialPortDriver.ReceiveFrame()
+
+			If bytesrecived = -1 Or bytesrecived = -2 Then
+				If Me._retryOnTimeout Then
+					If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+					Me._retryOnTimeout = False
+					Me._awaitingAck = True
+					Sleep(100)
+					Continue While
+				End If
+			Else
+				If SerialNative.ReceivedCommand = 4 Then
+					SerialNative.TimeoutCount = 0
+					Me._retryOnTimeout = False
+					Me._awaitingAck = False
+					If SerialNative.UseChecksum Then
+						reply = SerialPortDriver.ReadFrameWithChecksum()
+					Else
+						reply = SerialPortDriver.ReadRawFrame()
+					End If
+					If reply = 363 Then
+						SerialPortDriver.ParsePortName()
+						' Keep the bare name for messages and events, because FileName gets the
+						' target folder prefixed below.
+						SerialNative.DisplayFileName = SerialNative.FileName
+						' Check the name before it is joined to TargetFolder. Rooted names, drive
+						' colons and segments made only of dots or spaces such as ".." are
+						' refused.
+						If Not IsNameWithinFolder(SerialNative.FileName) Then
+							If Not Me._hasErrorHandler Is Nothing Then Me._hasErrorHandler.Invoke(Messages.GetString(873) & SerialNative.DisplayFileName)
+							GoTo st
+						End If
+						SerialNative.FileName = SerialNative.TargetFolder & Messages.GetString(1) & SerialNative.FileName
+						' Opens the file for writing only, with no sharing, and replaces any
+						' existing file of that name.
+						SerialNative.FileHandle = CreateFile(SerialNative.FileName, 1073741824, 0, 0, 2, 128, 0)
+						' A return of -1 means the file could not be opened.
+						If SerialNative.FileHandle = -1 Then
+							If Not Me._hasErrorHandler Is Nothing Then Me._hasErrorHandler.Invoke(Messages.GetString(873) & SerialNative.DisplayFileName)
+							CloseHandle(SerialNative.FileHandle)
+							GoTo st
+						End If
+						If Not Me._startFileHandler Is Nothing Then Me._startFileHandler.Invoke(SerialNative.DisplayFileName)
+
+						blockCount = CInt(SerialNative.FileSize / 1024)
+						If SerialNative.FileSize Mod 1024 <> 0 Then
+							blockCount += 1
+						End If
+
+						' Acknowledges the header with a byte count of zero. The checksum is
+						' cleared so that the new file's blocks are summed from zero.
+						SerialNative.SendCommand = 9
+						nowrecived = 0
+						SerialPortDriver.SplitWord(nowrecived)
+						SerialPortDriver.SendHexEncodedFrame()
+						SerialNative.Checksum = 0
+						GoTo reconnect
+					End If
+					Exit While
+				End If
+
+				If SerialNative.ReceivedCommand = 10 Then
+					SerialNative.TimeoutCount = 0
+					Me._retryOnTimeout = False
+					Me._awaitingAck = True
+
+					While (True)
+						If SerialNative.StopRequested Then
+							Me.ReleaseTransfer()
+							Exit Sub
+						End If
+
+						If SerialNative.UseChecksum Then
+							reply = SerialPortDriver.ReadFrameWithChecksum()
+						Else
+							reply = SerialPortDriver.ReadRawFrame()
+						End If
+						If SerialNative.StopRequested Then
+							Me.ReleaseTransfer()
+							Exit Sub
+						End If
+
+						' 361 means a block was written with no reply due. 363 means a batch
+						' ended, so the running byte count is sent back. 360 means the last block,
+						' after which command 11 is expected.
+						If reply = 361 Then
+							Me._awaitingAck = False
+							' Keep the start of this block before FileOffset moves past it.
+							SerialNative.PreviousOffset = SerialNative.FileOffset
+							SerialPortDriver.StartWrite()
+							' nowrecived is reset only at a file header, so it is the byte total
+							' for the current file.
+							nowrecived += SerialNative.BlockLength
+							SerialNative.FileOffset += SerialNative.BlockLength
+							If Not Me._oneBlockDoneHandler Is Nothing Then Me._oneBlockDoneHandler.Invoke()
+							SerialNative.TimeoutCount = 0
+							Me._awaitingAck = True
+						ElseIf reply = 363 Then
+							Me._awaitingAck = False
+							SerialNative.PreviousOffset = SerialNative.FileOffset
+							SerialPortDriver.StartWrite()
+							nowrecived += SerialNative.BlockLength
+							SerialNative.FileOffset += SerialNative.BlockLength
+							If Not Me._oneBlockDoneHandler Is Nothing Then Me._oneBlockDoneHandler.Invoke()
+							SerialNative.SendCommand = 3
+							SerialPortDriver.SplitWord(nowrecived)
+							SerialPortDriver.SendHexEncodedFrame()
+							GoTo reconnect
+						ElseIf reply = 360 Then
+							Me._awaitingAck = False
+							SerialNative.PreviousOffset = SerialNative.FileOffset
+							SerialPortDriver.StartWrite()
+							nowrecived += SerialNative.BlockLength
+							SerialNative.FileOffset += SerialNative.BlockLength
+							If Not Me._oneBlockDoneHandler Is Nothing Then Me._oneBlockDoneHandler.Invoke()
+
+							reply = SerialPortDriver.ReceiveFrame()
+
+							If SerialNative.ReceivedCommand = 11 Then
+								Dim readed As Integer = SerialPortDriver.ComposeWord()
+								CloseHandle(SerialNative.FileHandle)
+								If Not Me._finishFileHandler Is Nothing Then Me._finishFileHandler.Invoke(SerialNative.ErrorMessages(SerialNative.MessageIndex))
+								SerialPortDriver.SplitWord(0)
+								SerialNative.SendCommand = 1
+								SerialPortDriver.SendHexEncodedFrame()
+								SerialNative.TimeoutCount = 0
+								Me._awaitingAck = True
+								GoTo reconnect
+							End If
+							SerialNative.TimeoutCount = 0
+							Me._awaitingAck = True
+						Else
+							' Clears the stop flag before releasing, so it is no longer set when
+							' the release runs.
+							If SerialNative.ReceivedCommand = 16 Then
+								SerialNative.StopRequested = False
+								GoTo st
+							End If
+							If Me._retryOnTimeout Then
+								If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+								Me._retryOnTimeout = False
+								Me._awaitingAck = True
+							End If
+						End If
+					End While
+				End If
+
+				' The session finishes only if the device answers the echoed command 8 with two
+				' bytes of 79.
+				If SerialNative.ReceivedCommand = 8 Then
+					SerialNative.TimeoutCount = 0
+					Me._retryOnTimeout = False
+					Me._awaitingAck = False
+					Sleep(10)
+					SerialNative.SendCommand = 8
+					SerialPortDriver.SplitWord(0)
+					SerialPortDriver.SendHexEncodedFrame()
+					bytesrecived = SerialPortDriver.ReadFilteredByte()
+					If bytesrecived <> 79 Then Exit Sub
+					bytesrecived = SerialPortDriver.ReadFilteredByte()
+					If bytesrecived <> 79 Then Exit Sub
+					Me._awaitingAck = False
+					' These are cleared before the finish handler runs, so the handler sees the
+					' transfer as already ended.
+					SerialNative.IsTransferring = False
+					Me._workerThread = Nothing
+					If Not Me._finishTransferHandler Is Nothing Then Me._finishTransferHandler.Invoke()
+					Exit Sub
+				End If
+
+				If SerialNative.ReceivedCommand = 16 Then
+					SerialNative.StopRequested = False
+					GoTo st
+				End If
+				If Me._retryOnTimeout Then
+					If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+					Me._retryOnTimeout = False
+					Me._awaitingAck = True
+				End If
+			End If
+		End While
+		Exit Sub
+
+st:
+		Me.ReleaseTransfer()
+	End Sub
+End Class
+End Namespace

@@ -1,0 +1,414 @@
+Imports System.IO
+Imports System.Threading
+Imports App.Encoding
+
+Namespace WelleDex
+Partial Public Class PocketPC
+
+#Region " Events "
+    '#####################################################################################################################
+    '# Events
+    '#####################################################################################################################
+#End Region
+
+    '#####################################################################################################################
+    '# Class-related things
+    '#####################################################################################################################
+#Region " Class-related things "
+
+    Private Sub RunTransfer3()
+        If Not _isRunning Then Exit Sub
+        If SerialNative.Quit Then
+            ReleaseTransfer()
+            Exit Sub
+        End If
+        ' Each run starts in the R state with counters cleared. The loop below only acts on State
+        ' values 82, 70, 68 and 90, and returns for any other.
+        SerialNative.CancelSteps = 0
+        RaiseEvent DoInit()
+        SerialNative.State = 82
+        SerialNative.ReceiveAStep = 0
+        SerialTransfer.InitializeDefaults()
+
+        Dim i As Integer
+
+        ' Every Continue Do lands here, resetting DataIn, Attempts and the ack flag before the
+        ' next header is read.
+        Do
+            If SerialNative.Quit Then
+                ReleaseTransfer()
+                Exit Sub
+            End If
+            SerialNative.DataIn = 0
+            SerialNative.Attempts = 0
+            _awaitingAck = True
+
+            While True
+                If SerialNative.Quit Then
+                    ReleaseTransfer()
+                    Exit Sub
+                End If
+
+                Select Case SerialNative.State
+                    Case 82 ' = "R"
+                        SerialNative.ReceiveAStep = 0
+                        SerialTransfer.DecodeHeader()
+                        ' Quit is read again after every decode, so a stop requested during the
+                        ' decode ends the transfer before the decoded header is acted on.
+                        If SerialNative.Quit Then
+                            ReleaseTransfer()
+                            Exit Sub
+                        End If
+                        Select Case SerialNative.DataState
+                            Case 83 'begin progress
+                                SerialTransfer.ReadHeaderBytes()
+                                SerialTransfer.NormalizeFlags()
+                                SerialTransfer.WriteHeaderBytes()
+                                ' Header fields are read, normalized and written back before the
+                                ' reply, then the machine waits for an F header.
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, SerialNative.NumberToSendTo)
+                                _awaitingAck = False
+                                SerialNative.State = 70
+                                Continue Do
+                            Case 69, 78 'E or N
+                                SerialNative.DataIn = 0
+                                SerialNative.Attempts = 0
+                                _awaitingAck = True
+                            Case 66
+                                ReleaseTransfer()
+                                Exit Sub
+                            Case Else
+                                If _retryOnTimeout Then
+                                    ' This is floating division: with _totalBlocks at 10 the
+                                    ' transfer gives up once DataIn reaches 60. Retrying on
+                                    ' timeout is one-shot, because the flag is cleared below and
+                                    ' must be set again before the next retry.
+                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                        ReleaseTransfer()
+                                        Exit Sub
+                                    End If
+                                    _retryOnTimeout = False
+                                    _awaitingAck = True
+                                    Sleep(10)
+                                Else
+                                    Sleep(10)
+                                End If
+                        End Select
+                    Case 70 ' = "F"
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.Quit Then
+                            ReleaseTransfer()
+                            Exit Sub
+                        End If
+                        Select Case SerialNative.DataState
+                            Case 70
+                                _awaitingAck = False
+                                ' Closes whatever handle the previous file left before the next
+                                ' one is opened.
+                                CloseHandle(SerialNative.FileHandle)
+                                SerialTransfer.ParseHeader()
+                                SerialNative.FileNameOnly = SerialNative.FilePath
+                                SerialNative.FilePath = SerialNative.MainPath & Messages.NEW_M(1) & SerialNative.FilePath
+
+                                ' The name is taken from the header and joined under MainPath, so
+                                ' only relative names without dot segments are let through.
+                                ' Anything else takes the same path as a failed create.
+                                If IsRelativeFileName(SerialNative.FileNameOnly) Then
+                                    ' Asks for write access with no sharing and creation mode 2,
+                                    ' which replaces any existing file of that name. The value -1
+                                    ' is the CreateFile failure result.
+                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                Else
+                                    SerialNative.FileHandle = -1
+                                End If
+                                If SerialNative.FileHandle = -1 Then
+                                    'we cannot open the file!
+                                    RaiseEvent HasError(Messages.NEW_M(873) & SerialNative.FileNameOnly)
+                                    ReleaseTransfer()
+                                    Exit Sub
+                                End If
+
+                                RaiseEvent StartFile(SerialNative.FileNameOnly)
+                                ' Copies the name into the transmit buffer one byte per character.
+                                ' Its length goes out as the header argument below.
+                                For i = 1 To Len(SerialNative.FileNameOnly)
+                                    SerialNative.TransmitBuffer(i - 1) = CByte(Asc(Mid(SerialNative.FileNameOnly, i, 1)))
+                                Next
+
+                                ' Clears the receive queue so bytes left from before this reply
+                                ' are not decoded as the next header.
+                                SerialNative.ClearReceiveQueue()
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, Len(SerialNative.FileNameOnly))
+                                SerialNative.State = 68
+                                Continue Do
+                            Case 69, 78 'E or N
+                                If Not TryRetry() Then
+                                    ReleaseTransfer()
+                                    Exit Sub
+                                End If
+                                SerialNative.DataIn = 0
+                                SerialNative.Attempts = 0
+                                _awaitingAck = True
+                            Case 66
+                                ReleaseTransfer()
+                                Exit Sub
+                            Case Else
+                                If _retryOnTimeout Then
+                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                        ReleaseTransfer()
+                                        Exit Sub
+                                    End If
+                                    _retryOnTimeout = False
+                                    _awaitingAck = True
+                                End If
+                        End Select
+                    Case 68 ' = "D"
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.Quit Then
+                            ReleaseTransfer()
+                            Exit Sub
+                        End If
+                        Select Case SerialNative.DataState
+                            Case 68
+                                _awaitingAck = False
+                                SerialTransfer.WriteEncodedOutput()
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                RaiseEvent OneBlockDone()
+                                Continue Do
+                            Case 90
+                                _awaitingAck = False
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                CloseHandle(SerialNative.FileHandle)
+                                RaiseEvent FinishFile(SerialNative.FileNameOnly)
+                                SerialNative.State = 90
+                                Continue Do
+                            Case 65
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                Continue Do
+                            Case 69, 78 'E or N
+                                If Not TryRetry() Then
+                                    ReleaseTransfer()
+                                    Exit Sub
+                                End If
+                                SerialNative.DataIn = 0
+                                SerialNative.Attempts = 0
+                                _awaitingAck = True
+                            Case 66
+                                ReleaseTransfer()
+                                Exit Sub
+                            Case Else
+                                If _retryOnTimeout Then
+                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                        ReleaseTransfer()
+                                        Exit Sub
+                                    End If
+                                    _retryOnTimeout = False
+                                    _awaitingAck = True
+                                End If
+                        End Select
+                    Case 90 ' = "Z"
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.Quit Then
+                            ReleaseTransfer()
+                            Exit Sub
+                        End If
+                        Select Case SerialNative.DataState
+                            Case 70
+                                _awaitingAck = False
+                                CloseHandle(SerialNative.FileHandle)
+                                SerialTransfer.ParseHeader()
+                                SerialNative.FileNameOnly = SerialNative.FilePath
+                                SerialNative.FilePath = SerialNative.MainPath & Messages.NEW_M(1) & SerialNative.FilePath
+
+                                If IsRelativeFileName(SerialNative.FileNameOnly) Then
+                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                Else
+                                    SerialNative.FileHandle = -1
+                                End If
+                                If SerialNative.FileHandle = -1 Then
+                                    'we cannot open the file!
+                                    RaiseEvent HasError(Messages.NEW_M(873) & SerialNative.FileNameOnly)
+                                    ' Unlike the F state, this one answers with a 66 header before
+                                    ' giving up on a file it could not create.
+                                    SerialTransfer.EncodeHeader(66, SerialNative.ReceiveAStep, 0)
+                                    ReleaseTransfer()
+                                    Exit Sub
+                                End If
+
+                                RaiseEvent StartFile(SerialNative.FileNameOnly)
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                SerialNative.State = 68
+                                Continue Do
+                            Case 69, 78 'E or N
+                                If Not TryRetry() Then
+                                    ReleaseTransfer()
+                                    Exit Sub
+                                End If
+                                SerialNative.DataIn = 0
+                                SerialNative.Attempts = 0
+                                _awaitingAck = True
+                            ' In the Z state a 66 header ends the transfer normally with
+                            ' FinishTransfer, unlike the other states, where 66 aborts through
+                            ' ReleaseTransfer.
+                            Case 66 ' = "B"
+                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                _awaitingAck = False
+                                ' The pause lets bytes still arriving after the final reply be
+                                ' flushed below instead of being read by a later transfer.
+                                Sleep(100)
+                                SerialNative.ClearReceiveQueue()
+                                SerialNative.Transferring = False
+                                RaiseEvent FinishTransfer()
+                                ' Returns without ReleaseTransfer, so no AbortTransfer is raised.
+                                ' State 90 is only entered after the D state has closed the file
+                                ' handle, and Transferring is cleared just above.
+                                Exit Sub
+                            Case Else
+                                If _retryOnTimeout Then
+                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                        ReleaseTransfer()
+                                        Exit Sub
+                                    End If
+                                    _retryOnTimeout = False
+                                    _awaitingAck = True
+                                End If
+                        End Select
+                    Case Else
+                        Exit Sub
+                End Select
+            End While
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Accepts only names that stay under MainPath once joined to it. It rejects Nothing, any
+    ''' colon, rooted paths, and any segment made only of spaces and dots. For example "sub\a.txt"
+    ''' passes, while "..\a.txt", "C:a.txt" and "\a.txt" fail. Empty segments from doubled
+    ''' separators are skipped, so "a\\b" passes.
+    ''' </summary>
+    Private Shared Function IsRelativeFileName(ByVal name As String) As Boolean
+        If name Is Nothing OrElse name.IndexOf(":"c) >= 0 Then Return False
+        Try
+            If Path.IsPathRooted(name) Then Return False
+        Catch ex As ArgumentException
+            Return False
+        End Try
+        For Each part As String In name.Split("\"c, "/"c)
+            If part.Length > 0 AndAlso part.Trim(" "c, "."c).Length = 0 Then Return False
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Counts one failure and returns True for attempts 1 to 5 and False from the sixth on. Each
+    ''' case raises a different error message.
+    ''' </summary>
+    Private Function TryRetry() As Boolean
+        SerialNative.Attempts += 1
+        If SerialNative.Attempts < 6 Then
+            RaiseEvent HasError(Messages.NEW_M(914))
+            TryRetry = True
+        Else
+            RaiseEvent HasError(Messages.NEW_M(963))
+            TryRetry = False
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Cancel messages for the active protocol go out only when Quit is set, and AbortTransfer is
+    ''' raised only when it is not. A requested stop and a failure are therefore reported
+    ''' differently.
+    ''' </summary>
+    Private Sub ReleaseTransfer()
+        ' Any error while sending the cancel jumps to the cleanup below, so the flag, the file
+        ' handle and the thread reference are still reset.
+        On Error GoTo L0
+        If SerialNative.Quit Then
+            If _activeProtocol = enumProtocol.pXModemChecksum Or _activeProtocol = enumProtocol.pXModemCRC Or _activeProtocol = enumProtocol.pXModem1K Or _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
+                TableBuilder.InitializeCodeLengths()
+            ElseIf _activeProtocol = enumProtocol.pZModem Then
+                SerialPortDriver.SendPreamble()
+            ElseIf _activeProtocol = enumProtocol.pKermit Then
+                SerialTransfer.SendCancelMessage()
+            End If
+        End If
+L0:
+        If Not SerialNative.Quit Then
+            RaiseEvent AbortTransfer()
+        End If
+        SerialNative.Transferring = False
+        CloseHandle(SerialNative.FileHandle)
+        If Not _workerThread Is Nothing Then
+            _workerThread = Nothing
+        End If
+        _workerThread = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' An empty MainPath stops the checks at once. Upload files are all checked, so every missing
+    ''' or empty one raises its own error.
+    ''' </summary>
+    Private Function ValidateTransfer() As Boolean
+        On Error GoTo L0
+        Dim fiTemp As FileInfo
+        Dim i As Integer
+        ValidateTransfer = True
+        ' Trim makes a path of only spaces count as empty.
+        If Len(Trim(SerialNative.MainPath)) = 0 Then
+            If Me._currentAction = enumAction.aDownload Then
+                RaiseEvent HasError(Messages.NEW_M(1028))
+            Else
+                RaiseEvent HasError(Messages.NEW_M(1139))
+            End If
+            Return False
+        End If
+        If Not _disposing Then
+            ValidateTransfer = False
+            RaiseEvent HasError(Messages.NEW_M(1246) & _
+                SerialNative.MainPath & Messages.NEW_M(1271))
+            Return False
+        End If
+
+        Dim strTempPath As String
+        ' One trailing NEW_M(1) is stripped so the join below does not repeat it.
+        If SerialNative.MainPath.EndsWith(Messages.NEW_M(1)) Then
+            strTempPath = SerialNative.MainPath.Substring(0, SerialNative.MainPath.Length - Messages.NEW_M(1).Length)
+        Else
+            strTempPath = SerialNative.MainPath
+        End If
+        If _currentAction = enumAction.aUpload Then
+            For i = 0 To SerialNative.SplittedParts - 1
+                Dim strFilePath As String = strTempPath & Messages.NEW_M(1) & SerialNative.ErrorMessages(i)
+                If Not File.Exists(strFilePath) Then
+                    ValidateTransfer = False
+                    RaiseEvent HasError(Messages.NEW_M(1306) & strFilePath & Messages.NEW_M(1271))
+                Else
+                    fiTemp = New FileInfo(strFilePath)
+                    If fiTemp.Length = 0 Then
+                        ValidateTransfer = False
+                        RaiseEvent HasError(Messages.NEW_M(1306) & strFilePath & Messages.NEW_M(1327))
+                    End If
+                    fiTemp = Nothing
+                End If
+            Next
+        End If
+        ' XModem carries no file name, so a download with these protocols needs one set
+        ' beforehand.
+        If (_activeProtocol = enumProtocol.pXModemChecksum _
+                Or _activeProtocol = enumProtocol.pXModemCRC _
+                Or _activeProtocol = enumProtocol.pXModem1K) _
+                AndAlso (Len(Trim(SerialNative.FileNameOnly)) = 0 And Me._currentAction = enumAction.aDownload) Then
+            'ask for a name
+            RaiseEvent HasError(Messages.NEW_M(1350))
+            ValidateTransfer = False
+        End If
+        Exit Function
+' Any runtime error during the checks, such as reading file information, makes the transfer
+' invalid.
+L0:
+        Return False
+    End Function
+#End Region
+
+End Class
+End Namespace
