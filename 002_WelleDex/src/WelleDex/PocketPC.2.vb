@@ -23,8 +23,8 @@ Partial Public Class PocketPC
             ' Opening a port that is already open only reports an error and leaves the port as it
             ' is.
             If _dataReady = True Then
-                If SerialNative.PortOpened Then
-                    If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(4))
+                If SerialNative.IsPortOpen Then
+                    If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(4))
                     Exit Property
                 End If
                 OpenPort()
@@ -33,7 +33,7 @@ Partial Public Class PocketPC
             ' Any False value closes the port and resets the handle, even if it was never opened.
             ClosePort()
             SerialNative.PortHandle = -1
-            SerialNative.PortOpened = False
+            SerialNative.IsPortOpen = False
             _inputLocked = False
         End Set
     End Property
@@ -69,31 +69,31 @@ Partial Public Class PocketPC
         Set(ByVal Value As Boolean)
             _transferInProgress = Value
             If Not Value Then Return
-            If Not SerialNative.PortOpened Then
-                If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(_portName & Messages.GetString(65))
-                If Not (_abortTransferHandler Is Nothing) Then _abortTransferHandler.Invoke()
-                SerialNative.Busy = False
+            If Not SerialNative.IsPortOpen Then
+                If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(_portName & Messages.GetString(65))
+                If Not (AbortTransferEvent Is Nothing) Then AbortTransferEvent.Invoke()
+                SerialNative.TransferInProgress = False
                 Return
-            ElseIf SerialNative.Busy Then
-                If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(100))
-                If Not (_abortTransferHandler Is Nothing) Then _abortTransferHandler.Invoke()
+            ElseIf SerialNative.TransferInProgress Then
+                If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(100))
+                If Not (AbortTransferEvent Is Nothing) Then AbortTransferEvent.Invoke()
                 Return
             End If
             ' Busy is set before validation, so a second start during validation is rejected as
             ' busy.
-            SerialNative.Busy = Value
+            SerialNative.TransferInProgress = Value
             If Not ValidateTransfer() Then
-                SerialNative.Busy = False
-                If Not (_abortTransferHandler Is Nothing) Then _abortTransferHandler.Invoke()
-                SerialNative.Busy = False
+                SerialNative.TransferInProgress = False
+                If Not (AbortTransferEvent Is Nothing) Then AbortTransferEvent.Invoke()
+                SerialNative.TransferInProgress = False
                 Return
-            ElseIf SerialNative.Busy Then
+            ElseIf SerialNative.TransferInProgress Then
                 SerialNative.StatusText = ""
                 SerialNative.StopRequested = False
                 ' The caller blocks while a full garbage collection runs, before the worker thread
                 ' starts.
                 GC.Collect()
-                SerialNative.Busy = True
+                SerialNative.TransferInProgress = True
                 ' _writerStopped is never cleared here, so at most one progress thread is started.
                 If Not _writerStopped Then
                     _eventThread = New Thread(New ThreadStart(AddressOf ProgressLoop))
@@ -124,7 +124,7 @@ Partial Public Class PocketPC
     '*作用：读取传输中的文件大小。
     Public ReadOnly Property XferCurrFileSize() As Integer
         Get
-            Return SerialNative.FileSize
+            Return SerialNative.CurrentFileSize
         End Get
     End Property
 
@@ -142,7 +142,7 @@ Partial Public Class PocketPC
     '*设定值：只读属性（唯读）
     Public ReadOnly Property XferCurrFileName() As String
         Get
-            Return SerialNative.SourceFile
+            Return SerialNative.CurrentFileName
         End Get
     End Property
 
@@ -170,7 +170,7 @@ ErrorHandler:
     Public Sub CleanUp()
         ' Setting both flags ends the poll and progress loops within one 100 ms sleep.
         _overlappedEnabled = True : _flushOnClose = True
-        If SerialNative.Busy Then SerialNative.StopRequested = True : SerialNative.Busy = False : ReleaseTransfer()
+        If SerialNative.TransferInProgress Then SerialNative.StopRequested = True : SerialNative.TransferInProgress = False : ReleaseTransfer()
         ClosePort()
         ' The 300 ms pause gives those threads time to see the flags.
         Sleep(300)
@@ -182,7 +182,7 @@ ErrorHandler:
         ' VB arrays take an upper bound, so Count 10 gives 11 bytes. With the port closed, these
         ' zero bytes are returned.
         Dim tBuf As Byte() = New Byte(Count) {}
-        If SerialNative.PortOpened Then
+        If SerialNative.IsPortOpen Then
             _inputLocked = False : tBuf = SerialNative.ReadBytes(Count) : _inputLocked = True
         End If
         Read = tBuf
@@ -201,7 +201,7 @@ ErrorHandler:
     Public Sub XferAddFile(ByVal FileName As String)
         ' XModem variants carry one file per session; YModem and ZModem accept a batch.
         If (_activeProtocol = PocketPC.enumProtocol.pXModemChecksum Or _activeProtocol = PocketPC.enumProtocol.pXModemCRC Or _activeProtocol = PocketPC.enumProtocol.pXModem1K) And SerialNative.FileCount >= 1 Then
-            If Not _hasErrorHandler Is Nothing Then _hasErrorHandler.Invoke(Messages.GetString(252))
+            If Not HasErrorEvent Is Nothing Then HasErrorEvent.Invoke(Messages.GetString(252))
             Exit Sub
         End If
         ' The file list is stored in SerialNative.ErrorMessages, indexed by the current count.
@@ -210,7 +210,7 @@ ErrorHandler:
     End Sub
 
     Public Sub XferSetDstFile(ByVal FileName As String)
-        SerialNative.RemoteFile = FileName
+        SerialNative.binaryReceiveFile = FileName
     End Sub
 
     '设定接口控制函数
@@ -239,9 +239,9 @@ ErrorHandler:
                     ' The first five timeouts raise warnings; from the sixth on, an error is
                     ' raised instead.
                     If iLoopCount < 6 Then
-                        If Not (_hasWarningHandler Is Nothing) Then _hasWarningHandler.Invoke(Messages.GetString(331) & iLoopCount & Messages.GetString(404))
+                        If Not (HasWarningEvent Is Nothing) Then HasWarningEvent.Invoke(Messages.GetString(331) & iLoopCount & Messages.GetString(404))
                     Else
-                        If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(415))
+                        If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(415))
                     End If
                 End If
             End If
@@ -257,62 +257,62 @@ ErrorHandler:
             ' the port.
             If Not (_inputLocked) Then
                 i = 0
-            ElseIf Not SerialNative.Busy And SerialNative.PortOpened Then
+            ElseIf Not SerialNative.TransferInProgress And SerialNative.IsPortOpen Then
                 GetCommModemStatus(SerialNative.PortHandle, dwModemStatus)
                 ' 128 is MS_RLSD_ON (carrier detect). Each line's handler fires only on a change,
                 ' rising or falling.
                 If (dwModemStatus And 128) = 128 Then
                     If Not (_modemStatusChanged) Then
                         _modemStatusChanged = True
-                        If Not (_cdChangedHandler Is Nothing) Then _cdChangedHandler.Invoke()
+                        If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 128) = 0 Then
                     If _modemStatusChanged Then
                         _modemStatusChanged = False
-                        If Not (_cdChangedHandler Is Nothing) Then _cdChangedHandler.Invoke()
+                        If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
                 End If
                 ' 16 is MS_CTS_ON.
                 If (dwModemStatus And 16) = 16 Then
                     If Not (_carrierActive) Then
                         _carrierActive = True
-                        If Not (_ctsChangedHandler Is Nothing) Then _ctsChangedHandler.Invoke()
+                        If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 16) = 0 Then
                     If _carrierActive Then
                         _carrierActive = False
-                        If Not (_ctsChangedHandler Is Nothing) Then _ctsChangedHandler.Invoke()
+                        If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
                 End If
                 ' 32 is MS_DSR_ON.
                 If (dwModemStatus And 32) = 32 Then
                     If Not (_breakActive) Then
                         _breakActive = True
-                        If Not (_dsrChangedHandler Is Nothing) Then _dsrChangedHandler.Invoke()
+                        If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 32) = 0 Then
                     If _breakActive Then
                         _breakActive = False
-                        If Not (_dsrChangedHandler Is Nothing) Then _dsrChangedHandler.Invoke()
+                        If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
                 End If
                 ' 64 is MS_RING_ON.
                 If (dwModemStatus And 64) = 64 Then
                     If Not (_commReady) Then
                         _commReady = True
-                        If Not (_ringChangedHandler Is Nothing) Then _ringChangedHandler.Invoke()
+                        If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 64) = 0 Then
                     If _commReady Then
                         _commReady = False
-                        If Not (_ringChangedHandler Is Nothing) Then _ringChangedHandler.Invoke()
+                        If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
                 End If
                 Sleep(10)
                 i = SerialNative.GetInputQueueLength()
                 ' A threshold of 0 or less turns the OnComm event off; otherwise it fires on every
                 ' poll while enough bytes are queued.
-                If i >= _readThreshold And i > 0 And _readThreshold > 0 Then If Not (_onCommHandler Is Nothing) Then _onCommHandler.Invoke(CInt(i))
+                If i >= _readThreshold And i > 0 And _readThreshold > 0 Then If Not (OnCommEvent Is Nothing) Then OnCommEvent.Invoke(CInt(i))
             End If
         End While
     End Sub
@@ -321,7 +321,7 @@ ErrorHandler:
         ' All buffer counters are reset before each run so nothing left from a previous transfer
         ' is reused.
         SerialPortDriver.BufferLength = 0 : SerialPortDriver.BufferIndex = 0 : SerialTransfer.BufferedCount = 0 : SerialTransfer.ReadPosition = 0
-        SerialNative.FileSize = 0 : SerialNative.SourceFile = "" : SerialNative.BytesTransferred = 0 : SerialNative.OldBytesTransferred = 0 : SerialNative.StopRequested = False
+        SerialNative.CurrentFileSize = 0 : SerialNative.CurrentFileName = "" : SerialNative.BytesTransferred = 0 : SerialNative.OldBytesTransferred = 0 : SerialNative.StopRequested = False
         ' XModem and YModem go to ReceiveFile or SendFile, ZModem to its own routines, and any
         ' other protocol to the rest.
         If _currentAction = PocketPC.enumAction.aDownload Then
@@ -348,7 +348,7 @@ ErrorHandler:
     Private Sub OpenPort()
         Dim ComPort As String, dcb As DeviceControlBlock, CommTime As CommTimeouts, limitRatio As Double
         dcb = New DeviceControlBlock : CommTime = New CommTimeouts
-        SerialNative.PortHandle = 0 : SerialNative.PortOpened = False
+        SerialNative.PortHandle = 0 : SerialNative.IsPortOpen = False
         If _fireEvents And Not _isKeyAccepted Then Return
         On Error GoTo ErrorHandler
         If Not _fireEvents Then MsgBox(Messages.GetString(490))
@@ -358,7 +358,7 @@ ErrorHandler:
         ' fails), OPEN_EXISTING and normal attributes.
         SerialNative.PortHandle = CreateFile(ComPort, &HC0000000, 0, 0, 3, 128, 0)
         If SerialNative.PortHandle = -1 Then       'INVALID_HANDLE_VALUE = -1 – If the function fails, the return value is INVALID_HANDLE_VALUE.
-            If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
+            If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
             Return
         End If
         SetupComm(SerialNative.PortHandle, _inputBufferSize, _outputBufferSize)
@@ -371,7 +371,7 @@ ErrorHandler:
         End With
         'API函数，检索指定通信设备的当前配置
         If GetCommState(SerialNative.PortHandle, dcb) = 0 Then
-            If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(638))
+            If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(638))
             Return
         End If
         ' Bit 1 of the Win32 DCB flags is binary mode, which Windows serial drivers require.
@@ -405,12 +405,12 @@ ErrorHandler:
         'The return value is nonzero if the function is successful.
         'If the function fails, the return value is zero.
         If SetCommState(SerialNative.PortHandle, dcb) = 0 Then
-            If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(701))
+            If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(701))
             Return
         End If
         ' Line states start as False, so any line already high fires its handler once on the first
         ' poll.
-        SerialNative.PortOpened = True : _modemStatusChanged = False : _carrierActive = False : _breakActive = False : _commReady = False
+        SerialNative.IsPortOpen = True : _modemStatusChanged = False : _carrierActive = False : _breakActive = False : _commReady = False
         If _commEventsEnabled Then
             _writeThread = New Thread(New ThreadStart(AddressOf StatusPollLoop))
             ' The flag is cleared so reopening the port starts no second poll thread until it is
@@ -419,14 +419,14 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
-        If Not (_hasErrorHandler Is Nothing) Then _hasErrorHandler.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
+        If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
     End Sub
 
     '关闭串口
     Private Sub ClosePort()
-        CloseHandle(SerialNative.PortHandle) : SerialNative.PortOpened = False : SerialNative.PortHandle = -1
+        CloseHandle(SerialNative.PortHandle) : SerialNative.IsPortOpen = False : SerialNative.PortHandle = -1
         ' A running transfer is told to stop once its port is gone.
-        If SerialNative.Busy Then SerialNative.StopRequested = True
+        If SerialNative.TransferInProgress Then SerialNative.StopRequested = True
     End Sub
 End Class
 End Namespace

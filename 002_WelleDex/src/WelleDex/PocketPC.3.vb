@@ -11,69 +11,69 @@ Partial Public Class PocketPC
         ' Any runtime error goes to PROC_ERR.
         On Error GoTo PROC_ERR
         ' A break already set before the start counts as an error, not a plain exit.
-        If SerialNative.BreakOperationSignal = True Then GoTo PROC_ERR
+        If SerialNative.StopRequested = True Then GoTo PROC_ERR
 
         ' SingleByteToSend is the start byte expected from the receiver. _eventMask is the number
         ' of trailer bytes: 1 for a checksum, 2 for a CRC. XModem sends a single file.
         If _activeProtocol = enumProtocol.pXModemChecksum Then
-            SerialNative.MaxPacketSize = 128
+            SerialNative.XModemBlockSize = 128
             SerialNative.SingleByteToSend = &H15
             _eventMask = 1
-            SerialNative.FileBlockOffsetTotal = 1
+            SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pXModemCRC Then
-            SerialNative.MaxPacketSize = 128
+            SerialNative.XModemBlockSize = 128
             _eventMask = 2
             SerialNative.SingleByteToSend = &H43
-            SerialNative.FileBlockOffsetTotal = 1
+            SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pXModem1K Then
-            SerialNative.MaxPacketSize = 1024
+            SerialNative.XModemBlockSize = 1024
             _eventMask = 2
             SerialNative.SingleByteToSend = &H43
-            SerialNative.FileBlockOffsetTotal = 1
+            SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pYModem Then
-            SerialNative.MaxPacketSize = 1024
+            SerialNative.XModemBlockSize = 1024
             _eventMask = 2
             SerialNative.SingleByteToSend = &H43
 
             'G version of Ymodem is enabled
         ElseIf _activeProtocol = enumProtocol.pYModemG Then
-            SerialNative.MaxPacketSize = 1024
+            SerialNative.XModemBlockSize = 1024
             _eventMask = 2
             SerialNative.SingleByteToSend = &H47
         End If
 
         'Call the setup event
-        If _doInitHandler IsNot Nothing Then
-            _doInitHandler.Invoke()
+        If DoInitEvent IsNot Nothing Then
+            DoInitEvent.Invoke()
         End If
 
         SerialNative.StatusText = Messages.GetString(764)
 
         'Reset the Wait for reply timer
-        SerialNative.WaitForReplyTimeTotal = 0
+        SerialNative.TimeoutTicks = 0
 
         'Reset the break loop signal
-        SerialNative.BreakOperationSignal = False
+        SerialNative.StopRequested = False
         _awaitingAck = True
         Do
-            If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+            If SerialNative.StopRequested = True Then GoTo PROC_EXIT
             DataLength = SerialNative.GetInputQueueLength()
             If DataLength >= 1 Then
                 SerialNative.WriteBuffer(DataLength)
                 ' Only the newest byte is tested, so an older start byte followed by noise does
                 ' not start the transfer.
                 If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then
-                    SerialNative.WaitForReplyTimeTotal = 0
+                    SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
-                    SerialNative.FileBlockOffsetNumber = 0
+                    SerialNative.FileIndex = 0
                     Exit Do
                     'Exit if we get a CAN message
                 ElseIf DataLength >= 5 Then
                     ' Five CAN bytes (24) at the end of the input mean the receiver cancelled.
                     If (SerialNative.TxBuffer(DataLength - 1) = 24 And SerialNative.TxBuffer(DataLength - 2) = 24 And SerialNative.TxBuffer(DataLength - 3) = 24 _
                                And SerialNative.TxBuffer(DataLength - 4) = 24 And SerialNative.TxBuffer(DataLength - 5) = 24) Then
-                        SerialNative.BreakOperationSignal = False
+                        SerialNative.StopRequested = False
                         _awaitingAck = False
                         GoTo PROC_ERR
                     End If
@@ -87,7 +87,7 @@ Partial Public Class PocketPC
                     ' A checksum sender that sees 'C' switches to 1K blocks with a two-byte CRC.
                     _activeProtocol = enumProtocol.pXModem1K
                     'upgrade this to 1k
-                    SerialNative.MaxPacketSize = 1024
+                    SerialNative.XModemBlockSize = 1024
                     _eventMask = 2
                     Exit Do
                 End If
@@ -95,7 +95,7 @@ Partial Public Class PocketPC
             If _retryOnTimeout Then
                 ' While a retry is flagged, the transfer gives up once the elapsed total reaches
                 ' six times _totalBlocks. With 10 blocks that is 60.
-                If SerialNative.WaitForReplyTimeTotal / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                     GoTo PROC_ERR
                 Else
                     _retryOnTimeout = False
@@ -108,15 +108,15 @@ Partial Public Class PocketPC
         Loop
 ' Each file in the batch starts here, with packet numbering restarting at 1.
 REDOTHETRANSFER:
-        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+        If SerialNative.StopRequested = True Then GoTo PROC_EXIT
         SerialNative.PacketNumber = 1
         _waitingForEvent = False
-        SerialNative.BreakOperationSignal = False
+        SerialNative.StopRequested = False
         BytesSent = 0
         Dim sourceFile As String
 
         'Open the file
-        sourceFile = SerialNative.DestinationDirectory & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber)
+        sourceFile = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileIndex)
 
         ' Read access, no sharing, open existing only, normal attributes.
         SerialNative.FileHandle = CreateFile(sourceFile, &H80000000, 0, 0, 3, 128, 0)
@@ -124,11 +124,11 @@ REDOTHETRANSFER:
         ' -1 is the invalid handle value. The file is reported and skipped. If it was the last
         ' file, control falls through to the end-of-file signal below.
         If SerialNative.FileHandle = -1 Then
-            If _hasErrorHandler IsNot Nothing Then
-                _hasErrorHandler.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber))
+            If HasErrorEvent IsNot Nothing Then
+                HasErrorEvent.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileIndex))
             End If
-            SerialNative.FileBlockOffsetNumber = SerialNative.FileBlockOffsetNumber + 1
-            If SerialNative.FileBlockOffsetNumber < SerialNative.FileBlockOffsetTotal Then
+            SerialNative.FileIndex = SerialNative.FileIndex + 1
+            If SerialNative.FileIndex < SerialNative.FileCount Then
                 CloseHandle(SerialNative.FileHandle)
                 GoTo REDOTHETRANSFER
             End If
@@ -136,18 +136,18 @@ REDOTHETRANSFER:
             'Get the length of the file 
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHighWord)
             SerialNative.CurrentFileSize = SerialNative.FileSizeTotal
-            SerialNative.CurrentFileName = SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber)
-            SerialNative.ReadBlockOffsetTotal = 0
+            SerialNative.CurrentFileName = SerialNative.ErrorMessages(SerialNative.FileIndex)
+            SerialNative.BytesTransferred = 0
 
-            If _startFileHandler IsNot Nothing Then
-                _startFileHandler.Invoke(SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber))
+            If StartFileEvent IsNot Nothing Then
+                StartFileEvent.Invoke(SerialNative.ErrorMessages(SerialNative.FileIndex))
             End If
 
             'Calculate the number of blocks
-            SerialNative.BlockTotal = SerialNative.FileSizeTotal \ SerialNative.MaxPacketSize
-            If SerialNative.FileSizeTotal Mod SerialNative.MaxPacketSize <> 0 Then SerialNative.BlockTotal = SerialNative.BlockTotal + 1
+            SerialNative.BlockTotal = SerialNative.FileSizeTotal \ SerialNative.XModemBlockSize
+            If SerialNative.FileSizeTotal Mod SerialNative.XModemBlockSize <> 0 Then SerialNative.BlockTotal = SerialNative.BlockTotal + 1
             ' Header byte: 1 (SOH) for 128-byte blocks, 2 (STX) for 1024-byte blocks.
-            If SerialNative.MaxPacketSize = 128 Then
+            If SerialNative.XModemBlockSize = 128 Then
                 SerialNative.ReceiveBuffer(0) = 1
             Else
                 SerialNative.ReceiveBuffer(0) = 2
@@ -161,7 +161,7 @@ REDOTHETRANSFER:
                 'we have a file sothis is not the usual pakcet
                 SerialNative.ReceiveBuffer(1) = 0
                 SerialNative.ReceiveBuffer(2) = 255
-                Dim FnameH As String = SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber)
+                Dim FnameH As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
                 Dim nCnt As Integer
                 For nCnt = 1 To Len(FnameH)
                     SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FnameH, nCnt, 1))
@@ -177,22 +177,22 @@ REDOTHETRANSFER:
                 SerialNative.ReceiveBuffer(3 + Len(FnameH) + Len(FnameL) + 1) = 0
 
                 TableBuilder.ResetRange(3 + Len(FnameH) + 2 + Len(FnameL), 1024 - Len(FnameH) - Len(FnameL) - 2)
-                SerialNative.ComputeCrc16(3, SerialNative.MaxPacketSize, False)
+                SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
 
-                SerialNative.ReceiveBuffer(3 + SerialNative.MaxPacketSize) = SerialNative.CrcHighByte
-                SerialNative.ReceiveBuffer(4 + SerialNative.MaxPacketSize) = SerialNative.CrcLowByte
+                SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
+                SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
 
                 ' The frame is a 3-byte header, the data, then one checksum byte or two CRC bytes.
                 ' For a 1024-byte CRC block that is 1024 + 4 + 1 = 1029 bytes, and for a 128-byte
                 ' checksum block 128 + 4 + 0 = 132.
-                SerialNative.WriteChunks(0, SerialNative.MaxPacketSize + 4 + (_eventMask - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
             ElseIf _activeProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()
             End If
 SendNextPacket:
             Do
-                If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
-                If SerialNative.PacketNumber > SerialNative.BlockTotal And Not SerialNative.BreakOperationSignal Then
+                If SerialNative.StopRequested = True Then GoTo PROC_EXIT
+                If SerialNative.PacketNumber > SerialNative.BlockTotal And Not SerialNative.StopRequested Then
                     CloseHandle(SerialNative.FileHandle)
                     Exit Do
                 End If
@@ -207,10 +207,10 @@ SendNextPacket:
                     SerialNative.ReceiveBuffer(2) = 255 - SerialNative.ReceiveBuffer(1)
 
                     'Remember the position
-                    SerialNative.ReadBlockOffsetLastGood = SerialNative.ReadBlockOffsetTotal
+                    SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 
                     'Read a file block
-                    DataLength = SerialNative.ReadBlocks(3, SerialNative.MaxPacketSize, False)
+                    DataLength = SerialNative.ReadBlocks(3, SerialNative.XModemBlockSize, False)
 
                     'Increment the file offset
                     BytesSent = BytesSent + DataLength
@@ -219,50 +219,50 @@ SendNextPacket:
                     ' header. A 1100-byte file sends 1024 bytes and then 76 bytes padded to 128.
                     ' BlockTotal was already counted with 1024, so the number of blocks stays the
                     ' same.
-                    If SerialNative.MaxPacketSize = 1024 And DataLength <= 128 Then
-                        SerialNative.MaxPacketSize = 128
+                    If SerialNative.XModemBlockSize = 1024 And DataLength <= 128 Then
+                        SerialNative.XModemBlockSize = 128
                         SerialNative.ReceiveBuffer(0) = 1
                     End If
 
                     'Pad until we filled the entirebuffer
-                    If DataLength < SerialNative.MaxPacketSize Then
-                        TableBuilder.ResetRange(3 + DataLength, SerialNative.MaxPacketSize - DataLength)
+                    If DataLength < SerialNative.XModemBlockSize Then
+                        TableBuilder.ResetRange(3 + DataLength, SerialNative.XModemBlockSize - DataLength)
                     End If
 
                     If _activeProtocol = enumProtocol.pXModemChecksum Then
                         'Calculate the checksum for small block
-                        SerialNative.ReceiveBuffer(3 + SerialNative.MaxPacketSize) = TableBuilder.ComputeChecksum(3, SerialNative.MaxPacketSize, False)
+                        SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = TableBuilder.ComputeChecksum(3, SerialNative.XModemBlockSize, False)
                     Else
-                        SerialNative.ComputeCrc16(3, SerialNative.MaxPacketSize, False)
-                        SerialNative.ReceiveBuffer(3 + SerialNative.MaxPacketSize) = SerialNative.CrcHighByte
-                        SerialNative.ReceiveBuffer(4 + SerialNative.MaxPacketSize) = SerialNative.CrcLowByte
+                        SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
+                        SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
+                        SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
                     End If
                 End If
 
                 ' Clearing the queue first keeps an old reply from being read as the answer to
                 ' this frame.
                 SerialNative.ClearReceiveQueue()
-                SerialNative.WriteChunks(0, SerialNative.MaxPacketSize + 4 + (_eventMask - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
 
                 ' Progress counts the block as sent before it is acknowledged.
-                SerialNative.ReadBlockOffsetTotal = BytesSent
-                If _oneBlockDoneHandler IsNot Nothing Then
-                    _oneBlockDoneHandler.Invoke()
+                SerialNative.BytesTransferred = BytesSent
+                If OneBlockDoneEvent IsNot Nothing Then
+                    OneBlockDoneEvent.Invoke()
                 End If
 
-                If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+                If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
                 'Get the reply
-                If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+                If SerialNative.StopRequested = True Then GoTo PROC_EXIT
                 ' YModem-G streams without waiting for a reply to each block.
                 If _activeProtocol <> enumProtocol.pYModemG Then
 
                     'Wait for the REPLY for a while
-                    SerialNative.WaitForReplyTimeTotal = 0
+                    SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = True
                     Do
-                        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+                        If SerialNative.StopRequested = True Then GoTo PROC_EXIT
                         DataLength = SerialNative.GetInputQueueLength()
                         If DataLength >= 1 Then
                             SerialNative.WriteBuffer(DataLength)
@@ -271,7 +271,7 @@ SendNextPacket:
                             If SerialNative.TxBuffer(0) = &H6 Then
                                 _waitingForEvent = False
                                 SerialNative.PacketNumber = SerialNative.PacketNumber + 1
-                                SerialNative.WaitForReplyTimeTotal = 0
+                                SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
                                 _retryOnTimeout = False
                                 _awaitingAck = False
@@ -280,7 +280,7 @@ SendNextPacket:
                             ElseIf SerialNative.TxBuffer(0) = &H15 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then
                                 _waitingForEvent = True
                                 If TryRetry() = False Then GoTo PROC_ERR
-                                SerialNative.WaitForReplyTimeTotal = 0
+                                SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
                                 Exit Do
                             ElseIf SerialNative.TxBuffer(0) = &H18 Then
@@ -293,7 +293,7 @@ SendNextPacket:
                             End If
                         End If
                         If _retryOnTimeout = True Then
-                            If SerialNative.WaitForReplyTimeTotal / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                 GoTo PROC_ERR
                             Else
                                 _retryOnTimeout = False
@@ -309,7 +309,7 @@ SendNextPacket:
         End If
 
 SendAnotherPacket:
-        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+        If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
         ' EOT (4). Any reply other than ACK, or a timeout under the limit, sends EOT again.
         SerialNative.ReceiveBuffer(0) = 4
@@ -323,14 +323,14 @@ SendAnotherPacket:
 
         'Get the reply
         Do
-            If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+            If SerialNative.StopRequested = True Then GoTo PROC_EXIT
             DataLength = SerialNative.GetInputQueueLength()
             If DataLength >= 1 Then
                 SerialNative.WriteBuffer(DataLength)
 
                 'Look for an Ack
                 If SerialNative.TxBuffer(0) = &H6 Then
-                    SerialNative.WaitForReplyTimeTotal = 0
+                    SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
                     Exit Do
@@ -343,7 +343,7 @@ SendAnotherPacket:
             End If
 
             If _retryOnTimeout Then
-                If SerialNative.WaitForReplyTimeTotal / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                     GoTo PROC_ERR
                 Else
                     _retryOnTimeout = False
@@ -354,18 +354,18 @@ SendAnotherPacket:
             End If
         Loop
 
-        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+        If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
         'Close the file
         CloseHandle(SerialNative.FileHandle)
-        If _finishFileHandler IsNot Nothing Then
-            _finishFileHandler.Invoke(SerialNative.ErrorMessages(SerialNative.FileBlockOffsetNumber))
+        If FinishFileEvent IsNot Nothing Then
+            FinishFileEvent.Invoke(SerialNative.ErrorMessages(SerialNative.FileIndex))
         End If
-        If SerialNative.BreakOperationSignal = True Then GoTo PROC_EXIT
+        If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
         ' Move on to the next file in the batch, if any.
-        SerialNative.FileBlockOffsetNumber = SerialNative.FileBlockOffsetNumber + 1
-        If SerialNative.FileBlockOffsetNumber < SerialNative.FileBlockOffsetTotal Then GoTo REDOTHETRANSFER
+        SerialNative.FileIndex = SerialNative.FileIndex + 1
+        If SerialNative.FileIndex < SerialNative.FileCount Then GoTo REDOTHETRANSFER
 
         If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
             TableBuilder.InitializeTables()
@@ -376,8 +376,8 @@ SendAnotherPacket:
 
         _workerThread = Nothing
 
-        If _finishTransferHandler IsNot Nothing Then
-            _finishTransferHandler.Invoke()
+        If FinishTransferEvent IsNot Nothing Then
+            FinishTransferEvent.Invoke()
         End If
         Exit Sub
 

@@ -6,7 +6,7 @@ Partial Public Class PocketPC
     ''' <summary>
     ''' Runs the whole receive session on the worker thread: start handshake, block loop, then end
     ''' of file or end of batch. Every exit path goes through ReleaseTransfer, except the normal
-    ''' finish paths, which report through _finishTransferHandler instead.
+    ''' finish paths, which report through FinishTransferEvent instead.
     ''' </summary>
     Private Sub ReceiveFile()
         Dim idleCount As Integer
@@ -17,7 +17,7 @@ Partial Public Class PocketPC
         Dim fileName As String
         Dim fallbackProtocol As enumProtocol
 
-        If SerialNative.blnConnectionStop = True Then
+        If SerialNative.StopRequested = True Then
             GoTo Fail
         End If
 
@@ -26,73 +26,73 @@ Partial Public Class PocketPC
         If _activeProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
             _eventMask = 1
-            SerialNative.xAck = 21
+            SerialNative.SingleByteToSend = 21
             _xonLimit = 1
             _xoffLimit = 1
-            SerialNative.binaryReceivedFileSize = 0
+            SerialNative.CurrentFileSize = 0
         ElseIf _activeProtocol = enumProtocol.pXModemCRC Then
             SerialNative.XModemBlockSize = 128
             _eventMask = 2
-            SerialNative.xAck = 67
+            SerialNative.SingleByteToSend = 67
             _xonLimit = 1
             _xoffLimit = 1
-            SerialNative.binaryReceivedFileSize = 0
+            SerialNative.CurrentFileSize = 0
         ElseIf _activeProtocol = enumProtocol.pXModem1K Then
             SerialNative.XModemBlockSize = 1024
             _eventMask = 2
-            SerialNative.xAck = 67
+            SerialNative.SingleByteToSend = 67
             _xonLimit = 1
             _xoffLimit = 2
-            SerialNative.binaryReceivedFileSize = 0
+            SerialNative.CurrentFileSize = 0
         ElseIf _activeProtocol = enumProtocol.pYModem Then
             SerialNative.XModemBlockSize = 1024
             _eventMask = 2
-            SerialNative.xAck = 67
+            SerialNative.SingleByteToSend = 67
             _xonLimit = 1
             _xoffLimit = 2
         ElseIf _activeProtocol = enumProtocol.pYModemG Then
             SerialNative.XModemBlockSize = 1024
             _eventMask = 2
-            SerialNative.xAck = 71
+            SerialNative.SingleByteToSend = 71
             _xonLimit = 1
             _xoffLimit = 2
         End If
 
-        SerialNative.strReceiveStatus = Messages.GetText(850)
-        If _doInitHandler IsNot Nothing Then
-            _doInitHandler.Invoke()
+        SerialNative.StatusText = Messages.GetString(850)
+        If DoInitEvent IsNot Nothing Then
+            DoInitEvent.Invoke()
         End If
 
-        SerialNative.intConnectionSeconds = 0
+        SerialNative.TimeoutTicks = 0
         _retryOnTimeout = False
         _awaitingAck = True
 
 SendStart:
-        If SerialNative.blnConnectionStop = True Then
+        If SerialNative.StopRequested = True Then
             ReleaseTransfer()
             Exit Sub
         End If
         SerialNative.ClearReceiveQueue()
         ' The start byte chooses the mode on the sender's side: NAK (21) asks for checksum, 'C'
         ' (67) for CRC, and 'G' (71) for streaming YModem-G.
-        SerialNative.ReceiveBuffer(0) = SerialNative.xAck
+        SerialNative.ReceiveBuffer(0) = SerialNative.SingleByteToSend
         SerialNative.WriteChunks(0, 1)
         Sleep(10)
 
         While True
-            If SerialNative.blnConnectionStop = True Then
+            If SerialNative.StopRequested = True Then
                 ReleaseTransfer()
                 Exit Sub
             End If
             _pollIntervalMs = SerialNative.GetInputQueueLength()
             If _pollIntervalMs >= 1 Then
-                SerialNative.intConnectionSeconds = 0
+                SerialNative.TimeoutTicks = 0
                 _retryOnTimeout = False
                 _awaitingAck = False
                 Exit While
             End If
             If _retryOnTimeout = True Then
-                If SerialNative.intConnectionSeconds / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                     GoTo Fail
                 End If
                 _retryOnTimeout = False
@@ -105,27 +105,27 @@ SendStart:
             Sleep(10)
         End While
 
-        If SerialNative.blnConnectionStop = True Then
+        If SerialNative.StopRequested = True Then
             ReleaseTransfer()
             Exit Sub
         End If
         ' Plain XModem has no header block, so the file is opened here under the name set
         ' beforehand. YModem opens it when block 0 arrives.
         If _activeProtocol <> enumProtocol.pYModem And _activeProtocol <> enumProtocol.pYModemG Then
-            fileName = SerialNative.BinaryRemoteFold & Messages.GetText(1) & SerialNative.binaryReceiveFile
+            fileName = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.binaryReceiveFile
             ' GENERIC_WRITE with CREATE_ALWAYS, so any existing file of that name is truncated.
-            SerialNative.hFile = CreateFile(fileName, &H40000000, 0, 0, 2, 128, 0)
-            If SerialNative.hFile = -1 Then
-                If _hasErrorHandler IsNot Nothing Then
-                    _hasErrorHandler.Invoke(Messages.GetText(873) & SerialNative.binaryReceiveFile)
+            SerialNative.FileHandle = CreateFile(fileName, &H40000000, 0, 0, 2, 128, 0)
+            If SerialNative.FileHandle = -1 Then
+                If HasErrorEvent IsNot Nothing Then
+                    HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                 End If
                 GoTo Fail
             Else
-                SerialNative.binaryReceiveFileName = SerialNative.binaryReceiveFile
-                SerialNative.binaryReceiveFileOffset = 0
-                SerialNative.binaryReceivedFileSize = 0
-                If _startFileHandler IsNot Nothing Then
-                    _startFileHandler.Invoke(SerialNative.binaryReceiveFile)
+                SerialNative.CurrentFileName = SerialNative.binaryReceiveFile
+                SerialNative.BytesTransferred = 0
+                SerialNative.CurrentFileSize = 0
+                If StartFileEvent IsNot Nothing Then
+                    StartFileEvent.Invoke(SerialNative.binaryReceiveFile)
                 End If
             End If
         End If
@@ -136,7 +136,7 @@ SendStart:
         SerialNative.intReceivedBlocks = 0
 
 NextPacket:
-        If SerialNative.blnConnectionStop = True Then
+        If SerialNative.StopRequested = True Then
             ReleaseTransfer()
             Exit Sub
         End If
@@ -151,17 +151,17 @@ NextPacket:
             End If
         ElseIf SerialNative.TxBuffer(0) = 4 Then
             packetLength = CInt(TableBuilder.FindLastNonMarker(_lastError))
-            SerialNative.binaryReceiveFileOldOffset = SerialNative.binaryReceiveFileOffset
+            SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
             SerialNative.WriteBlocks(3, packetLength)
             _readLength = _readLength + packetLength
             SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1
-            SerialNative.binaryReceiveFileOffset = _readLength
-            CloseHandle(SerialNative.hFile)
-            If _oneBlockDoneHandler IsNot Nothing Then
-                _oneBlockDoneHandler.Invoke()
+            SerialNative.BytesTransferred = _readLength
+            CloseHandle(SerialNative.FileHandle)
+            If OneBlockDoneEvent IsNot Nothing Then
+                OneBlockDoneEvent.Invoke()
             End If
-            If _finishFileHandler IsNot Nothing Then
-                _finishFileHandler.Invoke(SerialNative.binaryReceiveFile)
+            If FinishFileEvent IsNot Nothing Then
+                FinishFileEvent.Invoke(SerialNative.binaryReceiveFile)
             End If
             ' XModem finishes with a single ACK. YModem sends ACK followed by 'C' or 'G' to ask
             ' for the next header, then resets the counters so the next file starts from block 0.
@@ -169,9 +169,9 @@ NextPacket:
                 SerialNative.ReceiveBuffer(0) = 6
                 SerialNative.WriteChunks(0, 1)
                 _awaitingAck = False
-                SerialNative.blnReceiving = False
-                If _finishTransferHandler IsNot Nothing Then
-                    _finishTransferHandler.Invoke()
+                SerialNative.TransferInProgress = False
+                If FinishTransferEvent IsNot Nothing Then
+                    FinishTransferEvent.Invoke()
                 End If
                 Exit Sub
             Else
@@ -189,7 +189,7 @@ NextPacket:
             _portReady = False
             _retryCount = 0
             SerialNative.intReceivedBlocks = 0
-            SerialNative.intConnectionSeconds = 0
+            SerialNative.TimeoutTicks = 0
             _awaitingAck = True
             GoTo WaitData
         ElseIf SerialNative.TxBuffer(0) = _xonLimit Or SerialNative.TxBuffer(0) = _xoffLimit Then
@@ -208,19 +208,19 @@ NextPacket:
                 _retryCount = SerialNative.TransmitBuffer(1)
                 _readLength = _readLength + _lastError
                 SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1
-                SerialNative.binaryReceiveFileOffset = _readLength
-                If _oneBlockDoneHandler IsNot Nothing Then
-                    _oneBlockDoneHandler.Invoke()
+                SerialNative.BytesTransferred = _readLength
+                If OneBlockDoneEvent IsNot Nothing Then
+                    OneBlockDoneEvent.Invoke()
                 End If
                 SerialNative.WriteBlocks(3, _lastError)
                 _portReady = False
             End If
             received = 0
-            SerialNative.intConnectionSeconds = 0
+            SerialNative.TimeoutTicks = 0
             _awaitingAck = True
 
             Do
-                If SerialNative.blnConnectionStop = True Then
+                If SerialNative.StopRequested = True Then
                     ReleaseTransfer()
                     Exit Sub
                 End If
@@ -231,13 +231,13 @@ NextPacket:
                 ' A full block is 3 header bytes, the data and the check bytes. For example,
                 ' checksum mode is 128+4+1-1 = 132 bytes, and 1K CRC mode is 1024+4+2-1 = 1029.
                 If received = SerialNative.XModemBlockSize + 4 + _eventMask - 1 Then
-                    SerialNative.intConnectionSeconds = 0
+                    SerialNative.TimeoutTicks = 0
                     _awaitingAck = False
                     Exit Do
                 End If
                 If received = SerialNative.XModemBlockSize + 4 + _eventMask - 2 And idleCount = 6 Then
                     fallbackProtocol = enumProtocol.pXModemChecksum
-                    SerialNative.intConnectionSeconds = 0
+                    SerialNative.TimeoutTicks = 0
                     _awaitingAck = False
                     Exit Do
                 End If
@@ -252,7 +252,7 @@ NextPacket:
                 Else
                     idleCount = idleCount + 1
                     If _retryOnTimeout = True Then
-                        If SerialNative.intConnectionSeconds / _totalBlocks >= 6 Then
+                        If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                             GoTo Fail
                         End If
                         _retryOnTimeout = False
@@ -261,7 +261,7 @@ NextPacket:
                 End If
             Loop
 
-            If SerialNative.blnConnectionStop = True Then
+            If SerialNative.StopRequested = True Then
                 ReleaseTransfer()
                 Exit Sub
             End If
@@ -275,7 +275,7 @@ NextPacket:
                 End If
             Else
                 SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, True)
-                If SerialNative.TransmitBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.crcHigh And SerialNative.TransmitBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.crcLow Then
+                If SerialNative.TransmitBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte And SerialNative.TransmitBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte Then
                     packetOK = True
                 Else
                     packetOK = False
@@ -297,10 +297,10 @@ NextPacket:
                         SerialNative.ReceiveBuffer(0) = 6
                         SerialNative.WriteChunks(0, 1)
                         _awaitingAck = False
-                        SerialNative.blnReceiving = False
+                        SerialNative.TransferInProgress = False
                         _workerThread = Nothing
-                        If _finishTransferHandler IsNot Nothing Then
-                            _finishTransferHandler.Invoke()
+                        If FinishTransferEvent IsNot Nothing Then
+                            FinishTransferEvent.Invoke()
                         End If
                         Exit Sub
                     Else
@@ -318,26 +318,26 @@ NextPacket:
                         If SerialNative.binaryReceiveFile = "." Or SerialNative.binaryReceiveFile = ".." Then
                             SerialNative.binaryReceiveFile = ""
                         End If
-                        SerialNative.binaryReceiveFileName = SerialNative.binaryReceiveFile
+                        SerialNative.CurrentFileName = SerialNative.binaryReceiveFile
                         index = index + 1
-                        SerialNative.binaryReceivedFileSize = 0
+                        SerialNative.CurrentFileSize = 0
                         While SerialNative.TransmitBuffer(3 + index) <> 0 And SerialNative.TransmitBuffer(3 + index) <> 32 And SerialNative.TransmitBuffer(3 + index) <> 26 And index < SerialNative.XModemBlockSize
                             ' The size is parsed as ASCII decimal, so "1234" gives 1234. Parsing
                             ' stops at NUL, space, SUB (26), or the end of the block.
-                            SerialNative.binaryReceivedFileSize = (10 * SerialNative.binaryReceivedFileSize) + (SerialNative.TransmitBuffer(3 + index) - 48)
+                            SerialNative.CurrentFileSize = (10 * SerialNative.CurrentFileSize) + (SerialNative.TransmitBuffer(3 + index) - 48)
                             index = index + 1
                         End While
 
-                        fileName = SerialNative.BinaryRemoteFold & Messages.GetText(1) & SerialNative.binaryReceiveFile
-                        SerialNative.hFile = CreateFile(fileName, &H40000000, 0, 0, 2, 128, 0)
-                        If SerialNative.hFile = -1 Then
-                            If _hasErrorHandler IsNot Nothing Then
-                                _hasErrorHandler.Invoke(Messages.GetText(873) & SerialNative.binaryReceiveFile & Messages.GetText(635))
+                        fileName = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.binaryReceiveFile
+                        SerialNative.FileHandle = CreateFile(fileName, &H40000000, 0, 0, 2, 128, 0)
+                        If SerialNative.FileHandle = -1 Then
+                            If HasErrorEvent IsNot Nothing Then
+                                HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile & Messages.GetString(635))
                             End If
                             GoTo Fail
                         Else
-                            If _startFileHandler IsNot Nothing Then
-                                _startFileHandler.Invoke(SerialNative.binaryReceiveFile)
+                            If StartFileEvent IsNot Nothing Then
+                                StartFileEvent.Invoke(SerialNative.binaryReceiveFile)
                             End If
                             If _activeProtocol = enumProtocol.pYModem Then
                                 SerialNative.ReceiveBuffer(0) = 6
@@ -387,23 +387,23 @@ NextPacket:
             End If
         End If
 
-        SerialNative.intConnectionSeconds = 0
+        SerialNative.TimeoutTicks = 0
         _awaitingAck = True
 
 WaitData:
         While True
-            If SerialNative.blnConnectionStop = True Then
+            If SerialNative.StopRequested = True Then
                 ReleaseTransfer()
                 Exit Sub
             End If
             _pollIntervalMs = SerialNative.GetInputQueueLength()
             If _pollIntervalMs >= 1 Then
-                SerialNative.intConnectionSeconds = 0
+                SerialNative.TimeoutTicks = 0
                 _awaitingAck = False
                 GoTo NextPacket
             End If
             If _retryOnTimeout = True Then
-                If SerialNative.intConnectionSeconds / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                     GoTo Fail
                 End If
                 _retryOnTimeout = False
@@ -413,7 +413,7 @@ WaitData:
 
 Fail:
         ' Every failure, cancel or timeout ends here and clears blnReceiving.
-        SerialNative.blnReceiving = False
+        SerialNative.TransferInProgress = False
         ReleaseTransfer()
 
     End Sub

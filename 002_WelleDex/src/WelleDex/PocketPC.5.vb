@@ -14,7 +14,7 @@ Partial Public Class PocketPC
     Private Sub RunTransfer2()
         On Error GoTo XErr
         Dim word, readCount, ackWindow, reply As Integer
-        If SerialNative.Canceling Then GoTo XErr
+        If SerialNative.StopRequested Then GoTo XErr
         SerialNative.TimeoutTicks = 0
         _retryOnTimeout = False
         _awaitingAck = True
@@ -25,7 +25,7 @@ Handshake:
             SerialNative.ReceiveBuffer(1) = 122
             SerialNative.ReceiveBuffer(2) = 13
             SerialNative.WriteChunks(0, 3)
-            SerialNative.SendCommand = 0
+            SerialNative.TransmitCommand = 0
             SerialPortDriver.SplitWord(0)
             SerialNative.ClearReceiveQueue()
             ' The receive queue is cleared before the frame goes out, so only replies that arrive
@@ -62,7 +62,7 @@ Handshake:
                 ' then repeats the opening sequence until command 1 or 16 arrives.
                 word = SerialPortDriver.ComposeWord()
                 SerialPortDriver.SplitWord(word)
-                SerialNative.SendCommand = 3
+                SerialNative.TransmitCommand = 3
                 SerialPortDriver.SendHexEncodedFrame()
                 SerialNative.TimeoutTicks = 0
                 _retryOnTimeout = False
@@ -73,7 +73,7 @@ Handshake:
                 ' off.
                 ackWindow = SerialNative.ShiftLeft(SerialNative.HeaderBytes(1), 8) + SerialNative.HeaderBytes(0)
                 SerialNative.IsCompressed = (SerialNative.HeaderBytes(3) And 32) <> 0
-                SerialNative.IsFreqSensitive = (SerialNative.HeaderBytes(3) And 64) <> 0
+                SerialNative.TransparentMode = (SerialNative.HeaderBytes(3) And 64) <> 0
                 SerialNative.IsLastCompressMode = (SerialNative.HeaderBytes(3) And 128) <> 0
                 SerialNative.TimeoutTicks = 0
                 _retryOnTimeout = False
@@ -85,27 +85,27 @@ Handshake:
                 Exit Sub
             End If
         Loop
-        If SerialNative.Canceling Then
+        If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub
         End If
         SerialNative.BlockSize = 1024
         SerialNative.FileIndex = 0
 NextFile:
-        If SerialNative.Canceling Then
+        If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub
         End If
-        SerialNative.SendCommand = 4
+        SerialNative.TransmitCommand = 4
         SerialPortDriver.SplitWord(0)
         SerialNative.HeaderBytes(3) = 1
         SerialPortDriver.SendIdentifyFrame()
         If Not SerialPortDriver.OpenPort(SerialNative.FileIndex) Then
-            RaiseEvent HasError(Messages.GetText(813) & SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent HasError(Messages.GetString(813) & SerialNative.ErrorMessages(SerialNative.FileIndex))
             GoTo XErr
         End If
         RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
-        SerialNative.FrameType = 107
+        SerialNative.ConfirmCode = 107
         SerialNative.ClearReceiveQueue()
         SerialPortDriver.SendPayloadFrame()
         SerialNative.TimeoutTicks = 0
@@ -152,7 +152,7 @@ FileResume:
 ResumeAt:
         Do
             _currentOffset = _fileHandle
-            SerialNative.SendCommand = 10
+            SerialNative.TransmitCommand = 10
             SerialPortDriver.SplitWord(_currentOffset)
             SerialPortDriver.SendIdentifyFrame()
             SerialNative.BlockCount = 0
@@ -167,8 +167,8 @@ SendBlock:
                 SerialNative.ReadOffset = _currentOffset
                 readCount = SerialNative.ReadBlocks(0, 1024, True)
                 SerialNative.BytesTransferred += readCount
-                SerialNative.LastReadSize = readCount
-                _currentOffset += SerialNative.LastReadSize
+                SerialNative.BytesInTransmitBuffer = readCount
+                _currentOffset += SerialNative.BytesInTransmitBuffer
                 SerialNative.BlockCount += 1
                 If ackWindow > 0 Then
                     _bytesSent += readCount
@@ -177,13 +177,13 @@ SendBlock:
                 ' full 1024-byte reads, _bytesSent goes past the window on the fifth block (5120),
                 ' which is marked 107 and must be acknowledged.
                 If _currentOffset = SerialNative.FileSize Then
-                    SerialNative.FrameType = 104
+                    SerialNative.ConfirmCode = 104
                 ElseIf ackWindow > 0 And _bytesSent > ackWindow Then
-                    SerialNative.FrameType = 107
+                    SerialNative.ConfirmCode = 107
                 Else
-                    SerialNative.FrameType = 105
+                    SerialNative.ConfirmCode = 105
                 End If
-                If SerialNative.LastReadSize >= 0 Then
+                If SerialNative.BytesInTransmitBuffer >= 0 Then
                     SerialPortDriver.SendPayloadFrame()
                     Sleep(10)
                     ' With no window there is no acknowledgement pacing, so slow devices get an
@@ -195,15 +195,15 @@ SendBlock:
                 End If
                 ' After the final block, the end offset is sent with command 11, and sending waits
                 ' for command 1 before the file counts as done.
-                If SerialNative.FrameType = 104 And SerialNative.LastReadSize >= 0 Then
-                    SerialNative.SendCommand = 11
+                If SerialNative.ConfirmCode = 104 And SerialNative.BytesInTransmitBuffer >= 0 Then
+                    SerialNative.TransmitCommand = 11
                     SerialPortDriver.SplitWord(_currentOffset)
                     SerialPortDriver.SendHexEncodedFrame()
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = True
                     Do
-                        If SerialNative.Canceling Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
@@ -230,12 +230,12 @@ SendBlock:
                     _awaitingAck = False
                     Exit Do
                 End If
-                If SerialNative.FrameType = 107 And SerialNative.LastReadSize >= 0 Then
+                If SerialNative.ConfirmCode = 107 And SerialNative.BytesInTransmitBuffer >= 0 Then
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = True
                     Do
-                        If SerialNative.Canceling Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
@@ -252,7 +252,7 @@ SendBlock:
                             If SerialNative.ReceivedCommand = 3 Then
                                 _bytesSent = 0
                                 _awaitingAck = False
-                                SerialNative.SendCommand = 10
+                                SerialNative.TransmitCommand = 10
                                 SerialPortDriver.SplitWord(_currentOffset)
                                 SerialPortDriver.SendIdentifyFrame()
                                 GoTo SendBlock
@@ -262,7 +262,7 @@ SendBlock:
                     Loop
                 End If
                 ' A negative read count stops sending this file.
-                If SerialNative.LastReadSize < 0 Then
+                If SerialNative.BytesInTransmitBuffer < 0 Then
                     Exit Do
                 End If
                 ' Pending input during sending may be a resume request. Command 9 restarts from
@@ -287,7 +287,7 @@ SendBlock:
         Loop
         ' Only a file that reached its last block is closed and counted. Otherwise the remaining
         ' files are skipped.
-        If SerialNative.FrameType = 104 Then
+        If SerialNative.ConfirmCode = 104 Then
             CloseHandle(SerialNative.FileHandle)
             RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
             SerialNative.FileIndex += 1
@@ -307,17 +307,17 @@ FileAccepted:
             GoTo NextFile
         End If
 Finish:
-        If SerialNative.Canceling Then
+        If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub
         End If
         ' Command 8 announces the end, and waiting continues until the device answers with command
         ' 8 itself.
-        SerialNative.SendCommand = 8
+        SerialNative.TransmitCommand = 8
         SerialPortDriver.SplitWord(0)
         SerialPortDriver.SendHexEncodedFrame()
         Do
-            If SerialNative.Canceling Then
+            If SerialNative.StopRequested Then
                 ReleaseTransfer()
                 Exit Sub
             End If
@@ -330,7 +330,7 @@ Finish:
         _awaitingAck = False
         ' The busy flag and worker reference are cleared before FinishTransfer is raised, so
         ' handlers see the transfer as ended.
-        SerialNative.IsBusy = False
+        SerialNative.TransferInProgress = False
         _workerThread = Nothing
         RaiseEvent FinishTransfer()
         Exit Sub

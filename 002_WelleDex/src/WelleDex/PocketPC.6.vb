@@ -4,12 +4,6 @@ Imports App.Encoding
 
 Namespace WelleDex
 Partial Public Class PocketPC
-	Private _startFileHandler As StartFileEventHandler
-	Private _doInitHandler As DoInitEventHandler
-	Private _hasErrorHandler As HasErrorEventHandler
-	Private _oneBlockDoneHandler As OneBlockDoneEventHandler
-	Private _finishTransferHandler As FinishTransferEventHandler
-	Private _finishFileHandler As FinishFileEventHandler
 
 	Private Shared Function IsNameWithinFolder(ByVal name As String) As Boolean
 		If name Is Nothing Then Return True
@@ -30,11 +24,11 @@ Partial Public Class PocketPC
 		On Error GoTo st
 		If SerialNative.StopRequested Then GoTo st
 
-		SerialNative.TimeoutCount = 0
+		SerialNative.TimeoutTicks = 0
 		Me._retryOnTimeout = False
 		Me._awaitingAck = True
 
-		If Not Me._doInitHandler Is Nothing Then Me._doInitHandler.Invoke()
+		If Not Me.DoInitEvent Is Nothing Then Me.DoInitEvent.Invoke()
 
 		Dim reply As Integer
 		Dim blockCount As Integer
@@ -52,7 +46,7 @@ Partial Public Class PocketPC
 				Me._awaitingAck = False
 				SerialPortDriver.SplitWord(256)
 				SerialNative.HeaderBytes(3) = 71
-				SerialNative.SendCommand = 1
+				SerialNative.TransmitCommand = 1
 				SerialPortDriver.SendHexEncodedFrame()
 				Exit While
 			End If
@@ -63,7 +57,7 @@ Partial Public Class PocketPC
 			If Me._retryOnTimeout Then
 				' This is floating division, so 30 timeouts over 5 blocks gives 6.0 and the
 				' session is abandoned.
-				If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+				If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
 				Me._retryOnTimeout = False
 				Me._awaitingAck = True
 				Sleep(10)
@@ -75,7 +69,7 @@ Partial Public Class PocketPC
 ' Each file header and each acknowledged batch of blocks comes back here, so the timeout count
 ' starts again from zero.
 reconnect:
-		SerialNative.TimeoutCount = 0
+		SerialNative.TimeoutTicks = 0
 		Me._retryOnTimeout = False
 		Me._awaitingAck = True
 
@@ -89,7 +83,7 @@ reconnect:
 
 			If bytesrecived = -1 Or bytesrecived = -2 Then
 				If Me._retryOnTimeout Then
-					If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+					If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 					Sleep(100)
@@ -97,7 +91,7 @@ reconnect:
 				End If
 			Else
 				If SerialNative.ReceivedCommand = 4 Then
-					SerialNative.TimeoutCount = 0
+					SerialNative.TimeoutTicks = 0
 					Me._retryOnTimeout = False
 					Me._awaitingAck = False
 					If SerialNative.UseChecksum Then
@@ -109,25 +103,25 @@ reconnect:
 						SerialPortDriver.ParsePortName()
 						' Keep the bare name for messages and events, because FileName gets the
 						' target folder prefixed below.
-						SerialNative.DisplayFileName = SerialNative.FileName
+						SerialNative.binaryReceiveFile = SerialNative.FilePath
 						' Check the name before it is joined to TargetFolder. Rooted names, drive
 						' colons and segments made only of dots or spaces such as ".." are
 						' refused.
-						If Not IsNameWithinFolder(SerialNative.FileName) Then
-							If Not Me._hasErrorHandler Is Nothing Then Me._hasErrorHandler.Invoke(Messages.GetString(873) & SerialNative.DisplayFileName)
+						If Not IsNameWithinFolder(SerialNative.FilePath) Then
+							If Not Me.HasErrorEvent Is Nothing Then Me.HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
 							GoTo st
 						End If
-						SerialNative.FileName = SerialNative.TargetFolder & Messages.GetString(1) & SerialNative.FileName
+						SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 						' Opens the file for writing only, with no sharing, and replaces any
 						' existing file of that name.
-						SerialNative.FileHandle = CreateFile(SerialNative.FileName, 1073741824, 0, 0, 2, 128, 0)
+						SerialNative.FileHandle = CreateFile(SerialNative.FilePath, 1073741824, 0, 0, 2, 128, 0)
 						' A return of -1 means the file could not be opened.
 						If SerialNative.FileHandle = -1 Then
-							If Not Me._hasErrorHandler Is Nothing Then Me._hasErrorHandler.Invoke(Messages.GetString(873) & SerialNative.DisplayFileName)
+							If Not Me.HasErrorEvent Is Nothing Then Me.HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
 							CloseHandle(SerialNative.FileHandle)
 							GoTo st
 						End If
-						If Not Me._startFileHandler Is Nothing Then Me._startFileHandler.Invoke(SerialNative.DisplayFileName)
+						If Not Me.StartFileEvent Is Nothing Then Me.StartFileEvent.Invoke(SerialNative.binaryReceiveFile)
 
 						blockCount = CInt(SerialNative.FileSize / 1024)
 						If SerialNative.FileSize Mod 1024 <> 0 Then
@@ -136,7 +130,7 @@ reconnect:
 
 						' Acknowledges the header with a byte count of zero. The checksum is
 						' cleared so that the new file's blocks are summed from zero.
-						SerialNative.SendCommand = 9
+						SerialNative.TransmitCommand = 9
 						nowrecived = 0
 						SerialPortDriver.SplitWord(nowrecived)
 						SerialPortDriver.SendHexEncodedFrame()
@@ -147,7 +141,7 @@ reconnect:
 				End If
 
 				If SerialNative.ReceivedCommand = 10 Then
-					SerialNative.TimeoutCount = 0
+					SerialNative.TimeoutTicks = 0
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 
@@ -173,48 +167,48 @@ reconnect:
 						If reply = 361 Then
 							Me._awaitingAck = False
 							' Keep the start of this block before FileOffset moves past it.
-							SerialNative.PreviousOffset = SerialNative.FileOffset
+							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 							SerialPortDriver.StartWrite()
 							' nowrecived is reset only at a file header, so it is the byte total
 							' for the current file.
-							nowrecived += SerialNative.BlockLength
-							SerialNative.FileOffset += SerialNative.BlockLength
-							If Not Me._oneBlockDoneHandler Is Nothing Then Me._oneBlockDoneHandler.Invoke()
-							SerialNative.TimeoutCount = 0
+							nowrecived += SerialNative.ReceivedByteCount
+							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
+							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
+							SerialNative.TimeoutTicks = 0
 							Me._awaitingAck = True
 						ElseIf reply = 363 Then
 							Me._awaitingAck = False
-							SerialNative.PreviousOffset = SerialNative.FileOffset
+							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 							SerialPortDriver.StartWrite()
-							nowrecived += SerialNative.BlockLength
-							SerialNative.FileOffset += SerialNative.BlockLength
-							If Not Me._oneBlockDoneHandler Is Nothing Then Me._oneBlockDoneHandler.Invoke()
-							SerialNative.SendCommand = 3
+							nowrecived += SerialNative.ReceivedByteCount
+							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
+							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
+							SerialNative.TransmitCommand = 3
 							SerialPortDriver.SplitWord(nowrecived)
 							SerialPortDriver.SendHexEncodedFrame()
 							GoTo reconnect
 						ElseIf reply = 360 Then
 							Me._awaitingAck = False
-							SerialNative.PreviousOffset = SerialNative.FileOffset
+							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 							SerialPortDriver.StartWrite()
-							nowrecived += SerialNative.BlockLength
-							SerialNative.FileOffset += SerialNative.BlockLength
-							If Not Me._oneBlockDoneHandler Is Nothing Then Me._oneBlockDoneHandler.Invoke()
+							nowrecived += SerialNative.ReceivedByteCount
+							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
+							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
 
 							reply = SerialPortDriver.ReceiveFrame()
 
 							If SerialNative.ReceivedCommand = 11 Then
 								Dim readed As Integer = SerialPortDriver.ComposeWord()
 								CloseHandle(SerialNative.FileHandle)
-								If Not Me._finishFileHandler Is Nothing Then Me._finishFileHandler.Invoke(SerialNative.ErrorMessages(SerialNative.MessageIndex))
+								If Not Me.FinishFileEvent Is Nothing Then Me.FinishFileEvent.Invoke(SerialNative.ErrorMessages(SerialNative.FileIndex))
 								SerialPortDriver.SplitWord(0)
-								SerialNative.SendCommand = 1
+								SerialNative.TransmitCommand = 1
 								SerialPortDriver.SendHexEncodedFrame()
-								SerialNative.TimeoutCount = 0
+								SerialNative.TimeoutTicks = 0
 								Me._awaitingAck = True
 								GoTo reconnect
 							End If
-							SerialNative.TimeoutCount = 0
+							SerialNative.TimeoutTicks = 0
 							Me._awaitingAck = True
 						Else
 							' Clears the stop flag before releasing, so it is no longer set when
@@ -224,7 +218,7 @@ reconnect:
 								GoTo st
 							End If
 							If Me._retryOnTimeout Then
-								If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+								If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
 								Me._retryOnTimeout = False
 								Me._awaitingAck = True
 							End If
@@ -235,11 +229,11 @@ reconnect:
 				' The session finishes only if the device answers the echoed command 8 with two
 				' bytes of 79.
 				If SerialNative.ReceivedCommand = 8 Then
-					SerialNative.TimeoutCount = 0
+					SerialNative.TimeoutTicks = 0
 					Me._retryOnTimeout = False
 					Me._awaitingAck = False
 					Sleep(10)
-					SerialNative.SendCommand = 8
+					SerialNative.TransmitCommand = 8
 					SerialPortDriver.SplitWord(0)
 					SerialPortDriver.SendHexEncodedFrame()
 					bytesrecived = SerialPortDriver.ReadFilteredByte()
@@ -249,9 +243,9 @@ reconnect:
 					Me._awaitingAck = False
 					' These are cleared before the finish handler runs, so the handler sees the
 					' transfer as already ended.
-					SerialNative.IsTransferring = False
+					SerialNative.TransferInProgress = False
 					Me._workerThread = Nothing
-					If Not Me._finishTransferHandler Is Nothing Then Me._finishTransferHandler.Invoke()
+					If Not Me.FinishTransferEvent Is Nothing Then Me.FinishTransferEvent.Invoke()
 					Exit Sub
 				End If
 
@@ -260,7 +254,7 @@ reconnect:
 					GoTo st
 				End If
 				If Me._retryOnTimeout Then
-					If SerialNative.TimeoutCount / Me._totalBlocks >= 6 Then GoTo st
+					If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 				End If

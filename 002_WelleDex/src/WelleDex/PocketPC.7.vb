@@ -7,12 +7,6 @@ Partial Public Class PocketPC
 #End Region
 
 #Region "Private 定数&メンバー"
-    Private Declare Function CloseHandle Lib "coredll.dll" _
-    (ByVal hObject As Int32) As Boolean
-    Private Declare Sub Sleep Lib "coredll.dll" Alias "Sleep" _
-   ( _
-       ByVal dwMilliseconds As Int32 _
-   )
 #End Region
 
 #Region "ステートマシン関連"
@@ -26,7 +20,7 @@ Partial Public Class PocketPC
         ' Any runtime error also jumps to EndSub, so a fault anywhere still releases the transfer.
         On Error GoTo EndSub
         If _isRunning = False Then Exit Sub
-        If SerialNative.CancelAll Then
+        If SerialNative.StopRequested Then
 ' This label sits inside the If block but is the target of every GoTo EndSub.
 EndSub:
             ReleaseTransfer()
@@ -34,22 +28,22 @@ EndSub:
         End If
 
         ' A session always starts at the first file, in state 83, with sequence number 0.
-        SerialNative.FileNumber = 0
+        SerialNative.FileIndex = 0
         SerialNative.DoneBlocks = 0
         SerialNative.State = 83
-        SerialNative.ReadCount = 0
+        SerialNative.SequenceNumber = 0
         RaiseEvent DoInit()
 ' Every accepted reply jumps back here, so the next state starts with its counters and flags
 ' reset.
 Loop1:
         While True
-            If SerialNative.CancelAll Then
+            If SerialNative.StopRequested Then
                 ReleaseTransfer()
                 Exit Sub
             End If
 
-            SerialNative.ProcessedBlocks = 0
-            SerialNative.PrevProcessedBlocks = 0
+            SerialNative.TimeoutTicks = 0
+            SerialNative.RetryCount = 0
             _retryOnTimeout = False
             _awaitingAck = True
 
@@ -57,54 +51,54 @@ Loop1:
                 Case 83
 loopState1:
                     While True
-                        If SerialNative.CancelAll Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
-                        SerialNative.ReadCount = 0
+                        SerialNative.SequenceNumber = 0
                         SerialTransfer.InitializeDefaults()
                         SerialTransfer.WriteHeaderBytes()
                         SerialNative.ClearReceiveQueue()
                         ' The announcement always carries 10 as its value.
-                        SerialTransfer.EncodeHeader(83, SerialNative.ReadCount, 10)
+                        SerialTransfer.EncodeHeader(83, SerialNative.SequenceNumber, 10)
                         While True
-                            If SerialNative.CancelAll Then
+                            If SerialNative.StopRequested Then
                                 ReleaseTransfer()
                                 Exit Sub
                             End If
                             SerialTransfer.DecodeHeader()
-                            If SerialNative.CancelAll Then GoTo EndSub
+                            If SerialNative.StopRequested Then GoTo EndSub
                             ' An accepted announcement opens file 0 before the header is sent. If
                             ' the open fails, HasError is raised and the session ends.
-                            If SerialNative.ReceiveData = 89 Then
-                                SerialNative.ProcessedBlocks = 0
-                                SerialNative.PrevProcessedBlocks = 0
+                            If SerialNative.PacketType = 89 Then
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = False
                                 SerialTransfer.ReadHeaderBytes()
                                 SerialTransfer.NormalizeFlags()
                                 ' Sequence numbers wrap at 64, so 63 is followed by 0.
-                                SerialNative.ReadCount = (SerialNative.ReadCount + 1) Mod 64
+                                SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                                 SerialNative.State = 70
 
-                                If Not SerialTransfer.OpenFileForTransfer(SerialNative.FileNumber) Then
-                                    RaiseEvent HasError(Messages.FormatStrS(813) & SerialNative.ErrorMessages(SerialNative.FileNumber))
+                                If Not SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) Then
+                                    RaiseEvent HasError(Messages.GetString(813) & SerialNative.ErrorMessages(SerialNative.FileIndex))
                                     GoTo EndSub
                                 End If
-                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileNumber))
+                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 GoTo Loop1
                             End If
                             ' Here a negative reply resends the announcement without going through
                             ' TryRetry, so this state has no retry limit.
-                            If SerialNative.ReceiveData = 69 Or SerialNative.ReceiveData = 78 Then
+                            If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 _awaitingAck = True
                                 GoTo loopState1
                             End If
-                            If SerialNative.ReceiveData = 66 Then GoTo EndSub
+                            If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
 
                                 ' Gives up once ProcessedBlocks reaches six times _totalBlocks.
                                 ' For example, with _totalBlocks = 4 it stops at 24.
-                                If SerialNative.ProcessedBlocks / _totalBlocks >= 6 Then
+                                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                     GoTo EndSub
                                 End If
 
@@ -117,53 +111,53 @@ loopState1:
                         End While
                     End While
                 Case 70
-                    SerialNative.ProcessedBlocks = 0
-                    SerialNative.PrevProcessedBlocks = 0
+                    SerialNative.TimeoutTicks = 0
+                    SerialNative.RetryCount = 0
                     _retryOnTimeout = False
                     _awaitingAck = True
 
 loopState2:
                     While True
-                        If SerialNative.CancelAll Then GoTo EndSub
+                        If SerialNative.StopRequested Then GoTo EndSub
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(70, SerialNative.ReadCount, SerialNative.FileSize)
+                        SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
                         While True
-                            If SerialNative.CancelAll Then GoTo EndSub
+                            If SerialNative.StopRequested Then GoTo EndSub
                             SerialTransfer.DecodeHeader()
-                            If SerialNative.CancelAll Then GoTo EndSub
+                            If SerialNative.StopRequested Then GoTo EndSub
 
-                            If SerialNative.ReceiveData = 89 Then
+                            If SerialNative.PacketType = 89 Then
                                 ' A 89 reply whose sequence number differs from the one sent is
                                 ' not accepted. It counts as a retry and the header is sent again.
-                                If SerialNative.ReadCount <> SerialNative.PrevReadCount Then
+                                If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
                                     _awaitingAck = True
                                     GoTo loopState2
                                 End If
-                                SerialNative.ProcessedBlocks = 0
-                                SerialNative.PrevProcessedBlocks = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = False
                                 ' Resets the per-file progress before the first data block of this
                                 ' file.
                                 SerialNative.FileComplete = 0
-                                SerialNative.CurrentImported = 0
-                                SerialNative.CurrentOffset = 0
+                                SerialNative.PageLength = 0
+                                SerialNative.PagePointer = 0
                                 SerialNative.State = 68
-                                SerialNative.ReadCount = (SerialNative.ReadCount + 1) Mod 64
-                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileNumber))
+                                SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
+                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 GoTo Loop1
                             End If
-                            If SerialNative.ReceiveData = 69 Or SerialNative.ReceiveData = 78 Then
+                            If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
-                                SerialNative.ProcessedBlocks = 0
-                                SerialNative.PrevProcessedBlocks = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                                 GoTo loopState2
                             End If
-                            If SerialNative.ReceiveData = 66 Then GoTo EndSub
+                            If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
 
-                                If SerialNative.ProcessedBlocks / _totalBlocks >= 6 Then
+                                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                     GoTo EndSub
                                 End If
 
@@ -175,39 +169,39 @@ loopState2:
                     End While
 
                 Case 68
-                    SerialNative.ProcessedBlocks = 0
-                    SerialNative.PrevProcessedBlocks = 0
+                    SerialNative.TimeoutTicks = 0
+                    SerialNative.RetryCount = 0
                     _retryOnTimeout = False
                     _awaitingAck = True
 
 loopState3:
                     While True
-                        If SerialNative.CancelAll Then GoTo EndSub
+                        If SerialNative.StopRequested Then GoTo EndSub
                         ' The next block is prepared before its header goes out. CurrentBlockSize
                         ' and BlockBytes below describe this block.
                         SerialTransfer.EncodeBuffer()
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(68, SerialNative.ReadCount, SerialNative.CurrentBlockSize)
+                        SerialTransfer.EncodeHeader(68, SerialNative.SequenceNumber, SerialNative.EncodeIndex)
                         ' The byte count and OneBlockDone are updated when a block is sent, before
                         ' it is acknowledged.
-                        SerialNative.TotalTransferred = SerialNative.TotalTransferred + SerialNative.BlockBytes
+                        SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.BytesConsumed
                         RaiseEvent OneBlockDone()
                         While True
-                            If SerialNative.CancelAll Then GoTo EndSub
+                            If SerialNative.StopRequested Then GoTo EndSub
                             SerialTransfer.DecodeHeader()
-                            If SerialNative.CancelAll Then GoTo EndSub
+                            If SerialNative.StopRequested Then GoTo EndSub
 
-                            If SerialNative.ReceiveData = 89 Then
-                                If SerialNative.ReadCount <> SerialNative.PrevReadCount Then
+                            If SerialNative.PacketType = 89 Then
+                                If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
-                                    SerialNative.ProcessedBlocks = 0
-                                    SerialNative.PrevProcessedBlocks = 0
+                                    SerialNative.TimeoutTicks = 0
+                                    SerialNative.RetryCount = 0
                                     _awaitingAck = True
                                     GoTo loopState3
                                 End If
-                                SerialNative.ProcessedBlocks = 0
+                                SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
-                                SerialNative.ReadCount = (SerialNative.ReadCount + 1) Mod 64
+                                SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                                 ' FileComplete is nonzero once the last block has been
                                 ' acknowledged. Until then the state stays 68 and the next pass
                                 ' sends the following block.
@@ -216,23 +210,23 @@ loopState3:
                                     ' On the normal path the file handle is closed only here,
                                     ' after the last block is acknowledged.
                                     CloseHandle(SerialNative.FileHandle)
-                                    RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileNumber))
+                                    RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 End If
                                 GoTo Loop1
                             End If
-                            If SerialNative.ReceiveData = 69 Or SerialNative.ReceiveData = 78 Then
+                            If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
                                 ' Restores the saved buffer after a negative reply, then keeps
                                 ' waiting in this inner loop.
                                 SerialTransfer.RestoreSavedBuffer()
-                                SerialNative.ProcessedBlocks = 0
-                                SerialNative.PrevProcessedBlocks = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Else
-                                If SerialNative.ReceiveData = 66 Then GoTo EndSub
+                                If SerialNative.PacketType = 66 Then GoTo EndSub
                                 If _retryOnTimeout Then
 
-                                    If SerialNative.ProcessedBlocks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                         GoTo EndSub
                                     End If
 
@@ -248,58 +242,58 @@ loopState3:
                     End While
 
                 Case 90
-                    SerialNative.ProcessedBlocks = 0
-                    SerialNative.PrevProcessedBlocks = 0
+                    SerialNative.TimeoutTicks = 0
+                    SerialNative.RetryCount = 0
                     _retryOnTimeout = False
                     _awaitingAck = True
 
 loopState4:
                     While True
-                        If SerialNative.CancelAll Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(90, SerialNative.ReadCount, 0)
+                        SerialTransfer.EncodeHeader(90, SerialNative.SequenceNumber, 0)
                         While True
-                            If SerialNative.CancelAll Then
+                            If SerialNative.StopRequested Then
                                 ReleaseTransfer()
                                 Exit Sub
                             End If
                             SerialTransfer.DecodeHeader()
-                            If SerialNative.CancelAll Then GoTo EndSub
+                            If SerialNative.StopRequested Then GoTo EndSub
 
-                            If SerialNative.ReceiveData = 89 Then
-                                If SerialNative.ReadCount <> SerialNative.PrevReadCount Then
+                            If SerialNative.PacketType = 89 Then
+                                If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
-                                    SerialNative.ProcessedBlocks = 0
-                                    SerialNative.PrevProcessedBlocks = 0
+                                    SerialNative.TimeoutTicks = 0
+                                    SerialNative.RetryCount = 0
                                     _awaitingAck = True
                                     GoTo loopState4
                                 End If
-                                SerialNative.ProcessedBlocks = 0
+                                SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
-                                SerialNative.ReadCount = (SerialNative.ReadCount + 1) Mod 64
+                                SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                                 ' The end of a file is acknowledged, so move to the next file.
                                 ' When more files remain, its header is sent next in state 70. If
                                 ' its open fails, the error text and file name are reported.
-                                SerialNative.FileNumber = (SerialNative.FileNumber + 1)
-                                If SerialNative.FileNumber < SerialNative.TotalFiles Then
+                                SerialNative.FileIndex = (SerialNative.FileIndex + 1)
+                                If SerialNative.FileIndex < SerialNative.FileCount Then
                                     SerialNative.State = 70
-                                    SerialNative.ProcessedBlocks = 0
-                                    SerialNative.FileOffset = 0
-                                    If Not SerialTransfer.OpenFileForTransfer(SerialNative.FileNumber) Then
-                                        RaiseEvent HasError(Messages.FormatStrS(813) & SerialNative.LastErrorText & Messages.FormatStrS(1) & SerialNative.ErrorMessages(SerialNative.FileNumber))
+                                    SerialNative.TimeoutTicks = 0
+                                    SerialNative.BytesTransferred = 0
+                                    If Not SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) Then
+                                        RaiseEvent HasError(Messages.GetString(813) & SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileIndex))
                                         GoTo EndSub
                                     End If
-                                    RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileNumber))
+                                    RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 Else
                                     ' After the last file the closing 66 is sent without waiting
                                     ' for a reply. The success path then returns without calling
                                     ' ReleaseTransfer.
-                                    SerialTransfer.EncodeHeader(66, SerialNative.ReadCount, 0)
+                                    SerialTransfer.EncodeHeader(66, SerialNative.SequenceNumber, 0)
                                     _awaitingAck = False
-                                    SerialNative.IsConnected = False
+                                    SerialNative.TransferInProgress = False
                                     _workerThread = Nothing
                                     RaiseEvent FinishTransfer()
                                     Exit Sub
@@ -307,22 +301,22 @@ loopState4:
                                 End If
                                 GoTo Loop1
                             End If
-                            If SerialNative.ReceiveData = 69 Or SerialNative.ReceiveData = 78 Then
+                            If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
-                                SerialNative.ProcessedBlocks = 0
-                                SerialNative.PrevProcessedBlocks = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                                 GoTo loopState4
                             End If
                             ' A 66 reply at end of file releases the transfer directly instead of
                             ' going through EndSub.
-                            If SerialNative.ReceiveData = 66 Then
+                            If SerialNative.PacketType = 66 Then
                                 ReleaseTransfer()
                                 Exit Sub
                             End If
                             If _retryOnTimeout Then
 
-                                If SerialNative.ProcessedBlocks / _totalBlocks >= 6 Then
+                                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                     GoTo EndSub
                                 End If
 

@@ -18,7 +18,7 @@ Partial Public Class PocketPC
 
     Private Sub RunTransfer3()
         If Not _isRunning Then Exit Sub
-        If SerialNative.Quit Then
+        If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub
         End If
@@ -35,16 +35,16 @@ Partial Public Class PocketPC
         ' Every Continue Do lands here, resetting DataIn, Attempts and the ack flag before the
         ' next header is read.
         Do
-            If SerialNative.Quit Then
+            If SerialNative.StopRequested Then
                 ReleaseTransfer()
                 Exit Sub
             End If
-            SerialNative.DataIn = 0
-            SerialNative.Attempts = 0
+            SerialNative.TimeoutTicks = 0
+            SerialNative.RetryCount = 0
             _awaitingAck = True
 
             While True
-                If SerialNative.Quit Then
+                If SerialNative.StopRequested Then
                     ReleaseTransfer()
                     Exit Sub
                 End If
@@ -55,24 +55,24 @@ Partial Public Class PocketPC
                         SerialTransfer.DecodeHeader()
                         ' Quit is read again after every decode, so a stop requested during the
                         ' decode ends the transfer before the decoded header is acted on.
-                        If SerialNative.Quit Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
-                        Select Case SerialNative.DataState
+                        Select Case SerialNative.PacketType
                             Case 83 'begin progress
                                 SerialTransfer.ReadHeaderBytes()
                                 SerialTransfer.NormalizeFlags()
                                 SerialTransfer.WriteHeaderBytes()
                                 ' Header fields are read, normalized and written back before the
                                 ' reply, then the machine waits for an F header.
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, SerialNative.NumberToSendTo)
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, SerialNative.DataLength)
                                 _awaitingAck = False
                                 SerialNative.State = 70
                                 Continue Do
                             Case 69, 78 'E or N
-                                SerialNative.DataIn = 0
-                                SerialNative.Attempts = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
@@ -83,7 +83,7 @@ Partial Public Class PocketPC
                                     ' transfer gives up once DataIn reaches 60. Retrying on
                                     ' timeout is one-shot, because the flag is cleared below and
                                     ' must be set again before the next retry.
-                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -96,24 +96,24 @@ Partial Public Class PocketPC
                         End Select
                     Case 70 ' = "F"
                         SerialTransfer.DecodeHeader()
-                        If SerialNative.Quit Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
-                        Select Case SerialNative.DataState
+                        Select Case SerialNative.PacketType
                             Case 70
                                 _awaitingAck = False
                                 ' Closes whatever handle the previous file left before the next
                                 ' one is opened.
                                 CloseHandle(SerialNative.FileHandle)
                                 SerialTransfer.ParseHeader()
-                                SerialNative.FileNameOnly = SerialNative.FilePath
-                                SerialNative.FilePath = SerialNative.MainPath & Messages.NEW_M(1) & SerialNative.FilePath
+                                SerialNative.binaryReceiveFile = SerialNative.FilePath
+                                SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 
                                 ' The name is taken from the header and joined under MainPath, so
                                 ' only relative names without dot segments are let through.
                                 ' Anything else takes the same path as a failed create.
-                                If IsRelativeFileName(SerialNative.FileNameOnly) Then
+                                If IsRelativeFileName(SerialNative.binaryReceiveFile) Then
                                     ' Asks for write access with no sharing and creation mode 2,
                                     ' which replaces any existing file of that name. The value -1
                                     ' is the CreateFile failure result.
@@ -123,22 +123,22 @@ Partial Public Class PocketPC
                                 End If
                                 If SerialNative.FileHandle = -1 Then
                                     'we cannot open the file!
-                                    RaiseEvent HasError(Messages.NEW_M(873) & SerialNative.FileNameOnly)
+                                    RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ReleaseTransfer()
                                     Exit Sub
                                 End If
 
-                                RaiseEvent StartFile(SerialNative.FileNameOnly)
+                                RaiseEvent StartFile(SerialNative.binaryReceiveFile)
                                 ' Copies the name into the transmit buffer one byte per character.
                                 ' Its length goes out as the header argument below.
-                                For i = 1 To Len(SerialNative.FileNameOnly)
-                                    SerialNative.TransmitBuffer(i - 1) = CByte(Asc(Mid(SerialNative.FileNameOnly, i, 1)))
+                                For i = 1 To Len(SerialNative.binaryReceiveFile)
+                                    SerialNative.TransmitBuffer(i - 1) = CByte(Asc(Mid(SerialNative.binaryReceiveFile, i, 1)))
                                 Next
 
                                 ' Clears the receive queue so bytes left from before this reply
                                 ' are not decoded as the next header.
                                 SerialNative.ClearReceiveQueue()
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, Len(SerialNative.FileNameOnly))
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, Len(SerialNative.binaryReceiveFile))
                                 SerialNative.State = 68
                                 Continue Do
                             Case 69, 78 'E or N
@@ -146,15 +146,15 @@ Partial Public Class PocketPC
                                     ReleaseTransfer()
                                     Exit Sub
                                 End If
-                                SerialNative.DataIn = 0
-                                SerialNative.Attempts = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -164,41 +164,41 @@ Partial Public Class PocketPC
                         End Select
                     Case 68 ' = "D"
                         SerialTransfer.DecodeHeader()
-                        If SerialNative.Quit Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
-                        Select Case SerialNative.DataState
+                        Select Case SerialNative.PacketType
                             Case 68
                                 _awaitingAck = False
                                 SerialTransfer.WriteEncodedOutput()
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 RaiseEvent OneBlockDone()
                                 Continue Do
                             Case 90
                                 _awaitingAck = False
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 CloseHandle(SerialNative.FileHandle)
-                                RaiseEvent FinishFile(SerialNative.FileNameOnly)
+                                RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                 SerialNative.State = 90
                                 Continue Do
                             Case 65
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 Continue Do
                             Case 69, 78 'E or N
                                 If Not TryRetry() Then
                                     ReleaseTransfer()
                                     Exit Sub
                                 End If
-                                SerialNative.DataIn = 0
-                                SerialNative.Attempts = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -208,26 +208,26 @@ Partial Public Class PocketPC
                         End Select
                     Case 90 ' = "Z"
                         SerialTransfer.DecodeHeader()
-                        If SerialNative.Quit Then
+                        If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
                         End If
-                        Select Case SerialNative.DataState
+                        Select Case SerialNative.PacketType
                             Case 70
                                 _awaitingAck = False
                                 CloseHandle(SerialNative.FileHandle)
                                 SerialTransfer.ParseHeader()
-                                SerialNative.FileNameOnly = SerialNative.FilePath
-                                SerialNative.FilePath = SerialNative.MainPath & Messages.NEW_M(1) & SerialNative.FilePath
+                                SerialNative.binaryReceiveFile = SerialNative.FilePath
+                                SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 
-                                If IsRelativeFileName(SerialNative.FileNameOnly) Then
+                                If IsRelativeFileName(SerialNative.binaryReceiveFile) Then
                                     SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
                                 Else
                                     SerialNative.FileHandle = -1
                                 End If
                                 If SerialNative.FileHandle = -1 Then
                                     'we cannot open the file!
-                                    RaiseEvent HasError(Messages.NEW_M(873) & SerialNative.FileNameOnly)
+                                    RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ' Unlike the F state, this one answers with a 66 header before
                                     ' giving up on a file it could not create.
                                     SerialTransfer.EncodeHeader(66, SerialNative.ReceiveAStep, 0)
@@ -235,8 +235,8 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
 
-                                RaiseEvent StartFile(SerialNative.FileNameOnly)
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                RaiseEvent StartFile(SerialNative.binaryReceiveFile)
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 SerialNative.State = 68
                                 Continue Do
                             Case 69, 78 'E or N
@@ -244,20 +244,20 @@ Partial Public Class PocketPC
                                     ReleaseTransfer()
                                     Exit Sub
                                 End If
-                                SerialNative.DataIn = 0
-                                SerialNative.Attempts = 0
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             ' In the Z state a 66 header ends the transfer normally with
                             ' FinishTransfer, unlike the other states, where 66 aborts through
                             ' ReleaseTransfer.
                             Case 66 ' = "B"
-                                SerialTransfer.EncodeHeader(89, SerialNative.BlockNumber, 0)
+                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 _awaitingAck = False
                                 ' The pause lets bytes still arriving after the final reply be
                                 ' flushed below instead of being read by a later transfer.
                                 Sleep(100)
                                 SerialNative.ClearReceiveQueue()
-                                SerialNative.Transferring = False
+                                SerialNative.TransferInProgress = False
                                 RaiseEvent FinishTransfer()
                                 ' Returns without ReleaseTransfer, so no AbortTransfer is raised.
                                 ' State 90 is only entered after the D state has closed the file
@@ -265,7 +265,7 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.DataIn / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -304,12 +304,12 @@ Partial Public Class PocketPC
     ''' case raises a different error message.
     ''' </summary>
     Private Function TryRetry() As Boolean
-        SerialNative.Attempts += 1
-        If SerialNative.Attempts < 6 Then
-            RaiseEvent HasError(Messages.NEW_M(914))
+        SerialNative.RetryCount += 1
+        If SerialNative.RetryCount < 6 Then
+            RaiseEvent HasError(Messages.GetString(914))
             TryRetry = True
         Else
-            RaiseEvent HasError(Messages.NEW_M(963))
+            RaiseEvent HasError(Messages.GetString(963))
             TryRetry = False
         End If
     End Function
@@ -323,7 +323,7 @@ Partial Public Class PocketPC
         ' Any error while sending the cancel jumps to the cleanup below, so the flag, the file
         ' handle and the thread reference are still reset.
         On Error GoTo L0
-        If SerialNative.Quit Then
+        If SerialNative.StopRequested Then
             If _activeProtocol = enumProtocol.pXModemChecksum Or _activeProtocol = enumProtocol.pXModemCRC Or _activeProtocol = enumProtocol.pXModem1K Or _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
                 TableBuilder.InitializeCodeLengths()
             ElseIf _activeProtocol = enumProtocol.pZModem Then
@@ -333,10 +333,10 @@ Partial Public Class PocketPC
             End If
         End If
 L0:
-        If Not SerialNative.Quit Then
+        If Not SerialNative.StopRequested Then
             RaiseEvent AbortTransfer()
         End If
-        SerialNative.Transferring = False
+        SerialNative.TransferInProgress = False
         CloseHandle(SerialNative.FileHandle)
         If Not _workerThread Is Nothing Then
             _workerThread = Nothing
@@ -354,39 +354,39 @@ L0:
         Dim i As Integer
         ValidateTransfer = True
         ' Trim makes a path of only spaces count as empty.
-        If Len(Trim(SerialNative.MainPath)) = 0 Then
+        If Len(Trim(SerialNative.WorkDir)) = 0 Then
             If Me._currentAction = enumAction.aDownload Then
-                RaiseEvent HasError(Messages.NEW_M(1028))
+                RaiseEvent HasError(Messages.GetString(1028))
             Else
-                RaiseEvent HasError(Messages.NEW_M(1139))
+                RaiseEvent HasError(Messages.GetString(1139))
             End If
             Return False
         End If
         If Not _disposing Then
             ValidateTransfer = False
-            RaiseEvent HasError(Messages.NEW_M(1246) & _
-                SerialNative.MainPath & Messages.NEW_M(1271))
+            RaiseEvent HasError(Messages.GetString(1246) & _
+                SerialNative.WorkDir & Messages.GetString(1271))
             Return False
         End If
 
         Dim strTempPath As String
         ' One trailing NEW_M(1) is stripped so the join below does not repeat it.
-        If SerialNative.MainPath.EndsWith(Messages.NEW_M(1)) Then
-            strTempPath = SerialNative.MainPath.Substring(0, SerialNative.MainPath.Length - Messages.NEW_M(1).Length)
+        If SerialNative.WorkDir.EndsWith(Messages.GetString(1)) Then
+            strTempPath = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - Messages.GetString(1).Length)
         Else
-            strTempPath = SerialNative.MainPath
+            strTempPath = SerialNative.WorkDir
         End If
         If _currentAction = enumAction.aUpload Then
-            For i = 0 To SerialNative.SplittedParts - 1
-                Dim strFilePath As String = strTempPath & Messages.NEW_M(1) & SerialNative.ErrorMessages(i)
+            For i = 0 To SerialNative.FileCount - 1
+                Dim strFilePath As String = strTempPath & Messages.GetString(1) & SerialNative.ErrorMessages(i)
                 If Not File.Exists(strFilePath) Then
                     ValidateTransfer = False
-                    RaiseEvent HasError(Messages.NEW_M(1306) & strFilePath & Messages.NEW_M(1271))
+                    RaiseEvent HasError(Messages.GetString(1306) & strFilePath & Messages.GetString(1271))
                 Else
                     fiTemp = New FileInfo(strFilePath)
                     If fiTemp.Length = 0 Then
                         ValidateTransfer = False
-                        RaiseEvent HasError(Messages.NEW_M(1306) & strFilePath & Messages.NEW_M(1327))
+                        RaiseEvent HasError(Messages.GetString(1306) & strFilePath & Messages.GetString(1327))
                     End If
                     fiTemp = Nothing
                 End If
@@ -397,9 +397,9 @@ L0:
         If (_activeProtocol = enumProtocol.pXModemChecksum _
                 Or _activeProtocol = enumProtocol.pXModemCRC _
                 Or _activeProtocol = enumProtocol.pXModem1K) _
-                AndAlso (Len(Trim(SerialNative.FileNameOnly)) = 0 And Me._currentAction = enumAction.aDownload) Then
+                AndAlso (Len(Trim(SerialNative.binaryReceiveFile)) = 0 And Me._currentAction = enumAction.aDownload) Then
             'ask for a name
-            RaiseEvent HasError(Messages.NEW_M(1350))
+            RaiseEvent HasError(Messages.GetString(1350))
             ValidateTransfer = False
         End If
         Exit Function

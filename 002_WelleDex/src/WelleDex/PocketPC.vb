@@ -236,7 +236,7 @@ Partial Public Class PocketPC
         Get
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
-            result = GetCommModemStatus(SerialNative.CommHandle, modemStatus)
+            result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' Returns 1 only when the status word is exactly 128. Any other combination of lines,
             ' including 128 together with another bit, reads as 0. Any exception raised on the way
             ' also yields 0 through the handler below.
@@ -251,7 +251,7 @@ ErrorHandler:
         Get
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
-            result = GetCommModemStatus(SerialNative.CommHandle, modemStatus)
+            result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same exact-match rule as CDStatus applies here, with 64.
             If modemStatus = 64 Then Return 1 Else Return 0
 ErrorHandler:
@@ -264,7 +264,7 @@ ErrorHandler:
         Get
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
-            result = GetCommModemStatus(SerialNative.CommHandle, modemStatus)
+            result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same exact-match rule applies here, with 32.
             If modemStatus = 32 Then Return 1 Else Return 0
 ErrorHandler:
@@ -277,7 +277,7 @@ ErrorHandler:
         Get
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
-            result = GetCommModemStatus(SerialNative.CommHandle, modemStatus)
+            result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same exact-match rule applies here, with 16. The result is narrowed to Short for
             ' this property.
             If modemStatus = 16 Then Return 1 Else Return 0

@@ -316,7 +316,6 @@ Module SerialNative
     Private Declare Function ReadFile Lib "coredll.dll" Alias "ReadFile" (ByVal hFile As Integer, <Out()> ByVal buffer() As Byte, ByVal bytesToRead As Integer, ByRef bytesRead As Integer, ByVal lpOverlapped As Integer) As Integer
 
 #Region "   Public Routine "
-    Friend CommHandle As Integer
     Friend CommFlag6 As Boolean
 
     Friend CommLong1 As Long
@@ -537,6 +536,17 @@ Module SerialNative
     ''' </summary>
     Friend CrcTable() As Integer = New Integer(255) {}
     Friend HeaderBytes() As Byte = New Byte(4) {}
+    Friend IsPortOpen, StopRequested, TransferInProgress, TransparentMode, UseChecksum, SlowDevice As Boolean
+    Friend IsCompressed, IsLastCompressMode, AwaitingCommand As Boolean
+    Friend TimeoutTicks, RetryCount, FileCount, FileIndex, CurrentFileSize, BytesTransferred, OldBytesTransferred As Integer
+    Friend XModemBlockSize, TransmitCommand, ConfirmCode, BytesInTransmitBuffer, ReceivedByteCount, ReceivedCommand As Integer
+    Friend PacketType, PacketSequence, SequenceNumber, FileComplete, EncodeIndex, BytesConsumed, EncodedLength, DataLength As Integer
+    Friend PagePointer, PageLength, PageCount, TotalBytesRead, ContentLength, FileLength, Checksum, Crc32Value, State As Integer
+    Friend PacketNumber, BlockTotal, FileSizeTotal, intReceivedBlocks, FileSize, FrameType, BlockCount, BlockSize, ReadOffset As Integer
+    Friend DoneBlocks, CancelSteps, ReceiveAStep, WriteEventHandle As Integer
+    Friend WorkDir, CurrentFileName, binaryReceiveFile, FilePath, StatusText As String
+    Friend SingleByteToSend, LastLineEndingByte As Byte
+    Friend StagedBytes() As Byte
 
     Friend CommFlag2, CommFlag3, CommFlag4 As Boolean
     Friend ExtraBuffer() As Byte
@@ -598,7 +608,7 @@ Module SerialNative
     ''' Discards unread input only; pending output stays queued. The return value is ignored.
     ''' </summary>
     Friend Sub ClearReceiveQueue()
-        PurgeComm(CommHandle, PurgeRxClear)
+        PurgeComm(PortHandle, PurgeRxClear)
     End Sub
 
     ''' <summary>
@@ -609,7 +619,7 @@ Module SerialNative
     Friend Function GetInputQueueLength() As Integer
         Dim status As CommStatus
         Dim errors As Integer
-        ClearCommError(CommHandle, errors, status)
+        ClearCommError(PortHandle, errors, status)
         Dim count As Integer = 0
         If status.cbInQue <> 0 Then
             count = status.cbInQue
@@ -624,19 +634,19 @@ Module SerialNative
     Friend Function ReadBytes(ByVal count As Integer) As Byte()
         Dim buffer As Byte() = New Byte(count) {}
         Dim bytesRead As Integer
-        Dim result As Integer = ReadFile(CommHandle, buffer, count, bytesRead, 0)
+        Dim result As Integer = ReadFile(PortHandle, buffer, count, bytesRead, 0)
         Return buffer
     End Function
 
     ''' <summary>
-    ''' Reads up to count bytes from CommHandle into TxBuffer, then pauses 10 ms. count must not
+    ''' Reads up to count bytes from PortHandle into TxBuffer, then pauses 10 ms. count must not
     ''' exceed TxBuffer's 4097 bytes. Any error jumps to L0, and the sub returns without reporting
     ''' it.
     ''' </summary>
     Friend Sub WriteBuffer(ByVal count As Integer)
         Dim bytesRead As Integer
         On Error GoTo L0
-        Dim result As Integer = ReadFile(CommHandle, TxBuffer, count, bytesRead, 0)
+        Dim result As Integer = ReadFile(PortHandle, TxBuffer, count, bytesRead, 0)
         Sleep(10)
         Exit Sub
 L0:
@@ -729,7 +739,7 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' Sends length bytes of ReceiveBuffer, starting at offset, to CommHandle in 128-byte pieces,
+    ''' Sends length bytes of ReceiveBuffer, starting at offset, to PortHandle in 128-byte pieces,
     ''' pausing 10 ms after each piece. For example, 300 bytes go out as 128, 128 and 44 with 30 ms
     ''' of pauses. Length 0 does nothing.
     ''' </summary>
@@ -747,13 +757,13 @@ L0:
                 If index < blockCount Then
                     ChunkBuffer = New Byte(chunkSize - 1) {}
                     Array.Copy(ReceiveBuffer, offset + (index - 1) * chunkSize, ChunkBuffer, 0, chunkSize)
-                    result = WriteFile(CommHandle, ChunkBuffer, chunkSize, bytesWritten, 0)
+                    result = WriteFile(PortHandle, ChunkBuffer, chunkSize, bytesWritten, 0)
                 Else
                     ' The last piece holds the remainder, 1 to 128 bytes. When length is a
                     ' multiple of 128 it is a full 128.
                     ChunkBuffer = New Byte(length - (blockCount - 1) * chunkSize - 1) {}
                     Array.Copy(ReceiveBuffer, offset + (blockCount - 1) * chunkSize, ChunkBuffer, 0, length - (blockCount - 1) * chunkSize)
-                    result = WriteFile(CommHandle, ChunkBuffer, length - (blockCount - 1) * chunkSize, bytesWritten, 0)
+                    result = WriteFile(PortHandle, ChunkBuffer, length - (blockCount - 1) * chunkSize, bytesWritten, 0)
                 End If
                 Sleep(10)
             Next

@@ -422,8 +422,8 @@ done:
         ' The CRC-16 over TransmitBuffer(0..4) is left in CheckNumber and CrcValue, which are read
         ' next.
         SerialNative.ComputeCrc16(0, 5, True)
-        SerialNative.TransmitBuffer(&H5) = SerialNative.CheckNumber
-        SerialNative.TransmitBuffer(&H6) = SerialNative.CrcValue
+        SerialNative.TransmitBuffer(&H5) = SerialNative.CrcHighByte
+        SerialNative.TransmitBuffer(&H6) = SerialNative.CrcLowByte
 
         For index = &H0 To &H6
             WriteEscapedByte(SerialNative.TransmitBuffer(index))
@@ -488,10 +488,10 @@ done:
         ' The CRC is computed over the binary bytes in TransmitBuffer(0..4), not over the hex
         ' text.
         SerialNative.ComputeCrc16(&H0, &H5, True)
-        SerialNative.ReceiveBuffer(&HE) = ToHexHigh(SerialNative.CheckNumber)
-        SerialNative.ReceiveBuffer(&HF) = ToHexLow(SerialNative.CheckNumber)
-        SerialNative.ReceiveBuffer(&H10) = ToHexHigh(SerialNative.CrcValue)
-        SerialNative.ReceiveBuffer(&H11) = ToHexLow(SerialNative.CrcValue)
+        SerialNative.ReceiveBuffer(&HE) = ToHexHigh(SerialNative.CrcHighByte)
+        SerialNative.ReceiveBuffer(&HF) = ToHexLow(SerialNative.CrcHighByte)
+        SerialNative.ReceiveBuffer(&H10) = ToHexHigh(SerialNative.CrcLowByte)
+        SerialNative.ReceiveBuffer(&H11) = ToHexLow(SerialNative.CrcLowByte)
         SerialNative.ReceiveBuffer(&H12) = &HD
         SerialNative.ReceiveBuffer(&H13) = &H8A
         ' Commands 8 and 3 are sent without the trailing XON.
@@ -518,8 +518,8 @@ done:
         SerialNative.ReceiveBuffer(&H0) = &H18
         SerialNative.ReceiveBuffer(&H1) = SerialNative.ConfirmCode
         SerialNative.WriteChunks(0, 2)
-        WriteEscapedByte(SerialNative.CheckNumber)
-        WriteEscapedByte(SerialNative.CrcValue)
+        WriteEscapedByte(SerialNative.CrcHighByte)
+        WriteEscapedByte(SerialNative.CrcLowByte)
         ' Only code &H6B is followed by an XON.
         If (SerialNative.ConfirmCode = &H6B) Then
             SerialNative.ReceiveBuffer(&H0) = Xon
@@ -702,7 +702,7 @@ RCAsBinDone:
         End If
         Dim crcReceived As Byte = value
 
-        If (checkReceived <> SerialNative.CheckNumber) Or (crcReceived <> SerialNative.CrcValue) Then
+        If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
             result = -1
             GoTo MTMGetASCIIPNPCCommandDone
         End If
@@ -767,7 +767,7 @@ MTMGetASCIIPNPCCommandDone:
         End If
         Dim crcReceived As Byte = (value And &HFF)
 
-        If (checkReceived <> SerialNative.CheckNumber) Or (crcReceived <> SerialNative.CrcValue) Then
+        If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
             result = -1
             GoTo MTMGetPNPCCommandDone
         End If
@@ -887,8 +887,8 @@ MTMGetBinPNPCCommandDone:
                     checkReceived = ReadUnescapedByte() And &HFF
                     Dim crcReceived As Byte = ReadUnescapedByte() And &HFF
 
-                    If (checkReceived <> SerialNative.CheckNumber) Or _
-                    (crcReceived <> SerialNative.CrcValue) Then
+                    If (checkReceived <> SerialNative.CrcHighByte) Or _
+                    (crcReceived <> SerialNative.CrcLowByte) Then
                         result = -1
                         GoTo cRCAsBinStringDone
                     End If
@@ -1081,7 +1081,7 @@ RCAsBinCommandDone:
     ''' </summary>
     Friend Function OpenPort(ByVal fileIndex As Integer) As Boolean
 
-        SerialNative.FilePath = SerialNative.BaseDirectory & Messages.GetText(&H1) & SerialNative.ErrorMessages(fileIndex)
+        SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(&H1) & SerialNative.ErrorMessages(fileIndex)
 
         SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H80000000, 0, 0, 3, 128, 0)
         Dim index As Integer
@@ -1092,7 +1092,7 @@ RCAsBinCommandDone:
 
             ' Only the low 32 bits of the size are used; fileSizeHigh is ignored.
             SerialNative.FileSize = GetFileSize(SerialNative.FileHandle, fileSizeHigh)
-            SerialNative.BytesRemaining = SerialNative.FileSize
+            SerialNative.CurrentFileSize = SerialNative.FileSize
 
             SerialNative.CurrentFileName = SerialNative.ErrorMessages(fileIndex)
             SerialNative.BytesTransferred = 0
@@ -1176,7 +1176,7 @@ RCAsBinCommandDone:
         Next
 
         SerialNative.CurrentFileName = SerialNative.FilePath
-        SerialNative.BytesRemaining = SerialNative.FileSize
+        SerialNative.CurrentFileSize = SerialNative.FileSize
         SerialNative.BytesTransferred = 0
 
     End Sub
@@ -1187,7 +1187,7 @@ RCAsBinCommandDone:
     ''' </summary>
     Friend Sub StartWrite()
 
-        writeOverlapped.hEvent = SerialNative.WriteEventHandle
+        writeOverlapped.EventHandle = SerialNative.WriteEventHandle
         Dim writeResult As Integer
         Dim bytesWritten As Integer
         writeResult = WriteFile(SerialNative.FileHandle, SerialNative.TransmitBuffer, SerialNative.ReceivedByteCount, _

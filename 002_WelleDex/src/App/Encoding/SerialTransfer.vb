@@ -305,11 +305,11 @@ Module SerialTransfer
 			SerialNative.ComputeCrc16(0, SerialNative.EncodedLength, True)	'prog_reset checksum calculateion
 			' Type &H33 splits the CRC into three groups, bits 12 and up, bits 6 to 11 and bits 0
 			' to 5, each shifted into the printable range.
-			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32((SerialNative.ShiftRight(SerialNative.Crc, 12) And &H3F))
+			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32((SerialNative.ShiftRight(SerialNative.Crc16Value, 12) And &H3F))
 			SerialNative.EncodedLength += 1	'x
-			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32((SerialNative.ShiftRight(SerialNative.Crc, 6) And &H3F))
+			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32((SerialNative.ShiftRight(SerialNative.Crc16Value, 6) And &H3F))
 			SerialNative.EncodedLength += 1	'y
-			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32(SerialNative.Crc And &H3F)
+			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32(SerialNative.Crc16Value And &H3F)
 			SerialNative.EncodedLength += 1	'z
 		End If
 
@@ -434,11 +434,11 @@ Module SerialTransfer
 			'checksum prog_reset
 			SerialNative.ComputeCrc16(0, HeaderIndex + SerialNative.DataLength, True)
 			If Not TryReadByte() Then Return False
-			If (SerialNative.ShiftRight(SerialNative.Crc, 12) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 12) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
-			If (SerialNative.ShiftRight(SerialNative.Crc, 6) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 6) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
-			If (SerialNative.Crc And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.Crc16Value And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
 		End If
 		Return True
 	End Function 'DecodeHeader
@@ -503,7 +503,7 @@ Module SerialTransfer
 			If SerialNative.PagePointer >= SerialNative.PageLength Then
 				SerialNative.PageLength = ReadFileIntoBuffer(0, 2048)
 				If SerialNative.PageLength = 0 Then
-					SerialNative.FileStatus = -1 'EOF
+					SerialNative.FileComplete = -1 'EOF
 					' PageLength 0 marks the end of the file; the packet built so far, possibly
 					' empty, stays in TransmitBuffer with EncodeIndex as its length.
 					Exit Do
@@ -641,7 +641,7 @@ Module SerialTransfer
 			' 4097-byte PageBuffer.
 			If repeatCount + SerialNative.PagePointer > 4000 Then
 				WriteFile(SerialNative.FileHandle, PageBuffer, SerialNative.PagePointer, bytesWritten, 0)
-				SerialNative.FilePosition += SerialNative.PagePointer
+				SerialNative.BytesTransferred += SerialNative.PagePointer
 				SerialNative.PagePointer = 0
 			End If
 			For i = 1 To repeatCount
@@ -653,7 +653,7 @@ Module SerialTransfer
 
 		' Writes what is left; FilePosition counts the bytes handed to WriteFile.
 		WriteFile(SerialNative.FileHandle, PageBuffer, SerialNative.PagePointer, bytesWritten, 0)
-		SerialNative.FilePosition += SerialNative.PagePointer
+		SerialNative.BytesTransferred += SerialNative.PagePointer
 	End Sub
 
 	''' <summary>
@@ -770,31 +770,31 @@ Module SerialTransfer
 	Friend Function OpenFileForTransfer(ByVal index As Integer) As Boolean
 		'opens the file named ErrorMessages(index) in the transfer directory for reading and
 		' builds the attribute packet with the file name and its length
-		SerialNative.FileName = SerialNative.TransferDirectory & Messages.GetString(1) & SerialNative.ErrorMessages(index)
+		SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(index)
 		' GENERIC_READ, no sharing, OPEN_EXISTING, normal attributes; -1 is INVALID_HANDLE_VALUE.
-		SerialNative.FileHandle = CreateFile(SerialNative.FileName, &H80000000, 0, 0, 3, &H80, 0)
+		SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H80000000, 0, 0, 3, &H80, 0)
 		If SerialNative.FileHandle = -1 Then Return False
 		Dim fileSizeHigh As Integer
 		' Only the low 32 bits of the size are kept.
 		SerialNative.FileLength = GetFileSize(SerialNative.FileHandle, fileSizeHigh) 'read the length
-		SerialNative.ExpectedFileLength = SerialNative.FileLength
+		SerialNative.CurrentFileSize = SerialNative.FileLength
 		SerialNative.CurrentFileName = SerialNative.ErrorMessages(index)
-		SerialNative.FilePosition = 0	'file pointer
+		SerialNative.BytesTransferred = 0	'file pointer
 		' Rounds up: 2500 bytes give 3 pages.
 		SerialNative.PageCount = SerialNative.FileLength \ 1024	'integral number of pages of 1024 bytes
 		If (SerialNative.FileLength Mod 1024) <> 0 Then SerialNative.PageCount += 1
 
 		SerialNative.EncodedLength = 0 'out pointer
-		SerialNative.FileName = SerialNative.ErrorMessages(index)
+		SerialNative.FilePath = SerialNative.ErrorMessages(index)
 		Dim charIndex As Integer
 		'file name in lower case with forward slashes
-		For charIndex = 1 To Len(SerialNative.FileName)
-			If Asc(Mid(SerialNative.FileName, charIndex, 1)) >= 65 And Asc(Mid(SerialNative.FileName, charIndex, 1)) <= 90 Then
-				SerialNative.TransmitBuffer(SerialNative.EncodedLength) = Asc(Mid(SerialNative.FileName, charIndex, 1)) - 65 + 97
-			ElseIf Asc(Mid(SerialNative.FileName, charIndex, 1)) = 92 Then
+		For charIndex = 1 To Len(SerialNative.FilePath)
+			If Asc(Mid(SerialNative.FilePath, charIndex, 1)) >= 65 And Asc(Mid(SerialNative.FilePath, charIndex, 1)) <= 90 Then
+				SerialNative.TransmitBuffer(SerialNative.EncodedLength) = Asc(Mid(SerialNative.FilePath, charIndex, 1)) - 65 + 97
+			ElseIf Asc(Mid(SerialNative.FilePath, charIndex, 1)) = 92 Then
 				SerialNative.TransmitBuffer(SerialNative.EncodedLength) = 47
 			Else
-				SerialNative.TransmitBuffer(SerialNative.EncodedLength) = Asc(Mid(SerialNative.FileName, charIndex, 1))
+				SerialNative.TransmitBuffer(SerialNative.EncodedLength) = Asc(Mid(SerialNative.FilePath, charIndex, 1))
 			End If
 			SerialNative.EncodedLength += 1
 		Next
@@ -820,7 +820,7 @@ Module SerialTransfer
 		'check the validity of the characters in the contents of the packet and copy it
 		Dim readingName As Boolean 'loop control
 		readingName = True
-		SerialNative.FileName = ""
+		SerialNative.FilePath = ""
 		' The name ends at a null or space; ':' and '\' are dropped rather than ending it, so
 		' "C:\a.txt" yields "Ca.txt". Digits after the name build the length, other chars are
 		' skipped, and a null or space ends it: "a.txt", null, "2500" gives length 2500.
@@ -828,7 +828,7 @@ Module SerialTransfer
 			'if one of these characters, stop
 			If Not (SerialNative.TransmitBuffer(index) = &H3A) And Not (SerialNative.TransmitBuffer(index) = &H5C) And readingName And Not (SerialNative.TransmitBuffer(index) = &H0) Then
 				'append to the filename
-				SerialNative.FileName = SerialNative.FileName & Chr(SerialNative.TransmitBuffer(index))
+				SerialNative.FilePath = SerialNative.FilePath & Chr(SerialNative.TransmitBuffer(index))
 			ElseIf readingName And (SerialNative.TransmitBuffer(index) = &H0 Or SerialNative.TransmitBuffer(index) = &H20) Then
 				readingName = False
 			ElseIf Not readingName And SerialNative.TransmitBuffer(index) >= &H30 And SerialNative.TransmitBuffer(index) <= &H39 Then
@@ -838,9 +838,9 @@ Module SerialTransfer
 				Exit For
 			End If
 		Next
-		SerialNative.CurrentFileName = SerialNative.FileName	'copies file name to a scratch data area
-		SerialNative.ExpectedFileLength = SerialNative.FileLength
-		SerialNative.FilePosition = 0	'file pointer
+		SerialNative.CurrentFileName = SerialNative.FilePath	'copies file name to a scratch data area
+		SerialNative.CurrentFileSize = SerialNative.FileLength
+		SerialNative.BytesTransferred = 0	'file pointer
 	End Sub 'ParseHeader
 
 End Module

@@ -40,8 +40,8 @@ Namespace App.Encoding
             SerialNative.ComputeCrc16(3, 128, False)
 
             ' High byte first, completing a 133-byte frame.
-            SerialNative.ReceiveBuffer(131) = SerialNative.CrcHigh
-            SerialNative.ReceiveBuffer(132) = SerialNative.CrcLow
+            SerialNative.ReceiveBuffer(131) = SerialNative.CrcHighByte
+            SerialNative.ReceiveBuffer(132) = SerialNative.CrcLowByte
 
             SerialNative.WriteChunks(0, 133)
         End Sub
