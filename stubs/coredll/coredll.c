@@ -65,7 +65,7 @@ static __thread int last_error;
 static void set_error_from_errno(void)
 {
     switch (errno) {
-    case ENOENT: case ENOTDIR: last_error = 2; break;       /* ERROR_FILE_NOT_FOUND */
+    case ENOENT: case ENOTDIR: last_error = 2; break;         /* ERROR_FILE_NOT_FOUND */
     case EACCES: case EPERM: case EISDIR: last_error = 5; break;
     case EEXIST: last_error = 80; break;                      /* ERROR_FILE_EXISTS */
     case EBADF: last_error = 6; break;
