@@ -7,7 +7,7 @@
  *            ('\' in a path is a separator);
  *   ports  - CreateFile("COMn" or "COMn:") opens the device named by the environment variable COREDLL_COMn
  *            (for example one end of a socat pty pair) in raw mode; SetupComm, GetCommState, SetCommState,
- *            GetCommTimeouts, SetCommTimeouts, ClearCommError, PurgeComm, ReadFile (returns at once with what
+ *            ClearCommError, PurgeComm, ReadFile (returns at once with what
  *            has arrived), WriteFile (writes all); an OVERLAPPED pointer is ignored, the call completes at once;
  *   lines  - the environment variable COREDLL_COMn_LINES names a text file holding one decimal word:
  *            input lines CTS 16, DSR 32, RING 64, RLSD 128 (written by the far end) and output lines
@@ -46,14 +46,12 @@ typedef struct {            /* DCB, 28 bytes */
     int16_t wReserved1;
 } DCB;
 
-typedef struct { int32_t v[5]; } COMMTIMEOUTS;
 typedef struct { int32_t bits, cbInQue, cbOutQue; } COMSTAT;
 
 typedef struct {
     int used, fd, is_port, port;
     char *lines;            /* lines-file path, or NULL */
     DCB dcb;
-    COMMTIMEOUTS timeouts;
 } Entry;
 
 static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;        /* the handle table */
@@ -355,24 +353,6 @@ int GetCommState(int h, DCB *dcb)
     Entry e;
     if (!dcb || !port_entry(h, &e)) return 0;
     *dcb = e.dcb;
-    return 1;
-}
-
-int SetCommTimeouts(int h, const COMMTIMEOUTS *t)
-{
-    Entry e;
-    if (!t || !port_entry(h, &e)) return 0;
-    pthread_mutex_lock(&lock);
-    if (table[h - 3].used) table[h - 3].timeouts = *t;
-    pthread_mutex_unlock(&lock);
-    return 1;
-}
-
-int GetCommTimeouts(int h, COMMTIMEOUTS *t)
-{
-    Entry e;
-    if (!t || !port_entry(h, &e)) return 0;
-    *t = e.timeouts;
     return 1;
 }
 
