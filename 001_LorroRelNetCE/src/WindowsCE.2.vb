@@ -4,78 +4,78 @@ Partial Public Class WindowsCE
 
     Public Property XferWorkDir() As String
         Get
-            Return WorkDirectory
+            Return SerialNative.WorkDir
         End Get
         Set(ByVal value As String)
-            ' Any exception while checking the path leaves WorkDirValid False instead of
+            ' Any exception while checking the path leaves _HasFile False instead of
             ' propagating.
             On Error GoTo WorkDirErr
-            WorkDirectory = value
-            WorkDirValid = True
+            SerialNative.WorkDir = value
+            _HasFile = True
             ' Only one trailing character is removed, so the stored path never ends with that
             ' separator.
-            If WorkDirectory.EndsWith(StringTable.GetString(110)) Then
-                WorkDirectory = WorkDirectory.Substring(0, WorkDirectory.Length - 1)
+            If SerialNative.WorkDir.EndsWith(Messages.GetString(110)) Then
+                SerialNative.WorkDir = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - 1)
             End If
-            If System.IO.Directory.Exists(WorkDirectory) Then
-                WorkDirValid = True
+            If System.IO.Directory.Exists(SerialNative.WorkDir) Then
+                _HasFile = True
             Else
-                WorkDirValid = False
+                _HasFile = False
             End If
             Exit Property
 WorkDirErr:
-            WorkDirValid = False
+            _HasFile = False
         End Set
     End Property
 
     Public Sub CleanUp()
         ' Both polling loops are signalled first; the 300 ms delay at the end covers their 150 ms
         ' and 50 ms sleeps before they exit.
-        DoExitStatusThread = True
-        DoExitTimeout = True
-        If TransferRunning Then
-            CancelTransfer = True
-            TransferRunning = False
+        m_bEnabled = True
+        m_bStopBuffer = True
+        If SerialNative.TransferInProgress Then
+            SerialNative.StopRequested = True
+            SerialNative.TransferInProgress = False
             ' The transfer must stop before the handle is closed underneath it.
-            WaitForTransferEnd()
+            TrThread_Close()
         End If
         CloseCommPort()
-        Delay(300)
+        Sleep(300)
     End Sub
 
     Public Function Read(ByVal Count As Integer) As Byte()
         ' VB bounds are upper indices, so a closed port returns Count + 1 zero bytes.
         Dim buffer(Count) As Byte
-        If PortOpen Then
-            ' The monitor is paused so its DoStatusBytes poll does not run during this read.
-            MonitorEnabled = False
-            buffer = ReadBytes(Count)
-            MonitorEnabled = True
+        If SerialNative.IsPortOpen Then
+            ' The monitor is paused so its GetInputQueueLength poll does not run during this read.
+            m_bIsReadyToSend = False
+            buffer = SerialNative.ReadBytes(Count)
+            m_bIsReadyToSend = True
         End If
         Return buffer
     End Function
 
     Public Sub XferClearAllFiles()
-        FileCount = 0
+        SerialNative.FileCount = 0
     End Sub
 
     Public Sub XferAddFile(ByVal FileName As String)
         ' XModem carries a single file, so a second file is rejected with an error.
-        If (mProtocol = enumProtocol.pXModemChecksum Or mProtocol = enumProtocol.pXModemCRC Or mProtocol = enumProtocol.pXModem1K) And FileCount >= 1 Then
-            RaiseEvent HasError(StringTable.GetString(361))
+        If (m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K) And SerialNative.FileCount >= 1 Then
+            RaiseEvent HasError(Messages.GetString(361))
         Else
-            FileList(FileCount) = FileName
-            FileCount = FileCount + 1
+            SerialNative.ErrorMessages(SerialNative.FileCount) = FileName
+            SerialNative.FileCount = SerialNative.FileCount + 1
         End If
     End Sub
 
     Public Sub XferSetDstFile(ByVal FileName As String)
-        DstFileName = FileName
+        SerialNative.binaryReceiveFile = FileName
     End Sub
 
     Public Function EscapeCommFunc(ByVal dwFunc As Integer) As Boolean
         ' The API result is not checked; True is always returned.
-        EscapeCommFunction(hPort, dwFunc)
+        EscapeCommFunction(SerialNative.PortHandle, dwFunc)
         Return True
     End Function
 
@@ -83,20 +83,20 @@ WorkDirErr:
         Dim u As Integer
         ' One tick is 150 ms, so each 50 ticks is 7.5 s. A count of 50 gives warning 1 and a count
         ' of 300 gives the error after five warnings.
-        Do While Not DoExitTimeout
+        Do While Not m_bStopBuffer
             Thread.Sleep(150)
-            If DoTimeoutCount = True Then
-                TimeoutCount = TimeoutCount + 1
-                If TimeoutCount Mod 50 = 0 Then
-                    ' Counting stops after each report until DoTimeoutCount is set again.
-                    ' TimeoutCount is not reset here, so later reports continue the numbering.
-                    DoTimeoutCount = False
-                    TimeoutOccurred = True
-                    u = CInt(TimeoutCount / 50)
+            If m_bStartedOK = True Then
+                SerialNative.TimeoutTicks = SerialNative.TimeoutTicks + 1
+                If SerialNative.TimeoutTicks Mod 50 = 0 Then
+                    ' Counting stops after each report until m_bStartedOK is set again.
+                    ' TimeoutTicks is not reset here, so later reports continue the numbering.
+                    m_bStartedOK = False
+                    m_bNotExecuteProcedure = True
+                    u = CInt(SerialNative.TimeoutTicks / 50)
                     If u < 6 Then
-                        RaiseEvent HasWarning(StringTable.GetString(440) & u & StringTable.GetString(513))
+                        RaiseEvent HasWarning(Messages.GetString(440) & u & Messages.GetString(513))
                     Else
-                        RaiseEvent HasError(StringTable.GetString(524))
+                        RaiseEvent HasError(Messages.GetString(524))
                     End If
                 End If
             Else
@@ -107,12 +107,12 @@ WorkDirErr:
 
     Private Sub StatusMonitor()
         Dim q, dwRetVal As Long
-        Do While Not DoExitStatusThread
+        Do While Not m_bEnabled
             Thread.Sleep(50)
-            If MonitorEnabled = False Then
+            If m_bIsReadyToSend = False Then
                 q = 0
-            ElseIf Not TransferRunning And hPort > 0 Then
-                GetCommModemStatus(hPort, dwRetVal)
+            ElseIf Not SerialNative.TransferInProgress And SerialNative.PortHandle > 0 Then
+                GetCommModemStatus(SerialNative.PortHandle, dwRetVal)
                 ' The masks 128, 16, 32 and 64 are the Win32 RLSD, CTS, DSR and RING status bits.
                 ' Events fire only when a bit changes from the cached value.
                 If (dwRetVal And 128) = 128 Then
@@ -163,9 +163,9 @@ WorkDirErr:
                     End If
                 End If
 
-                q = DoStatusBytes()
+                q = SerialNative.GetInputQueueLength()
                 ' OnComm needs a positive threshold and at least that many buffered bytes.
-                If q >= mRecBytesEvent And q > 0 And mRecBytesEvent > 0 Then
+                If q >= m_RThreshold And q > 0 And m_RThreshold > 0 Then
                     RaiseEvent OnComm(q)
                 End If
             End If
@@ -175,92 +175,92 @@ WorkDirErr:
     Private Sub DoTransfer()
         ' The ring buffers are emptied so a transfer never sees bytes left from an earlier
         ' session.
-        RxBuffer.Head = 0
-        RxBuffer.Tail = 0
-        TxBuffer.Head = 0
-        TxBuffer.Tail = 0
-        XferBlock = 0
-        XferFileName = ""
-        XferBytes = 0
-        XferLength = 0
-        CancelTransfer = False
-        If mAction = enumAction.aDownload Then
-            If mProtocol = enumProtocol.pXModemChecksum Or mProtocol = enumProtocol.pXModemCRC Or mProtocol = enumProtocol.pXModem1K Or mProtocol = enumProtocol.pYModem Or mProtocol = enumProtocol.pYModemG Then
-                XYModemReceive()
-            ElseIf mProtocol = enumProtocol.pZModem Then
-                ZModemReceive()
+        SerialPortDriver.BufferLength = 0
+        SerialPortDriver.BufferIndex = 0
+        SerialTransfer.BufferedCount = 0
+        SerialTransfer.ReadPosition = 0
+        SerialNative.CurrentFileSize = 0
+        SerialNative.CurrentFileName = ""
+        SerialNative.BytesTransferred = 0
+        SerialNative.OldBytesTransferred = 0
+        SerialNative.StopRequested = False
+        If m_enumState = enumAction.aDownload Then
+            If m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K Or m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG Then
+                p_receive_xmodem()
+            ElseIf m_enumProtocol = enumProtocol.pZModem Then
+                LorroRelReceiverStart()
             Else
-                RawReceive()
+                RealTransfer()
             End If
-        ElseIf mProtocol = enumProtocol.pXModemChecksum Or mProtocol = enumProtocol.pXModemCRC Or mProtocol = enumProtocol.pXModem1K Or mProtocol = enumProtocol.pYModem Or mProtocol = enumProtocol.pYModemG Then
-            XYModemSend()
-        ElseIf mProtocol = enumProtocol.pZModem Then
+        ElseIf m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K Or m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG Then
+            VBasic_Send()
+        ElseIf m_enumProtocol = enumProtocol.pZModem Then
             ZModemSend()
         Else
-            RawSend()
+            ConnectionLoop()
         End If
     End Sub
 
     Private Sub OpenCommPort()
         Dim tf As Double
         Dim dcbFull As DCB = New DCB
-        Dim lpDCB As DCB_lean = New DCB_lean
-        PortOpen = False
-        ' With valid settings and the port not managed here, the method returns with PortOpen
+        Dim lpDCB As DCB = New DCB
+        SerialNative.IsPortOpen = False
+        ' Without a key accepted by SetKey (blnKeyVerified), the method returns with IsPortOpen
         ' False.
-        If SettingsOK And Not ManageCommPort Then
+        If m_bFirstOpen And Not blnKeyVerified Then
             Exit Sub
         End If
         On Error GoTo CommErr
-        If Not SettingsOK Then
-            MsgBox(StringTable.GetString(599))
+        If Not m_bFirstOpen Then
+            MsgBox(Messages.GetString(599))
         End If
         ' The flags request read and write access, no sharing, open existing and normal
         ' attributes.
-        hPort = CreateFile(mPortName & StringTable.GetString(706), &HC0000000, 0, 0, 3, 128, 0)
-        If hPort = -1 Then
-            RaiseEvent HasError(StringTable.GetString(709) & mPortName & StringTable.GetString(746))
+        SerialNative.PortHandle = CreateFile(m_Port & Messages.GetString(706), &HC0000000, 0, 0, 3, 128, 0)
+        If SerialNative.PortHandle = -1 Then
+            RaiseEvent HasError(Messages.GetString(709) & m_Port & Messages.GetString(746))
             Exit Sub
         Else
-            SetupComm(hPort, mQueueRec, mQueueSend)
+            SetupComm(SerialNative.PortHandle, m_InputQ, m_OutputQ)
 
-            If GetCommState(hPort, lpDCB) = 0 Then
-                RaiseEvent HasError(StringTable.GetString(749))
+            If GetCommState(SerialNative.PortHandle, lpDCB) = 0 Then
+                RaiseEvent HasError(Messages.GetString(749))
                 Exit Sub
             End If
 
-            lpDCB.baudrate = mBaudrate
-            lpDCB.parity = mParity
+            lpDCB.baudrate = m_BaudRate
+            lpDCB.parity = m_Parity
             ' The stored data-bits value is 4 less than the byte size written to the DCB.
-            lpDCB.bytesize = mDataBits + 4
-            lpDCB.stopbits = mStopBits
+            lpDCB.bytesize = m_DataBits + 4
+            lpDCB.stopbits = m_StopBits
 
             tf = 0.1
-            If mFlowControl = enumFlowControl.fcXonXoff Then
+            If m_FlowControl = enumFlowControl.fcXonXoff Then
                 ' The flag bits are only ORed in, so bits already set in the DCB read from the
                 ' driver stay set.
                 lpDCB.flags = lpDCB.flags Or 256 Or 512
                 tf = 0.25
-                lpDCB.xonchar = mXonChar
-                lpDCB.xoffchar = mXoffChar
+                lpDCB.xonchar = m_XonChar
+                lpDCB.xoffchar = m_XoffChar
                 ' With a 4096-byte receive queue, XonLim becomes 1024.
-                lpDCB.xonlim = tf * mQueueRec
-                lpDCB.xofflim = tf * mQueueSend
-            ElseIf mFlowControl = enumFlowControl.fcHardware Then
+                lpDCB.xonlim = tf * m_InputQ
+                lpDCB.xofflim = tf * m_OutputQ
+            ElseIf m_FlowControl = enumFlowControl.fcHardware Then
                 ' These bits set CTS output flow, RTS handshaking and DTR enabled.
                 lpDCB.flags = lpDCB.flags Or 4 Or 8192 Or 16
-            ElseIf mFlowControl = enumFlowControl.fcDTR Then
+            ElseIf m_FlowControl = enumFlowControl.fcDTR Then
                 lpDCB.flags = lpDCB.flags Or 16
-            ElseIf mFlowControl = enumFlowControl.fcRTS Then
+            ElseIf m_FlowControl = enumFlowControl.fcRTS Then
                 lpDCB.flags = lpDCB.flags Or 4096
-            ElseIf mFlowControl = enumFlowControl.fcDTR_RTS Then
+            ElseIf m_FlowControl = enumFlowControl.fcDTR_RTS Then
                 lpDCB.flags = lpDCB.flags Or 16 Or 4096
             End If
-            If SetCommState(hPort, lpDCB) = 0 Then
-                RaiseEvent HasError(StringTable.GetString(812))
+            If SetCommState(SerialNative.PortHandle, lpDCB) = 0 Then
+                RaiseEvent HasError(Messages.GetString(812))
                 Exit Sub
             End If
-            PortOpen = True
+            SerialNative.IsPortOpen = True
 
             StatusbarDCD = False
             StatusbarCTS = False
@@ -269,10 +269,10 @@ WorkDirErr:
 
             ' The monitor thread, and so every line-change event, starts only when a
             ' received-bytes threshold is set.
-            If mRecBytesEvent > 0 And Not StatusThreadRunning Then
+            If m_RThreshold > 0 And Not StatusThreadRunning Then
                 StatusThread = New Thread(AddressOf StatusMonitor)
                 StatusThreadRunning = True
-                DoExitStatusThread = False
+                m_bEnabled = False
                 StatusThread.Start()
             End If
 
@@ -280,16 +280,16 @@ WorkDirErr:
         End If
 
 CommErr:
-        RaiseEvent HasError(StringTable.GetString(709) & mPortName & StringTable.GetString(746))
+        RaiseEvent HasError(Messages.GetString(709) & m_Port & Messages.GetString(746))
         Exit Sub
     End Sub
 
     Private Sub CloseCommPort()
-        CloseHandle(hPort)
-        PortOpen = False
-        hPort = -1
-        If TransferRunning Then
-            CancelTransfer = True
+        CloseHandle(SerialNative.PortHandle)
+        SerialNative.IsPortOpen = False
+        SerialNative.PortHandle = -1
+        If SerialNative.TransferInProgress Then
+            SerialNative.StopRequested = True
         End If
     End Sub
 

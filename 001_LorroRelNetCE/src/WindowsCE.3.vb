@@ -6,53 +6,53 @@ Partial Public Class WindowsCE
         Dim FileSizeHigh As Integer
 
         ' Every runtime error jumps to Err_Syst, which lies inside the If below. It clears
-        ' VBasic_Busy and then stops all transfers.
+        ' TransferInProgress and then stops all transfers.
         On Error GoTo Err_Syst
 
         '------------------------------------------------------------------------------- Fehlbedingung?
 
-        If VBasic_StopAll Then
+        If SerialNative.StopRequested Then
 Err_Syst:
-            VBasic_Busy = False
-            StoppAllTransfers()
+            SerialNative.TransferInProgress = False
+            TrThread_Close()
 
             Exit Sub
         End If
 
-        If VBasic_Protocol = enumProtocol.pXModemChecksum Then
+        If m_enumProtocol = enumProtocol.pXModemChecksum Then
             '------------------------------------------------------------------------------- XModemChecksum
-            VBasic_YBlockSize = 128
+            SerialNative.XModemBlockSize = 128
             ' 21 (NAK) is the start character in checksum mode; 67 and 71 below are 'C' and 'G'.
-            ConstC1C = 21
-            ' RepeatHead_Cnt is the number of check bytes after the data: 1 for the checksum, 2
+            SerialNative.SingleByteToSend = 21
+            ' BLOCK_SIZE is the number of check bytes after the data: 1 for the checksum, 2
             ' for a CRC.
-            RepeatHead_Cnt = 1
-            ' XModem sends a single file. For YModem, VBasic_NrOfXFileNames is left as it is.
-            VBasic_NrOfXFileNames = 1
-        ElseIf VBasic_Protocol = enumProtocol.pXModemCRC Then
+            BLOCK_SIZE = 1
+            ' XModem sends a single file. For YModem, FileCount is left as XferAddFile set it.
+            SerialNative.FileCount = 1
+        ElseIf m_enumProtocol = enumProtocol.pXModemCRC Then
             '------------------------------------------------------------------------------- XModemCRC
-            VBasic_YBlockSize = 128
-            RepeatHead_Cnt = 2
-            ConstC1C = 67
-            VBasic_NrOfXFileNames = 1
-        ElseIf VBasic_Protocol = enumProtocol.pXModem1K Then
+            SerialNative.XModemBlockSize = 128
+            BLOCK_SIZE = 2
+            SerialNative.SingleByteToSend = 67
+            SerialNative.FileCount = 1
+        ElseIf m_enumProtocol = enumProtocol.pXModem1K Then
             '------------------------------------------------------------------------------- XModem1K
-            VBasic_YBlockSize = 1024
-            RepeatHead_Cnt = 2
-            ConstC1C = 67 ' C
-            VBasic_NrOfXFileNames = 1
+            SerialNative.XModemBlockSize = 1024
+            BLOCK_SIZE = 2
+            SerialNative.SingleByteToSend = 67 ' C
+            SerialNative.FileCount = 1
 
-        ElseIf VBasic_Protocol = enumProtocol.pYModem Then
+        ElseIf m_enumProtocol = enumProtocol.pYModem Then
             '------------------------------------------------------------------------------- YModem
-            VBasic_YBlockSize = 1024
-            RepeatHead_Cnt = 2
-            ConstC1C = 67 ' C
+            SerialNative.XModemBlockSize = 1024
+            BLOCK_SIZE = 2
+            SerialNative.SingleByteToSend = 67 ' C
 
-        ElseIf VBasic_Protocol = enumProtocol.pYModemG Then
+        ElseIf m_enumProtocol = enumProtocol.pYModemG Then
             '------------------------------------------------------------------------------- YModemG
-            VBasic_YBlockSize = 1024
-            RepeatHead_Cnt = 2
-            ConstC1C = 71 ' G
+            SerialNative.XModemBlockSize = 1024
+            BLOCK_SIZE = 2
+            SerialNative.SingleByteToSend = 71 ' G
 
         End If
         '-------------------------------------------------------------------------------
@@ -60,52 +60,52 @@ Err_Syst:
 
         RaiseEvent DoInit()
 
-        VBasic_TimeBase = Conv(875)
+        SerialNative.StatusText = Messages.GetString(875)
 
-        VBasic_TimeOut_Cnt = 0
-        VBasic_StopAll = False
-        VBasic_MayTerminate = True
+        SerialNative.TimeoutTicks = 0
+        SerialNative.StopRequested = False
+        m_bStartedOK = True
 
 
         Do
 
-            If VBasic_StopAll Then
-                StoppAllTransfers()
+            If SerialNative.StopRequested Then
+                TrThread_Close()
                 Exit Sub
             End If
 
             Dim AnzChars As Integer
-            AnzChars = VBasic_IsChar
+            AnzChars = SerialNative.GetInputQueueLength
             If AnzChars >= 1 Then
-                VBasic_GetChars(AnzChars)
+                SerialNative.WriteBuffer(AnzChars)
                 ' Sending begins only when the last byte received is the start character.
-                If VBasic_Receive(AnzChars - 1) = ConstC1C Then
-                    VBasic_TimeOut_Cnt = 0
-                    VBasic_XReadyToSend = False
-                    VBasic_MayTerminate = False
-                    VBasic_DoSend_FileNameNr = 0
+                If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then
+                    SerialNative.TimeoutTicks = 0
+                    m_bNotExecuteProcedure = False
+                    m_bStartedOK = False
+                    SerialNative.FileIndex = 0
                     Exit Do
                 Else
                     ' Five CAN bytes at the end of the input abort the transfer.
                     If AnzChars >= 5 Then
                         ' CAN,CAN,CAN,CAN,CAN
-                        If VBasic_Receive(AnzChars - 1) = 24 And VBasic_Receive(AnzChars - 2) = 24 And VBasic_Receive(AnzChars - 3) = 24 And VBasic_Receive(AnzChars - 4) = 24 And VBasic_Receive(AnzChars - 5) = 24 Then
+                        If SerialNative.TxBuffer(AnzChars - 1) = 24 And SerialNative.TxBuffer(AnzChars - 2) = 24 And SerialNative.TxBuffer(AnzChars - 3) = 24 And SerialNative.TxBuffer(AnzChars - 4) = 24 And SerialNative.TxBuffer(AnzChars - 5) = 24 Then
                             ' Sendebreak
                             '------------------------------------------------------------------------------- Sequenz CAN
-                            VBasic_StopAll = False
-                            VBasic_MayTerminate = False
+                            SerialNative.StopRequested = False
+                            m_bStartedOK = False
                             GoTo Err_Syst
                             '-------------------------------------------------------------------------------
                         End If
                     Else
                         '------------------------------------------------------------------------------- Protokollumschaltung
-                        If VBasic_Receive(AnzChars - 1) = 67 And (VBasic_Protocol = enumProtocol.pYModemG) Then
-                            VBasic_Protocol = enumProtocol.pYModem
+                        If SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pYModemG) Then
+                            m_enumProtocol = enumProtocol.pYModem
                             Exit Do
-                        ElseIf VBasic_Receive(AnzChars - 1) = 67 And (VBasic_Protocol = enumProtocol.pXModemChecksum) Then
-                            VBasic_Protocol = enumProtocol.pXModem1K
-                            VBasic_YBlockSize = 1024
-                            RepeatHead_Cnt = 2
+                        ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
+                            m_enumProtocol = enumProtocol.pXModem1K
+                            SerialNative.XModemBlockSize = 1024
+                            BLOCK_SIZE = 2
                             Exit Do
                         End If
                         '-------------------------------------------------------------------------------
@@ -116,17 +116,17 @@ Err_Syst:
             End If
 
 
-            If VBasic_XReadyToSend = True Then
+            If m_bNotExecuteProcedure = True Then
                 ' Gives up once the timeout counter reaches 300 (300 / 50 = 6).
-                If VBasic_TimeOut_Cnt / 50 >= 6 Then
+                If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo Err_Syst
                 Else
-                    VBasic_XReadyToSend = False
-                    VBasic_MayTerminate = True
-                    Call VBasic_wait(10)
+                    m_bNotExecuteProcedure = False
+                    m_bStartedOK = True
+                    Call Sleep(10)
                 End If
             Else
-                Call VBasic_wait(10)
+                Call Sleep(10)
             End If
 
 
@@ -135,95 +135,95 @@ Err_Syst:
 
 WechselNachYModemG:
 
-        If VBasic_StopAll Then
+        If SerialNative.StopRequested Then
 
-            StoppAllTransfers()
+            TrThread_Close()
             Exit Sub
 
         End If
 
         ' Data blocks are numbered from 1; block 0 is the YModem header.
-        VBasic_XBlockNr = 1
+        SerialNative.PacketNumber = 1
         VBasic_CancelXSend = False
 
-        VBasic_StopAll = False
+        SerialNative.StopRequested = False
 
 
         Dim ei As Integer
         Dim AnzTotal As Integer = 0 ' Anzahl Gesamte Bytes
         Dim Ausgabe_Datei As String
 
-        Ausgabe_Datei = VBasic_UserPath & Conv(110) & VBasic_FileNameNr(VBasic_DoSend_FileNameNr)
-        VBasic_SendHandle = VBasic_Open(Ausgabe_Datei, &H80000000, 0, 0, 3, 128, 0)
+        Ausgabe_Datei = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.ErrorMessages(SerialNative.FileIndex)
+        SerialNative.FileHandle = CreateFile(Ausgabe_Datei, &H80000000, 0, 0, 3, 128, 0)
 
         ' A file that cannot be opened is reported and skipped. If it was the last one, control
         ' falls through to the EOT sequence.
-        If VBasic_SendHandle = -1 Then
-            RaiseEvent HasError(Conv(924) & VBasic_FileNameNr(VBasic_DoSend_FileNameNr))
+        If SerialNative.FileHandle = -1 Then
+            RaiseEvent HasError(Messages.GetString(924) & SerialNative.ErrorMessages(SerialNative.FileIndex))
 
-            VBasic_DoSend_FileNameNr += 1
-            If VBasic_DoSend_FileNameNr < VBasic_NrOfXFileNames Then
+            SerialNative.FileIndex += 1
+            If SerialNative.FileIndex < SerialNative.FileCount Then
 
-                Call VBasic_CloseFile(VBasic_SendHandle)
+                Call CloseHandle(SerialNative.FileHandle)
                 GoTo WechselNachYModemG
             End If
             '-------------------------------------------------------------------------------
         Else
-            VBasic_SendFileSize = VBasic_GetFileSize(VBasic_SendHandle, FileSizeHigh)
-            VBasic_SendFileSizeMax = VBasic_SendFileSize
-            VBasic_SendFileNamePrev = VBasic_FileNameNr(VBasic_DoSend_FileNameNr)
-            VBasic_DoSend_FileNameNrGesamt = 0
-            RaiseEvent StartFile(VBasic_FileNameNr(VBasic_DoSend_FileNameNr))
+            SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHigh)
+            SerialNative.CurrentFileSize = SerialNative.FileSizeTotal
+            SerialNative.CurrentFileName = SerialNative.ErrorMessages(SerialNative.FileIndex)
+            SerialNative.BytesTransferred = 0
+            RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
             '-------------------------------------------------------------------------------
             ' Senden
             '-------------------------------------------------------------------------------
-            VBasic_Anz_Blocks = VBasic_SendFileSize \ VBasic_YBlockSize
-            If (VBasic_SendFileSize Mod VBasic_YBlockSize) <> 0 Then
-                VBasic_Anz_Blocks += 1
+            SerialNative.BlockTotal = SerialNative.FileSizeTotal \ SerialNative.XModemBlockSize
+            If (SerialNative.FileSizeTotal Mod SerialNative.XModemBlockSize) <> 0 Then
+                SerialNative.BlockTotal += 1
             End If
 
-            If VBasic_YBlockSize = 128 Then
-                VBasic_Buffer(0) = 1 ' SOH
+            If SerialNative.XModemBlockSize = 128 Then
+                SerialNative.ReceiveBuffer(0) = 1 ' SOH
             Else
-                VBasic_Buffer(0) = 2 ' STX
+                SerialNative.ReceiveBuffer(0) = 2 ' STX
             End If
 
-            If (VBasic_Protocol = enumProtocol.pYModem Or VBasic_Protocol = enumProtocol.pYModemG) Then
+            If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then
 
                 ' The YModem header is block 0 with complement 255.
-                VBasic_Buffer(1) = 0
-                VBasic_Buffer(2) = 255
+                SerialNative.ReceiveBuffer(1) = 0
+                SerialNative.ReceiveBuffer(2) = 255
 
                 ' The header data is the file name, a NUL, the size in decimal and a NUL. For
                 ' "A.TXT" of 1500 bytes that is Buffer(3..7), Buffer(8) = 0, Buffer(9..12) and
                 ' Buffer(13) = 0.
-                Dim FileName As String = VBasic_FileNameNr(VBasic_DoSend_FileNameNr)
+                Dim FileName As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
                 For ei = 1 To Len(FileName)
-                    VBasic_Buffer(2 + ei) = Asc(Mid(FileName, ei, 1))
+                    SerialNative.ReceiveBuffer(2 + ei) = Asc(Mid(FileName, ei, 1))
                 Next
-                VBasic_Buffer(3 + Len(FileName)) = 0
+                SerialNative.ReceiveBuffer(3 + Len(FileName)) = 0
 
-                Dim FSize As String = "" & CStr(VBasic_SendFileSize)
+                Dim FSize As String = "" & CStr(SerialNative.FileSizeTotal)
                 For ei = 1 To Len(FSize)
-                    VBasic_Buffer(3 + Len(FileName) + ei) = Asc(Mid(FSize, ei, 1))
+                    SerialNative.ReceiveBuffer(3 + Len(FileName) + ei) = Asc(Mid(FSize, ei, 1))
                 Next
-                VBasic_Buffer(3 + Len(FileName) + Len(FSize) + 1) = 0
+                SerialNative.ReceiveBuffer(3 + Len(FileName) + Len(FSize) + 1) = 0
 
 
                 ' In that example padding starts at Buffer(14) and runs for 1013 bytes to
                 ' Buffer(1026), the end of the 1024-byte data area.
-                VBasic_FillAt(3 + Len(FileName) + 2 + Len(FSize), 1024 - Len(FileName) - Len(FSize) - 2)
+                TableBuilder.ResetRange(3 + Len(FileName) + 2 + Len(FSize), 1024 - Len(FileName) - Len(FSize) - 2)
 
-                VBasic_FillCRC(3, VBasic_YBlockSize, False)
-                VBasic_Buffer(3 + VBasic_YBlockSize) = VBasic_CRC_Low
-                VBasic_Buffer(4 + VBasic_YBlockSize) = VBasic_CRC_Hi
+                SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
+                SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
+                SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
 
                 ' The header is sent without waiting for an acknowledgement; the first data block
                 ' follows directly.
-                VBasic_SendChars(0, VBasic_YBlockSize + 4 + (RepeatHead_Cnt - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
                 '-------------------------------------------------------------------------------
-            ElseIf VBasic_Protocol = enumProtocol.pYModemG Then
-                VBasic_FlushInput()
+            ElseIf m_enumProtocol = enumProtocol.pYModemG Then
+                SerialNative.ClearReceiveQueue()
             End If
 
 
@@ -232,126 +232,126 @@ Err_Repeat:
 
             Do ' Block senden
 
-                If VBasic_StopAll Then
-                    StoppAllTransfers()
+                If SerialNative.StopRequested Then
+                    TrThread_Close()
                     Exit Sub
                 End If
 
-                If VBasic_XBlockNr > VBasic_Anz_Blocks And Not VBasic_StopAll Then
+                If SerialNative.PacketNumber > SerialNative.BlockTotal And Not SerialNative.StopRequested Then
 
-                    Call VBasic_CloseFile(VBasic_SendHandle)
+                    Call CloseHandle(SerialNative.FileHandle)
                     Exit Do
 
                 End If
 
 
                 ' After a NAK, VBasic_CancelXSend is True, so the buffer is kept and the same
-                ' block is sent again; VBasic_Buffer must not change between a send and its retry.
+                ' block is sent again; ReceiveBuffer must not change between a send and its retry.
                 If Not VBasic_CancelXSend Then
-                    VBasic_RepeatCnt = 0
+                    SerialNative.RetryCount = 0
 
                     ' The block number wraps at 256, e.g. block 300 is sent as 44 with complement
                     ' 211.
-                    VBasic_Buffer(1) = VBasic_XBlockNr Mod 256
-                    VBasic_Buffer(2) = 255 - VBasic_Buffer(1)
+                    SerialNative.ReceiveBuffer(1) = SerialNative.PacketNumber Mod 256
+                    SerialNative.ReceiveBuffer(2) = 255 - SerialNative.ReceiveBuffer(1)
                     ' Holds the bytes sent before this block.
-                    VBasic_XBlockNrLow = VBasic_DoSend_FileNameNrGesamt
-                    Dim a2 As Integer = VBasic_ReadBlock(3, VBasic_YBlockSize, False)
+                    SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
+                    Dim a2 As Integer = SerialNative.ReadBlocks(3, SerialNative.XModemBlockSize, False)
                     AnzTotal += a2
 
                     ' A final read of 128 bytes or fewer goes out as a 128-byte SOH block rather
-                    ' than a padded 1024-byte one. VBasic_YBlockSize is not restored afterwards in
+                    ' than a padded 1024-byte one. XModemBlockSize is not restored afterwards in
                     ' this method.
-                    If VBasic_YBlockSize = 1024 And a2 <= 128 Then
-                        VBasic_YBlockSize = 128
-                        VBasic_Buffer(0) = 1 ' SOH
+                    If SerialNative.XModemBlockSize = 1024 And a2 <= 128 Then
+                        SerialNative.XModemBlockSize = 128
+                        SerialNative.ReceiveBuffer(0) = 1 ' SOH
                     End If
 
-                    If a2 < VBasic_YBlockSize Then
-                        VBasic_FillAt(3 + a2, VBasic_YBlockSize - a2)
+                    If a2 < SerialNative.XModemBlockSize Then
+                        TableBuilder.ResetRange(3 + a2, SerialNative.XModemBlockSize - a2)
                     End If
 
-                    If VBasic_Protocol = enumProtocol.pXModemChecksum Then
+                    If m_enumProtocol = enumProtocol.pXModemChecksum Then
 
-                        VBasic_Buffer(3 + VBasic_YBlockSize) = VBasic_FillChecksum(3, VBasic_YBlockSize, False)
+                        SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = TableBuilder.ComputeChecksum(3, SerialNative.XModemBlockSize, False)
                     Else
 
-                        VBasic_FillCRC(3, VBasic_YBlockSize, False)
-                        VBasic_Buffer(3 + VBasic_YBlockSize) = VBasic_CRC_Low
-                        VBasic_Buffer(4 + VBasic_YBlockSize) = VBasic_CRC_Hi
+                        SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
+                        SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
+                        SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
                     End If
 
                 End If
 
 
                 ' Discards stale input so an old byte is not read as the reply to this block.
-                VBasic_FlushInput()
+                SerialNative.ClearReceiveQueue()
                 ' The frame runs from Buffer(0) to Buffer(3 + size) with a checksum, or to
-                ' Buffer(4 + size) with a CRC. RepeatHead_Cnt - 1 adds the second CRC byte, e.g.
+                ' Buffer(4 + size) with a CRC. BLOCK_SIZE - 1 adds the second CRC byte, e.g.
                 ' 128 + 4 + 0 = 132 and 1024 + 4 + 1 = 1029.
-                VBasic_SendChars(0, VBasic_YBlockSize + 4 + (RepeatHead_Cnt - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
 
                 ' Progress counts the bytes read so far, before the receiver has acknowledged the
                 ' block.
-                VBasic_DoSend_FileNameNrGesamt = AnzTotal
+                SerialNative.BytesTransferred = AnzTotal
                 RaiseEvent OneBlockDone()
                 '-------------------------------------------------------------------------------
-                If VBasic_StopAll Then
+                If SerialNative.StopRequested Then
 
-                    StoppAllTransfers()
-
-
-                    Exit Sub
-                    '-------------------------------------------------------------------------------
-                End If
-                '-------------------------------------------------------------------------------
-                If VBasic_StopAll Then
-
-                    StoppAllTransfers()
+                    TrThread_Close()
 
 
                     Exit Sub
                     '-------------------------------------------------------------------------------
                 End If
                 '-------------------------------------------------------------------------------
-                If VBasic_Protocol <> enumProtocol.pYModemG Then
-                    VBasic_TimeOut_Cnt = 0
-                    VBasic_XReadyToSend = False
-                    VBasic_MayTerminate = True
+                If SerialNative.StopRequested Then
+
+                    TrThread_Close()
+
+
+                    Exit Sub
+                    '-------------------------------------------------------------------------------
+                End If
+                '-------------------------------------------------------------------------------
+                If m_enumProtocol <> enumProtocol.pYModemG Then
+                    SerialNative.TimeoutTicks = 0
+                    m_bNotExecuteProcedure = False
+                    m_bStartedOK = True
 
                     Do
 
-                        If VBasic_StopAll Then
-                            StoppAllTransfers()
+                        If SerialNative.StopRequested Then
+                            TrThread_Close()
                             Exit Sub
                         End If
 
                         Dim AnzChars As Integer
-                        AnzChars = VBasic_IsChar
+                        AnzChars = SerialNative.GetInputQueueLength
                         If AnzChars >= 1 Then
-                            VBasic_GetChars(AnzChars)
+                            SerialNative.WriteBuffer(AnzChars)
                             ' Only the first byte of what arrived is examined.
-                            If VBasic_Receive(0) = 6 Then ' ACK
+                            If SerialNative.TxBuffer(0) = 6 Then ' ACK
                                 VBasic_CancelXSend = False
-                                VBasic_XBlockNr += 1
-                                VBasic_TimeOut_Cnt = 0
-                                VBasic_RepeatCnt = 0
-                                VBasic_XReadyToSend = False
-                                VBasic_MayTerminate = False
+                                SerialNative.PacketNumber += 1
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
+                                m_bNotExecuteProcedure = False
+                                m_bStartedOK = False
                                 GoTo Err_Repeat
-                            ElseIf VBasic_Receive(0) = 21 Or VBasic_Receive(0) = ConstC1C Then ' NAK
+                            ElseIf SerialNative.TxBuffer(0) = 21 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
                                 VBasic_CancelXSend = True
-                                If Not VBasic_XCheckNAK() Then
+                                If Not CheckErrors() Then
                                     GoTo Err_Syst
                                 End If
-                                VBasic_TimeOut_Cnt = 0
-                                VBasic_MayTerminate = False
+                                SerialNative.TimeoutTicks = 0
+                                m_bStartedOK = False
                                 GoTo Err_Repeat
-                            ElseIf VBasic_Receive(0) = 24 Then ' CAN
+                            ElseIf SerialNative.TxBuffer(0) = 24 Then ' CAN
                                 ' One CAN is not enough: the five bytes read next must all be CAN
                                 ' to abort.
-                                VBasic_GetChars(5)
-                                If VBasic_Receive(0) = 24 And VBasic_Receive(1) = 24 And VBasic_Receive(2) = 24 And VBasic_Receive(3) = 24 And VBasic_Receive(4) = 24 Then
+                                SerialNative.WriteBuffer(5)
+                                If SerialNative.TxBuffer(0) = 24 And SerialNative.TxBuffer(1) = 24 And SerialNative.TxBuffer(2) = 24 And SerialNative.TxBuffer(3) = 24 And SerialNative.TxBuffer(4) = 24 Then
                                     GoTo Err_Syst
                                     '------------------------------------------------------------------------------- Fehlbedingung
                                 End If
@@ -360,12 +360,12 @@ Err_Repeat:
 
                         End If
 
-                        If VBasic_XReadyToSend = True Then
-                            If VBasic_TimeOut_Cnt / 50 >= 6 Then
+                        If m_bNotExecuteProcedure = True Then
+                            If SerialNative.TimeoutTicks / 50 >= 6 Then
                                 GoTo Err_Syst
                             Else
-                                VBasic_XReadyToSend = False
-                                VBasic_MayTerminate = True
+                                m_bNotExecuteProcedure = False
+                                m_bStartedOK = True
                             End If
 
                         Else
@@ -378,7 +378,7 @@ Err_Repeat:
                 ' Only YModem-G reaches this line. The acknowledgement loop above is left only by
                 ' GoTo or Exit Sub, so for other protocols the block number advances in the ACK
                 ' branch instead.
-                VBasic_XBlockNr += 1
+                SerialNative.PacketNumber += 1
                 VBasic_CancelXSend = False
 
             Loop
@@ -387,91 +387,91 @@ Err_Repeat:
         '------------------------------------------------------------------------------- EOT
 Err_SendEOT:
 
-        If VBasic_StopAll Then
-            StoppAllTransfers()
+        If SerialNative.StopRequested Then
+            TrThread_Close()
             Exit Sub
         End If
 
-        VBasic_Buffer(0) = 4 ' EOT
+        SerialNative.ReceiveBuffer(0) = 4 ' EOT
 
-        VBasic_FlushInput()
-        VBasic_SendChars(0, 1)
-        Call VBasic_wait(10)
+        SerialNative.ClearReceiveQueue()
+        SerialNative.WriteChunks(0, 1)
+        Call Sleep(10)
 
-        VBasic_XReadyToSend = False
-        VBasic_MayTerminate = True
+        m_bNotExecuteProcedure = False
+        m_bStartedOK = True
 
         Do
 
-            If VBasic_StopAll Then
-                StoppAllTransfers()
+            If SerialNative.StopRequested Then
+                TrThread_Close()
                 Exit Sub
             End If
 
             Dim AnzChars As Integer
-            AnzChars = VBasic_IsChar
+            AnzChars = SerialNative.GetInputQueueLength
             If AnzChars >= 1 Then
-                VBasic_GetChars(AnzChars)
-                If VBasic_Receive(0) = 6 Then ' ACK
-                    VBasic_TimeOut_Cnt = 0
-                    VBasic_XReadyToSend = False
-                    VBasic_MayTerminate = False
+                SerialNative.WriteBuffer(AnzChars)
+                If SerialNative.TxBuffer(0) = 6 Then ' ACK
+                    SerialNative.TimeoutTicks = 0
+                    m_bNotExecuteProcedure = False
+                    m_bStartedOK = False
                     Exit Do
                 End If
                 '------------------------------------------------------------------------------- Fehlbedingung
-                VBasic_XReadyToSend = False
-                VBasic_MayTerminate = False
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = False
                 ' Any reply other than ACK sends EOT again.
                 GoTo Err_SendEOT
                 '-------------------------------------------------------------------------------
             End If
 
             ' On timeout EOT is sent again, until the counter reaches 300.
-            If VBasic_XReadyToSend = True Then
-                If VBasic_TimeOut_Cnt / 50 >= 6 Then
+            If m_bNotExecuteProcedure = True Then
+                If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo Err_Syst
                 End If
-                VBasic_XReadyToSend = False
-                VBasic_MayTerminate = True
-                Call VBasic_wait(10)
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = True
+                Call Sleep(10)
                 GoTo Err_SendEOT
             End If
         Loop
         '-------------------------------------------------------------------------------
-        If VBasic_StopAll Then
+        If SerialNative.StopRequested Then
 
-            StoppAllTransfers()
-
-            Exit Sub
-        End If
-        Call VBasic_CloseFile(VBasic_SendHandle)
-        RaiseEvent FinishFile(VBasic_FileNameNr(VBasic_DoSend_FileNameNr))
-        '-------------------------------------------------------------------------------
-
-        If VBasic_StopAll Then
-
-            StoppAllTransfers()
-
+            TrThread_Close()
 
             Exit Sub
         End If
+        Call CloseHandle(SerialNative.FileHandle)
+        RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
         '-------------------------------------------------------------------------------
-        VBasic_DoSend_FileNameNr += 1
+
+        If SerialNative.StopRequested Then
+
+            TrThread_Close()
+
+
+            Exit Sub
+        End If
+        '-------------------------------------------------------------------------------
+        SerialNative.FileIndex += 1
         ' The next file starts at once at WechselNachYModemG, keeping the current protocol and
         ' block size.
-        If VBasic_DoSend_FileNameNr < VBasic_NrOfXFileNames Then
+        If SerialNative.FileIndex < SerialNative.FileCount Then
             GoTo WechselNachYModemG
             '-------------------------------------------------------------------------------
         End If
         '-------------------------------------------------------------------------------
-        If (VBasic_Protocol = enumProtocol.pYModem Or VBasic_Protocol = enumProtocol.pYModemG) Then
-            VBasic_SendYModemG_End()
+        If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then
+            TableBuilder.InitializeTables()
 
         End If
 
-        VBasic_MayTerminate = False
-        VBasic_Busy = False
-        VBasic_SendThread = Nothing
+        m_bStartedOK = False
+        SerialNative.TransferInProgress = False
+        m_XferThread = Nothing
 
         RaiseEvent FinishTransfer()
 

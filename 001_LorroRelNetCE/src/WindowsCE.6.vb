@@ -8,14 +8,11 @@ Partial Public Class WindowsCE
 
 #Region " Single Instance Declarations "
 
-    Private ReceiverThread As Thread
 
 #End Region
 
 #Region " Single Instance Variables "
 
-    Private FirstByteReceived As Boolean
-    Private TimedOut As Boolean
 
 #End Region
 
@@ -25,42 +22,42 @@ Partial Public Class WindowsCE
         Dim BytesReceived As Integer
         Dim BlockResult, Size, ReadResult, Checksum As Integer
         On Error GoTo GOTO_QUIT
-        If AbortRequested Then GoTo GOTO_QUIT
-        LastProgress = 0
-        TimedOut = False
-        FirstByteReceived = True
+        If SerialNative.StopRequested Then GoTo GOTO_QUIT
+        SerialNative.TimeoutTicks = 0
+        m_bNotExecuteProcedure = False
+        m_bStartedOK = True
         RaiseEvent DoInit()
         Do
-            If AbortRequested Then GoTo GOTO_QUIT
-            ReadResult = MainPort.Read()
-            Select Case ReceivedCommand
+            If SerialNative.StopRequested Then GoTo GOTO_QUIT
+            ReadResult = SerialPortDriver.ReceiveFrame()
+            Select Case SerialNative.ReceivedCommand
                 Case 0
-                    FirstByteReceived = False
-                    BlockStartFrame(3) = 0
-                    BlockStartFrame(2) = 0
-                    BlockStartFrame(1) = 0
-                    BlockStartFrame(0) = 0
-                    MainPort.cleanTheByteStreamWithZeros(1024)
-                    BlockStartFrame(3) = 71
-                    State = 1
-                    MainPort.SendData()
+                    m_bStartedOK = False
+                    SerialNative.HeaderBytes(3) = 0
+                    SerialNative.HeaderBytes(2) = 0
+                    SerialNative.HeaderBytes(1) = 0
+                    SerialNative.HeaderBytes(0) = 0
+                    SerialPortDriver.SplitWord(1024)
+                    SerialNative.HeaderBytes(3) = 71
+                    SerialNative.TransmitCommand = 1
+                    SerialPortDriver.SendHexEncodedFrame()
                     Exit Do
                 Case 2
-                    FirstByteReceived = False
-                    MainPort.cleanTheByteStreamWithZeros(0)
-                    State = 3
-                    MainPort.SendData()
-                    LastProgress = 0
-                    TimedOut = False
-                    FirstByteReceived = True
+                    m_bStartedOK = False
+                    SerialPortDriver.SplitWord(0)
+                    SerialNative.TransmitCommand = 3
+                    SerialPortDriver.SendHexEncodedFrame()
+                    SerialNative.TimeoutTicks = 0
+                    m_bNotExecuteProcedure = False
+                    m_bStartedOK = True
                     Sleep(10)
                 Case 16
                     GoTo GOTO_QUIT
                 Case Else
-                    If TimedOut Then
-                        If (LastProgress / 50) >= 6 Then GoTo GOTO_QUIT
-                        TimedOut = False
-                        FirstByteReceived = True
+                    If m_bNotExecuteProcedure Then
+                        If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
+                        m_bNotExecuteProcedure = False
+                        m_bStartedOK = True
                         Sleep(10)
                     Else
                         Sleep(10)
@@ -68,163 +65,163 @@ Partial Public Class WindowsCE
             End Select
         Loop
         Do
-            LastProgress = 0
-            TimedOut = False
-            FirstByteReceived = True
+            SerialNative.TimeoutTicks = 0
+            m_bNotExecuteProcedure = False
+            m_bStartedOK = True
             Do
-                If AbortRequested Then GoTo GOTO_QUIT
-                ReadResult = MainPort.Read()
+                If SerialNative.StopRequested Then GoTo GOTO_QUIT
+                ReadResult = SerialPortDriver.ReceiveFrame()
                 If ReadResult = -1 Or ReadResult = -2 Then
-                    If TimedOut Then
-                        If (LastProgress / 50) >= 6 Then GoTo GOTO_QUIT
-                        TimedOut = False
-                        FirstByteReceived = True
+                    If m_bNotExecuteProcedure Then
+                        If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
+                        m_bNotExecuteProcedure = False
+                        m_bStartedOK = True
                         Sleep(100)
                     End If
                 Else
-                    Select Case ReceivedCommand
+                    Select Case SerialNative.ReceivedCommand
                         Case 4
-                            LastProgress = 0
-                            TimedOut = False
-                            FirstByteReceived = False
-                            If PlayMode Then
-                                BlockResult = MainPort.ReadBlockStartWithPlayMode()
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = False
+                            If SerialNative.UseChecksum Then
+                                BlockResult = SerialPortDriver.ReadFrameWithChecksum()
                             Else
-                                BlockResult = MainPort.ReadBlockStart()
+                                BlockResult = SerialPortDriver.ReadRawFrame()
                             End If
                             If BlockResult = 363 Then
-                                MainPort.ConvertStrToBS()
-                                ReceivedFileName = FileToReceive
-                                If Not StaysInsideDataFolder(FileToReceive) Then
-                                    RaiseEvent HasError(CE_ERROR_CREATING_FILE & ReceivedFileName)
+                                SerialPortDriver.ParsePortName()
+                                SerialNative.binaryReceiveFile = SerialNative.FilePath
+                                If Not StaysInsideDataFolder(SerialNative.FilePath) Then
+                                    RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     GoTo GOTO_QUIT
                                 End If
-                                FileToReceive = AppStartPath & CE_DATA_DIR_NAME & FileToReceive
-                                TheFileHandle = CreateFile(FileToReceive, &H40000000, 0, 0, 2, 128, 0)
-                                If TheFileHandle = -1 Then
-                                    RaiseEvent HasError(CE_ERROR_CREATING_FILE & ReceivedFileName)
-                                    CloseHandle(TheFileHandle)
+                                SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
+                                SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                If SerialNative.FileHandle = -1 Then
+                                    RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
+                                    CloseHandle(SerialNative.FileHandle)
                                     GoTo GOTO_QUIT
                                 End If
-                                RaiseEvent StartFile(ReceivedFileName)
-                                Size = CInt(FileSize / 1024)
-                                If (FileSize Mod 1024) <> 0 Then Size = Size + 1
-                                State = 9
+                                RaiseEvent StartFile(SerialNative.binaryReceiveFile)
+                                Size = CInt(SerialNative.FileSize / 1024)
+                                If (SerialNative.FileSize Mod 1024) <> 0 Then Size = Size + 1
+                                SerialNative.TransmitCommand = 9
                                 BytesReceived = 0
-                                MainPort.cleanTheByteStreamWithZeros(BytesReceived)
-                                MainPort.SendData()
-                                Receiveendblock = 0
+                                SerialPortDriver.SplitWord(BytesReceived)
+                                SerialPortDriver.SendHexEncodedFrame()
+                                SerialNative.Checksum = 0
                                 Exit Do
                             End If
                             Exit Sub
                         Case 10
-                            LastProgress = 0
-                            TimedOut = False
-                            FirstByteReceived = True
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = True
                             Do
-                                If AbortRequested Then GoTo GOTO_QUIT
-                                If PlayMode Then
-                                    BlockResult = MainPort.ReadBlockStartWithPlayMode()
+                                If SerialNative.StopRequested Then GoTo GOTO_QUIT
+                                If SerialNative.UseChecksum Then
+                                    BlockResult = SerialPortDriver.ReadFrameWithChecksum()
                                 Else
-                                    BlockResult = MainPort.ReadBlockStart()
+                                    BlockResult = SerialPortDriver.ReadRawFrame()
                                 End If
-                                If AbortRequested Then GoTo GOTO_QUIT
+                                If SerialNative.StopRequested Then GoTo GOTO_QUIT
                                 If BlockResult = 361 Then
-                                    FirstByteReceived = False
-                                    BlockReceiverCurrentPos = BlockReceiverEndPos
-                                    MainPort.ShiftBytesBlock()
-                                    BytesReceived = BytesReceived + BlockReceiverCurrentSize
-                                    BlockReceiverEndPos = BlockReceiverEndPos + BlockReceiverCurrentSize
+                                    m_bStartedOK = False
+                                    SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
+                                    SerialPortDriver.StartWrite()
+                                    BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
+                                    SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()
-                                    LastProgress = 0
-                                    FirstByteReceived = True
+                                    SerialNative.TimeoutTicks = 0
+                                    m_bStartedOK = True
                                 ElseIf BlockResult = 363 Then
-                                    FirstByteReceived = False
-                                    BlockReceiverCurrentPos = BlockReceiverEndPos
-                                    MainPort.ShiftBytesBlock()
-                                    BytesReceived = BytesReceived + BlockReceiverCurrentSize
-                                    BlockReceiverEndPos = BlockReceiverEndPos + BlockReceiverCurrentSize
+                                    m_bStartedOK = False
+                                    SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
+                                    SerialPortDriver.StartWrite()
+                                    BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
+                                    SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()
-                                    State = 3
-                                    MainPort.cleanTheByteStreamWithZeros(BytesReceived)
-                                    MainPort.SendData()
+                                    SerialNative.TransmitCommand = 3
+                                    SerialPortDriver.SplitWord(BytesReceived)
+                                    SerialPortDriver.SendHexEncodedFrame()
                                     Exit Do
                                 ElseIf BlockResult = 360 Then
-                                    FirstByteReceived = False
-                                    BlockReceiverCurrentPos = BlockReceiverEndPos
-                                    MainPort.ShiftBytesBlock()
-                                    BytesReceived = BytesReceived + BlockReceiverCurrentSize
-                                    BlockReceiverEndPos = BlockReceiverEndPos + BlockReceiverCurrentSize
+                                    m_bStartedOK = False
+                                    SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
+                                    SerialPortDriver.StartWrite()
+                                    BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
+                                    SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()
-                                    BlockResult = MainPort.Read()
-                                    If ReceivedCommand = 11 Then
-                                        Checksum = MainPort.GetChecksumBlock()
-                                        CloseHandle(TheFileHandle)
-                                        RaiseEvent FinishFile(AllFileNames(CurrentFile))
-                                        MainPort.cleanTheByteStreamWithZeros(0)
-                                        State = 1
-                                        MainPort.SendData()
-                                        LastProgress = 0
-                                        FirstByteReceived = True
+                                    BlockResult = SerialPortDriver.ReceiveFrame()
+                                    If SerialNative.ReceivedCommand = 11 Then
+                                        Checksum = SerialPortDriver.ComposeWord()
+                                        CloseHandle(SerialNative.FileHandle)
+                                        RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                        SerialPortDriver.SplitWord(0)
+                                        SerialNative.TransmitCommand = 1
+                                        SerialPortDriver.SendHexEncodedFrame()
+                                        SerialNative.TimeoutTicks = 0
+                                        m_bStartedOK = True
                                         Exit Do
                                     End If
-                                    LastProgress = 0
-                                    FirstByteReceived = True
+                                    SerialNative.TimeoutTicks = 0
+                                    m_bStartedOK = True
                                 Else
-                                    If ReceivedCommand = 16 Then
-                                        AbortRequested = False
+                                    If SerialNative.ReceivedCommand = 16 Then
+                                        SerialNative.StopRequested = False
                                         GoTo GOTO_QUIT
                                     End If
-                                    If TimedOut Then
-                                        If (LastProgress / 50) >= 6 Then GoTo GOTO_QUIT
-                                        TimedOut = False
-                                        FirstByteReceived = True
+                                    If m_bNotExecuteProcedure Then
+                                        If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
+                                        m_bNotExecuteProcedure = False
+                                        m_bStartedOK = True
                                     End If
                                 End If
                             Loop
                             Exit Do
                         Case 8
-                            LastProgress = 0
-                            TimedOut = False
-                            FirstByteReceived = False
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = False
                             Sleep(10)
-                            State = 8
-                            MainPort.cleanTheByteStreamWithZeros(0)
-                            MainPort.SendData()
-                            ReadResult = MainPort.ReadWithoutCounter()
+                            SerialNative.TransmitCommand = 8
+                            SerialPortDriver.SplitWord(0)
+                            SerialPortDriver.SendHexEncodedFrame()
+                            ReadResult = SerialPortDriver.ReadFilteredByte()
                             If ReadResult <> 79 Then Exit Sub
-                            ReadResult = MainPort.ReadWithoutCounter()
+                            ReadResult = SerialPortDriver.ReadFilteredByte()
                             If ReadResult <> 79 Then Exit Sub
-                            FirstByteReceived = False
-                            IsTransferringFile = False
-                            ReceiverThread = Nothing
+                            m_bStartedOK = False
+                            SerialNative.TransferInProgress = False
+                            m_XferThread = Nothing
                             RaiseEvent FinishTransfer()
                             Exit Sub
                         Case 16
-                            AbortRequested = False
+                            SerialNative.StopRequested = False
                             GoTo GOTO_QUIT
                         Case 2
-                            FirstByteReceived = False
-                            MainPort.cleanTheByteStreamWithZeros(0)
-                            State = 3
-                            MainPort.SendData()
-                            LastProgress = 0
-                            TimedOut = False
-                            FirstByteReceived = True
+                            m_bStartedOK = False
+                            SerialPortDriver.SplitWord(0)
+                            SerialNative.TransmitCommand = 3
+                            SerialPortDriver.SendHexEncodedFrame()
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = True
                             Sleep(10)
                             Exit Do
                         Case Else
-                            If TimedOut Then
-                                If (LastProgress / 50) >= 6 Then GoTo GOTO_QUIT
-                                TimedOut = False
-                                FirstByteReceived = True
+                            If m_bNotExecuteProcedure Then
+                                If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
+                                m_bNotExecuteProcedure = False
+                                m_bStartedOK = True
                             End If
                     End Select
                 End If
             Loop
         Loop
 GOTO_QUIT:
-        StopReceiver()
+        TrThread_Close()
         Exit Sub
     End Sub
 

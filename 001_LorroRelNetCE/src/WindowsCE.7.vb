@@ -2,10 +2,6 @@ Imports System.Threading
 
 Partial Public Class WindowsCE
 
-    Private isServer As Boolean
-    Private LoopThread As Thread
-    Private isWaiting As Boolean
-    Private WaitForSync As Boolean
 
 
     ''' <summary>
@@ -15,266 +11,266 @@ Partial Public Class WindowsCE
     Private Sub ConnectionLoop()
         On Error GoTo StopAll
         ' Only the server side drives the transfer; in any other mode the loop returns at once.
-        If isServer = False Then Exit Sub
-        If stopnow = True Then GoTo StopAll
-        CurrentFileNumber = 0
-        NumbersOfBlocks = 0
+        If m_bDialing = False Then Exit Sub
+        If SerialNative.StopRequested = True Then GoTo StopAll
+        SerialNative.FileIndex = 0
+        SerialNative.DoneBlocks = 0
         ' Every transfer starts in state 83, and the first file index is 0.
-        State = 83
-        CheckBlockNumber = 0
+        SerialNative.State = 83
+        SerialNative.SequenceNumber = 0
         RaiseEvent DoInit()
 NextState:
-        If stopnow = True Then
-            CloseAllAndStopAll()
+        If SerialNative.StopRequested = True Then
+            TrThread_Close()
             Exit Sub
         End If
         ' These counters and flags are reset on every state change, so a slow earlier state cannot
         ' count toward the timeout of the next.
-        CheckTimeOut = 0
-        StillConnected = 0
-        WaitForSync = False
-        isWaiting = True
-        Select Case State
+        SerialNative.TimeoutTicks = 0
+        SerialNative.RetryCount = 0
+        m_bNotExecuteProcedure = False
+        m_bStartedOK = True
+        Select Case SerialNative.State
             Case 83
                 Do
-                    If stopnow = True Then
-                        CloseAllAndStopAll()
+                    If SerialNative.StopRequested = True Then
+                        TrThread_Close()
                         Exit Sub
                     End If
                     ' Each retry of the opening handshake starts again from block number 0 with
                     ' both buffers emptied, so no stale bytes survive a failed attempt.
-                    CheckBlockNumber = 0
-                    SendReceive.ClearSendBuffer()
-                    SendReceive.ClearReceiveBuffer()
-                    ResetTimeOut()
-                    SendReceive.SendCommand(83, CheckBlockNumber, 10)
+                    SerialNative.SequenceNumber = 0
+                    SerialTransfer.InitializeDefaults()
+                    SerialTransfer.WriteHeaderBytes()
+                    SerialNative.ClearReceiveQueue()
+                    SerialTransfer.EncodeHeader(83, SerialNative.SequenceNumber, 10)
                     Do
-                        If stopnow = True Then
-                            CloseAllAndStopAll()
+                        If SerialNative.StopRequested = True Then
+                            TrThread_Close()
                             Exit Sub
                         End If
-                        SendReceive.DoReceive()
-                        If stopnow = True Then GoTo StopAll
-                        If LastCommand = 89 Then
-                            CheckTimeOut = 0
-                            StillConnected = 0
-                            isWaiting = False
-                            SendReceive.PrepareFileList()
-                            SendReceive.PrepareTransfer()
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.StopRequested = True Then GoTo StopAll
+                        If SerialNative.PacketType = 89 Then
+                            SerialNative.TimeoutTicks = 0
+                            SerialNative.RetryCount = 0
+                            m_bStartedOK = False
+                            SerialTransfer.ReadHeaderBytes()
+                            SerialTransfer.NormalizeFlags()
                             ' Block numbers wrap at 64, so 63 is followed by 0. The receiver's
-                            ' MyBlockNumber must match this counter for a reply of 89 to count as
+                            ' PacketSequence must match this counter for a reply of 89 to count as
                             ' an acknowledgement.
-                            CheckBlockNumber = (CheckBlockNumber + 1) Mod 64
-                            State = 70
-                            If SendReceive.FileNameExists(CurrentFileNumber) = False Then
-                                RaiseEvent HasError("Error ID:Could not find File ID in list: " & FileName(CurrentFileNumber))
+                            SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
+                            SerialNative.State = 70
+                            If SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) = False Then
+                                RaiseEvent HasError("Error ID:Could not find File ID in list: " & SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 GoTo StopAll
                             Else
-                                RaiseEvent StartFile(FileName(CurrentFileNumber))
+                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                             End If
                             GoTo NextState
                         End If
-                        If LastCommand = 69 Or LastCommand = 78 Then
-                            isWaiting = True
+                        If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
+                            m_bStartedOK = True
                             Exit Do
                         End If
-                        If LastCommand = 66 Then GoTo StopAll
-                        If WaitForSync = True Then
-                            ' Gives up once CheckTimeOut reaches 300, because 300 / 50 = 6. Below
+                        If SerialNative.PacketType = 66 Then GoTo StopAll
+                        If m_bNotExecuteProcedure = True Then
+                            ' Gives up once TimeoutTicks reaches 300, because 300 / 50 = 6. Below
                             ' that, the command is resent.
-                            If CheckTimeOut / 50 >= 6 Then GoTo StopAll
-                            WaitForSync = False
-                            isWaiting = True
+                            If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = True
                             Exit Do
                         End If
                         Sleep(100)
                     Loop
                 Loop
             Case 70
-                CheckTimeOut = 0
-                StillConnected = 0
-                WaitForSync = False
-                isWaiting = True
+                SerialNative.TimeoutTicks = 0
+                SerialNative.RetryCount = 0
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = True
                 Do
-                    If stopnow = True Then GoTo StopAll
-                    ResetTimeOut()
-                    SendReceive.SendCommand(70, CheckBlockNumber, FileHeaderLength)
+                    If SerialNative.StopRequested = True Then GoTo StopAll
+                    SerialNative.ClearReceiveQueue()
+                    SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
                     Do
-                        If stopnow = True Then GoTo StopAll
-                        SendReceive.DoReceive()
-                        If stopnow = True Then GoTo StopAll
-                        If LastCommand = 89 Then
+                        If SerialNative.StopRequested = True Then GoTo StopAll
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.StopRequested = True Then GoTo StopAll
+                        If SerialNative.PacketType = 89 Then
                             ' A reply of 89 carrying a different block number is taken as out of
                             ' date. The file name is checked and the same command is sent again
                             ' without advancing.
-                            If CheckBlockNumber <> MyBlockNumber Then
-                                If ValidateFileName() = False Then GoTo StopAll
-                                isWaiting = True
+                            If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
+                                If CheckErrors() = False Then GoTo StopAll
+                                m_bStartedOK = True
                                 Exit Do
                             End If
-                            CheckTimeOut = 0
-                            StillConnected = 0
-                            isWaiting = False
+                            SerialNative.TimeoutTicks = 0
+                            SerialNative.RetryCount = 0
+                            m_bStartedOK = False
                             ' A new file starts its block data from position 0 with no final block
                             ' seen.
-                            LastBlock = 0
-                            BlockCount = 0
-                            FilePosition = 0
-                            State = 68
-                            CheckBlockNumber = (CheckBlockNumber + 1) Mod 64
-                            RaiseEvent StartFile(FileName(CurrentFileNumber))
+                            SerialNative.FileComplete = 0
+                            SerialNative.PageLength = 0
+                            SerialNative.PagePointer = 0
+                            SerialNative.State = 68
+                            SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
+                            RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                             GoTo NextState
                         End If
-                        If LastCommand = 69 Or LastCommand = 78 Then
-                            If ValidateFileName() = False Then GoTo StopAll
-                            CheckTimeOut = 0
-                            StillConnected = 0
-                            isWaiting = True
+                        If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
+                            If CheckErrors() = False Then GoTo StopAll
+                            SerialNative.TimeoutTicks = 0
+                            SerialNative.RetryCount = 0
+                            m_bStartedOK = True
                             Exit Do
                         End If
-                        If LastCommand = 66 Then GoTo StopAll
-                        If WaitForSync = True Then
-                            If CheckTimeOut / 50 >= 6 Then GoTo StopAll
-                            WaitForSync = False
-                            isWaiting = True
+                        If SerialNative.PacketType = 66 Then GoTo StopAll
+                        If m_bNotExecuteProcedure = True Then
+                            If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = True
                             Exit Do
                         End If
                     Loop
                 Loop
             Case 68
-                CheckTimeOut = 0
-                StillConnected = 0
-                WaitForSync = False
-                isWaiting = True
+                SerialNative.TimeoutTicks = 0
+                SerialNative.RetryCount = 0
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = True
                 Do
-                    If stopnow = True Then GoTo StopAll
+                    If SerialNative.StopRequested = True Then GoTo StopAll
                     ' The next block is read before it is sent. Every path that resends in this
-                    ' state first calls StepBackFileBlock, so the same block is read again rather
+                    ' state first calls RestoreSavedBuffer, so the same block is read again rather
                     ' than the following one.
-                    SendReceive.ReadFileBlock()
-                    ResetTimeOut()
-                    SendReceive.SendCommand(68, CheckBlockNumber, DataLength)
+                    SerialTransfer.EncodeBuffer()
+                    SerialNative.ClearReceiveQueue()
+                    SerialTransfer.EncodeHeader(68, SerialNative.SequenceNumber, SerialNative.EncodeIndex)
                     ' This total grows each time a block is sent, including resends of the same
                     ' block.
-                    TotalBytesSent = TotalBytesSent + BlockBytes
+                    SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.BytesConsumed
                     RaiseEvent OneBlockDone()
                     Do
-                        If stopnow = True Then GoTo StopAll
-                        SendReceive.DoReceive()
-                        If stopnow = True Then GoTo StopAll
-                        If LastCommand = 89 Then
-                            If CheckBlockNumber <> MyBlockNumber Then
-                                If ValidateFileName() = False Then GoTo StopAll
-                                CheckTimeOut = 0
-                                StillConnected = 0
-                                isWaiting = True
+                        If SerialNative.StopRequested = True Then GoTo StopAll
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.StopRequested = True Then GoTo StopAll
+                        If SerialNative.PacketType = 89 Then
+                            If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
+                                If CheckErrors() = False Then GoTo StopAll
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
+                                m_bStartedOK = True
                                 Exit Do
                             End If
-                            CheckTimeOut = 0
-                            isWaiting = False
-                            CheckBlockNumber = (CheckBlockNumber + 1) Mod 64
-                            ' LastBlock becomes nonzero only through ReadFileBlock. The file
+                            SerialNative.TimeoutTicks = 0
+                            m_bStartedOK = False
+                            SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
+                            ' FileComplete becomes nonzero only through EncodeBuffer. The file
                             ' handle is closed only after the final block has been acknowledged,
                             ' and then state 90 announces the end of the file.
-                            If LastBlock <> 0 Then
-                                State = 90
-                                CloseHandle(FileHandle)
-                                RaiseEvent FinishFile(FileName(CurrentFileNumber))
+                            If SerialNative.FileComplete <> 0 Then
+                                SerialNative.State = 90
+                                CloseHandle(SerialNative.FileHandle)
+                                RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                             End If
                             GoTo NextState
                         End If
-                        If LastCommand = 69 Or LastCommand = 78 Then
-                            If ValidateFileName() = False Then GoTo StopAll
-                            SendReceive.StepBackFileBlock()
-                            CheckTimeOut = 0
-                            StillConnected = 0
-                            isWaiting = True
+                        If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
+                            If CheckErrors() = False Then GoTo StopAll
+                            SerialTransfer.RestoreSavedBuffer()
+                            SerialNative.TimeoutTicks = 0
+                            SerialNative.RetryCount = 0
+                            m_bStartedOK = True
                         Else
-                            If LastCommand = 66 Then GoTo StopAll
-                            If WaitForSync = True Then
-                                If CheckTimeOut / 50 >= 6 Then GoTo StopAll
-                                SendReceive.StepBackFileBlock()
-                                WaitForSync = False
-                                isWaiting = True
+                            If SerialNative.PacketType = 66 Then GoTo StopAll
+                            If m_bNotExecuteProcedure = True Then
+                                If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
+                                SerialTransfer.RestoreSavedBuffer()
+                                m_bNotExecuteProcedure = False
+                                m_bStartedOK = True
                                 Sleep(100)
                             End If
                         End If
                     Loop
                 Loop
             Case 90
-                CheckTimeOut = 0
-                StillConnected = 0
-                WaitForSync = False
-                isWaiting = True
+                SerialNative.TimeoutTicks = 0
+                SerialNative.RetryCount = 0
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = True
                 Do
-                    If stopnow = True Then
-                        CloseAllAndStopAll()
+                    If SerialNative.StopRequested = True Then
+                        TrThread_Close()
                         Exit Sub
                     End If
-                    ResetTimeOut()
-                    SendReceive.SendCommand(90, CheckBlockNumber, 0)
+                    SerialNative.ClearReceiveQueue()
+                    SerialTransfer.EncodeHeader(90, SerialNative.SequenceNumber, 0)
                     Do
-                        If stopnow = True Then
-                            CloseAllAndStopAll()
+                        If SerialNative.StopRequested = True Then
+                            TrThread_Close()
                             Exit Sub
                         End If
-                        SendReceive.DoReceive()
-                        If stopnow = True Then GoTo StopAll
-                        If LastCommand = 89 Then
-                            If CheckBlockNumber <> MyBlockNumber Then
-                                If ValidateFileName() = False Then GoTo StopAll
-                                CheckTimeOut = 0
-                                StillConnected = 0
-                                isWaiting = True
+                        SerialTransfer.DecodeHeader()
+                        If SerialNative.StopRequested = True Then GoTo StopAll
+                        If SerialNative.PacketType = 89 Then
+                            If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
+                                If CheckErrors() = False Then GoTo StopAll
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.RetryCount = 0
+                                m_bStartedOK = True
                                 Exit Do
                             End If
-                            CheckTimeOut = 0
-                            isWaiting = False
-                            CheckBlockNumber = (CheckBlockNumber + 1) Mod 64
+                            SerialNative.TimeoutTicks = 0
+                            m_bStartedOK = False
+                            SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                             ' The next file is taken only after state 90 has been acknowledged.
-                            ' CurrentFileNumber is valid only while it is below
-                            ' NumbersOfFileNames.
-                            CurrentFileNumber = CurrentFileNumber + 1
-                            If CurrentFileNumber < NumbersOfFileNames Then
-                                State = 70
-                                CheckTimeOut = 0
-                                FileBytesSent = 0
-                                If SendReceive.FileNameExists(CurrentFileNumber) = False Then
-                                    RaiseEvent HasError("Error ID:Could not find File ID in list: " & LastFileName & ", New =" & FileName(CurrentFileNumber))
+                            ' FileIndex is valid only while it is below
+                            ' FileCount.
+                            SerialNative.FileIndex = SerialNative.FileIndex + 1
+                            If SerialNative.FileIndex < SerialNative.FileCount Then
+                                SerialNative.State = 70
+                                SerialNative.TimeoutTicks = 0
+                                SerialNative.BytesTransferred = 0
+                                If SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) = False Then
+                                    RaiseEvent HasError("Error ID:Could not find File ID in list: " & SerialNative.WorkDir & ", New =" & SerialNative.ErrorMessages(SerialNative.FileIndex))
                                     GoTo StopAll
                                 Else
-                                    RaiseEvent StartFile(FileName(CurrentFileNumber))
+                                    RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 End If
                             Else
                                 ' After the last file, 66 is sent once without waiting for a
                                 ' reply. The thread then ends normally through FinishTransfer
-                                ' instead of CloseAllAndStopAll.
-                                SendReceive.SendCommand(66, CheckBlockNumber, 0)
-                                isWaiting = False
-                                keepRunning = False
-                                LoopThread = Nothing
+                                ' instead of TrThread_Close.
+                                SerialTransfer.EncodeHeader(66, SerialNative.SequenceNumber, 0)
+                                m_bStartedOK = False
+                                SerialNative.TransferInProgress = False
+                                m_XferThread = Nothing
                                 RaiseEvent FinishTransfer()
                                 Exit Sub
                             End If
                             GoTo NextState
                         End If
-                        If LastCommand = 69 Or LastCommand = 78 Then
-                            If ValidateFileName() = False Then GoTo StopAll
-                            CheckTimeOut = 0
-                            StillConnected = 0
-                            isWaiting = True
+                        If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
+                            If CheckErrors() = False Then GoTo StopAll
+                            SerialNative.TimeoutTicks = 0
+                            SerialNative.RetryCount = 0
+                            m_bStartedOK = True
                             Exit Do
                         End If
                         ' A 66 from the partner at this point stops the transfer, just as it does
                         ' in the other states.
-                        If LastCommand = 66 Then
-                            CloseAllAndStopAll()
+                        If SerialNative.PacketType = 66 Then
+                            TrThread_Close()
                             Exit Sub
                         End If
-                        If WaitForSync = True Then
-                            If CheckTimeOut / 50 >= 6 Then GoTo StopAll
-                            WaitForSync = False
-                            isWaiting = True
+                        If m_bNotExecuteProcedure = True Then
+                            If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = True
                             Exit Do
                         End If
                     Loop
@@ -282,7 +278,7 @@ NextState:
         End Select
         Exit Sub
 StopAll:
-        CloseAllAndStopAll()
+        TrThread_Close()
     End Sub
 
 End Class

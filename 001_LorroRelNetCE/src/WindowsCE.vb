@@ -8,7 +8,7 @@ Partial Public Class WindowsCE
     Private m_bDialing As Boolean = False
     Private m_bSetBuffer As Boolean = False
     Private m_bEnabled As Boolean = True
-    Private m_bBusy As Boolean
+    Private StatusThreadRunning As Boolean
     Private m_bStopBuffer As Boolean
 
 #Region "Public Declarations"
@@ -45,7 +45,7 @@ Partial Public Class WindowsCE
     Private m_InputQ As Integer
     Private m_OutputQ As Integer
     Private m_Parity As enumParity = enumParity.pNone
-    Private m_Port As String = StringTable.GetString(1635)
+    Private m_Port As String = Messages.GetString(1635)
     Private m_StopBits As enumStopBits = enumStopBits.sb1Bit
     Private m_PortOpen As Boolean
     Private m_AvailByteCount As Integer
@@ -77,20 +77,20 @@ Partial Public Class WindowsCE
     Private m_iBytesTotal As Integer
     Private m_iThreshold As Integer
     Private m_iBlockSize As Integer
-    Private m_bEOT As Boolean
-    Private m_hFile As Integer
-    Private m_bFileOpen As Boolean
-    Private m_crLength As Integer
-    Private m_iRetries As Integer
-    Private m_bytAck As Byte
-    Private m_bytNak As Byte
-    Private m_iBlockNum As Integer
+    Private VBasic_CancelXSend As Boolean
+    Private BLOCK_SIZE As Integer
+    Private buffer_nonempty As Boolean
+    Private cb_block_nr As Integer
+    Private block_skip As Integer
+    Private PREPACKET_SIZE As Byte
+    Private POSTPACKET_SIZE As Byte
+    Private readed As Integer
     Private m_bHandshake As Boolean
-    Private m_DTR As Integer
+    Private TotalByteReceived As Integer
     Private m_RTS As Integer
 
     Private m_XferThread As Thread
-    Private m_HandlerThread As Thread
+    Private StatusThread As Thread
     Private m_BufferThread As Thread
 
     Private m_bPortOpened As Boolean = False
@@ -98,10 +98,10 @@ Partial Public Class WindowsCE
     Private m_bIsReadyToSend As Boolean
     Private m_bStartedOK As Boolean
     Private m_bNotExecuteProcedure As Boolean
-    Private m_bHasEvenError As Boolean
-    Private m_bHasWarning As Boolean
-    Private m_bBreakSent As Boolean
-    Private m_bCanWaitCommEvent As Boolean
+    Private StatusbarDCD As Boolean
+    Private StatusbarCTS As Boolean
+    Private StatusbarDSR As Boolean
+    Private StatusbarRI As Boolean
 #End Region
 
 #Region "Private Functions"
@@ -159,7 +159,7 @@ Partial Public Class WindowsCE
        ByVal hFile As Integer, ByVal dwInQueue As Integer, ByVal dwOutQueue As Integer) As Integer
     Private Declare Sub Sleep Lib "coredll.dll" ( _
       ByVal dwms As Integer)
-    Private Declare Function WaitForCommEvent Lib "coredll.dll" Alias "WaitCommEvent" (ByVal hFile As Integer, ByRef lpEvtMask As CommEventMask, ByVal lpOverlapped As OVERLAPPED) As Integer
+    Private Declare Function WaitForCommEvent Lib "coredll.dll" Alias "WaitCommEvent" (ByVal hFile As Integer, ByRef lpEvtMask As EventMask, ByVal lpOverlapped As OVERLAPPED) As Integer
     Private Declare Function WaitForSingleObject Lib "coredll.dll" ( _
         ByVal hHandle As Integer, ByVal dwMilliseconds As Integer) As Integer
     Private Declare Function WriteFile Lib "coredll.dll" ( _
@@ -180,7 +180,7 @@ Partial Public Class WindowsCE
             ' Bit 128 (0x80) of the Win32 modem status word is MS_RLSD_ON, the carrier-detect
             ' line. The call's return value is not tested, and any exception jumps to
             ' ErrorHandler, so failures read as 0.
-            lRet = CInt(GetCommModemStatus(ComPort.Handle, lStatus))
+            lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             If (lStatus And 128) = 128 Then
                 Return 1
             End If
@@ -196,7 +196,7 @@ ErrorHandler:
             Dim lStatus As Integer
             Dim lRet As Integer
             On Error GoTo ErrorHandler
-            lRet = CInt(GetCommModemStatus(ComPort.Handle, lStatus))
+            lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 64 (0x40) is MS_RING_ON, the ring indicator.
             If (lStatus And 64) = 64 Then
                 Return 1
@@ -213,7 +213,7 @@ ErrorHandler:
             Dim lStatus As Integer
             Dim lRet As Integer
             On Error GoTo ErrorHandler
-            lRet = CInt(GetCommModemStatus(ComPort.Handle, lStatus))
+            lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 32 (0x20) is MS_DSR_ON, data-set-ready.
             If (lStatus And 32) = 32 Then
                 Return 1
@@ -230,7 +230,7 @@ ErrorHandler:
             Dim lStatus As Integer
             Dim lRet As Integer
             On Error GoTo ErrorHandler
-            lRet = CInt(GetCommModemStatus(ComPort.Handle, lStatus))
+            lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 16 (0x10) is MS_CTS_ON, clear-to-send.
             If (lStatus And 16) = 16 Then
                 Return 1
@@ -247,7 +247,7 @@ ErrorHandler:
             ' m_bIsReadyToSend is False only while the port is accessed and is set back to
             ' True afterwards. The read, write and XferStop members follow the same pattern.
             m_bIsReadyToSend = False
-            m_AvailByteCount = ComPort.GetInputCount()
+            m_AvailByteCount = SerialNative.GetInputQueueLength()
             m_bIsReadyToSend = True
             Return m_AvailByteCount
         End Get
@@ -267,7 +267,7 @@ ErrorHandler:
 
     Public ReadOnly Property Connected() As Boolean
         Get
-            Return ComPort.IsOpen
+            Return SerialNative.IsPortOpen
         End Get
     End Property
 
@@ -304,21 +304,21 @@ ErrorHandler:
     <DefaultValue(False)> _
     Public ReadOnly Property IsConnected() As Boolean
         Get
-            Return ComPort.IsOpen
+            Return SerialNative.IsPortOpen
         End Get
     End Property
 
     Public ReadOnly Property InputData() As Byte()
         Get
-            m_AvailByteCount = ComPort.GetInputCount()
+            m_AvailByteCount = SerialNative.GetInputQueueLength()
             Dim result() As Byte
             ' VB sizes arrays by upper bound, so this array is m_AvailByteCount + 1 bytes
             ' long. For example, a count of 0 gives a 1-byte array. When the port is closed,
             ' the caller receives this zero-filled array.
             Dim buffer(m_AvailByteCount) As Byte
-            If ComPort.IsOpen Then
+            If SerialNative.IsPortOpen Then
                 m_bIsReadyToSend = False
-                buffer = ComPort.ReadInput(m_AvailByteCount)
+                buffer = SerialNative.ReadBytes(m_AvailByteCount)
                 m_bIsReadyToSend = True
             End If
             result = buffer
@@ -338,13 +338,13 @@ ErrorHandler:
 
     Public WriteOnly Property OutputData() As Byte()
         Set(ByVal value As Byte())
-            If ComPort.IsOpen Then
-                ' The bytes are staged at offset 0 of ComPort.OutputBuffer. Array.Copy throws
+            If SerialNative.IsPortOpen Then
+                ' The bytes are staged at offset 0 of SerialNative.ReceiveBuffer. Array.Copy throws
                 ' if value is Nothing or longer than that buffer. When the port is closed,
                 ' nothing is sent and no error is raised.
-                Array.Copy(value, 0, ComPort.OutputBuffer, 0, value.Length)
+                Array.Copy(value, 0, SerialNative.ReceiveBuffer, 0, value.Length)
                 m_bIsReadyToSend = False
-                ComPort.WriteOutput(0, value.Length)
+                SerialNative.WriteChunks(0, value.Length)
                 m_bIsReadyToSend = True
             End If
         End Set
@@ -352,20 +352,20 @@ ErrorHandler:
 
     Public WriteOnly Property OutputStringData() As String
         Set(ByVal value As String)
-            If ComPort.IsOpen Then
+            If SerialNative.IsPortOpen Then
                 Dim i As Short
                 ' The length is held in a Short, so CShort throws OverflowException for
                 ' strings longer than 32767 characters. An empty string skips the loop and
-                ' calls WriteOutput with a length of 0.
+                ' calls WriteChunks with a length of 0.
                 Dim iLength As Short = CShort(value.Length)
                 For i = 0 To CShort(iLength - 1)
                     ' Each character becomes exactly one byte. Convert.ToByte throws
                     ' OverflowException for any character above 255, so only single-byte
                     ' character codes can be sent.
-                    ComPort.OutputBuffer(i) = Convert.ToByte(value.Chars(i))
+                    SerialNative.ReceiveBuffer(i) = Convert.ToByte(value.Chars(i))
                 Next
                 m_bIsReadyToSend = False
-                ComPort.WriteOutput(0, iLength)
+                SerialNative.WriteChunks(0, iLength)
                 m_bIsReadyToSend = True
             End If
         End Set
@@ -415,19 +415,19 @@ ErrorHandler:
         Set(ByVal value As Boolean)
             m_PortOpen = value
             If m_PortOpen Then
-                If ComPort.IsOpen Then
+                If SerialNative.IsPortOpen Then
                     ' Asking to open an already open port raises HasError and leaves the
                     ' existing connection untouched.
-                    RaiseEvent HasError(StringTable.GetString(113))
+                    RaiseEvent HasError(Messages.GetString(113))
                 Else
-                    OpenPort()
+                    OpenCommPort()
                 End If
             Else
-                ' After ClosePort, the handle and open flag are forced to the closed state
-                ' whatever ClosePort did. IsOpen and Connected then read False.
-                ClosePort()
-                ComPort.Handle = -1
-                ComPort.IsOpen = False
+                ' After CloseCommPort, the handle and open flag are forced to the closed state
+                ' whatever CloseCommPort did. IsPortOpen and Connected then read False.
+                CloseCommPort()
+                SerialNative.PortHandle = -1
+                SerialNative.IsPortOpen = False
                 m_bIsReadyToSend = False
             End If
         End Set
@@ -461,36 +461,36 @@ ErrorHandler:
             If value Then
                 ' A transfer needs an open port and no other active transfer. Each rejection
                 ' raises HasError followed by AbortTransfer.
-                If Not ComPort.IsOpen Then
-                    RaiseEvent HasError(m_Port & StringTable.GetString(174))
+                If Not SerialNative.IsPortOpen Then
+                    RaiseEvent HasError(m_Port & Messages.GetString(174))
                     RaiseEvent AbortTransfer()
-                    ComPort.XferActive = False
-                ElseIf ComPort.XferActive Then
-                    RaiseEvent HasError(StringTable.GetString(209))
+                    SerialNative.TransferInProgress = False
+                ElseIf SerialNative.TransferInProgress Then
+                    RaiseEvent HasError(Messages.GetString(209))
                     RaiseEvent AbortTransfer()
                 Else
-                    ' XferActive is set before PrepareTransfer, so the transfer already counts
+                    ' TransferInProgress is set before GetFilenames, so the transfer already counts
                     ' as active while it is being prepared. A failed preparation clears the
                     ' flag again before AbortTransfer is raised.
-                    ComPort.XferActive = value
-                    If Not PrepareTransfer() Then
-                        ComPort.XferActive = False
+                    SerialNative.TransferInProgress = value
+                    If Not GetFilenames() Then
+                        SerialNative.TransferInProgress = False
                         RaiseEvent AbortTransfer()
-                        ComPort.XferActive = False
-                    ElseIf ComPort.XferActive Then
+                        SerialNative.TransferInProgress = False
+                    ElseIf SerialNative.TransferInProgress Then
                         ' Status and abort flags from any previous transfer are reset before
-                        ' the worker starts. A stale XferAbort would otherwise end the new
+                        ' the worker starts. A stale StopRequested would otherwise end the new
                         ' transfer at once.
-                        ComPort.XferStatus = ""
-                        ComPort.XferAbort = False
+                        SerialNative.StatusText = ""
+                        SerialNative.StopRequested = False
                         GC.Collect()
-                        ComPort.XferActive = True
+                        SerialNative.TransferInProgress = True
                         ' The buffer thread is created only once and outlives individual
                         ' transfers; later transfers reuse it. m_bStopBuffer is cleared before
                         ' Start so the new thread does not see a stop request left from
                         ' earlier.
                         If Not m_bBufferStarted Then
-                            m_BufferThread = New Thread(AddressOf BufferProc)
+                            m_BufferThread = New Thread(AddressOf Timeout)
                             m_bBufferStarted = True
                             m_bStopBuffer = False
                             m_BufferThread.Start()
@@ -499,7 +499,7 @@ ErrorHandler:
                         ' A new transfer thread is created for every transfer. The setter
                         ' returns immediately, and progress and completion arrive through the
                         ' StartFile, OneBlockDone, FinishFile and FinishTransfer events.
-                        m_XferThread = New Thread(AddressOf TransferProc)
+                        m_XferThread = New Thread(AddressOf DoTransfer)
                         m_XferThread.Start()
                     End If
                 End If
@@ -512,28 +512,28 @@ ErrorHandler:
             ' This only raises the stop flags and does not wait for the transfer thread to
             ' end. The transfer finishes asynchronously.
             m_bStopFileTransmission = value
-            ComPort.XferAbort = value
+            SerialNative.StopRequested = value
             m_bIsReadyToSend = True
         End Set
     End Property
 
     Public ReadOnly Property XferCurrFileSize() As Integer
         Get
-            ' The file size, byte count and file name below are read from ComPort and describe
+            ' The file size, byte count and file name below are read from SerialNative and describe
             ' the transfer currently in progress.
-            Return ComPort.FileSize
+            Return SerialNative.CurrentFileSize
         End Get
     End Property
 
     Public ReadOnly Property XferCurrBytes() As Integer
         Get
-            Return ComPort.BytesDone
+            Return SerialNative.BytesTransferred
         End Get
     End Property
 
     Public ReadOnly Property XferCurrFileName() As String
         Get
-            Return ComPort.FileName
+            Return SerialNative.CurrentFileName
         End Get
     End Property
 
