@@ -83,6 +83,8 @@ End Class
 ''' raises written to a log ("Name" or "Name:argument").
 ''' </summary>
 Public Class Part
+    Implements IDisposable
+
     Public ReadOnly C As Object
     Public ReadOnly Log As New List(Of String)
 
@@ -123,6 +125,10 @@ Public Class Part
             Return Log.Where(Function(e) e.StartsWith(prefix)).Count()
         End SyncLock
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        C.CleanUp()
+    End Sub
 
     Private Class Recorder
         Private ReadOnly _name As String

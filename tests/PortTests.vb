@@ -5,22 +5,19 @@ Imports Xunit
 ''' <summary>The port jobs of both parts: key gate, open/close, raw I/O, OnComm, modem lines, CleanUp.</summary>
 Public Class PortTests
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub KeyGateKeepsPortClosed(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
             Assert.False(p.C.SetKey("12345-678"))
             p.C.Port = "COM1"
             p.C.PortOpen = True
             Assert.False(p.C.Connected)
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub SettingsOpenAndClose(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
             p.C.BaudRate = 19200 : p.C.DataBits = 3 : p.C.Parity = 2 : p.C.StopBits = 2 : p.C.FlowControl = 0
             p.C.InputQ = 4096 : p.C.OutputQ = 4096
             p.Open()
@@ -34,28 +31,24 @@ Public Class PortTests
             p.C.PortOpen = True
             Assert.Equal(2, p.Count("HasError"))
             Assert.False(p.C.IsConnected)
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub OutputArrivesAtOtherEnd(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
             p.Open()
             Dim data As Byte() = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
             p.C.OutputData = data
             Assert.Equal(data, cable.PeerRead(256))
             p.C.OutputStringData = "hello, world"
             Assert.Equal("hello, world", Encoding.ASCII.GetString(cable.PeerRead(12)))
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub InputFromOtherEnd(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
             p.Open()
             cable.PeerWrite(Encoding.ASCII.GetBytes("abcdef"))
             Thread.Sleep(300)
@@ -64,14 +57,12 @@ Public Class PortTests
             Dim rest As Byte() = p.C.InputData
             Assert.Equal("ef", Encoding.ASCII.GetString(rest, 0, 2))
             Assert.Equal(0, p.C.AvailDataCount)
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub OnCommFiresAtThreshold(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
             p.C.RThreshold = 5
             p.Open()
             cable.PeerWrite(Encoding.ASCII.GetBytes("abc"))
@@ -79,14 +70,13 @@ Public Class PortTests
             Assert.Equal(0, p.Count("OnComm"))
             cable.PeerWrite(Encoding.ASCII.GetBytes("de"))
             Assert.True(p.Saw("OnComm:5"))
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub ModemLinesAndTheirEvents(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
+            p.C.RThreshold = 1 ' part 001 watches the lines only with a threshold set
             p.Open()
             For Each line In {New With {.Bit = 16, .Name = "CTS"}, New With {.Bit = 32, .Name = "DSR"},
                               New With {.Bit = 64, .Name = "Ring"}, New With {.Bit = 128, .Name = "CD"}}
@@ -98,14 +88,12 @@ Public Class PortTests
                 Assert.Equal(2, p.Count(line.Name & "Changed"))
                 Assert.Equal(0, CInt(CallByName(p.C, line.Name & "Status", CallType.Get)))
             Next
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub EscapeCommFuncSetsOutputLines(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
+        Using cable As New Cable(), p As New Part(part)
             p.Open()
             p.C.EscapeCommFunc(5) : p.C.EscapeCommFunc(3) : p.C.EscapeCommFunc(8)
             Assert.Equal(1 Or 2 Or 4, cable.Lines)
@@ -113,14 +101,12 @@ Public Class PortTests
             Assert.Equal(2, cable.Lines)
             p.C.EscapeCommFunc(4)
             Assert.Equal(0, cable.Lines)
-            p.C.CleanUp()
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub CleanUpEndsThreadsAndClosesPort(part As String)
         Using cable As New Cable()
-            Dim before = Process.GetCurrentProcess().Threads.Count
             Dim p As New Part(part)
             p.Open()
             p.C.CleanUp()

@@ -273,6 +273,7 @@ WorkDirErr:
                 StatusThread = New Thread(AddressOf StatusMonitor)
                 StatusThreadRunning = True
                 m_bEnabled = False
+                m_bIsReadyToSend = True
                 StatusThread.Start()
             End If
 
