@@ -1,12 +1,17 @@
-Imports WelleDex
+#If PART001 Then
+Imports Component = LorroRelNetCE.WindowsCE
+#Else
+Imports Component = WelleDex.PocketPC
+#End If
 
 ''' <summary>
-''' Moves files over a serial port with PocketPC and prints each event.
+''' Moves files over a serial port with PocketPC (built by 001_LorroRelNetCE/example: WindowsCE)
+''' and prints each event.
 ''' Usage: Example key port upload|download protocol workdir file...
 ''' (protocol: an enumProtocol name or number; a download takes the XModem destination name)
 ''' </summary>
 Module Program
-    Private WithEvents Com As New PocketPC()
+    Private WithEvents Com As New Component()
     Private ReadOnly Done As New Threading.ManualResetEvent(False)
     Private Finished As Boolean
 
@@ -18,11 +23,11 @@ Module Program
         Console.WriteLine("SetKey: " & Com.SetKey(args(0)))
         Com.Port = args(1)
         Com.PortOpen = True
-        Com.XferMode = If(args(2) = "download", PocketPC.enumAction.aDownload, PocketPC.enumAction.aUpload)
-        Com.XferProtocol = CType([Enum].Parse(GetType(PocketPC.enumProtocol), args(3), True), PocketPC.enumProtocol)
+        Com.XferMode = If(args(2) = "download", Component.enumAction.aDownload, Component.enumAction.aUpload)
+        Com.XferProtocol = CType([Enum].Parse(GetType(Component.enumProtocol), args(3), True), Component.enumProtocol)
         Com.XferWorkDir = args(4)
         For Each name In args.Skip(5)
-            If Com.XferMode = PocketPC.enumAction.aDownload Then Com.XferSetDstFile(name) Else Com.XferAddFile(name)
+            If Com.XferMode = Component.enumAction.aDownload Then Com.XferSetDstFile(name) Else Com.XferAddFile(name)
         Next
         Com.XferStart = True
         Done.WaitOne()
