@@ -19,7 +19,7 @@ Partial Public Class PocketPC
     Private Sub RunTransfer5()
         ' Any runtime error also jumps to EndSub, so a fault anywhere still releases the transfer.
         On Error GoTo EndSub
-        If _isRunning = False Then Exit Sub
+        If _dataReady = False Then Exit Sub
         If SerialNative.StopRequested Then
 ' This label sits inside the If block but is the target of every GoTo EndSub.
 EndSub:
@@ -144,7 +144,6 @@ loopState2:
                                 SerialNative.PagePointer = 0
                                 SerialNative.State = 68
                                 SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
-                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 GoTo Loop1
                             End If
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then

@@ -17,7 +17,7 @@ Partial Public Class PocketPC
 #Region " Class-related things "
 
     Private Sub RunTransfer3()
-        If Not _isRunning Then Exit Sub
+        If Not _dataReady Then Exit Sub
         If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub

@@ -9,7 +9,6 @@ Partial Public Class PocketPC
 #Region "Local Variables"
 
     Private _fireEvents As Boolean = True
-    Private _isRunning As Boolean = False
 
 
     Private _isKeyAccepted As Boolean = False

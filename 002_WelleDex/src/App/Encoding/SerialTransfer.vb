@@ -360,32 +360,35 @@ Module SerialTransfer
 		SerialNative.Checksum = 0	'checksum start
 		If ShiftDown32(SerialNative.TxBuffer(0)) = &H0 Then	'binary length check is always 0
 			SerialNative.TransmitBuffer(1) = &H0
+			UpdateChecksum(SerialNative.TxBuffer(0))
 			If Not TryReadByte() Then Return False
 			SerialNative.PacketSequence = ShiftDown32(SerialNative.TxBuffer(0))
 			UpdateChecksum(SerialNative.TxBuffer(0))
-			headerSum = SerialNative.PacketSequence
+			headerSum = &H20 + SerialNative.TxBuffer(0)
 			SerialNative.TransmitBuffer(2) = ShiftDown32(SerialNative.TxBuffer(0))	'store sequence number
 			If Not TryReadByte() Then Return False
-			SerialNative.PacketType = ShiftDown32(SerialNative.TxBuffer(0))
+			SerialNative.PacketType = SerialNative.TxBuffer(0)
 			UpdateChecksum(SerialNative.TxBuffer(0))
 			headerSum += SerialNative.PacketType
 			SerialNative.TransmitBuffer(3) = ShiftDown32(SerialNative.TxBuffer(0))	'store acknowledgement
 			If Not TryReadByte() Then Return False
-			' The extended length is a base-95 pair: chars for 2 and 10 give 2 * 95 + 10 = 200.
+			' The extended length is a base-95 pair: chars for 2 and 10 give 2 * 95 + 10 = 200,
+			' which counts the data and check chars, so the check chars are taken off.
 			SerialNative.DataLength = 95 * ShiftDown32(SerialNative.TxBuffer(0))
 			UpdateChecksum(SerialNative.TxBuffer(0))
-			headerSum += ShiftDown32(SerialNative.TxBuffer(0))
+			headerSum += SerialNative.TxBuffer(0)
 			SerialNative.TransmitBuffer(4) = ShiftDown32(SerialNative.TxBuffer(0))	'store data length
 			If Not TryReadByte() Then Return False
-			SerialNative.DataLength = SerialNative.DataLength + ShiftDown32(SerialNative.TxBuffer(0))
+			SerialNative.DataLength = SerialNative.DataLength + ShiftDown32(SerialNative.TxBuffer(0)) - GetModeWidth() + 2
 			UpdateChecksum(SerialNative.TxBuffer(0))
-			headerSum += ShiftDown32(SerialNative.TxBuffer(0))
-			' The same fold as in EncodeHeader, (sum + ShiftRight(sum, 6)) And &H3F, then compared
-			' with the next char shifted down.
-			headerSum = headerSum + SerialNative.ShiftRight(headerSum, 6) And &H3F
+			headerSum += SerialNative.TxBuffer(0)
+			' The type &H31 fold over the five header chars as sent, (sum + ShiftRight(sum, 6))
+			' And &H3F on the low 8 bits, then compared with the next char shifted down.
+			headerSum = (headerSum And &HFF) + SerialNative.ShiftRight(headerSum And &HFF, 6) And &H3F
 			SerialNative.TransmitBuffer(5) = ShiftDown32(SerialNative.TxBuffer(0))
 			If Not TryReadByte() Then Return False
 			If ShiftDown32(SerialNative.TxBuffer(0)) <> headerSum Then Return False
+			UpdateChecksum(SerialNative.TxBuffer(0))
 			SerialNative.TransmitBuffer(6) = ShiftDown32(SerialNative.TxBuffer(0))	'header checksum
 			HeaderIndex = 7
 		Else
@@ -713,9 +716,8 @@ Module SerialTransfer
 		Else
 			UseCommentPrefix = False
 		End If
-		If SerialNative.DataLength >= 8 Then
-			EncodingType = SerialNative.TransmitBuffer(HeaderIndex + &H7)	'Type
-		End If
+		' Offset 7, the peer's check type, is not taken: this side always announces &H31 (see
+		' WriteHeaderBytes), so both sides use type &H31.
 		If SerialNative.DataLength >= 9 Then
 			UseCompression = True
 			RepeatPrefix = SerialNative.TransmitBuffer(HeaderIndex + &H8)	'repeat prefix

@@ -1,0 +1,122 @@
+Imports System.IO
+Imports System.Threading
+Imports Xunit
+
+''' <summary>Kermit in both directions against C-Kermit on the other end of the cable.</summary>
+Public Class KermitTests
+
+    ''' <summary>Runs C-Kermit in the folder on the cable's end B with one command (receive, send …), then exits.</summary>
+    Private Shared Function Kermit(cable As Cable, folder As String, command As String) As Process
+        Dim k = Process.Start(New ProcessStartInfo("sh", $"-c ""cd '{folder}' && exec kermit -Y -B -C 'set line {cable.PeerEnd}, set carrier-watch off, set flow none, set file names literal, {command}, exit' >/dev/null 2>&1""") With {.UseShellExecute = False})
+        Thread.Sleep(1000) ' lets it open the line before the component speaks
+        Return k
+    End Function
+
+    Private Shared Function Data(length As Integer, seed As Integer) As Byte()
+        Dim b(length - 1) As Byte
+        Dim r As New Random(seed) : r.NextBytes(b)
+        Return b
+    End Function
+
+    ''' <summary>A component with COM1 open, Kermit chosen, the direction set and the work folder "work" under the cable's folder.</summary>
+    Private Shared Function Start(cable As Cable, part As String, mode As Integer, ByRef work As String, ByRef peer As String) As Part
+        work = Path.Combine(cable.Folder, "work") : peer = Path.Combine(cable.Folder, "peer")
+        Directory.CreateDirectory(work) : Directory.CreateDirectory(peer)
+        Dim p As New Part(part)
+        p.Open()
+        p.C.XferWorkDir = work & "//"
+        p.C.XferProtocol = 6
+        p.C.XferMode = mode
+        p.C.XferClearAllFiles()
+        Return p
+    End Function
+
+    Private Shared Function Files(p As Part) As String
+        SyncLock p.Log
+            Return String.Join(" ", p.Log.Where(Function(e) e.StartsWith("StartFile") OrElse e.StartsWith("FinishFile") OrElse e = "FinishTransfer"))
+        End SyncLock
+    End Function
+
+    <Theory, InlineData("002")>
+    Public Sub UploadTwoFiles(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            File.WriteAllBytes(Path.Combine(work, "one.bin"), Data(3001, 1))
+            File.WriteAllBytes(Path.Combine(work, "two.txt"), Data(1234, 2))
+            p.C.XferAddFile("one.bin") : p.C.XferAddFile("two.txt")
+            Dim k = Kermit(cable, peer, "receive")
+            p.C.XferStart = True
+            Assert.True(p.Saw("FinishTransfer", 60000), String.Join(" ", p.Log))
+            Assert.True(k.WaitForExit(20000))
+            Assert.Equal(0, k.ExitCode)
+            Assert.Equal(File.ReadAllBytes(Path.Combine(work, "one.bin")), File.ReadAllBytes(Path.Combine(peer, "one.bin")))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(work, "two.txt")), File.ReadAllBytes(Path.Combine(peer, "two.txt")))
+            Assert.Equal("StartFile:one.bin FinishFile:one.bin StartFile:two.txt FinishFile:two.txt FinishTransfer", Files(p))
+            Assert.True(p.Count("OneBlockDone") >= 2)
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub DownloadTwoFiles(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 1, work, peer)
+            File.WriteAllBytes(Path.Combine(peer, "one.bin"), Data(3001, 3))
+            File.WriteAllBytes(Path.Combine(peer, "two.txt"), Data(1234, 4))
+            p.C.XferStart = True
+            Dim k = Kermit(cable, peer, "msend one.bin two.txt")
+            Assert.True(p.Saw("FinishTransfer", 60000), String.Join(" ", p.Log))
+            Assert.True(k.WaitForExit(20000))
+            Assert.Equal(0, k.ExitCode)
+            Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "one.bin")), File.ReadAllBytes(Path.Combine(work, "one.bin")))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "two.txt")), File.ReadAllBytes(Path.Combine(work, "two.txt")))
+            Assert.Equal("StartFile:one.bin FinishFile:one.bin StartFile:two.txt FinishFile:two.txt FinishTransfer", Files(p))
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub DownloadRefusesNameOutsideWorkFolder(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 1, work, peer)
+            File.WriteAllBytes(Path.Combine(peer, "one.bin"), Data(1500, 5))
+            p.C.XferStart = True
+            Dim k = Kermit(cable, peer, "send /as-name:../evil.bin one.bin")
+            Assert.True(p.Saw("AbortTransfer", 60000), String.Join(" ", p.Log))
+            Assert.Contains(p.Log.ToArray(), Function(e) e.StartsWith("HasError") AndAlso e.EndsWith("../evil.bin"))
+            Assert.False(File.Exists(Path.Combine(cable.Folder, "evil.bin")))
+            If Not k.HasExited Then k.Kill()
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub StopEndsTransferAndFreesComponent(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            File.WriteAllBytes(Path.Combine(work, "one.bin"), Data(9001, 6))
+            p.C.XferAddFile("one.bin")
+            Dim k = Kermit(cable, peer, "receive")
+            p.C.XferStart = True
+            Assert.True(p.Saw("OneBlockDone", 30000), String.Join(" ", p.Log))
+            p.C.XferStop = True
+            Assert.True(k.WaitForExit(10000), "the peer saw no error packet")
+            Assert.NotEqual(0, k.ExitCode)
+            Assert.Equal(0, p.Count("FinishTransfer"))
+            p.C.XferClearAllFiles()
+            File.WriteAllBytes(Path.Combine(work, "two.txt"), Data(1234, 7))
+            p.C.XferAddFile("two.txt")
+            k = Kermit(cable, peer, "receive")
+            p.C.XferStart = True
+            Assert.True(p.Saw("FinishTransfer", 60000), String.Join(" ", p.Log))
+            Assert.True(k.WaitForExit(20000))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(work, "two.txt")), File.ReadAllBytes(Path.Combine(peer, "two.txt")))
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+End Class
