@@ -37,7 +37,7 @@ Public Class KermitTests
         End SyncLock
     End Function
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub UploadTwoFiles(part As String)
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
@@ -58,7 +58,7 @@ Public Class KermitTests
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub DownloadTwoFiles(part As String)
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
@@ -77,7 +77,7 @@ Public Class KermitTests
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub DownloadRefusesNameOutsideWorkFolder(part As String)
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
@@ -93,7 +93,7 @@ Public Class KermitTests
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub StopEndsTransferAndFreesComponent(part As String)
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing

@@ -10,8 +10,8 @@ Partial Public Class WindowsCE
     ''' </summary>
     Private Sub ConnectionLoop()
         On Error GoTo StopAll
-        ' Only the server side drives the transfer; in any other mode the loop returns at once.
-        If m_bDialing = False Then Exit Sub
+        ' Runs only while the port is wanted open (PortOpen); otherwise the loop returns at once.
+        If m_PortOpen = False Then Exit Sub
         If SerialNative.StopRequested = True Then GoTo StopAll
         SerialNative.FileIndex = 0
         SerialNative.DoneBlocks = 0
@@ -118,7 +118,6 @@ NextState:
                             SerialNative.PagePointer = 0
                             SerialNative.State = 68
                             SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
-                            RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                             GoTo NextState
                         End If
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then

@@ -10,8 +10,8 @@ Partial Public Class WindowsCE
         Dim kt As Integer
         Dim sZipFilename As String
 
-        ' Returns with no event when no data is ready.
-        If Not m_bDialing Then Exit Sub
+        ' Returns with no event when the port is not wanted open (PortOpen).
+        If Not m_PortOpen Then Exit Sub
         If SerialNative.StopRequested Then GoTo TransExit
         SerialNative.CancelSteps = 0
         RaiseEvent DoInit()
@@ -73,11 +73,11 @@ KReceiveAgain:
                         SerialTransfer.ParseHeader()
                         SerialNative.binaryReceiveFile = SerialNative.FilePath
                         sZipFilename = SerialNative.FilePath
-                        ' WorkDir is a prefix joined with a dot, e.g. "\Temp\rx" and remote
-                        ' "a.txt" give "\Temp\rx.a.txt".
-                        SerialNative.FilePath = SerialNative.WorkDir & "." & SerialNative.FilePath
+                        ' The name is joined to WorkDir with the separator slot, the one XferWorkDir
+                        ' strips.
+                        SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.FilePath
                         ' A remote name holding a backslash or slash is refused, so every file is
-                        ' created beside WorkDir; the refusal takes the same path as a failed
+                        ' created in WorkDir; the refusal takes the same path as a failed
                         ' CreateFile.
                         If IsPlainFileName(SerialNative.binaryReceiveFile) Then
                             ' Win32 values: GENERIC_WRITE, no sharing, CREATE_ALWAYS (an existing
@@ -152,7 +152,7 @@ KReceiveAgain:
                         CloseHandle(SerialNative.FileHandle)
                         SerialTransfer.ParseHeader()
                         SerialNative.binaryReceiveFile = SerialNative.FilePath
-                        SerialNative.FilePath = SerialNative.WorkDir & "." & SerialNative.FilePath
+                        SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.FilePath
                         If IsPlainFileName(SerialNative.binaryReceiveFile) Then
                             SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
                         Else
@@ -264,7 +264,7 @@ TransExit:
             ' Every upload file is checked even after one fails, so the user sees each missing or
             ' empty file.
             For i As Integer = 0 To SerialNative.FileCount - 1
-                Dim f As String = FNTrim & "." & SerialNative.ErrorMessages(i)
+                Dim f As String = FNTrim & Messages.GetString(110) & SerialNative.ErrorMessages(i)
                 If (Not System.IO.File.Exists(f)) Then
                     GetFilenames = False
                     RaiseEvent HasError("File:" & f & " can not found!")

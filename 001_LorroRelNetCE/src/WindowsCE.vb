@@ -5,7 +5,6 @@ Imports System.Threading
 Partial Public Class WindowsCE
 
     Private m_bFirstOpen As Boolean = True
-    Private m_bDialing As Boolean = False
     Private m_bSetBuffer As Boolean = False
     Private m_bEnabled As Boolean = True
     Private StatusThreadRunning As Boolean
