@@ -32,6 +32,7 @@ Handshake:
             ' after it are read as the answer.
             SerialPortDriver.SendHexEncodedFrame()
             Do
+                If SerialNative.StopRequested Then GoTo XErr
                 ' ReceiveFrame returns -1 while no frame has arrived; any other value ends the
                 ' wait.
                 reply = SerialPortDriver.ReceiveFrame()

@@ -137,7 +137,7 @@ reconnect:
 						SerialNative.Checksum = 0
 						GoTo reconnect
 					End If
-					Exit While
+					GoTo st
 				End If
 
 				If SerialNative.ReceivedCommand = 10 Then
@@ -200,7 +200,7 @@ reconnect:
 							If SerialNative.ReceivedCommand = 11 Then
 								Dim readed As Integer = SerialPortDriver.ComposeWord()
 								CloseHandle(SerialNative.FileHandle)
-								If Not Me.FinishFileEvent Is Nothing Then Me.FinishFileEvent.Invoke(SerialNative.ErrorMessages(SerialNative.FileIndex))
+								If Not Me.FinishFileEvent Is Nothing Then Me.FinishFileEvent.Invoke(SerialNative.binaryReceiveFile)
 								SerialPortDriver.SplitWord(0)
 								SerialNative.TransmitCommand = 1
 								SerialPortDriver.SendHexEncodedFrame()
@@ -237,9 +237,9 @@ reconnect:
 					SerialPortDriver.SplitWord(0)
 					SerialPortDriver.SendHexEncodedFrame()
 					bytesrecived = SerialPortDriver.ReadFilteredByte()
-					If bytesrecived <> 79 Then Exit Sub
+					If bytesrecived <> 79 Then GoTo st
 					bytesrecived = SerialPortDriver.ReadFilteredByte()
-					If bytesrecived <> 79 Then Exit Sub
+					If bytesrecived <> 79 Then GoTo st
 					Me._awaitingAck = False
 					' These are cleared before the finish handler runs, so the handler sees the
 					' transfer as already ended.

@@ -1,0 +1,142 @@
+Imports System.IO
+Imports System.Text
+Imports System.Threading
+Imports Xunit
+
+''' <summary>The ZModem jobs of both parts, against lrzsz (rz, sz) on the other end of the cable.</summary>
+Public Class ZModemTests
+
+    ' sz flushes its terminal right after writing the closing "OO"; on a pty that can drop them before
+    ' socat passes them on, so sz talks through pipes here.
+    Private Const Sz As String = "sh -c 'cat | sz {0} | cat'"
+
+    Private Shared Function MakeFile(folder As String, name As String, length As Integer) As Byte()
+        Dim data(length - 1) As Byte
+        Call New Random(length).NextBytes(data)
+        File.WriteAllBytes(Path.Combine(folder, name), data)
+        Return data
+    End Function
+
+    Private Shared Function Component(part As String, mode As Integer, work As String) As Part
+        Dim p As New Part(part)
+        p.Open()
+        p.C.XferClearAllFiles()
+        p.C.XferProtocol = 5
+        p.C.XferMode = mode
+        p.C.XferWorkDir = work & "//"
+        Return p
+    End Function
+
+    <Theory, InlineData("002")>
+    Public Sub UploadTwoFilesToRz(part As String)
+        Using cable As New Cable()
+            Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
+            Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst")).FullName
+            Dim a = MakeFile(src, "a.bin", 3000), b = MakeFile(src, "b.bin", 5555)
+            Dim p = Component(part, 0, src)
+            p.C.XferAddFile("a.bin") : p.C.XferAddFile("b.bin")
+            Dim peer = cable.StartPeer("rz", dst)
+            p.C.XferStart = True
+            Assert.True(p.Saw("FinishTransfer", 60000))
+            Assert.True(peer.WaitForExit(10000))
+            Assert.Equal(a, File.ReadAllBytes(Path.Combine(dst, "a.bin")))
+            Assert.Equal(b, File.ReadAllBytes(Path.Combine(dst, "b.bin")))
+            Assert.Equal({"DoInit", "StartFile:a.bin", "OneBlockDone", "OneBlockDone", "OneBlockDone", "FinishFile:a.bin", "StartFile:b.bin"}, p.Log.Take(7))
+            Assert.Equal({"OneBlockDone", "FinishFile:b.bin", "FinishTransfer"}, p.Log.Skip(p.Log.Count - 3))
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub DownloadTwoFilesFromSz(part As String)
+        Using cable As New Cable()
+            Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
+            Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst")).FullName
+            Dim a = MakeFile(src, "a.bin", 3000), b = MakeFile(src, "b.bin", 5555)
+            Dim p = Component(part, 1, dst)
+            p.C.XferStart = True
+            cable.StartPeer(String.Format(Sz, "a.bin b.bin"), src)
+            Assert.True(p.Saw("FinishTransfer", 60000))
+            Assert.Equal(a, File.ReadAllBytes(Path.Combine(dst, "a.bin")))
+            Assert.Equal(b, File.ReadAllBytes(Path.Combine(dst, "b.bin")))
+            Assert.Equal({"FinishFile:a.bin", "FinishFile:b.bin"}, p.Log.Where(Function(e) e.StartsWith("FinishFile")))
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub NameLeavingWorkDirIsRefused(part As String)
+        Using cable As New Cable()
+            Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src", "sub")).FullName
+            Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst", "work")).FullName
+            MakeFile(Path.Combine(cable.Folder, "src"), "up.bin", 700)
+            Dim p = Component(part, 1, dst)
+            p.C.XferStart = True
+            Dim peer = cable.StartPeer("sz -f ../up.bin", src)
+            Assert.True(p.Saw("AbortTransfer", 60000))
+            Assert.EndsWith("../up.bin", Assert.Single(p.Log.Where(Function(e) e.StartsWith("HasError"))))
+            Assert.False(File.Exists(Path.Combine(cable.Folder, "dst", "up.bin")))
+            peer.Kill()
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub StopEndsTransferAndFreesComponent(part As String)
+        Using cable As New Cable()
+            Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
+            Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst")).FullName
+            Dim a = MakeFile(src, "a.bin", 1500)
+            Dim p = Component(part, 0, src)
+            p.C.XferAddFile("a.bin")
+            ' Upload to a far end that swallows everything: stopped while waiting for the receiver.
+            Dim sink = cable.StartPeer("dd of=/dev/null", dst)
+            p.C.XferStart = True
+            Thread.Sleep(1000)
+            p.C.XferStop = True
+            ' Then free for a download within one receive wait (the handshake's own give-up takes 30 s).
+            p.C.XferMode = 1 : p.C.XferWorkDir = dst & "//"
+            Dim deadline = DateTime.Now.AddSeconds(20)
+            Do
+                Dim aborts = p.Count("AbortTransfer")
+                p.C.XferStart = True
+                If p.Count("AbortTransfer") = aborts Then Exit Do
+                Assert.True(DateTime.Now < deadline, "still busy")
+                Thread.Sleep(500)
+            Loop
+            Thread.Sleep(500) : sink.Kill() : sink.WaitForExit()
+            cable.StartPeer(String.Format(Sz, "a.bin"), src)
+            Assert.True(p.Saw("FinishTransfer", 60000))
+            Assert.Equal(a, File.ReadAllBytes(Path.Combine(dst, "a.bin")))
+            p.C.CleanUp()
+        End Using
+    End Sub
+
+    ''' <summary>A ZModem hex header of the given type with a zero position.</summary>
+    Private Shared Function HexHeader(type As Byte) As Byte()
+        Dim crc = 0
+        For Each b In {type, 0, 0, 0, 0}
+            crc = crc Xor (CInt(b) << 8)
+            For i = 1 To 8
+                crc = If((crc And &H8000) <> 0, (crc << 1) Xor &H1021, crc << 1) And &HFFFF
+            Next
+        Next
+        Return Encoding.ASCII.GetBytes($"**{ChrW(24)}B{type:x2}00000000{crc:x4}" & vbCr).Concat({CByte(&H8A), CByte(&H11)}).ToArray()
+    End Function
+
+    <Theory, InlineData("002")>
+    Public Sub DownloadWithoutOverAndOutIsReleased(part As String)
+        Using cable As New Cable()
+            Dim p = Component(part, 1, cable.Folder)
+            p.C.XferStart = True
+            cable.PeerWrite(HexHeader(0))       ' ZRQINIT
+            Assert.Equal(21, cable.PeerRead(21).Length)   ' ZRINIT
+            cable.PeerWrite(HexHeader(8))       ' ZFIN
+            Assert.Equal(20, cable.PeerRead(20).Length)   ' ZFIN
+            cable.PeerWrite(Encoding.ASCII.GetBytes("XX"))
+            Assert.True(p.Saw("AbortTransfer", 30000))
+            Assert.Equal(0, p.Count("FinishTransfer"))
+            p.C.CleanUp()
+        End Using
+    End Sub
+End Class
