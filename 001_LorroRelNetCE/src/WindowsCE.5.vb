@@ -49,6 +49,7 @@ MYDOTRANSFER:
             SerialPortDriver.SendHexEncodedFrame()
 
             While True
+                If SerialNative.StopRequested Then GoTo ERRFINE
                 n = SerialPortDriver.ReceiveFrame()
                 If n <> -1 Then
                     Exit While

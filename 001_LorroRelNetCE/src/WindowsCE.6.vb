@@ -113,7 +113,7 @@ Partial Public Class WindowsCE
                                 SerialNative.Checksum = 0
                                 Exit Do
                             End If
-                            Exit Sub
+                            GoTo GOTO_QUIT
                         Case 10
                             SerialNative.TimeoutTicks = 0
                             m_bNotExecuteProcedure = False
@@ -157,7 +157,7 @@ Partial Public Class WindowsCE
                                     If SerialNative.ReceivedCommand = 11 Then
                                         Checksum = SerialPortDriver.ComposeWord()
                                         CloseHandle(SerialNative.FileHandle)
-                                        RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                        RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                         SerialPortDriver.SplitWord(0)
                                         SerialNative.TransmitCommand = 1
                                         SerialPortDriver.SendHexEncodedFrame()
@@ -189,9 +189,9 @@ Partial Public Class WindowsCE
                             SerialPortDriver.SplitWord(0)
                             SerialPortDriver.SendHexEncodedFrame()
                             ReadResult = SerialPortDriver.ReadFilteredByte()
-                            If ReadResult <> 79 Then Exit Sub
+                            If ReadResult <> 79 Then GoTo GOTO_QUIT
                             ReadResult = SerialPortDriver.ReadFilteredByte()
-                            If ReadResult <> 79 Then Exit Sub
+                            If ReadResult <> 79 Then GoTo GOTO_QUIT
                             m_bStartedOK = False
                             SerialNative.TransferInProgress = False
                             m_XferThread = Nothing
