@@ -27,7 +27,7 @@ Public Class ZModemTests
         Return p
     End Function
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub UploadTwoFilesToRz(part As String)
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
@@ -47,7 +47,7 @@ Public Class ZModemTests
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub DownloadTwoFilesFromSz(part As String)
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
@@ -64,7 +64,7 @@ Public Class ZModemTests
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub NameLeavingWorkDirIsRefused(part As String)
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src", "sub")).FullName
@@ -81,7 +81,7 @@ Public Class ZModemTests
         End Using
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub StopEndsTransferAndFreesComponent(part As String)
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
@@ -124,7 +124,7 @@ Public Class ZModemTests
         Return Encoding.ASCII.GetBytes($"**{ChrW(24)}B{type:x2}00000000{crc:x4}" & vbCr).Concat({CByte(&H8A), CByte(&H11)}).ToArray()
     End Function
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub DownloadWithoutOverAndOutIsReleased(part As String)
         Using cable As New Cable()
             Dim p = Component(part, 1, cable.Folder)
