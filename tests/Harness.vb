@@ -14,6 +14,7 @@ Public Class Cable
     Public ReadOnly LinesFile As String
     Private ReadOnly _socat As Process
     Private _peer As FileStream
+    Private _peerOut As FileStream
 
     Public Sub New()
         Folder = Path.Combine(Path.GetTempPath(), "cable" & Guid.NewGuid().ToString("N"))
@@ -38,8 +39,10 @@ Public Class Cable
         End Get
     End Property
 
+    ''' <summary>Writes through a stream of its own: under Mono a write on the reading stream first sends back its read-ahead.</summary>
     Public Sub PeerWrite(data As Byte())
-        Peer.Write(data, 0, data.Length) : Peer.Flush()
+        If _peerOut Is Nothing Then _peerOut = New FileStream(PeerEnd, FileMode.Open, FileAccess.Write, FileShare.ReadWrite, 1)
+        _peerOut.Write(data, 0, data.Length) : _peerOut.Flush()
     End Sub
 
     ''' <summary>Reads count bytes from end B, or what came within the time.</summary>
@@ -72,6 +75,7 @@ Public Class Cable
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If _peer IsNot Nothing Then _peer.Dispose()
+        If _peerOut IsNot Nothing Then _peerOut.Dispose()
         If Not _socat.HasExited Then _socat.Kill()
         _socat.WaitForExit(2000)
         Directory.Delete(Folder, True)

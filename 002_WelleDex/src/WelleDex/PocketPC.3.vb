@@ -55,6 +55,8 @@ Partial Public Class PocketPC
         'Reset the break loop signal
         SerialNative.StopRequested = False
         _awaitingAck = True
+        ' The batch starts at the first file whichever start byte ends the wait below.
+        SerialNative.FileIndex = 0
         Do
             If SerialNative.StopRequested = True Then GoTo PROC_EXIT
             DataLength = SerialNative.GetInputQueueLength()
@@ -66,7 +68,6 @@ Partial Public Class PocketPC
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
-                    SerialNative.FileIndex = 0
                     Exit Do
                     'Exit if we get a CAN message
                 ElseIf DataLength >= 5 Then

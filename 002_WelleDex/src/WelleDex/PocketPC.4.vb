@@ -140,6 +140,8 @@ NextPacket:
             ReleaseTransfer()
             Exit Sub
         End If
+        ' Only the lead byte is read here; the loop below reads the rest of the block clamped.
+        _pollIntervalMs = 1
         SerialNative.WriteBuffer(_pollIntervalMs)
         ' A lone CAN (24) does not abort. The transfer stops only when the next five bytes are all
         ' CAN as well.
@@ -283,16 +285,11 @@ NextPacket:
             End If
 
             If packetOK = True Then
-                ' Block 0 arriving before any data is the YModem header. If its name field is all
-                ' zeros, the sender is ending the batch.
+                ' Block 0 arriving before any data is the YModem header. If its name field is
+                ' empty (a NUL first), the sender is ending the batch.
                 If SerialNative.TransmitBuffer(1) = 0 And _readLength = 0 Then
                     _portReady = False
-                    nameEmpty = True
-                    For index = 0 To SerialNative.XModemBlockSize
-                        If SerialNative.TransmitBuffer(3 + index) <> 0 Then
-                            nameEmpty = False
-                        End If
-                    Next
+                    nameEmpty = SerialNative.TransmitBuffer(3) = 0
                     If nameEmpty = True Then
                         SerialNative.ReceiveBuffer(0) = 6
                         SerialNative.WriteChunks(0, 1)

@@ -1,0 +1,291 @@
+Imports System.IO
+Imports System.Text
+Imports Xunit
+
+''' <summary>
+''' XModem (checksum, CRC, 1K), YModem and YModem-G in both directions against lrzsz (or a few lines
+''' playing the far end), and the rules every transfer rests on: XferStart's checks, XferStop,
+''' progress, event order, timeouts.
+''' </summary>
+Public Class XYModemTests
+    Private Const WaitMs As Integer = 60000
+
+    ''' <summary>Makes a folder under the cable's holding a.bin, b.bin, … of the given sizes.</summary>
+    Private Shared Function Folder(cable As Cable, name As String, ParamArray sizes As Integer()) As String
+        Dim dir = Path.Combine(cable.Folder, name)
+        Directory.CreateDirectory(dir)
+        Dim rnd As New Random(sizes.Sum())
+        For i = 0 To sizes.Length - 1
+            Dim data(sizes(i) - 1) As Byte
+            rnd.NextBytes(data)
+            data(data.Length - 1) = 65 ' not the 0x1A padding
+            File.WriteAllBytes(Path.Combine(dir, ChrW(97 + i) & ".bin"), data)
+        Next
+        Return dir
+    End Function
+
+    ''' <summary>Opens the port; work folder with two separators (the setter strips one); empty file list.</summary>
+    Private Shared Function Ready(part As String, dir As String, mode As Integer, protocol As Integer) As Part
+        Dim p As New Part(part)
+        p.Open()
+        p.C.XferWorkDir = dir & "//"
+        p.C.XferMode = mode
+        p.C.XferProtocol = protocol
+        p.C.XferClearAllFiles()
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' lrzsz flushes its terminal as it exits, and on a pty that drops what it wrote last (rx's ACK of EOT,
+    ''' sb's closing block in G mode): such a peer talks through a socket instead.
+    ''' </summary>
+    Private Shared Function Piped(command As String) As String
+        Return "socat - EXEC:'" & command & "'"
+    End Function
+
+    ''' <summary>Waits for FinishTransfer, then for the peer program to end.</summary>
+    Private Shared Sub Finished(p As Part, peer As Process)
+        Assert.True(p.Saw("FinishTransfer", WaitMs), String.Join(",", p.Log))
+        If peer IsNot Nothing AndAlso Not peer.WaitForExit(WaitMs) Then peer.Kill()
+    End Sub
+
+    ''' <summary>The copy equals the original, apart from 0x1A padding of the last block.</summary>
+    Private Shared Sub SameBytes(original As String, copy As String)
+        Dim a = File.ReadAllBytes(original), b = File.ReadAllBytes(copy)
+        Assert.Equal(a, b.Take(a.Length).ToArray())
+        Assert.All(b.Skip(a.Length), Sub(x) Assert.Equal(26, CInt(x)))
+    End Sub
+
+    ''' <summary>Checksum to rx (NAK), CRC and 1K to rx -c, and a checksum sender that rx -c moves to 1K with 'C'.</summary>
+    <Theory, InlineData("002")>
+    Public Sub XModemUpload(part As String)
+        For Each t In {Tuple.Create(0, "rx"), Tuple.Create(1, "rx -c"), Tuple.Create(2, "rx -c"), Tuple.Create(0, "rx -c")}
+            Using cable As New Cable()
+                Dim src = Folder(cable, "src", 3000, 100), dst = Folder(cable, "dst")
+                Dim p = Ready(part, src, 0, t.Item1)
+                Try
+                    p.C.XferAddFile("a.bin")
+                    p.C.XferAddFile("b.bin")
+                    Assert.Equal(1, p.Count("HasError"))
+                    Dim peer = cable.StartPeer(Piped(t.Item2 & " out.bin"), dst)
+                    p.C.XferStart = True
+                    Finished(p, peer)
+                    SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))
+                Finally
+                    p.C.CleanUp()
+                End Try
+            End Using
+        Next
+    End Sub
+
+    <Theory, InlineData("002")>
+    Public Sub XModemDownload(part As String)
+        For Each t In {Tuple.Create(0, "sx"), Tuple.Create(1, "sx"), Tuple.Create(2, "sx -k")}
+            Using cable As New Cable()
+                Dim src = Folder(cable, "src", 3000), dst = Folder(cable, "dst")
+                Dim p = Ready(part, dst, 1, t.Item1)
+                Try
+                    p.C.XferSetDstFile("")
+                    p.C.XferStart = True
+                    Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1)
+                    p.C.XferSetDstFile("in.bin")
+                    Dim peer = cable.StartPeer(t.Item2 & " a.bin", src)
+                    p.C.XferStart = True
+                    Finished(p, peer)
+                    SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "in.bin"))
+                Finally
+                    p.C.CleanUp()
+                End Try
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' One file, rb on the pty: this sender puts the next block 0 on the line right after the ACK of EOT,
+    ''' while rb purges its input before it asks with 'C'; rb loses a second header and the closing block
+    ''' (YModemGUpload sends a batch).
+    ''' </summary>
+    <Theory, InlineData("002")>
+    Public Sub YModemUpload(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 3000), dst = Folder(cable, "dst")
+            Dim p = Ready(part, src, 0, 3)
+            Try
+                p.C.XferAddFile("a.bin")
+                Dim peer = cable.StartPeer("rb", dst)
+                p.C.XferStart = True
+                Finished(p, Nothing)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+                If Not peer.HasExited Then peer.Kill()
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Two files from sb; also the order of the events and what XferCurr* says during and after.</summary>
+    <Theory, InlineData("002")>
+    Public Sub YModemDownloadTwoFiles(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
+            Dim p = Ready(part, dst, 1, 3)
+            Try
+                Dim peer = cable.StartPeer("sb a.bin b.bin", src)
+                p.C.XferStart = True
+                Assert.True(p.Saw("OneBlockDone", WaitMs))
+                Dim sizes As New Dictionary(Of String, Integer) From {{"a.bin", 3000}, {"b.bin", 1500}}
+                Dim name As String = p.C.XferCurrFileName
+                Assert.Equal(sizes(name), CInt(p.C.XferCurrFileSize))
+                Assert.InRange(CInt(p.C.XferCurrBytes), 1, sizes(name))
+                Finished(p, peer)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+                SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
+                Assert.Equal({"DoInit", "StartFile:a.bin", "FinishFile:a.bin", "StartFile:b.bin", "FinishFile:b.bin", "FinishTransfer"},
+                             p.Log.Where(Function(e) e <> "OneBlockDone"))
+                Assert.Equal("OneBlockDone", p.Log(p.Log.IndexOf("StartFile:b.bin") + 1))
+                Assert.Equal("OneBlockDone", p.Log(p.Log.IndexOf("FinishFile:b.bin") - 1))
+                Assert.Equal("b.bin", CStr(p.C.XferCurrFileName))
+                Assert.Equal(1500, CInt(p.C.XferCurrFileSize))
+                Assert.Equal(1500, CInt(p.C.XferCurrBytes))
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>sb streams 1K blocks and then 128-byte ones without waiting.</summary>
+    <Theory, InlineData("002")>
+    Public Sub YModemGDownload(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 1500), dst = Folder(cable, "dst")
+            Dim p = Ready(part, dst, 1, 4)
+            Try
+                Dim peer = cable.StartPeer(Piped("sb a.bin"), src)
+                p.C.XferStart = True
+                Finished(p, peer)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>lrzsz has no YModem-G receiver: the test asks with 'G' and takes a two-file batch itself.</summary>
+    <Theory, InlineData("002")>
+    Public Sub YModemGUpload(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 3000, 1500)
+            Dim p = Ready(part, src, 0, 4)
+            Try
+                p.C.XferAddFile("a.bin")
+                p.C.XferAddFile("b.bin")
+                p.C.XferStart = True
+                cable.PeerWrite({71})
+                Dim got As New Dictionary(Of String, List(Of Byte)), name = ""
+                Do
+                    Dim lead = cable.PeerRead(1, 10000)
+                    Assert.True(lead.Length = 1 AndAlso lead(0) <> 24, "stream ended")
+                    If lead(0) = 4 Then cable.PeerWrite({6, 71}) : Continue Do
+                    Dim block = cable.PeerRead(If(lead(0) = 1, 132, 1028), 10000)
+                    Dim data = block.Skip(2).Take(block.Length - 4).ToArray()
+                    If block(0) = 0 AndAlso data(0) = 0 Then cable.PeerWrite({6}) : Exit Do
+                    If block(0) = 0 Then
+                        name = Encoding.ASCII.GetString(data, 0, Array.IndexOf(data, CByte(0)))
+                        got(name) = New List(Of Byte)
+                        cable.PeerWrite({71})
+                    Else
+                        got(name).AddRange(data)
+                    End If
+                Loop
+                Finished(p, Nothing)
+                Assert.Equal({"a.bin", "b.bin"}, got.Keys)
+                Assert.Equal(File.ReadAllBytes(Path.Combine(src, "a.bin")), got("a.bin").Take(3000))
+                Assert.Equal(File.ReadAllBytes(Path.Combine(src, "b.bin")), got("b.bin").Take(1500))
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Port closed, busy, missing work folder, missing upload file: HasError and AbortTransfer, nothing sent.</summary>
+    <Theory, InlineData("002")>
+    Public Sub XferStartRefuses(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 300)
+            Dim p As New Part(part)
+            Try
+                p.C.XferStart = True
+                Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1)
+                p = Ready(part, src, 0, 1)
+                p.C.XferAddFile("a.bin")
+                p.C.XferStart = True
+                p.C.XferStart = True
+                Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1, "busy")
+                Assert.True(p.Saw("DoInit")) : Threading.Thread.Sleep(500) ' the worker clears the stop flag as it starts
+                p.C.XferStop = True
+                Assert.Equal({24, 24, 24, 8, 8, 8}, cable.PeerRead(6).Select(Function(b) CInt(b)))
+                Threading.Thread.Sleep(1000) ' a stop ends without an event
+                p.C.XferWorkDir = Path.Combine(src, "none") & "//"
+                p.C.XferStart = True
+                Assert.True(p.Saw("HasError:" & Path.Combine(src, "none/")), String.Join(",", p.Log))
+                p.C.XferWorkDir = src & "//"
+                p.C.XferClearAllFiles()
+                p.C.XferAddFile("none.bin")
+                p.C.XferStart = True
+                Assert.True(p.Saw("HasError:" & Path.Combine(src, "none.bin")), String.Join(",", p.Log))
+                Assert.Equal(3, p.Count("AbortTransfer"))
+                Assert.Equal(1, p.Count("DoInit"))
+                Assert.Empty(cable.PeerRead(1, 500))
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>XferStop in the middle: rx sees the cancel and gives up; the next transfer runs.</summary>
+    <Theory, InlineData("002")>
+    Public Sub XferStopCancelsTransfer(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 20000), dst = Folder(cable, "dst")
+            Dim p = Ready(part, src, 0, 1)
+            Try
+                p.C.XferAddFile("a.bin")
+                Dim peer = cable.StartPeer("rx -c out.bin", dst)
+                p.C.XferStart = True
+                Assert.True(p.Saw("OneBlockDone", WaitMs))
+                p.C.XferStop = True
+                Assert.True(peer.WaitForExit(WaitMs))
+                Assert.NotEqual(0, peer.ExitCode)
+                Assert.Equal(0, p.Count("FinishTransfer"))
+                Threading.Thread.Sleep(1000) ' a stop ends without an event
+                peer = cable.StartPeer(Piped("rx -c out.bin"), dst)
+                p.C.XferStart = True
+                Finished(p, peer)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Nobody answers: the start byte is repeated and HasWarning raised per period, then HasError and the end.</summary>
+    <Theory, InlineData("002")>
+    Public Sub SilentPeerTimesOut(part As String)
+        Using cable As New Cable()
+            Dim dst = Folder(cable, "dst")
+            Dim p = Ready(part, dst, 1, 1)
+            Try
+                If part = "002" Then p.C.TimeOutInterval = 1
+                p.C.XferSetDstFile("in.bin")
+                p.C.XferStart = True
+                Assert.True(p.Saw("AbortTransfer", WaitMs), String.Join(",", p.Log))
+                Threading.Thread.Sleep(2500)
+                Assert.Equal({"DoInit", "HasWarning:1", "HasWarning:2", "HasWarning:3", "HasWarning:4", "HasWarning:5"}, p.Log.Take(6))
+                Assert.Equal({"AbortTransfer", "HasError:"}, p.Log.Skip(6).OrderBy(Function(e) e))
+                Assert.Equal(6, cable.PeerRead(6).Count(Function(b) b = 67))
+            Finally
+                p.C.CleanUp()
+            End Try
+        End Using
+    End Sub
+End Class
