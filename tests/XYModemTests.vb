@@ -108,14 +108,16 @@ Public Class XYModemTests
     <Theory, InlineData("002")>
     Public Sub YModemUpload(part As String)
         Using cable As New Cable()
-            Dim src = Folder(cable, "src", 3000), dst = Folder(cable, "dst")
+            Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
             Dim p = Ready(part, src, 0, 3)
             Try
                 p.C.XferAddFile("a.bin")
+                p.C.XferAddFile("b.bin")
                 Dim peer = cable.StartPeer("rb", dst)
                 p.C.XferStart = True
                 Finished(p, Nothing)
                 SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+                SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
                 If Not peer.HasExited Then peer.Kill()
             Finally
                 p.C.CleanUp()

@@ -57,6 +57,8 @@ Partial Public Class PocketPC
         _awaitingAck = True
         ' The batch starts at the first file whichever start byte ends the wait below.
         SerialNative.FileIndex = 0
+WAITFORSTART:
+        _awaitingAck = True
         Do
             If SerialNative.StopRequested = True Then GoTo PROC_EXIT
             DataLength = SerialNative.GetInputQueueLength()
@@ -107,6 +109,7 @@ Partial Public Class PocketPC
                 Sleep(10)
             End If
         Loop
+        If SerialNative.FileIndex >= SerialNative.FileCount Then GoTo ENDBATCH
 ' Each file in the batch starts here, with packet numbering restarting at 1.
 REDOTHETRANSFER:
         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
@@ -366,8 +369,11 @@ SendAnotherPacket:
 
         ' Move on to the next file in the batch, if any.
         SerialNative.FileIndex = SerialNative.FileIndex + 1
+        ' A YModem receiver asks for each next header, and for the closing one, with its start byte.
+        If (_activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG) And SerialNative.TxBuffer(DataLength - 1) <> SerialNative.SingleByteToSend Then GoTo WAITFORSTART
         If SerialNative.FileIndex < SerialNative.FileCount Then GoTo REDOTHETRANSFER
 
+ENDBATCH:
         If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
             TableBuilder.InitializeTables()
         End If
