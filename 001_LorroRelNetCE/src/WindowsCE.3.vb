@@ -64,6 +64,9 @@ Err_Syst:
 
         SerialNative.TimeoutTicks = 0
         SerialNative.StopRequested = False
+        SerialNative.FileIndex = 0
+        ' YModem: the receiver asks for every header, the closing empty one too, with its start byte.
+WaitForStart:
         m_bStartedOK = True
 
 
@@ -83,7 +86,6 @@ Err_Syst:
                     SerialNative.TimeoutTicks = 0
                     m_bNotExecuteProcedure = False
                     m_bStartedOK = False
-                    SerialNative.FileIndex = 0
                     Exit Do
                 Else
                     ' Five CAN bytes at the end of the input abort the transfer.
@@ -131,6 +133,7 @@ Err_Syst:
 
 
         Loop
+        If SerialNative.FileIndex >= SerialNative.FileCount Then GoTo BatchEnd
 
 
 WechselNachYModemG:
@@ -411,7 +414,8 @@ Err_SendEOT:
             Dim AnzChars As Integer
             AnzChars = SerialNative.GetInputQueueLength
             If AnzChars >= 1 Then
-                SerialNative.WriteBuffer(AnzChars)
+                ' Only the reply byte is taken; a start byte right behind the ACK stays for WaitForStart.
+                SerialNative.WriteBuffer(1)
                 If SerialNative.TxBuffer(0) = 6 Then ' ACK
                     SerialNative.TimeoutTicks = 0
                     m_bNotExecuteProcedure = False
@@ -457,13 +461,11 @@ Err_SendEOT:
         End If
         '-------------------------------------------------------------------------------
         SerialNative.FileIndex += 1
-        ' The next file starts at once at WechselNachYModemG, keeping the current protocol and
+        ' The next header waits for the receiver's start byte, keeping the current protocol and
         ' block size.
-        If SerialNative.FileIndex < SerialNative.FileCount Then
-            GoTo WechselNachYModemG
-            '-------------------------------------------------------------------------------
-        End If
+        If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then GoTo WaitForStart
         '-------------------------------------------------------------------------------
+BatchEnd:
         If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then
             TableBuilder.InitializeTables()
 

@@ -168,7 +168,8 @@ Xmodem_init:
                 Exit Sub
             End If
 
-            ' readed holds the count found by the previous wait loop.
+            ' Only the lead byte is read here; the loop below reads the rest of the block clamped.
+            readed = 1
             SerialNative.WriteBuffer(readed) 'move incoming data to buffer
 
             '======================================================================
@@ -356,19 +357,13 @@ Xmodem_init:
                 End If
 
                 If checksumOk Then
-                    ' Block 0 before any data bytes is a YModem header. An all-zero name field
-                    ' means the batch has ended.
+                    ' Block 0 before any data bytes is a YModem header. An empty name (a NUL
+                    ' first) means the batch has ended.
                     If SerialNative.TransmitBuffer(1) = 0 And TotalByteReceived = 0 Then 'ymodem header block
 
                         buffer_nonempty = False
 
-                        reception_finished = True 'suspect yes
-
-                        For j = 0 To SerialNative.XModemBlockSize
-                            If SerialNative.TransmitBuffer(3 + j) <> 0 Then
-                                reception_finished = False 'soon gonna be name file
-                            End If
-                        Next
+                        reception_finished = SerialNative.TransmitBuffer(3) = 0
 
                         ' The empty header is acknowledged so the sender can finish its batch.
                         If reception_finished Then 'empty header: all files received

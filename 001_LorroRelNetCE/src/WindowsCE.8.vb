@@ -231,6 +231,8 @@ TransExit:
         ' A user stop sends CAN instead; AbortTransfer is raised only when the loop ended on its
         ' own, such as from an error or an unexpected 'B'.
         If Not SerialNative.StopRequested Then RaiseEvent AbortTransfer()
+        ' The timer stops counting, as on the finish paths; a stop seen in a reply wait left it on.
+        m_bStartedOK = False
         SerialNative.TransferInProgress = False
         CloseHandle(SerialNative.FileHandle)
         If (Not m_XferThread Is Nothing) Then m_XferThread = Nothing
@@ -254,8 +256,9 @@ TransExit:
             Return 0
         End If
         Dim FNTrim As String
-        If (SerialNative.WorkDir.EndsWith(".")) Then
-            FNTrim = SerialNative.WorkDir.Substring(SerialNative.WorkDir.Length - 2, 1)
+        ' One trailing separator (slot 110, as in the join below) is dropped.
+        If (SerialNative.WorkDir.EndsWith(Messages.GetString(110))) Then
+            FNTrim = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - Messages.GetString(110).Length)
         Else
             FNTrim = SerialNative.WorkDir
         End If
