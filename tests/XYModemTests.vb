@@ -57,7 +57,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>Checksum to rx (NAK), CRC and 1K to rx -c, and a checksum sender that rx -c moves to 1K with 'C'.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub XModemUpload(part As String)
         For Each t In {Tuple.Create(0, "rx"), Tuple.Create(1, "rx -c"), Tuple.Create(2, "rx -c"), Tuple.Create(0, "rx -c")}
             Using cable As New Cable()
@@ -78,7 +78,7 @@ Public Class XYModemTests
         Next
     End Sub
 
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub XModemDownload(part As String)
         For Each t In {Tuple.Create(0, "sx"), Tuple.Create(1, "sx"), Tuple.Create(2, "sx -k")}
             Using cable As New Cable()
@@ -105,7 +105,7 @@ Public Class XYModemTests
     ''' while rb purges its input before it asks with 'C'; rb loses a second header and the closing block
     ''' (YModemGUpload sends a batch).
     ''' </summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemUpload(part As String)
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
@@ -126,7 +126,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>Two files from sb; also the order of the events and what XferCurr* says during and after.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemDownloadTwoFiles(part As String)
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
@@ -156,7 +156,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>sb streams 1K blocks and then 128-byte ones without waiting.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemGDownload(part As String)
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 1500), dst = Folder(cable, "dst")
@@ -173,7 +173,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>lrzsz has no YModem-G receiver: the test asks with 'G' and takes a two-file batch itself.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemGUpload(part As String)
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 3000, 1500)
@@ -210,7 +210,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>Port closed, busy, missing work folder, missing upload file: HasError and AbortTransfer, nothing sent.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub XferStartRefuses(part As String)
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 300)
@@ -229,12 +229,12 @@ Public Class XYModemTests
                 Threading.Thread.Sleep(1000) ' a stop ends without an event
                 p.C.XferWorkDir = Path.Combine(src, "none") & "//"
                 p.C.XferStart = True
-                Assert.True(p.Saw("HasError:" & Path.Combine(src, "none/")), String.Join(",", p.Log))
+                Assert.Contains(p.Log, Function(e) e.StartsWith("HasError:") AndAlso e.Contains(Path.Combine(src, "none/")))
                 p.C.XferWorkDir = src & "//"
                 p.C.XferClearAllFiles()
                 p.C.XferAddFile("none.bin")
                 p.C.XferStart = True
-                Assert.True(p.Saw("HasError:" & Path.Combine(src, "none.bin")), String.Join(",", p.Log))
+                Assert.Contains(p.Log, Function(e) e.StartsWith("HasError:") AndAlso e.Contains(Path.Combine(src, "none.bin")))
                 Assert.Equal(3, p.Count("AbortTransfer"))
                 Assert.Equal(1, p.Count("DoInit"))
                 Assert.Empty(cable.PeerRead(1, 500))
@@ -245,7 +245,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>XferStop in the middle: rx sees the cancel and gives up; the next transfer runs.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub XferStopCancelsTransfer(part As String)
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 20000), dst = Folder(cable, "dst")
@@ -259,7 +259,8 @@ Public Class XYModemTests
                 Assert.True(peer.WaitForExit(WaitMs))
                 Assert.NotEqual(0, peer.ExitCode)
                 Assert.Equal(0, p.Count("FinishTransfer"))
-                Threading.Thread.Sleep(1000) ' a stop ends without an event
+                Threading.Thread.Sleep(8000) ' a stop ends without an event, and its timer stops (001: 7.5 s a period)
+                Assert.Equal(0, p.Count("HasWarning"))
                 peer = cable.StartPeer(Piped("rx -c out.bin"), dst)
                 p.C.XferStart = True
                 Finished(p, peer)
@@ -271,7 +272,7 @@ Public Class XYModemTests
     End Sub
 
     ''' <summary>Nobody answers: the start byte is repeated and HasWarning raised per period, then HasError and the end.</summary>
-    <Theory, InlineData("002")>
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub SilentPeerTimesOut(part As String)
         Using cable As New Cable()
             Dim dst = Folder(cable, "dst")
