@@ -100,11 +100,7 @@ Public Class XYModemTests
         Next
     End Sub
 
-    ''' <summary>
-    ''' One file, rb on the pty: this sender puts the next block 0 on the line right after the ACK of EOT,
-    ''' while rb purges its input before it asks with 'C'; rb loses a second header and the closing block
-    ''' (YModemGUpload sends a batch).
-    ''' </summary>
+    ''' <summary>Two files to rb, which purges its input before it asks for each header with 'C'.</summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemUpload(part As String)
         Using cable As New Cable()
