@@ -240,7 +240,7 @@ Public Class XYModemTests
         End Using
     End Sub
 
-    ''' <summary>XferStop in the middle: rx sees the cancel and gives up; the next transfer runs.</summary>
+    ''' <summary>XferStop while it waits for an ACK: the peer sees the cancel, nothing follows, and the next transfer runs.</summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub XferStopCancelsTransfer(part As String)
         Using cable As New Cable()
@@ -248,16 +248,15 @@ Public Class XYModemTests
             Dim p = Ready(part, src, 0, 1)
             Try
                 p.C.XferAddFile("a.bin")
-                Dim peer = cable.StartPeer("rx -c out.bin", dst)
                 p.C.XferStart = True
-                Assert.True(p.Saw("OneBlockDone", WaitMs))
+                cable.PeerWrite({67}) ' the test asks for CRC blocks and takes the first one
+                Assert.Equal(133, cable.PeerRead(133).Length)
+                Threading.Thread.Sleep(300)
                 p.C.XferStop = True
-                Assert.True(peer.WaitForExit(WaitMs))
-                Assert.NotEqual(0, peer.ExitCode)
-                Assert.Equal(0, p.Count("FinishTransfer"))
+                Assert.Equal({24, 24, 24, 8, 8, 8}, cable.PeerRead(6).Select(Function(b) CInt(b)))
                 Threading.Thread.Sleep(8000) ' a stop ends without an event, and its timer stops (001: 7.5 s a period)
-                Assert.Equal(0, p.Count("HasWarning"))
-                peer = cable.StartPeer(Piped("rx -c out.bin"), dst)
+                Assert.Empty(p.Log.Where(Function(e) e.StartsWith("Has") OrElse e.EndsWith("Transfer")))
+                Dim peer = cable.StartPeer(Piped("rx -c out.bin"), dst)
                 p.C.XferStart = True
                 Finished(p, peer)
                 SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))

@@ -336,6 +336,8 @@ L0:
         If Not SerialNative.StopRequested Then
             RaiseEvent AbortTransfer()
         End If
+        ' The timer stops counting, as on the finish paths; a stop seen in a reply wait left it on.
+        _awaitingAck = False
         SerialNative.TransferInProgress = False
         CloseHandle(SerialNative.FileHandle)
         If Not _workerThread Is Nothing Then
