@@ -74,6 +74,11 @@ Public Class Cable
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' A test that failed half-way still leaves no component running into the next one.
+        For Each p In Part.Live
+            p.C.CleanUp()
+        Next
+        Part.Live.Clear()
         If _peer IsNot Nothing Then _peer.Dispose()
         If _peerOut IsNot Nothing Then _peerOut.Dispose()
         If Not _socat.HasExited Then _socat.Kill()
@@ -91,10 +96,12 @@ Public Class Part
 
     Public ReadOnly C As Object
     Public ReadOnly Log As New List(Of String)
+    Public Shared ReadOnly Live As New List(Of Part)
 
     Public Sub New(part As String)
         Dim t = If(part = "002", GetType(WelleDex.PocketPC), Type.GetType("LorroRelNetCE.WindowsCE, LorroRelNetCE", True))
         C = Activator.CreateInstance(t)
+        Live.Add(Me)
         For Each ev In t.GetEvents()
             ev.AddEventHandler(C, New Recorder(ev.Name, Log).For(ev.EventHandlerType))
         Next
