@@ -73,6 +73,14 @@ Public Class Cable
         Return Process.Start(New ProcessStartInfo("sh", $"-c ""cd '{folder}' && exec {command} < '{PeerEnd}' > '{PeerEnd}' 2>/dev/null""") With {.UseShellExecute = False})
     End Function
 
+    ''' <summary>Writes a file of random bytes and returns them.</summary>
+    Public Function MakeFile(folder As String, name As String, length As Integer) As Byte()
+        Dim data(length - 1) As Byte
+        Call New Random(length).NextBytes(data)
+        File.WriteAllBytes(Path.Combine(folder, name), data)
+        Return data
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ' A test that failed half-way still leaves no component running into the next one.
         For Each p In Part.Live
@@ -92,8 +100,6 @@ End Class
 ''' raises written to a log ("Name" or "Name:argument").
 ''' </summary>
 Public Class Part
-    Implements IDisposable
-
     Public ReadOnly C As Object
     Public ReadOnly Log As New List(Of String)
     Public Shared ReadOnly Live As New List(Of Part)
@@ -137,8 +143,13 @@ Public Class Part
         End SyncLock
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        C.CleanUp()
+    ''' <summary>Opens COM1 and sets a transfer up: work folder with two separators (the setter strips one), direction, protocol, empty file list.</summary>
+    Public Sub Ready(work As String, mode As Integer, protocol As Integer)
+        Open()
+        C.XferWorkDir = work & "//"
+        C.XferMode = mode
+        C.XferProtocol = protocol
+        C.XferClearAllFiles()
     End Sub
 
     Private Class Recorder

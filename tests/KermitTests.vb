@@ -12,22 +12,12 @@ Public Class KermitTests
         Return k
     End Function
 
-    Private Shared Function Data(length As Integer, seed As Integer) As Byte()
-        Dim b(length - 1) As Byte
-        Dim r As New Random(seed) : r.NextBytes(b)
-        Return b
-    End Function
-
     ''' <summary>A component with COM1 open, Kermit chosen, the direction set and the work folder "work" under the cable's folder.</summary>
     Private Shared Function Start(cable As Cable, part As String, mode As Integer, ByRef work As String, ByRef peer As String) As Part
         work = Path.Combine(cable.Folder, "work") : peer = Path.Combine(cable.Folder, "peer")
         Directory.CreateDirectory(work) : Directory.CreateDirectory(peer)
         Dim p As New Part(part)
-        p.Open()
-        p.C.XferWorkDir = work & "//"
-        p.C.XferProtocol = 6
-        p.C.XferMode = mode
-        p.C.XferClearAllFiles()
+        p.Ready(work, mode, 6)
         Return p
     End Function
 
@@ -42,8 +32,8 @@ Public Class KermitTests
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
             Dim p = Start(cable, part, 0, work, peer)
-            File.WriteAllBytes(Path.Combine(work, "one.bin"), Data(3001, 1))
-            File.WriteAllBytes(Path.Combine(work, "two.txt"), Data(1234, 2))
+            cable.MakeFile(work, "one.bin", 3001)
+            cable.MakeFile(work, "two.txt", 1234)
             p.C.XferAddFile("one.bin") : p.C.XferAddFile("two.txt")
             Dim k = Kermit(cable, peer, "receive")
             p.C.XferStart = True
@@ -54,7 +44,6 @@ Public Class KermitTests
             Assert.Equal(File.ReadAllBytes(Path.Combine(work, "two.txt")), File.ReadAllBytes(Path.Combine(peer, "two.txt")))
             Assert.Equal("StartFile:one.bin FinishFile:one.bin StartFile:two.txt FinishFile:two.txt FinishTransfer", Files(p))
             Assert.True(p.Count("OneBlockDone") >= 2)
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -63,8 +52,8 @@ Public Class KermitTests
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
             Dim p = Start(cable, part, 1, work, peer)
-            File.WriteAllBytes(Path.Combine(peer, "one.bin"), Data(3001, 3))
-            File.WriteAllBytes(Path.Combine(peer, "two.txt"), Data(1234, 4))
+            cable.MakeFile(peer, "one.bin", 3001)
+            cable.MakeFile(peer, "two.txt", 1234)
             p.C.XferStart = True
             Dim k = Kermit(cable, peer, "msend one.bin two.txt")
             Assert.True(p.Saw("FinishTransfer", 60000), String.Join(" ", p.Log))
@@ -73,7 +62,6 @@ Public Class KermitTests
             Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "one.bin")), File.ReadAllBytes(Path.Combine(work, "one.bin")))
             Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "two.txt")), File.ReadAllBytes(Path.Combine(work, "two.txt")))
             Assert.Equal("StartFile:one.bin FinishFile:one.bin StartFile:two.txt FinishFile:two.txt FinishTransfer", Files(p))
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -82,14 +70,13 @@ Public Class KermitTests
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
             Dim p = Start(cable, part, 1, work, peer)
-            File.WriteAllBytes(Path.Combine(peer, "one.bin"), Data(1500, 5))
+            cable.MakeFile(peer, "one.bin", 1500)
             p.C.XferStart = True
             Dim k = Kermit(cable, peer, "send /as-name:../evil.bin one.bin")
             Assert.True(p.Saw("AbortTransfer", 60000), String.Join(" ", p.Log))
             Assert.Contains(p.Log.ToArray(), Function(e) e.StartsWith("HasError") AndAlso e.EndsWith("../evil.bin"))
             Assert.False(File.Exists(Path.Combine(cable.Folder, "evil.bin")))
             If Not k.HasExited Then k.Kill()
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -98,7 +85,7 @@ Public Class KermitTests
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
             Dim p = Start(cable, part, 0, work, peer)
-            File.WriteAllBytes(Path.Combine(work, "one.bin"), Data(9001, 6))
+            cable.MakeFile(work, "one.bin", 9001)
             p.C.XferAddFile("one.bin")
             Dim k = Kermit(cable, peer, "receive")
             p.C.XferStart = True
@@ -108,14 +95,13 @@ Public Class KermitTests
             Assert.NotEqual(0, k.ExitCode)
             Assert.Equal(0, p.Count("FinishTransfer"))
             p.C.XferClearAllFiles()
-            File.WriteAllBytes(Path.Combine(work, "two.txt"), Data(1234, 7))
+            cable.MakeFile(work, "two.txt", 1234)
             p.C.XferAddFile("two.txt")
             k = Kermit(cable, peer, "receive")
             p.C.XferStart = True
             Assert.True(p.Saw("FinishTransfer", 60000), String.Join(" ", p.Log))
             Assert.True(k.WaitForExit(20000))
             Assert.Equal(File.ReadAllBytes(Path.Combine(work, "two.txt")), File.ReadAllBytes(Path.Combine(peer, "two.txt")))
-            p.C.CleanUp()
         End Using
     End Sub
 

@@ -7,7 +7,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub KeyGateKeepsPortClosed(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             Assert.False(p.C.SetKey("12345-678"))
             p.C.Port = "COM1"
             p.C.PortOpen = True
@@ -17,7 +18,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub SettingsOpenAndClose(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             p.C.BaudRate = 19200 : p.C.DataBits = 3 : p.C.Parity = 2 : p.C.StopBits = 2 : p.C.FlowControl = 0
             p.C.InputQ = 4096 : p.C.OutputQ = 4096
             p.Open()
@@ -36,7 +38,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub OutputArrivesAtOtherEnd(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             p.Open()
             Dim data As Byte() = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
             p.C.OutputData = data
@@ -48,7 +51,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub InputFromOtherEnd(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             p.Open()
             cable.PeerWrite(Encoding.ASCII.GetBytes("abcdef"))
             Thread.Sleep(300)
@@ -62,7 +66,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub OnCommFiresAtThreshold(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             p.C.RThreshold = 5
             p.Open()
             cable.PeerWrite(Encoding.ASCII.GetBytes("abc"))
@@ -75,7 +80,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub ModemLinesAndTheirEvents(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             p.C.RThreshold = 1 ' part 001 watches the lines only with a threshold set
             p.Open()
             For Each line In {New With {.Bit = 16, .Name = "CTS"}, New With {.Bit = 32, .Name = "DSR"},
@@ -93,7 +99,8 @@ Public Class PortTests
 
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub EscapeCommFuncSetsOutputLines(part As String)
-        Using cable As New Cable(), p As New Part(part)
+        Using cable As New Cable()
+            Dim p As New Part(part)
             p.Open()
             p.C.EscapeCommFunc(5) : p.C.EscapeCommFunc(3) : p.C.EscapeCommFunc(8)
             Assert.Equal(1 Or 2 Or 4, cable.Lines)

@@ -24,14 +24,9 @@ Public Class XYModemTests
         Return dir
     End Function
 
-    ''' <summary>Opens the port; work folder with two separators (the setter strips one); empty file list.</summary>
     Private Shared Function Ready(part As String, dir As String, mode As Integer, protocol As Integer) As Part
         Dim p As New Part(part)
-        p.Open()
-        p.C.XferWorkDir = dir & "//"
-        p.C.XferMode = mode
-        p.C.XferProtocol = protocol
-        p.C.XferClearAllFiles()
+        p.Ready(dir, mode, protocol)
         Return p
     End Function
 
@@ -63,17 +58,13 @@ Public Class XYModemTests
             Using cable As New Cable()
                 Dim src = Folder(cable, "src", 3000, 100), dst = Folder(cable, "dst")
                 Dim p = Ready(part, src, 0, t.Item1)
-                Try
-                    p.C.XferAddFile("a.bin")
-                    p.C.XferAddFile("b.bin")
-                    Assert.Equal(1, p.Count("HasError"))
-                    Dim peer = cable.StartPeer(Piped(t.Item2 & " out.bin"), dst)
-                    p.C.XferStart = True
-                    Finished(p, peer)
-                    SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))
-                Finally
-                    p.C.CleanUp()
-                End Try
+                p.C.XferAddFile("a.bin")
+                p.C.XferAddFile("b.bin")
+                Assert.Equal(1, p.Count("HasError"))
+                Dim peer = cable.StartPeer(Piped(t.Item2 & " out.bin"), dst)
+                p.C.XferStart = True
+                Finished(p, peer)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))
             End Using
         Next
     End Sub
@@ -84,18 +75,14 @@ Public Class XYModemTests
             Using cable As New Cable()
                 Dim src = Folder(cable, "src", 3000), dst = Folder(cable, "dst")
                 Dim p = Ready(part, dst, 1, t.Item1)
-                Try
-                    p.C.XferSetDstFile("")
-                    p.C.XferStart = True
-                    Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1)
-                    p.C.XferSetDstFile("in.bin")
-                    Dim peer = cable.StartPeer(t.Item2 & " a.bin", src)
-                    p.C.XferStart = True
-                    Finished(p, peer)
-                    SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "in.bin"))
-                Finally
-                    p.C.CleanUp()
-                End Try
+                p.C.XferSetDstFile("")
+                p.C.XferStart = True
+                Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1)
+                p.C.XferSetDstFile("in.bin")
+                Dim peer = cable.StartPeer(t.Item2 & " a.bin", src)
+                p.C.XferStart = True
+                Finished(p, peer)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "in.bin"))
             End Using
         Next
     End Sub
@@ -106,18 +93,14 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
             Dim p = Ready(part, src, 0, 3)
-            Try
-                p.C.XferAddFile("a.bin")
-                p.C.XferAddFile("b.bin")
-                Dim peer = cable.StartPeer("rb", dst)
-                p.C.XferStart = True
-                Finished(p, Nothing)
-                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
-                SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
-                If Not peer.HasExited Then peer.Kill()
-            Finally
-                p.C.CleanUp()
-            End Try
+            p.C.XferAddFile("a.bin")
+            p.C.XferAddFile("b.bin")
+            Dim peer = cable.StartPeer("rb", dst)
+            p.C.XferStart = True
+            Finished(p, Nothing)
+            SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+            SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
+            If Not peer.HasExited Then peer.Kill()
         End Using
     End Sub
 
@@ -127,27 +110,23 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
             Dim p = Ready(part, dst, 1, 3)
-            Try
-                Dim peer = cable.StartPeer("sb a.bin b.bin", src)
-                p.C.XferStart = True
-                Assert.True(p.Saw("OneBlockDone", WaitMs))
-                Dim sizes As New Dictionary(Of String, Integer) From {{"a.bin", 3000}, {"b.bin", 1500}}
-                Dim name As String = p.C.XferCurrFileName
-                Assert.Equal(sizes(name), CInt(p.C.XferCurrFileSize))
-                Assert.InRange(CInt(p.C.XferCurrBytes), 1, sizes(name))
-                Finished(p, peer)
-                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
-                SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
-                Assert.Equal({"DoInit", "StartFile:a.bin", "FinishFile:a.bin", "StartFile:b.bin", "FinishFile:b.bin", "FinishTransfer"},
-                             p.Log.Where(Function(e) e <> "OneBlockDone"))
-                Assert.Equal("OneBlockDone", p.Log(p.Log.IndexOf("StartFile:b.bin") + 1))
-                Assert.Equal("OneBlockDone", p.Log(p.Log.IndexOf("FinishFile:b.bin") - 1))
-                Assert.Equal("b.bin", CStr(p.C.XferCurrFileName))
-                Assert.Equal(1500, CInt(p.C.XferCurrFileSize))
-                Assert.Equal(1500, CInt(p.C.XferCurrBytes))
-            Finally
-                p.C.CleanUp()
-            End Try
+            Dim peer = cable.StartPeer("sb a.bin b.bin", src)
+            p.C.XferStart = True
+            Assert.True(p.Saw("OneBlockDone", WaitMs))
+            Dim sizes As New Dictionary(Of String, Integer) From {{"a.bin", 3000}, {"b.bin", 1500}}
+            Dim name As String = p.C.XferCurrFileName
+            Assert.Equal(sizes(name), CInt(p.C.XferCurrFileSize))
+            Assert.InRange(CInt(p.C.XferCurrBytes), 1, sizes(name))
+            Finished(p, peer)
+            SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+            SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
+            Assert.Equal({"DoInit", "StartFile:a.bin", "FinishFile:a.bin", "StartFile:b.bin", "FinishFile:b.bin", "FinishTransfer"},
+                         p.Log.Where(Function(e) e <> "OneBlockDone"))
+            Assert.Equal("OneBlockDone", p.Log(p.Log.IndexOf("StartFile:b.bin") + 1))
+            Assert.Equal("OneBlockDone", p.Log(p.Log.IndexOf("FinishFile:b.bin") - 1))
+            Assert.Equal("b.bin", CStr(p.C.XferCurrFileName))
+            Assert.Equal(1500, CInt(p.C.XferCurrFileSize))
+            Assert.Equal(1500, CInt(p.C.XferCurrBytes))
         End Using
     End Sub
 
@@ -157,14 +136,10 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 1500), dst = Folder(cable, "dst")
             Dim p = Ready(part, dst, 1, 4)
-            Try
-                Dim peer = cable.StartPeer(Piped("sb a.bin"), src)
-                p.C.XferStart = True
-                Finished(p, peer)
-                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
-            Finally
-                p.C.CleanUp()
-            End Try
+            Dim peer = cable.StartPeer(Piped("sb a.bin"), src)
+            p.C.XferStart = True
+            Finished(p, peer)
+            SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
         End Using
     End Sub
 
@@ -174,34 +149,30 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 3000, 1500)
             Dim p = Ready(part, src, 0, 4)
-            Try
-                p.C.XferAddFile("a.bin")
-                p.C.XferAddFile("b.bin")
-                p.C.XferStart = True
-                cable.PeerWrite({71})
-                Dim got As New Dictionary(Of String, List(Of Byte)), name = ""
-                Do
-                    Dim lead = cable.PeerRead(1, 10000)
-                    Assert.True(lead.Length = 1 AndAlso lead(0) <> 24, "stream ended")
-                    If lead(0) = 4 Then cable.PeerWrite({6, 71}) : Continue Do
-                    Dim block = cable.PeerRead(If(lead(0) = 1, 132, 1028), 10000)
-                    Dim data = block.Skip(2).Take(block.Length - 4).ToArray()
-                    If block(0) = 0 AndAlso data(0) = 0 Then cable.PeerWrite({6}) : Exit Do
-                    If block(0) = 0 Then
-                        name = Encoding.ASCII.GetString(data, 0, Array.IndexOf(data, CByte(0)))
-                        got(name) = New List(Of Byte)
-                        cable.PeerWrite({71})
-                    Else
-                        got(name).AddRange(data)
-                    End If
-                Loop
-                Finished(p, Nothing)
-                Assert.Equal({"a.bin", "b.bin"}, got.Keys)
-                Assert.Equal(File.ReadAllBytes(Path.Combine(src, "a.bin")), got("a.bin").Take(3000))
-                Assert.Equal(File.ReadAllBytes(Path.Combine(src, "b.bin")), got("b.bin").Take(1500))
-            Finally
-                p.C.CleanUp()
-            End Try
+            p.C.XferAddFile("a.bin")
+            p.C.XferAddFile("b.bin")
+            p.C.XferStart = True
+            cable.PeerWrite({71})
+            Dim got As New Dictionary(Of String, List(Of Byte)), name = ""
+            Do
+                Dim lead = cable.PeerRead(1, 10000)
+                Assert.True(lead.Length = 1 AndAlso lead(0) <> 24, "stream ended")
+                If lead(0) = 4 Then cable.PeerWrite({6, 71}) : Continue Do
+                Dim block = cable.PeerRead(If(lead(0) = 1, 132, 1028), 10000)
+                Dim data = block.Skip(2).Take(block.Length - 4).ToArray()
+                If block(0) = 0 AndAlso data(0) = 0 Then cable.PeerWrite({6}) : Exit Do
+                If block(0) = 0 Then
+                    name = Encoding.ASCII.GetString(data, 0, Array.IndexOf(data, CByte(0)))
+                    got(name) = New List(Of Byte)
+                    cable.PeerWrite({71})
+                Else
+                    got(name).AddRange(data)
+                End If
+            Loop
+            Finished(p, Nothing)
+            Assert.Equal({"a.bin", "b.bin"}, got.Keys)
+            Assert.Equal(File.ReadAllBytes(Path.Combine(src, "a.bin")), got("a.bin").Take(3000))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(src, "b.bin")), got("b.bin").Take(1500))
         End Using
     End Sub
 
@@ -211,32 +182,28 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 300)
             Dim p As New Part(part)
-            Try
-                p.C.XferStart = True
-                Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1)
-                p = Ready(part, src, 0, 1)
-                p.C.XferAddFile("a.bin")
-                p.C.XferStart = True
-                p.C.XferStart = True
-                Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1, "busy")
-                Assert.True(p.Saw("DoInit")) : Threading.Thread.Sleep(500) ' the worker clears the stop flag as it starts
-                p.C.XferStop = True
-                Assert.Equal({24, 24, 24, 8, 8, 8}, cable.PeerRead(6).Select(Function(b) CInt(b)))
-                Threading.Thread.Sleep(1000) ' a stop ends without an event
-                p.C.XferWorkDir = Path.Combine(src, "none") & "//"
-                p.C.XferStart = True
-                Assert.Contains(p.Log, Function(e) e.StartsWith("HasError:") AndAlso e.Contains(Path.Combine(src, "none/")))
-                p.C.XferWorkDir = src & "//"
-                p.C.XferClearAllFiles()
-                p.C.XferAddFile("none.bin")
-                p.C.XferStart = True
-                Assert.Contains(p.Log, Function(e) e.StartsWith("HasError:") AndAlso e.Contains(Path.Combine(src, "none.bin")))
-                Assert.Equal(3, p.Count("AbortTransfer"))
-                Assert.Equal(1, p.Count("DoInit"))
-                Assert.Empty(cable.PeerRead(1, 500))
-            Finally
-                p.C.CleanUp()
-            End Try
+            p.C.XferStart = True
+            Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1)
+            p = Ready(part, src, 0, 1)
+            p.C.XferAddFile("a.bin")
+            p.C.XferStart = True
+            p.C.XferStart = True
+            Assert.True(p.Count("HasError") = 1 And p.Count("AbortTransfer") = 1, "busy")
+            Assert.True(p.Saw("DoInit")) : Threading.Thread.Sleep(500) ' the worker clears the stop flag as it starts
+            p.C.XferStop = True
+            Assert.Equal({24, 24, 24, 8, 8, 8}, cable.PeerRead(6).Select(Function(b) CInt(b)))
+            Threading.Thread.Sleep(1000) ' a stop ends without an event
+            p.C.XferWorkDir = Path.Combine(src, "none") & "//"
+            p.C.XferStart = True
+            Assert.Contains(p.Log, Function(e) e.StartsWith("HasError:") AndAlso e.Contains(Path.Combine(src, "none/")))
+            p.C.XferWorkDir = src & "//"
+            p.C.XferClearAllFiles()
+            p.C.XferAddFile("none.bin")
+            p.C.XferStart = True
+            Assert.Contains(p.Log, Function(e) e.StartsWith("HasError:") AndAlso e.Contains(Path.Combine(src, "none.bin")))
+            Assert.Equal(3, p.Count("AbortTransfer"))
+            Assert.Equal(1, p.Count("DoInit"))
+            Assert.Empty(cable.PeerRead(1, 500))
         End Using
     End Sub
 
@@ -246,23 +213,19 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim src = Folder(cable, "src", 20000), dst = Folder(cable, "dst")
             Dim p = Ready(part, src, 0, 1)
-            Try
-                p.C.XferAddFile("a.bin")
-                p.C.XferStart = True
-                cable.PeerWrite({67}) ' the test asks for CRC blocks and takes the first one
-                Assert.Equal(133, cable.PeerRead(133).Length)
-                Threading.Thread.Sleep(300)
-                p.C.XferStop = True
-                Assert.Equal({24, 24, 24, 8, 8, 8}, cable.PeerRead(6).Select(Function(b) CInt(b)))
-                Threading.Thread.Sleep(8000) ' a stop ends without an event, and its timer stops (001: 7.5 s a period)
-                Assert.Empty(p.Log.Where(Function(e) e.StartsWith("Has") OrElse e.EndsWith("Transfer")))
-                Dim peer = cable.StartPeer(Piped("rx -c out.bin"), dst)
-                p.C.XferStart = True
-                Finished(p, peer)
-                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))
-            Finally
-                p.C.CleanUp()
-            End Try
+            p.C.XferAddFile("a.bin")
+            p.C.XferStart = True
+            cable.PeerWrite({67}) ' the test asks for CRC blocks and takes the first one
+            Assert.Equal(133, cable.PeerRead(133).Length)
+            Threading.Thread.Sleep(300)
+            p.C.XferStop = True
+            Assert.Equal({24, 24, 24, 8, 8, 8}, cable.PeerRead(6).Select(Function(b) CInt(b)))
+            Threading.Thread.Sleep(8000) ' a stop ends without an event, and its timer stops (001: 7.5 s a period)
+            Assert.Empty(p.Log.Where(Function(e) e.StartsWith("Has") OrElse e.EndsWith("Transfer")))
+            Dim peer = cable.StartPeer(Piped("rx -c out.bin"), dst)
+            p.C.XferStart = True
+            Finished(p, peer)
+            SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "out.bin"))
         End Using
     End Sub
 
@@ -272,18 +235,14 @@ Public Class XYModemTests
         Using cable As New Cable()
             Dim dst = Folder(cable, "dst")
             Dim p = Ready(part, dst, 1, 1)
-            Try
-                If part = "002" Then p.C.TimeOutInterval = 1
-                p.C.XferSetDstFile("in.bin")
-                p.C.XferStart = True
-                Assert.True(p.Saw("AbortTransfer", WaitMs), String.Join(",", p.Log))
-                Threading.Thread.Sleep(2500)
-                Assert.Equal({"DoInit", "HasWarning:1", "HasWarning:2", "HasWarning:3", "HasWarning:4", "HasWarning:5"}, p.Log.Take(6))
-                Assert.Equal({"AbortTransfer", "HasError:"}, p.Log.Skip(6).OrderBy(Function(e) e))
-                Assert.Equal(6, cable.PeerRead(6).Count(Function(b) b = 67))
-            Finally
-                p.C.CleanUp()
-            End Try
+            If part = "002" Then p.C.TimeOutInterval = 1
+            p.C.XferSetDstFile("in.bin")
+            p.C.XferStart = True
+            Assert.True(p.Saw("AbortTransfer", WaitMs), String.Join(",", p.Log))
+            Threading.Thread.Sleep(2500)
+            Assert.Equal({"DoInit", "HasWarning:1", "HasWarning:2", "HasWarning:3", "HasWarning:4", "HasWarning:5"}, p.Log.Take(6))
+            Assert.Equal({"AbortTransfer", "HasError:"}, p.Log.Skip(6).OrderBy(Function(e) e))
+            Assert.Equal(6, cable.PeerRead(6).Count(Function(b) b = 67))
         End Using
     End Sub
 End Class

@@ -10,20 +10,9 @@ Public Class ZModemTests
     ' socat passes them on, so sz talks through pipes here.
     Private Const Sz As String = "sh -c 'cat | sz {0} | cat'"
 
-    Private Shared Function MakeFile(folder As String, name As String, length As Integer) As Byte()
-        Dim data(length - 1) As Byte
-        Call New Random(length).NextBytes(data)
-        File.WriteAllBytes(Path.Combine(folder, name), data)
-        Return data
-    End Function
-
     Private Shared Function Component(part As String, mode As Integer, work As String) As Part
         Dim p As New Part(part)
-        p.Open()
-        p.C.XferClearAllFiles()
-        p.C.XferProtocol = 5
-        p.C.XferMode = mode
-        p.C.XferWorkDir = work & "//"
+        p.Ready(work, mode, 5)
         Return p
     End Function
 
@@ -32,7 +21,7 @@ Public Class ZModemTests
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
             Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst")).FullName
-            Dim a = MakeFile(src, "a.bin", 3000), b = MakeFile(src, "b.bin", 5555)
+            Dim a = cable.MakeFile(src, "a.bin", 3000), b = cable.MakeFile(src, "b.bin", 5555)
             Dim p = Component(part, 0, src)
             p.C.XferAddFile("a.bin") : p.C.XferAddFile("b.bin")
             Dim peer = cable.StartPeer("rz", dst)
@@ -43,7 +32,6 @@ Public Class ZModemTests
             Assert.Equal(b, File.ReadAllBytes(Path.Combine(dst, "b.bin")))
             Assert.Equal({"DoInit", "StartFile:a.bin", "OneBlockDone", "OneBlockDone", "OneBlockDone", "FinishFile:a.bin", "StartFile:b.bin"}, p.Log.Take(7))
             Assert.Equal({"OneBlockDone", "FinishFile:b.bin", "FinishTransfer"}, p.Log.Skip(p.Log.Count - 3))
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -52,7 +40,7 @@ Public Class ZModemTests
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
             Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst")).FullName
-            Dim a = MakeFile(src, "a.bin", 3000), b = MakeFile(src, "b.bin", 5555)
+            Dim a = cable.MakeFile(src, "a.bin", 3000), b = cable.MakeFile(src, "b.bin", 5555)
             Dim p = Component(part, 1, dst)
             p.C.XferStart = True
             cable.StartPeer(String.Format(Sz, "a.bin b.bin"), src)
@@ -60,7 +48,6 @@ Public Class ZModemTests
             Assert.Equal(a, File.ReadAllBytes(Path.Combine(dst, "a.bin")))
             Assert.Equal(b, File.ReadAllBytes(Path.Combine(dst, "b.bin")))
             Assert.Equal({"FinishFile:a.bin", "FinishFile:b.bin"}, p.Log.Where(Function(e) e.StartsWith("FinishFile")))
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -69,7 +56,7 @@ Public Class ZModemTests
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src", "sub")).FullName
             Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst", "work")).FullName
-            MakeFile(Path.Combine(cable.Folder, "src"), "up.bin", 700)
+            cable.MakeFile(Path.Combine(cable.Folder, "src"), "up.bin", 700)
             Dim p = Component(part, 1, dst)
             p.C.XferStart = True
             Dim peer = cable.StartPeer("sz -f ../up.bin", src)
@@ -77,7 +64,6 @@ Public Class ZModemTests
             Assert.EndsWith("../up.bin", Assert.Single(p.Log.Where(Function(e) e.StartsWith("HasError"))))
             Assert.False(File.Exists(Path.Combine(cable.Folder, "dst", "up.bin")))
             peer.Kill()
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -86,7 +72,7 @@ Public Class ZModemTests
         Using cable As New Cable()
             Dim src = Directory.CreateDirectory(Path.Combine(cable.Folder, "src")).FullName
             Dim dst = Directory.CreateDirectory(Path.Combine(cable.Folder, "dst")).FullName
-            Dim a = MakeFile(src, "a.bin", 1500)
+            Dim a = cable.MakeFile(src, "a.bin", 1500)
             Dim p = Component(part, 0, src)
             p.C.XferAddFile("a.bin")
             ' Upload to a far end that swallows everything: stopped while waiting for the receiver.
@@ -108,7 +94,6 @@ Public Class ZModemTests
             cable.StartPeer(String.Format(Sz, "a.bin"), src)
             Assert.True(p.Saw("FinishTransfer", 60000))
             Assert.Equal(a, File.ReadAllBytes(Path.Combine(dst, "a.bin")))
-            p.C.CleanUp()
         End Using
     End Sub
 
@@ -136,7 +121,6 @@ Public Class ZModemTests
             cable.PeerWrite(Encoding.ASCII.GetBytes("XX"))
             Assert.True(p.Saw("AbortTransfer", 30000))
             Assert.Equal(0, p.Count("FinishTransfer"))
-            p.C.CleanUp()
         End Using
     End Sub
 End Class
