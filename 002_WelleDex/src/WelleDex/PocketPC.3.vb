@@ -54,7 +54,6 @@ Partial Public Class PocketPC
 
         'Reset the break loop signal
         SerialNative.StopRequested = False
-        _awaitingAck = True
         ' The batch starts at the first file whichever start byte ends the wait below.
         SerialNative.FileIndex = 0
 WAITFORSTART:
