@@ -329,7 +329,8 @@ SendAnotherPacket:
             If SerialNative.StopRequested = True Then GoTo PROC_EXIT
             DataLength = SerialNative.GetInputQueueLength()
             If DataLength >= 1 Then
-                SerialNative.WriteBuffer(DataLength)
+                ' Only the reply byte is taken; a start byte right behind the ACK stays for WAITFORSTART.
+                SerialNative.WriteBuffer(1)
 
                 'Look for an Ack
                 If SerialNative.TxBuffer(0) = &H6 Then
@@ -369,7 +370,7 @@ SendAnotherPacket:
         ' Move on to the next file in the batch, if any.
         SerialNative.FileIndex = SerialNative.FileIndex + 1
         ' A YModem receiver asks for each next header, and for the closing one, with its start byte.
-        If (_activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG) And SerialNative.TxBuffer(DataLength - 1) <> SerialNative.SingleByteToSend Then GoTo WAITFORSTART
+        If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then GoTo WAITFORSTART
         If SerialNative.FileIndex < SerialNative.FileCount Then GoTo REDOTHETRANSFER
 
 ENDBATCH:
