@@ -94,6 +94,10 @@ Public Class PortTests
                 Assert.Equal(2, p.Count(line.Name & "Changed"))
                 Assert.Equal(0, CInt(CallByName(p.C, line.Name & "Status", CallType.Get)))
             Next
+            cable.Lines = 16 Or 32 Or 64 Or 128 ' a modem has several lines on together
+            For Each name In {"CTS", "DSR", "Ring", "CD"}
+                Assert.Equal(1, CInt(CallByName(p.C, name & "Status", CallType.Get)))
+            Next
         End Using
     End Sub
 

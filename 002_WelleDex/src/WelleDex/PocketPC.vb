@@ -236,10 +236,9 @@ Partial Public Class PocketPC
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
-            ' Returns 1 only when the status word is exactly 128. Any other combination of lines,
-            ' including 128 together with another bit, reads as 0. Any exception raised on the way
-            ' also yields 0 through the handler below.
-            If modemStatus = 128 Then Return 1 Else Return 0
+            ' Returns 1 when bit 128 of the status word is set, whatever other lines are on. Any
+            ' exception raised on the way yields 0 through the handler below.
+            If (modemStatus And 128) = 128 Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -251,8 +250,8 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
-            ' The same exact-match rule as CDStatus applies here, with 64.
-            If modemStatus = 64 Then Return 1 Else Return 0
+            ' The same bit test as CDStatus applies here, with 64.
+            If (modemStatus And 64) = 64 Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -264,8 +263,8 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
-            ' The same exact-match rule applies here, with 32.
-            If modemStatus = 32 Then Return 1 Else Return 0
+            ' The same bit test applies here, with 32.
+            If (modemStatus And 32) = 32 Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -277,9 +276,9 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
-            ' The same exact-match rule applies here, with 16. The result is narrowed to Short for
+            ' The same bit test applies here, with 16. The result is narrowed to Short for
             ' this property.
-            If modemStatus = 16 Then Return 1 Else Return 0
+            If (modemStatus And 16) = 16 Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
