@@ -87,6 +87,14 @@ Public Class KermitTests
             Dim p = Start(cable, part, 0, work, peer)
             cable.MakeFile(work, "one.bin", 9001)
             p.C.XferAddFile("one.bin")
+            ' Stopped while it waits for a silent far end's reply: the cancel goes out, and nothing follows.
+            p.C.XferStart = True
+            Thread.Sleep(1500)
+            p.C.XferStop = True
+            Thread.Sleep(8000) ' its timer stops too (001: 7.5 s a period)
+            Assert.Empty(p.Log.Where(Function(e) e.StartsWith("Has")))
+            Dim seen As New Text.StringBuilder() ' read byte by byte, so no read is left to take C-Kermit's bytes
+            While Not seen.ToString().Contains("Cancelled") : seen.Append(ChrW(cable.PeerRead(1).Single())) : End While
             Dim k = Kermit(cable, peer, "receive")
             p.C.XferStart = True
             Assert.True(p.Saw("OneBlockDone", 30000), String.Join(" ", p.Log))

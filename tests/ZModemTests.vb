@@ -80,6 +80,8 @@ Public Class ZModemTests
             p.C.XferStart = True
             Thread.Sleep(1000)
             p.C.XferStop = True
+            Thread.Sleep(8000) ' a stop ends without an event, and its timer stops (001: 7.5 s a period)
+            Assert.Empty(p.Log.Where(Function(e) e.StartsWith("Has")))
             ' Then free for a download within one receive wait (the handshake's own give-up takes 30 s).
             p.C.XferMode = 1 : p.C.XferWorkDir = dst & "//"
             Dim deadline = DateTime.Now.AddSeconds(20)

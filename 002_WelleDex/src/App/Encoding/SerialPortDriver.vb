@@ -106,7 +106,7 @@ Module SerialPortDriver
         'Reads 1 byte from the serial port
         'Returns
         '-       the byte read as an integer
-        '-       -2 if timed out
+        '-       -2 if timed out or the transfer is stopped
 
         On Error GoTo RCErr
 
@@ -144,7 +144,7 @@ Module SerialPortDriver
             ' Only if no byte is readily available
             Sleep(10)
             waitCount = waitCount + 1
-            If waitCount > 1000 Then
+            If waitCount > 1000 Or SerialNative.StopRequested Then
                 result = &HFFFFFFFE
                 GoTo RCDone
             End If

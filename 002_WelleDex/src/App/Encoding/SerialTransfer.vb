@@ -98,7 +98,7 @@ Module SerialTransfer
 	End Function
 
 	Friend Function TryReadByte() As Boolean
-		'reads the next byte from the port into TxBuffer(0), returns False after a timeout
+		'reads the next byte from the port into TxBuffer(0), returns False after a timeout or on a stop
 		Dim retries As Integer
 		retries = 0
 		Do
@@ -121,10 +121,10 @@ Module SerialTransfer
 				Return True
 			Else
 				' About 1000 polls of 10 ms, roughly ten seconds without a byte, count as a
-				' timeout.
+				' timeout; a stop ends the wait at once.
 				Sleep(10)
 				retries += 1
-				If retries > 1000 Then
+				If retries > 1000 Or SerialNative.StopRequested Then
 					Return False
 				End If
 			End If
