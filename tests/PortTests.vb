@@ -65,6 +65,17 @@ Public Class PortTests
     End Sub
 
     <Theory, InlineData("002"), InlineData("001")>
+    Public Sub ReadGivesOnlyWhatArrived(part As String)
+        Using cable As New Cable()
+            Dim p As New Part(part)
+            p.Open()
+            cable.PeerWrite(Encoding.ASCII.GetBytes("abc"))
+            Thread.Sleep(300)
+            Assert.Equal(Encoding.ASCII.GetBytes("abc"), CType(p.C.Read(10), Byte()))
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub OnCommFiresAtThreshold(part As String)
         Using cable As New Cable()
             Dim p As New Part(part)

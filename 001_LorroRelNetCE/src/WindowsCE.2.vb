@@ -44,8 +44,8 @@ WorkDirErr:
     End Sub
 
     Public Function Read(ByVal Count As Integer) As Byte()
-        ' VB bounds are upper indices, so a closed port returns Count + 1 zero bytes.
-        Dim buffer(Count) As Byte
+        ' VB bounds are upper indices, so a closed port returns Count zero bytes.
+        Dim buffer(Count - 1) As Byte
         If SerialNative.IsPortOpen Then
             ' The monitor is paused so its GetInputQueueLength poll does not run during this read.
             m_bIsReadyToSend = False

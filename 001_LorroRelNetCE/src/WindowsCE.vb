@@ -311,10 +311,9 @@ ErrorHandler:
         Get
             m_AvailByteCount = SerialNative.GetInputQueueLength()
             Dim result() As Byte
-            ' VB sizes arrays by upper bound, so this array is m_AvailByteCount + 1 bytes
-            ' long. For example, a count of 0 gives a 1-byte array. When the port is closed,
-            ' the caller receives this zero-filled array.
-            Dim buffer(m_AvailByteCount) As Byte
+            ' VB sizes arrays by upper bound, so this array is m_AvailByteCount bytes long.
+            ' When the port is closed, the count is 0 and the caller receives this empty array.
+            Dim buffer(m_AvailByteCount - 1) As Byte
             If SerialNative.IsPortOpen Then
                 m_bIsReadyToSend = False
                 buffer = SerialNative.ReadBytes(m_AvailByteCount)

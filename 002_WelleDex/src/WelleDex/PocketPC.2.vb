@@ -179,9 +179,9 @@ ErrorHandler:
     '*作用：读取串口数据的函数
     '*设定值：读取字节数
     Public Function Read(ByVal Count As Integer) As Byte()
-        ' VB arrays take an upper bound, so Count 10 gives 11 bytes. With the port closed, these
+        ' VB arrays take an upper bound, so Count - 1 gives Count bytes. With the port closed, these
         ' zero bytes are returned.
-        Dim tBuf As Byte() = New Byte(Count) {}
+        Dim tBuf As Byte() = New Byte(Count - 1) {}
         If SerialNative.IsPortOpen Then
             _inputLocked = False : tBuf = SerialNative.ReadBytes(Count) : _inputLocked = True
         End If

@@ -374,9 +374,9 @@ ErrorHandler:
     Public ReadOnly Property InputData() As Byte()
         Get
             _availableCount = SerialNative.GetInputQueueLength()
-            ' VB array bounds are inclusive, so this allocates count + 1 bytes. When the port is
-            ' closed, this zero-filled array is what the caller gets.
-            Dim data(_availableCount) As Byte
+            ' VB array bounds are inclusive, so this allocates count bytes. When the port is
+            ' closed, the count is 0 and this empty array is what the caller gets.
+            Dim data(_availableCount - 1) As Byte
             If SerialNative.IsPortOpen Then
                 _inputLocked = False
                 ' The array read from the port replaces the one allocated above.

@@ -628,13 +628,14 @@ Module SerialNative
     End Function
 
     ''' <summary>
-    ''' New Byte(count) has count + 1 elements. ReadFile fills at most the first count, and the
-    ''' number actually read is not returned.
+    ''' Reads up to count bytes from PortHandle and returns just the bytes actually read, so a
+    ''' short read gives a shorter array (an empty one when nothing was read or the call failed).
     ''' </summary>
     Friend Function ReadBytes(ByVal count As Integer) As Byte()
-        Dim buffer As Byte() = New Byte(count) {}
+        Dim buffer As Byte() = New Byte(count - 1) {}
         Dim bytesRead As Integer
         Dim result As Integer = ReadFile(PortHandle, buffer, count, bytesRead, 0)
+        ReDim Preserve buffer(bytesRead - 1)
         Return buffer
     End Function
 
