@@ -37,6 +37,28 @@ Public Class PortTests
     End Sub
 
     <Theory, InlineData("002"), InlineData("001")>
+    Public Sub FailedOpenLetsGoOfTheDevice(part As String)
+        Using cable As New Cable()
+            Dim p As New Part(part)
+            Dim notAPort As String = IO.Path.Combine(cable.Folder, "notaport")
+            IO.File.WriteAllText(notAPort, "")
+            p.AcceptKey()
+            p.C.Port = notAPort ' opens, but has no port state to read or set
+            p.C.PortOpen = True
+            Assert.Equal(1, p.Count("HasError"))
+            Assert.False(p.C.Connected)
+            Assert.Equal(0, HeldOpen(notAPort))
+        End Using
+    End Sub
+
+    ''' <summary>How many open descriptors of this process lead to the file.</summary>
+    Private Shared Function HeldOpen(file As String) As Integer
+        Dim sh = Process.Start(New ProcessStartInfo("sh", $"-c ""readlink -f '{file}' /proc/{Process.GetCurrentProcess().Id}/fd/*""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim lines = sh.StandardOutput.ReadToEnd().Split({ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
+        Return lines.Skip(1).Count(Function(l) l = lines(0))
+    End Function
+
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub OutputArrivesAtOtherEnd(part As String)
         Using cable As New Cable()
             Dim p As New Part(part)

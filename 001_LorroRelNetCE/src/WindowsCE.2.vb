@@ -225,6 +225,7 @@ WorkDirErr:
             SetupComm(SerialNative.PortHandle, m_InputQ, m_OutputQ)
 
             If GetCommState(SerialNative.PortHandle, lpDCB) = 0 Then
+                CloseCommPort()
                 RaiseEvent HasError(Messages.GetString(749))
                 Exit Sub
             End If
@@ -257,6 +258,7 @@ WorkDirErr:
                 lpDCB.flags = lpDCB.flags Or 16 Or 4096
             End If
             If SetCommState(SerialNative.PortHandle, lpDCB) = 0 Then
+                CloseCommPort()
                 RaiseEvent HasError(Messages.GetString(812))
                 Exit Sub
             End If
@@ -281,6 +283,7 @@ WorkDirErr:
         End If
 
 CommErr:
+        CloseCommPort()
         RaiseEvent HasError(Messages.GetString(709) & m_Port & Messages.GetString(746))
         Exit Sub
     End Sub

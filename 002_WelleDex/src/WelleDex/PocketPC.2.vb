@@ -371,6 +371,7 @@ ErrorHandler:
         End With
         'API函数，检索指定通信设备的当前配置
         If GetCommState(SerialNative.PortHandle, dcb) = 0 Then
+            ClosePort()
             If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(638))
             Return
         End If
@@ -405,6 +406,7 @@ ErrorHandler:
         'The return value is nonzero if the function is successful.
         'If the function fails, the return value is zero.
         If SetCommState(SerialNative.PortHandle, dcb) = 0 Then
+            ClosePort()
             If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(701))
             Return
         End If
@@ -419,6 +421,7 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
+        ClosePort()
         If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
     End Sub
 
