@@ -72,6 +72,23 @@ Public Class PortTests
     End Sub
 
     <Theory, InlineData("002"), InlineData("001")>
+    Public Sub OutputOfAnyLengthAndCharacterArrives(part As String)
+        Using cable As New Cable()
+            Dim p As New Part(part)
+            p.Open()
+            Dim data As Byte() = Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 256)).ToArray()
+            Dim got = Task.Run(Function() cable.PeerRead(data.Length))
+            p.C.OutputData = data
+            Assert.Equal(data, got.Result)
+            Dim text As String = "Grüße € 你好 " & New String("x"c, 33000)
+            Dim bytes As Byte() = Encoding.Default.GetBytes(text)
+            got = Task.Run(Function() cable.PeerRead(bytes.Length))
+            p.C.OutputStringData = text
+            Assert.Equal(bytes, got.Result)
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub InputFromOtherEnd(part As String)
         Using cable As New Cable()
             Dim p As New Part(part)

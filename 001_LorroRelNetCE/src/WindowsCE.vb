@@ -337,12 +337,12 @@ ErrorHandler:
     Public WriteOnly Property OutputData() As Byte()
         Set(ByVal value As Byte())
             If SerialNative.IsPortOpen Then
-                ' The bytes are staged at offset 0 of SerialNative.ReceiveBuffer. Array.Copy throws
-                ' if value is Nothing or longer than that buffer. When the port is closed,
+                ' The bytes are written straight from value, so any length goes out and
+                ' SerialNative.ReceiveBuffer keeps what it holds. When the port is closed,
                 ' nothing is sent and no error is raised.
-                Array.Copy(value, 0, SerialNative.ReceiveBuffer, 0, value.Length)
+                Dim written As Integer
                 m_bIsReadyToSend = False
-                SerialNative.WriteChunks(0, value.Length)
+                SerialNative.WriteFile(SerialNative.PortHandle, value, value.Length, written, 0)
                 m_bIsReadyToSend = True
             End If
         End Set
@@ -351,20 +351,9 @@ ErrorHandler:
     Public WriteOnly Property OutputStringData() As String
         Set(ByVal value As String)
             If SerialNative.IsPortOpen Then
-                Dim i As Short
-                ' The length is held in a Short, so CShort throws OverflowException for
-                ' strings longer than 32767 characters. An empty string skips the loop and
-                ' calls WriteChunks with a length of 0.
-                Dim iLength As Short = CShort(value.Length)
-                For i = 0 To CShort(iLength - 1)
-                    ' Each character becomes exactly one byte. Convert.ToByte throws
-                    ' OverflowException for any character above 255, so only single-byte
-                    ' character codes can be sent.
-                    SerialNative.ReceiveBuffer(i) = Convert.ToByte(value.Chars(i))
-                Next
-                m_bIsReadyToSend = False
-                SerialNative.WriteChunks(0, iLength)
-                m_bIsReadyToSend = True
+                ' The string goes out in the system's default text encoding, so any character
+                ' and any length are sent, through OutputData.
+                OutputData = System.Text.Encoding.Default.GetBytes(value)
             End If
         End Set
     End Property

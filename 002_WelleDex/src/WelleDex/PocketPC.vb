@@ -400,12 +400,11 @@ ErrorHandler:
         Set(ByVal value() As Byte)
             ' Nothing is sent and no error is raised when the port is closed.
             If SerialNative.IsPortOpen Then
-                ' The data is staged in SerialNative.ReceiveBuffer from offset 0, and WriteChunks
-                ' sends it from there. Array.Copy throws when value is Nothing or longer than that
-                ' buffer. Whatever the buffer held before is overwritten.
-                Array.Copy(value, 0, SerialNative.ReceiveBuffer, 0, value.Length)
+                ' The bytes are written straight from value, so any length goes out and
+                ' SerialNative.ReceiveBuffer keeps what it holds.
+                Dim written As Integer
                 _inputLocked = False
-                SerialNative.WriteChunks(0, value.Length)
+                SerialNative.WriteFile(SerialNative.PortHandle, value, value.Length, written, 0)
                 _inputLocked = True
             End If
         End Set
@@ -416,18 +415,9 @@ ErrorHandler:
         Set(ByVal value As String)
             ' As with OutputData, a closed port silently drops the string.
             If SerialNative.IsPortOpen Then
-                Dim index As Short
-                ' Index and length are Short, so a string longer than 32767 characters throws
-                ' OverflowException here.
-                Dim length As Short = value.Length
-                For index = 0 To length - 1
-                    ' Convert.ToByte(Char) throws OverflowException for any character above 255.
-                    ' Characters are copied one for one, with no encoding step.
-                    SerialNative.ReceiveBuffer(index) = Convert.ToByte(value.Chars(index))
-                Next
-                _inputLocked = False
-                SerialNative.WriteChunks(0, length)
-                _inputLocked = True
+                ' The string goes out in the system's default text encoding, so any character and
+                ' any length are sent, through OutputData.
+                OutputData = System.Text.Encoding.Default.GetBytes(value)
             End If
         End Set
 

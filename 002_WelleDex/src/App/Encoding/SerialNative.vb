@@ -307,7 +307,7 @@ Module SerialNative
 
     Private Declare Function SetFilePointer Lib "coredll.dll" Alias "SetFilePointer" (ByVal hFile As Integer, ByVal distanceToMove As Integer, ByVal distanceToMoveHigh As Integer, ByVal moveMethod As Integer) As Integer
     Private Declare Function FlushFileBuffer Lib "coredll.dll" Alias "FlushFileBuffer" (ByVal hFile As Integer) As Integer
-    Private Declare Function WriteFile Lib "coredll.dll" Alias "WriteFile" (ByVal hFile As Integer, ByVal buffer() As Byte, ByVal bytesToWrite As Integer, ByRef bytesWritten As Integer, ByVal lpOverlapped As Integer) As Integer
+    Friend Declare Function WriteFile Lib "coredll.dll" Alias "WriteFile" (ByVal hFile As Integer, ByVal buffer() As Byte, ByVal bytesToWrite As Integer, ByRef bytesWritten As Integer, ByVal lpOverlapped As Integer) As Integer
 
     ''' <summary>
     ''' Every call in this module passes 0 for lpOverlapped, so reads and writes are synchronous and
