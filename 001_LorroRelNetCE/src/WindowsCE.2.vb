@@ -74,9 +74,8 @@ WorkDirErr:
     End Sub
 
     Public Function EscapeCommFunc(ByVal dwFunc As Integer) As Boolean
-        ' The API result is not checked; True is always returned.
-        EscapeCommFunction(SerialNative.PortHandle, dwFunc)
-        Return True
+        ' The API result is returned, so False when the port is closed or the call fails.
+        Return EscapeCommFunction(SerialNative.PortHandle, dwFunc)
     End Function
 
     Private Sub Timeout()

@@ -216,8 +216,8 @@ ErrorHandler:
     '设定接口控制函数
     '*作用：在通讯过程中调用 EscapeCommFunction 函数
     Public Function EscapeCommFunc(ByVal dwFunc As Integer) As Boolean
-        ' Returns True whatever EscapeCommFunction reports.
-        EscapeCommFunction(SerialNative.PortHandle, dwFunc) : EscapeCommFunc = True
+        ' Returns what EscapeCommFunction reports, so False when the port is closed or the call fails.
+        EscapeCommFunc = EscapeCommFunction(SerialNative.PortHandle, dwFunc)
     End Function
 
     '等待状态所需时间计算器,时间单位100 毫秒
