@@ -81,7 +81,7 @@ Public Class PortTests
             p.C.OutputData = data
             Assert.Equal(data, got.Result)
             Dim text As String = "Grüße € 你好 " & New String("x"c, 33000)
-            Dim bytes As Byte() = Encoding.Default.GetBytes(text)
+            Dim bytes As Byte() = Encoding.GetEncoding(28591).GetBytes(text)
             got = Task.Run(Function() cable.PeerRead(bytes.Length))
             p.C.OutputStringData = text
             Assert.Equal(bytes, got.Result)

@@ -415,9 +415,9 @@ ErrorHandler:
         Set(ByVal value As String)
             ' As with OutputData, a closed port silently drops the string.
             If SerialNative.IsPortOpen Then
-                ' The string goes out in the system's default text encoding, so any character and
-                ' any length are sent, through OutputData.
-                OutputData = System.Text.Encoding.Default.GetBytes(value)
+                ' Each character up to 255 becomes that one byte, any other becomes "?", and any
+                ' length is sent, through OutputData.
+                OutputData = System.Text.Encoding.GetEncoding(28591).GetBytes(value)
             End If
         End Set
 
