@@ -37,6 +37,28 @@ Public Class PortTests
     End Sub
 
     <Theory, InlineData("002"), InlineData("001")>
+    Public Sub FailedOpenLetsGoOfTheDevice(part As String)
+        Using cable As New Cable()
+            Dim p As New Part(part)
+            Dim notAPort As String = IO.Path.Combine(cable.Folder, "notaport")
+            IO.File.WriteAllText(notAPort, "")
+            p.AcceptKey()
+            p.C.Port = notAPort ' opens, but has no port state to read or set
+            p.C.PortOpen = True
+            Assert.Equal(1, p.Count("HasError"))
+            Assert.False(p.C.Connected)
+            Assert.Equal(0, HeldOpen(notAPort))
+        End Using
+    End Sub
+
+    ''' <summary>How many open descriptors of this process lead to the file.</summary>
+    Private Shared Function HeldOpen(file As String) As Integer
+        Dim sh = Process.Start(New ProcessStartInfo("sh", $"-c ""readlink -f '{file}' /proc/{Process.GetCurrentProcess().Id}/fd/*""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim lines = sh.StandardOutput.ReadToEnd().Split({ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
+        Return lines.Skip(1).Count(Function(l) l = lines(0))
+    End Function
+
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub OutputArrivesAtOtherEnd(part As String)
         Using cable As New Cable()
             Dim p As New Part(part)
@@ -46,6 +68,23 @@ Public Class PortTests
             Assert.Equal(data, cable.PeerRead(256))
             p.C.OutputStringData = "hello, world"
             Assert.Equal("hello, world", Encoding.ASCII.GetString(cable.PeerRead(12)))
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub OutputOfAnyLengthAndCharacterArrives(part As String)
+        Using cable As New Cable()
+            Dim p As New Part(part)
+            p.Open()
+            Dim data As Byte() = Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 256)).ToArray()
+            Dim got = Task.Run(Function() cable.PeerRead(data.Length))
+            p.C.OutputData = data
+            Assert.Equal(data, got.Result)
+            Dim text As String = "Grüße € 你好 " & New String("x"c, 33000)
+            Dim bytes As Byte() = Encoding.GetEncoding(28591).GetBytes(text)
+            got = Task.Run(Function() cable.PeerRead(bytes.Length))
+            p.C.OutputStringData = text
+            Assert.Equal(bytes, got.Result)
         End Using
     End Sub
 
@@ -61,6 +100,17 @@ Public Class PortTests
             Dim rest As Byte() = p.C.InputData
             Assert.Equal("ef", Encoding.ASCII.GetString(rest, 0, 2))
             Assert.Equal(0, p.C.AvailDataCount)
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub ReadGivesOnlyWhatArrived(part As String)
+        Using cable As New Cable()
+            Dim p As New Part(part)
+            p.Open()
+            cable.PeerWrite(Encoding.ASCII.GetBytes("abc"))
+            Thread.Sleep(300)
+            Assert.Equal(Encoding.ASCII.GetBytes("abc"), CType(p.C.Read(10), Byte()))
         End Using
     End Sub
 

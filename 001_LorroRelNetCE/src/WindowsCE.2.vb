@@ -44,8 +44,8 @@ WorkDirErr:
     End Sub
 
     Public Function Read(ByVal Count As Integer) As Byte()
-        ' VB bounds are upper indices, so a closed port returns Count + 1 zero bytes.
-        Dim buffer(Count) As Byte
+        ' VB bounds are upper indices, so a closed port returns Count zero bytes.
+        Dim buffer(Count - 1) As Byte
         If SerialNative.IsPortOpen Then
             ' The monitor is paused so its GetInputQueueLength poll does not run during this read.
             m_bIsReadyToSend = False
@@ -74,9 +74,8 @@ WorkDirErr:
     End Sub
 
     Public Function EscapeCommFunc(ByVal dwFunc As Integer) As Boolean
-        ' The API result is not checked; True is always returned.
-        EscapeCommFunction(SerialNative.PortHandle, dwFunc)
-        Return True
+        ' The API result is returned, so False when the port is closed or the call fails.
+        Return EscapeCommFunction(SerialNative.PortHandle, dwFunc)
     End Function
 
     Private Sub Timeout()
@@ -225,6 +224,7 @@ WorkDirErr:
             SetupComm(SerialNative.PortHandle, m_InputQ, m_OutputQ)
 
             If GetCommState(SerialNative.PortHandle, lpDCB) = 0 Then
+                CloseCommPort()
                 RaiseEvent HasError(Messages.GetString(749))
                 Exit Sub
             End If
@@ -257,6 +257,7 @@ WorkDirErr:
                 lpDCB.flags = lpDCB.flags Or 16 Or 4096
             End If
             If SetCommState(SerialNative.PortHandle, lpDCB) = 0 Then
+                CloseCommPort()
                 RaiseEvent HasError(Messages.GetString(812))
                 Exit Sub
             End If
@@ -281,6 +282,7 @@ WorkDirErr:
         End If
 
 CommErr:
+        CloseCommPort()
         RaiseEvent HasError(Messages.GetString(709) & m_Port & Messages.GetString(746))
         Exit Sub
     End Sub

@@ -179,9 +179,9 @@ ErrorHandler:
     '*作用：读取串口数据的函数
     '*设定值：读取字节数
     Public Function Read(ByVal Count As Integer) As Byte()
-        ' VB arrays take an upper bound, so Count 10 gives 11 bytes. With the port closed, these
+        ' VB arrays take an upper bound, so Count - 1 gives Count bytes. With the port closed, these
         ' zero bytes are returned.
-        Dim tBuf As Byte() = New Byte(Count) {}
+        Dim tBuf As Byte() = New Byte(Count - 1) {}
         If SerialNative.IsPortOpen Then
             _inputLocked = False : tBuf = SerialNative.ReadBytes(Count) : _inputLocked = True
         End If
@@ -216,8 +216,8 @@ ErrorHandler:
     '设定接口控制函数
     '*作用：在通讯过程中调用 EscapeCommFunction 函数
     Public Function EscapeCommFunc(ByVal dwFunc As Integer) As Boolean
-        ' Returns True whatever EscapeCommFunction reports.
-        EscapeCommFunction(SerialNative.PortHandle, dwFunc) : EscapeCommFunc = True
+        ' Returns what EscapeCommFunction reports, so False when the port is closed or the call fails.
+        EscapeCommFunc = EscapeCommFunction(SerialNative.PortHandle, dwFunc)
     End Function
 
     '等待状态所需时间计算器,时间单位100 毫秒
@@ -371,6 +371,7 @@ ErrorHandler:
         End With
         'API函数，检索指定通信设备的当前配置
         If GetCommState(SerialNative.PortHandle, dcb) = 0 Then
+            ClosePort()
             If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(638))
             Return
         End If
@@ -405,6 +406,7 @@ ErrorHandler:
         'The return value is nonzero if the function is successful.
         'If the function fails, the return value is zero.
         If SetCommState(SerialNative.PortHandle, dcb) = 0 Then
+            ClosePort()
             If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(701))
             Return
         End If
@@ -419,6 +421,7 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
+        ClosePort()
         If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
     End Sub
 

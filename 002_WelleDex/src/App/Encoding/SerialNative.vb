@@ -307,7 +307,7 @@ Module SerialNative
 
     Private Declare Function SetFilePointer Lib "coredll.dll" Alias "SetFilePointer" (ByVal hFile As Integer, ByVal distanceToMove As Integer, ByVal distanceToMoveHigh As Integer, ByVal moveMethod As Integer) As Integer
     Private Declare Function FlushFileBuffer Lib "coredll.dll" Alias "FlushFileBuffer" (ByVal hFile As Integer) As Integer
-    Private Declare Function WriteFile Lib "coredll.dll" Alias "WriteFile" (ByVal hFile As Integer, ByVal buffer() As Byte, ByVal bytesToWrite As Integer, ByRef bytesWritten As Integer, ByVal lpOverlapped As Integer) As Integer
+    Friend Declare Function WriteFile Lib "coredll.dll" Alias "WriteFile" (ByVal hFile As Integer, ByVal buffer() As Byte, ByVal bytesToWrite As Integer, ByRef bytesWritten As Integer, ByVal lpOverlapped As Integer) As Integer
 
     ''' <summary>
     ''' Every call in this module passes 0 for lpOverlapped, so reads and writes are synchronous and
@@ -628,13 +628,14 @@ Module SerialNative
     End Function
 
     ''' <summary>
-    ''' New Byte(count) has count + 1 elements. ReadFile fills at most the first count, and the
-    ''' number actually read is not returned.
+    ''' Reads up to count bytes from PortHandle and returns just the bytes actually read, so a
+    ''' short read gives a shorter array (an empty one when nothing was read or the call failed).
     ''' </summary>
     Friend Function ReadBytes(ByVal count As Integer) As Byte()
-        Dim buffer As Byte() = New Byte(count) {}
+        Dim buffer As Byte() = New Byte(count - 1) {}
         Dim bytesRead As Integer
         Dim result As Integer = ReadFile(PortHandle, buffer, count, bytesRead, 0)
+        ReDim Preserve buffer(bytesRead - 1)
         Return buffer
     End Function
 
