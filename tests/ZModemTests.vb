@@ -99,16 +99,18 @@ Public Class ZModemTests
         End Using
     End Sub
 
-    ''' <summary>A ZModem hex header of the given type with a zero position.</summary>
-    Private Shared Function HexHeader(type As Byte) As Byte()
+    ''' <summary>A ZModem hex header of the given type and four header bytes (zero when none are given).</summary>
+    Private Shared Function HexHeader(type As Byte, ParamArray header As Byte()) As Byte()
+        If header.Length = 0 Then header = {0, 0, 0, 0}
         Dim crc = 0
-        For Each b In {type, 0, 0, 0, 0}
+        For Each b In {type}.Concat(header)
             crc = crc Xor (CInt(b) << 8)
             For i = 1 To 8
                 crc = If((crc And &H8000) <> 0, (crc << 1) Xor &H1021, crc << 1) And &HFFFF
             Next
         Next
-        Return Encoding.ASCII.GetBytes($"**{ChrW(24)}B{type:x2}00000000{crc:x4}" & vbCr).Concat({CByte(&H8A), CByte(&H11)}).ToArray()
+        Dim hex = String.Concat({type}.Concat(header).Select(Function(b) b.ToString("x2")))
+        Return Encoding.ASCII.GetBytes($"**{ChrW(24)}B{hex}{crc:x4}" & vbCr).Concat({CByte(&H8A), CByte(&H11)}).ToArray()
     End Function
 
     <Theory, InlineData("002"), InlineData("001")>
@@ -123,6 +125,37 @@ Public Class ZModemTests
             cable.PeerWrite(Encoding.ASCII.GetBytes("XX"))
             Assert.True(p.Saw("AbortTransfer", 30000))
             Assert.Equal(0, p.Count("FinishTransfer"))
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadWaitsForAckWithinReceiverBuffer(part As String)
+        Using cable As New Cable()
+            cable.MakeFile(cable.Folder, "w.bin", 8192)
+            Dim p = Component(part, 0, cable.Folder)
+            p.C.XferAddFile("w.bin")
+            p.C.XferStart = True
+            Assert.Equal(24, cable.PeerRead(24).Length)   ' "rz" CR and ZRQINIT
+            cable.PeerWrite(HexHeader(1, 0, &H10, 0, 0))  ' ZRINIT: a 4096-byte buffer
+            Dim last As Byte = 0
+            Do                                            ' ZFILE and the file information, up to its ZCRCW
+                Dim b = cable.PeerRead(1).Single()
+                If last = 24 AndAlso b = &H6B Then Exit Do
+                last = If(last = 24, CByte(0), b)
+            Loop
+            cable.PeerWrite(HexHeader(9))                 ' ZRPOS 0
+            Dim sent = cable.PeerRead(16384, 5000)        ' ZDATA and the blocks up to the next ZCRCW
+            Dim ends As New List(Of Byte)
+            Dim i = 0
+            While i < sent.Length - 1
+                If sent(i) = 24 Then
+                    If sent(i + 1) >= &H68 AndAlso sent(i + 1) <= &H6B Then ends.Add(sent(i + 1))
+                    i += 1
+                End If
+                i += 1
+            End While
+            ' 1024-byte blocks: the fourth fills the buffer and asks for an acknowledgement (ZCRCW), the others go on (ZCRCG).
+            Assert.Equal(New Byte() {&H69, &H69, &H69, &H6B}, ends)
         End Using
     End Sub
 End Class

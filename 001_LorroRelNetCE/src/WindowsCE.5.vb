@@ -208,11 +208,11 @@ LOOPTOSENDTHEWHOLEFILE2:
                 End If
 
                 ' ConfirmCode 105 is a normal block, 107 asks the device to pause and 104 marks the
-                ' last block. The pause test is strict: with PacketSize 1024 and full 1024-byte
-                ' reads, the pause comes after the second block, at 2048 bytes.
+                ' last block. The pause comes once the device's buffer is full: with PacketSize 1024
+                ' and full 1024-byte reads, after the first block, at 1024 bytes.
                 If OffsetPointer = SerialNative.FileSize Then
                     SerialNative.ConfirmCode = 104
-                ElseIf PacketSize > 0 And BytesSincePause > PacketSize Then
+                ElseIf PacketSize > 0 And BytesSincePause >= PacketSize Then
                     SerialNative.ConfirmCode = 107
                 Else
                     SerialNative.ConfirmCode = 105

@@ -175,11 +175,11 @@ SendBlock:
                     _bytesSent += readCount
                 End If
                 ' Reaching the file size marks the final block (104). With a 4096-byte window and
-                ' full 1024-byte reads, _bytesSent goes past the window on the fifth block (5120),
-                ' which is marked 107 and must be acknowledged.
+                ' full 1024-byte reads, _bytesSent fills the window on the fourth block (4096),
+                ' which is marked 107 and must be acknowledged before more is sent.
                 If _currentOffset = SerialNative.FileSize Then
                     SerialNative.ConfirmCode = 104
-                ElseIf ackWindow > 0 And _bytesSent > ackWindow Then
+                ElseIf ackWindow > 0 And _bytesSent >= ackWindow Then
                     SerialNative.ConfirmCode = 107
                 Else
                     SerialNative.ConfirmCode = 105
