@@ -113,6 +113,20 @@ Public Class ZModemTests
         Return Encoding.ASCII.GetBytes($"**{ChrW(24)}B{hex}{crc:x4}" & vbCr).Concat({CByte(&H8A), CByte(&H11)}).ToArray()
     End Function
 
+    ''' <summary>A ZModem binary header with a CRC-32 (ZBIN32) of the given type and a zero position, control characters escaped.</summary>
+    Private Shared Function Bin32Header(type As Byte) As Byte()
+        Dim raw As New List(Of Byte) From {type, 0, 0, 0, 0}
+        Dim crc = &HFFFFFFFFUI
+        For Each b In raw
+            crc = crc Xor b
+            For i = 1 To 8
+                crc = If((crc And 1UI) <> 0, (crc >> 1) Xor &HEDB88320UI, crc >> 1)
+            Next
+        Next
+        raw.AddRange(BitConverter.GetBytes(Not crc))   ' least significant byte first
+        Return {CByte(42), CByte(24), CByte(67)}.Concat(raw.SelectMany(Function(b) If((b And &H60) = 0, {CByte(24), CByte(b Xor &H40)}, {b}))).ToArray()
+    End Function
+
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub DownloadWithoutOverAndOutIsReleased(part As String)
         Using cable As New Cable()
@@ -125,6 +139,24 @@ Public Class ZModemTests
             cable.PeerWrite(Encoding.ASCII.GetBytes("XX"))
             Assert.True(p.Saw("AbortTransfer", 30000))
             Assert.Equal(0, p.Count("FinishTransfer"))
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub DownloadReadsBinaryHeaders(part As String)
+        Using cable As New Cable()
+            Dim p = Component(part, 1, cable.Folder)
+            p.C.XferStart = True
+            cable.PeerWrite(HexHeader(0))       ' ZRQINIT
+            Assert.Equal(21, cable.PeerRead(21).Length)   ' ZRINIT
+            ' Two binary headers (CRC-16, CRC-32) cut short: a frame end where the type should be.
+            cable.PeerWrite({42, 24, 65, 24, 104})
+            cable.PeerWrite({42, 24, 67, 24, 104})
+            cable.PeerWrite(Bin32Header(8))     ' ZFIN with a CRC-32
+            Assert.Equal(20, cable.PeerRead(20).Length)   ' ZFIN
+            cable.PeerWrite(Encoding.ASCII.GetBytes("OO"))
+            Assert.True(p.Saw("FinishTransfer", 30000))
+            Assert.Equal(0, p.Count("AbortTransfer"))
         End Using
     End Sub
 

@@ -727,7 +727,7 @@ MTMGetASCIIPNPCCommandDone:
         Dim value As Integer
 
         value = ReadUnescapedByte()
-        If value = -1 Then
+        If value < 0 Or value > &HFF Then
             result = -1
             GoTo MTMGetPNPCCommandDone
         End If
@@ -789,7 +789,7 @@ MTMGetPNPCCommandDone:
         Dim result As Integer
 
         value = ReadUnescapedByte()
-        If value = -1 Then
+        If value < 0 Or value > &HFF Then
             result = -1
             GoTo MTMGetBinPNPCCommandDone
         End If
@@ -842,8 +842,9 @@ MTMGetPNPCCommandDone:
         End If
         SerialNative.TransmitBuffer(8) = (value And 255)
 
+        ' Run over the header and its four CRC bytes, a good CRC-32 leaves the residue &HDEBB20E3.
         SerialNative.Crc32Value = SerialNative.BuildCrc32Table(&HEDB88320, -1)
-        SerialNative.Crc32Value = SerialNative.UpdateCrc32(0, &H5, SerialNative.Crc32Value)
+        SerialNative.Crc32Value = SerialNative.UpdateCrc32(0, &H9, SerialNative.Crc32Value)
 
         If SerialNative.Crc32Value <> &HDEBB20E3 Then
             result = -1
