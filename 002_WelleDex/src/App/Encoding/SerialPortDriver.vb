@@ -373,7 +373,7 @@ done:
 
     Friend Sub WriteStagedBytes()
 
-        Dim stagedCount As Integer
+        Dim stagedCount As Integer = UBound(SerialNative.StagedBytes) + 1
         Dim index As Integer
 
         For index = &H0 To stagedCount - 1
@@ -452,14 +452,15 @@ done:
             SerialNative.TransmitBuffer(index + 1) = SerialNative.HeaderBytes(index)
         Next index
         crc = SerialNative.UpdateCrc32(0, 5, crc)
-        ' The CRC-32 is stored most significant byte first in positions 5..8.
-        SerialNative.ReceiveBuffer(5) = SerialNative.ShiftRight(crc, 24) And &HFF
-        SerialNative.ReceiveBuffer(6) = SerialNative.ShiftRight(crc, 16) And &HFF
-        SerialNative.ReceiveBuffer(7) = SerialNative.ShiftRight(crc, 8) And &HFF
-        SerialNative.ReceiveBuffer(8) = SerialNative.ShiftRight(crc, 0) And &HFF
+        ' The CRC-32 is stored most significant byte first in positions 5..8. The nine bytes go
+        ' out from TransmitBuffer, since WriteEscapedByte uses ReceiveBuffer(0..1) as scratch.
+        SerialNative.TransmitBuffer(5) = SerialNative.ShiftRight(crc, 24) And &HFF
+        SerialNative.TransmitBuffer(6) = SerialNative.ShiftRight(crc, 16) And &HFF
+        SerialNative.TransmitBuffer(7) = SerialNative.ShiftRight(crc, 8) And &HFF
+        SerialNative.TransmitBuffer(8) = SerialNative.ShiftRight(crc, 0) And &HFF
 
-        For index = &H0 To &H7
-            WriteEscapedByte(SerialNative.ReceiveBuffer(index))
+        For index = &H0 To &H8
+            WriteEscapedByte(SerialNative.TransmitBuffer(index))
         Next
 
     End Sub
@@ -535,9 +536,11 @@ done:
     Friend Sub SendFrameCopy()
         Dim index As Integer
 
+        ' The whole frame is copied first and sent from the copy, because WriteEscapedByte uses
+        ' ReceiveBuffer(0..1) as scratch.
+        Array.Copy(SerialNative.ReceiveBuffer, SerialNative.TransmitBuffer, SerialNative.BytesInTransmitBuffer)
         For index = &H0 To SerialNative.BytesInTransmitBuffer - 1
-            SerialNative.TransmitBuffer(index) = SerialNative.ReceiveBuffer(index)
-            WriteEscapedByte(SerialNative.ReceiveBuffer(index))
+            WriteEscapedByte(SerialNative.TransmitBuffer(index))
         Next
 
         SerialNative.ReceiveBuffer(&H0) = &H18
@@ -951,14 +954,14 @@ cRCAsBinStringDone:
                 (value = &H169) Or _
                 (value = &H16A) Or _
                 (value = &H16B) Then
-                    If SerialNative.ReceivedByteCount > UBound(SerialNative.TransmitBuffer) Then
+                    If dataIndex > UBound(SerialNative.TransmitBuffer) Then
                         result = -1
                         GoTo cRCAsBinStringDone
                     End If
-                    SerialNative.TransmitBuffer(SerialNative.ReceivedByteCount) = (value And &HFF)
-                    SerialNative.ReceivedByteCount = SerialNative.ReceivedByteCount + 1
+                    SerialNative.TransmitBuffer(dataIndex) = (value And &HFF)
+                    SerialNative.ReceivedByteCount = dataIndex
                     SerialNative.Crc32Value = SerialNative.BuildCrc32Table(&HEDB88320, -1)
-                    SerialNative.Crc32Value = SerialNative.UpdateCrc32(0, SerialNative.ReceivedByteCount, SerialNative.Crc32Value)
+                    SerialNative.Crc32Value = SerialNative.UpdateCrc32(0, dataIndex + 1, SerialNative.Crc32Value)
                     crcByte3 = ReadUnescapedByte() And &HFF
                     crcByte2 = ReadUnescapedByte() And &HFF
                     crcByte1 = ReadUnescapedByte() And &HFF
@@ -977,6 +980,7 @@ cRCAsBinStringDone:
                     value = &H10
                     Exit Do
                 End If
+            Else
                 If value = &HFFFFFFFE Then 'No more data available on timeout
                     value = &HFFFFFFFE
                     Exit Do
