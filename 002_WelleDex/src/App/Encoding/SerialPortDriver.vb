@@ -93,7 +93,7 @@ Module SerialPortDriver
         Array.Copy(SerialNative.ChunkBuffer, 0, receiveCache, offset, bytesRead)
         Sleep(10)
 
-        Return count
+        Return bytesRead
 
     End Function
 
