@@ -159,6 +159,7 @@ LOOPTOSENDTHEWHOLEFILE:
                     Exit Sub
                 Case -1
                 Case Else
+                    CloseHandle(SerialNative.FileHandle)
                     GoTo L_DICHIARAFATTO
             End Select
 

@@ -133,6 +133,7 @@ NextFile:
                     Exit Sub
                 Case -1
                 Case Else
+                    CloseHandle(SerialNative.FileHandle)
                     GoTo Finish
             End Select
             If _retryOnTimeout Then
