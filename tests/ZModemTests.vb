@@ -143,6 +143,20 @@ Public Class ZModemTests
     End Sub
 
     <Theory, InlineData("002"), InlineData("001")>
+    Public Sub DownloadWithBadFileHeaderIsReleased(part As String)
+        Using cable As New Cable()
+            Dim p = Component(part, 1, cable.Folder)
+            p.C.XferStart = True
+            cable.PeerWrite(HexHeader(0))       ' ZRQINIT
+            Assert.Equal(21, cable.PeerRead(21).Length)   ' ZRINIT
+            cable.PeerWrite(HexHeader(4))       ' ZFILE
+            cable.PeerWrite(Encoding.ASCII.GetBytes("a.bin" & vbNullChar & "3" & vbNullChar).Concat({CByte(24), CByte(&H6B), CByte(0), CByte(0)}).ToArray())   ' its file information with a wrong CRC
+            Assert.True(p.Saw("AbortTransfer", 30000))
+            Assert.Equal(0, p.Count("StartFile"))
+        End Using
+    End Sub
+
+    <Theory, InlineData("002"), InlineData("001")>
     Public Sub DownloadReadsBinaryHeaders(part As String)
         Using cable As New Cable()
             Dim p = Component(part, 1, cable.Folder)
