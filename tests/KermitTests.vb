@@ -113,4 +113,51 @@ Public Class KermitTests
         End Using
     End Sub
 
+    ''' <summary>One Kermit packet with a type-1 check: MARK LEN SEQ TYPE DATA CHECK, then CR.</summary>
+    Private Shared Function Packet(type As Char, seq As Integer, data As String) As Byte()
+        Dim b As New List(Of Byte) From {1, CByte(35 + data.Length), CByte(32 + seq), CByte(AscW(type))}
+        b.AddRange(Text.Encoding.ASCII.GetBytes(data))
+        Dim s = b.Skip(1).Sum(Function(x) CInt(x))
+        b.Add(CByte(32 + ((s + ((s And 192) \ 64)) And 63)))
+        b.Add(13)
+        Return b.ToArray()
+    End Function
+
+    ''' <summary>Reads the component's next short packet as its type, sequence and data chars, or Nothing.</summary>
+    Private Shared Function NextPacket(cable As Cable, Optional ms As Integer = 5000) As String
+        Dim m As Byte()
+        Do
+            m = cable.PeerRead(1, ms)
+            If m.Length = 0 Then Return Nothing
+        Loop Until m(0) = 1
+        Dim rest = Text.Encoding.GetEncoding(28591).GetString(cable.PeerRead(cable.PeerRead(1).Single() - 32 + 1))
+        Return rest.Substring(1, 1) & rest.Substring(0, 1) & rest.Substring(2, rest.Length - 4)
+    End Function
+
+    ''' <summary>Plays the receiver up to the first data block of an upload and returns that block.</summary>
+    Private Shared Function FirstBlock(cable As Cable, p As Part, work As String) As String
+        cable.MakeFile(work, "one.bin", 3001)
+        p.C.XferAddFile("one.bin")
+        p.C.XferStart = True
+        Assert.StartsWith("S ", NextPacket(cable))
+        cable.PeerWrite(Packet("Y"c, 0, "p% @-#Y1~ "))
+        Assert.StartsWith("F!", NextPacket(cable))
+        cable.PeerWrite(Packet("Y"c, 1, ""))
+        Dim block = NextPacket(cable)
+        Assert.StartsWith("D""", block)
+        Return block
+    End Function
+
+    ''' <summary>An acknowledgement of the block before (a late duplicate) brings the same block again, not the next one under its number.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadResendsBlockOnStaleAck(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            Dim block = FirstBlock(cable, p, work)
+            cable.PeerWrite(Packet("Y"c, 1, ""))
+            Assert.Equal(block, NextPacket(cable, 3000))
+        End Using
+    End Sub
+
 End Class

@@ -160,10 +160,13 @@ NextState:
                         If SerialNative.PacketType = 89 Then
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
+                                ' The same block goes out again; leaving this loop would read the
+                                ' next one under this block number.
+                                SerialTransfer.RestoreSavedBuffer()
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
                                 m_bStartedOK = True
-                                Exit Do
+                                Continue Do
                             End If
                             SerialNative.TimeoutTicks = 0
                             m_bStartedOK = False

@@ -193,10 +193,13 @@ loopState3:
                             If SerialNative.PacketType = 89 Then
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
+                                    ' The same block goes out again; loopState3 would encode the
+                                    ' next one under this sequence number.
+                                    SerialTransfer.RestoreSavedBuffer()
                                     SerialNative.TimeoutTicks = 0
                                     SerialNative.RetryCount = 0
                                     _awaitingAck = True
-                                    GoTo loopState3
+                                    Continue While
                                 End If
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
