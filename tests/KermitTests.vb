@@ -160,4 +160,38 @@ Public Class KermitTests
         End Using
     End Sub
 
+    ''' <summary>A sender that answers with NAKs only: the sixth in a row ends the download.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub DownloadGivesUpAfterSixNaks(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 1, work, peer)
+            p.C.XferStart = True
+            Thread.Sleep(500)
+            cable.PeerWrite(Packet("S"c, 0, "p% @-#Y1~ "))
+            Assert.StartsWith("Y ", NextPacket(cable))
+            For i = 1 To 6
+                cable.PeerWrite(Packet("N"c, 1, ""))
+                Thread.Sleep(300)
+            Next
+            Assert.True(p.Saw("AbortTransfer", 3000), String.Join(" ", p.Log))
+        End Using
+    End Sub
+
+    ''' <summary>A receiver that NAKs a block again and again: each NAK brings the block back, and the sixth in a row ends the upload.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadGivesUpAfterSixNaks(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            Dim block = FirstBlock(cable, p, work)
+            For i = 1 To 5
+                cable.PeerWrite(Packet("N"c, 2, ""))
+                Assert.Equal(block, NextPacket(cable))
+            Next
+            cable.PeerWrite(Packet("N"c, 2, ""))
+            Assert.True(p.Saw("AbortTransfer", 3000), String.Join(" ", p.Log))
+        End Using
+    End Sub
+
 End Class

@@ -123,7 +123,6 @@ NextState:
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
-                            SerialNative.RetryCount = 0
                             m_bStartedOK = True
                             Exit Do
                         End If
@@ -164,7 +163,6 @@ NextState:
                                 ' next one under this block number.
                                 SerialTransfer.RestoreSavedBuffer()
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 m_bStartedOK = True
                                 Continue Do
                             End If
@@ -185,7 +183,6 @@ NextState:
                             If CheckErrors() = False Then GoTo StopAll
                             SerialTransfer.RestoreSavedBuffer()
                             SerialNative.TimeoutTicks = 0
-                            SerialNative.RetryCount = 0
                             m_bStartedOK = True
                         Else
                             If SerialNative.PacketType = 66 Then GoTo StopAll
@@ -222,7 +219,6 @@ NextState:
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 m_bStartedOK = True
                                 Exit Do
                             End If
@@ -259,7 +255,6 @@ NextState:
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
-                            SerialNative.RetryCount = 0
                             m_bStartedOK = True
                             Exit Do
                         End If

@@ -104,7 +104,6 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        SerialNative.RetryCount = 0
                         m_bStartedOK = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
@@ -135,7 +134,6 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        SerialNative.RetryCount = 0
                         m_bStartedOK = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
@@ -172,7 +170,6 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        SerialNative.RetryCount = 0
                         m_bStartedOK = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         ' Type 66 ('B') after end of file is the only normal finish; it returns

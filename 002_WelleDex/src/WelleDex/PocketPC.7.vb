@@ -149,7 +149,6 @@ loopState2:
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                                 GoTo loopState2
                             End If
@@ -197,7 +196,6 @@ loopState3:
                                     ' next one under this sequence number.
                                     SerialTransfer.RestoreSavedBuffer()
                                     SerialNative.TimeoutTicks = 0
-                                    SerialNative.RetryCount = 0
                                     _awaitingAck = True
                                     Continue While
                                 End If
@@ -222,7 +220,6 @@ loopState3:
                                 ' waiting in this inner loop.
                                 SerialTransfer.RestoreSavedBuffer()
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Else
                                 If SerialNative.PacketType = 66 Then GoTo EndSub
@@ -269,7 +266,6 @@ loopState4:
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
                                     SerialNative.TimeoutTicks = 0
-                                    SerialNative.RetryCount = 0
                                     _awaitingAck = True
                                     GoTo loopState4
                                 End If
@@ -306,7 +302,6 @@ loopState4:
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                                 GoTo loopState4
                             End If

@@ -147,7 +147,6 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
@@ -191,7 +190,6 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
@@ -245,7 +243,6 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             ' In the Z state a 66 header ends the transfer normally with
                             ' FinishTransfer, unlike the other states, where 66 aborts through
