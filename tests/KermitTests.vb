@@ -113,6 +113,23 @@ Public Class KermitTests
         End Using
     End Sub
 
+    ''' <summary>A name too long for a short packet goes out in an extended-length file header.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadLongName(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            Dim name = New String("n"c, 100) & ".bin"
+            cable.MakeFile(work, name, 1500)
+            p.C.XferAddFile(name)
+            Dim k = Kermit(cable, peer, "receive")
+            p.C.XferStart = True
+            Assert.True(p.Saw("FinishTransfer", 30000), String.Join(" ", p.Log))
+            Assert.True(k.WaitForExit(20000))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(work, name)), File.ReadAllBytes(Path.Combine(peer, name)))
+        End Using
+    End Sub
+
     ''' <summary>One Kermit packet with a type-1 check: MARK LEN SEQ TYPE DATA CHECK, then CR.</summary>
     Private Shared Function Packet(type As Char, seq As Integer, data As String) As Byte()
         Dim b As New List(Of Byte) From {1, CByte(35 + data.Length), CByte(32 + seq), CByte(AscW(type))}

@@ -237,7 +237,8 @@ Module SerialTransfer
 		totalLength = length + GetModeWidth()
 		SerialNative.Checksum = 0
 		' Lengths up to 93 fit one char, at most &H7D after the shift; longer packets use a zero
-		' length char and a base-95 pair, so 200 becomes 2 and 10.
+		' length char and a base-95 pair that counts only data and check chars, so 202 becomes 2
+		' and 10.
 		If totalLength < 94 Then
 			'encode the length into 1 byte
 			SerialNative.ReceiveBuffer(1) = ShiftUp32(totalLength)
@@ -249,32 +250,35 @@ Module SerialTransfer
 			SerialNative.EncodedLength = 4
 		Else
 			'encode the length into the extended header
+			' The header check and the block check both sum the chars as sent, as DecodeHeader does.
 			Dim headerSum As Object = 0
+			totalLength -= 2
 			SerialNative.ReceiveBuffer(1) = ShiftUp32(0)
-			UpdateChecksum(0)
+			UpdateChecksum(SerialNative.ReceiveBuffer(1))
+			headerSum += SerialNative.ReceiveBuffer(1)
 
 			SerialNative.ReceiveBuffer(2) = ShiftUp32(sequence)
-			UpdateChecksum(sequence)
-			headerSum += sequence
+			UpdateChecksum(SerialNative.ReceiveBuffer(2))
+			headerSum += SerialNative.ReceiveBuffer(2)
 
 			SerialNative.ReceiveBuffer(3) = packetType
 			UpdateChecksum(packetType)
 			headerSum += packetType
 
 			SerialNative.ReceiveBuffer(4) = ShiftUp32(totalLength \ 95)
-			UpdateChecksum(totalLength \ 95)
-			headerSum += totalLength \ 95
+			UpdateChecksum(SerialNative.ReceiveBuffer(4))
+			headerSum += SerialNative.ReceiveBuffer(4)
 
 			SerialNative.ReceiveBuffer(5) = ShiftUp32(totalLength Mod 95)
-			UpdateChecksum(totalLength Mod 95)
-			headerSum += totalLength Mod 95
+			UpdateChecksum(SerialNative.ReceiveBuffer(5))
+			headerSum += SerialNative.ReceiveBuffer(5)
 
-			' And binds looser than +, so this is (sum + ShiftRight(sum, 6)) And &H3F, folding the
-			' header sum into 6 bits; a sum of 200 gives (200 + 3) And 63 = 11.
-			headerSum = headerSum + SerialNative.ShiftRight(headerSum, 6) And &H3F
+			' And binds looser than +, so this is (sum + ShiftRight(sum, 6)) And &H3F on the low 8
+			' bits, folding the header sum into 6 bits; a sum of 200 gives (200 + 3) And 63 = 11.
+			headerSum = (headerSum And &HFF) + SerialNative.ShiftRight(headerSum And &HFF, 6) And &H3F
 
 			SerialNative.ReceiveBuffer(6) = ShiftUp32(headerSum)
-			UpdateChecksum(headerSum)
+			UpdateChecksum(SerialNative.ReceiveBuffer(6))
 
 			SerialNative.EncodedLength = 7
 		End If
