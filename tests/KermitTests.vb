@@ -165,6 +165,24 @@ Public Class KermitTests
         Return block
     End Function
 
+    ''' <summary>A NAK of the file header brings the same header again.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadResendsFileHeaderOnNak(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            cable.MakeFile(work, "one.bin", 3001)
+            p.C.XferAddFile("one.bin")
+            p.C.XferStart = True
+            Assert.StartsWith("S ", NextPacket(cable))
+            cable.PeerWrite(Packet("Y"c, 0, "p% @-#Y1~ "))
+            Dim header = NextPacket(cable)
+            Assert.StartsWith("F!one.bin", header)
+            cable.PeerWrite(Packet("N"c, 1, ""))
+            Assert.Equal(header, NextPacket(cable))
+        End Using
+    End Sub
+
     ''' <summary>An acknowledgement of the block before (a late duplicate) brings the same block again, not the next one under its number.</summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub UploadResendsBlockOnStaleAck(part As String)

@@ -95,6 +95,8 @@ NextState:
                     If SerialNative.StopRequested = True Then GoTo StopAll
                     SerialNative.ClearReceiveQueue()
                     SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
+                    ' Resends below go through RestoreSavedBuffer: DecodeHeader reuses TransmitBuffer, so
+                    ' encoding the header again would send the reply just read in place of the name.
                     Do
                         If SerialNative.StopRequested = True Then GoTo StopAll
                         SerialTransfer.DecodeHeader()
@@ -106,7 +108,8 @@ NextState:
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
                                 m_bStartedOK = True
-                                Exit Do
+                                SerialTransfer.RestoreSavedBuffer()
+                                Continue Do
                             End If
                             SerialNative.TimeoutTicks = 0
                             SerialNative.RetryCount = 0
@@ -124,14 +127,16 @@ NextState:
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
                             m_bStartedOK = True
-                            Exit Do
+                            SerialTransfer.RestoreSavedBuffer()
+                            Continue Do
                         End If
                         If SerialNative.PacketType = 66 Then GoTo StopAll
                         If m_bNotExecuteProcedure = True Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
                             m_bNotExecuteProcedure = False
                             m_bStartedOK = True
-                            Exit Do
+                            SerialTransfer.RestoreSavedBuffer()
+                            Continue Do
                         End If
                     Loop
                 Loop

@@ -121,6 +121,8 @@ loopState2:
                         If SerialNative.StopRequested Then GoTo EndSub
                         SerialNative.ClearReceiveQueue()
                         SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
+                        ' Resends below go through RestoreSavedBuffer: DecodeHeader reuses TransmitBuffer, so
+                        ' encoding the header again would send the reply just read in place of the name.
                         While True
                             If SerialNative.StopRequested Then GoTo EndSub
                             SerialTransfer.DecodeHeader()
@@ -132,7 +134,8 @@ loopState2:
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
                                     _awaitingAck = True
-                                    GoTo loopState2
+                                    SerialTransfer.RestoreSavedBuffer()
+                                    Continue While
                                 End If
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
@@ -150,7 +153,8 @@ loopState2:
                                 If Not TryRetry() Then GoTo EndSub
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = True
-                                GoTo loopState2
+                                SerialTransfer.RestoreSavedBuffer()
+                                Continue While
                             End If
                             If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
@@ -161,7 +165,8 @@ loopState2:
 
                                 _retryOnTimeout = False
                                 _awaitingAck = True
-                                GoTo loopState2
+                                SerialTransfer.RestoreSavedBuffer()
+                                Continue While
                             End If
                         End While
                     End While
