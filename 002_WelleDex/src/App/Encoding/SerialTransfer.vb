@@ -94,7 +94,7 @@ Module SerialTransfer
 		End If
 		Array.Copy(SerialNative.ChunkBuffer, 0, PacketBuffer, offset, bytesRead)
 		Sleep(10)
-		Return count
+		Return bytesRead
 	End Function
 
 	Friend Function TryReadByte() As Boolean
@@ -766,7 +766,7 @@ Module SerialTransfer
 			properties = properties Or &H2
 			If (MaxFileSize > &H400) And FileProperties <> &H0 Then
 				MaxFileSize = &H400	'Max File size is 1024
-			Else
+			ElseIf MaxFileSize < 0 Then
 				MaxFileSize = -1	'OO RANGE means "nolimit" can not be expressed
 			End If
 		End If
