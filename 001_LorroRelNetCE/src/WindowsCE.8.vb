@@ -125,6 +125,8 @@ KReceiveAgain:
                         m_bStartedOK = False
                         SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                         CloseHandle(SerialNative.FileHandle)
+                        ' Marked closed, so a later close does not hit a reused handle.
+                        SerialNative.FileHandle = -1
                         RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                         SerialNative.State = 90 'Z
                         GoTo KReceiveAgain

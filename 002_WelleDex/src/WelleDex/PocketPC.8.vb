@@ -178,6 +178,8 @@ Partial Public Class PocketPC
                                 _awaitingAck = False
                                 SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 CloseHandle(SerialNative.FileHandle)
+                                ' Marked closed, so a later close does not hit a reused handle.
+                                SerialNative.FileHandle = -1
                                 RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                 SerialNative.State = 90
                                 Continue Do
