@@ -113,4 +113,120 @@ Public Class KermitTests
         End Using
     End Sub
 
+    ''' <summary>A name too long for a short packet goes out in an extended-length file header.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadLongName(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            Dim name = New String("n"c, 100) & ".bin"
+            cable.MakeFile(work, name, 1500)
+            p.C.XferAddFile(name)
+            Dim k = Kermit(cable, peer, "receive")
+            p.C.XferStart = True
+            Assert.True(p.Saw("FinishTransfer", 30000), String.Join(" ", p.Log))
+            Assert.True(k.WaitForExit(20000))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(work, name)), File.ReadAllBytes(Path.Combine(peer, name)))
+        End Using
+    End Sub
+
+    ''' <summary>One Kermit packet with a type-1 check: MARK LEN SEQ TYPE DATA CHECK, then CR.</summary>
+    Private Shared Function Packet(type As Char, seq As Integer, data As String) As Byte()
+        Dim b As New List(Of Byte) From {1, CByte(35 + data.Length), CByte(32 + seq), CByte(AscW(type))}
+        b.AddRange(Text.Encoding.ASCII.GetBytes(data))
+        Dim s = b.Skip(1).Sum(Function(x) CInt(x))
+        b.Add(CByte(32 + ((s + ((s And 192) \ 64)) And 63)))
+        b.Add(13)
+        Return b.ToArray()
+    End Function
+
+    ''' <summary>Reads the component's next short packet as its type, sequence and data chars, or Nothing.</summary>
+    Private Shared Function NextPacket(cable As Cable, Optional ms As Integer = 5000) As String
+        Dim m As Byte()
+        Do
+            m = cable.PeerRead(1, ms)
+            If m.Length = 0 Then Return Nothing
+        Loop Until m(0) = 1
+        Dim rest = Text.Encoding.GetEncoding(28591).GetString(cable.PeerRead(cable.PeerRead(1).Single() - 32 + 1))
+        Return rest.Substring(1, 1) & rest.Substring(0, 1) & rest.Substring(2, rest.Length - 4)
+    End Function
+
+    ''' <summary>Plays the receiver up to the first data block of an upload and returns that block.</summary>
+    Private Shared Function FirstBlock(cable As Cable, p As Part, work As String) As String
+        cable.MakeFile(work, "one.bin", 3001)
+        p.C.XferAddFile("one.bin")
+        p.C.XferStart = True
+        Assert.StartsWith("S ", NextPacket(cable))
+        cable.PeerWrite(Packet("Y"c, 0, "p% @-#Y1~ "))
+        Assert.StartsWith("F!", NextPacket(cable))
+        cable.PeerWrite(Packet("Y"c, 1, ""))
+        Dim block = NextPacket(cable)
+        Assert.StartsWith("D""", block)
+        Return block
+    End Function
+
+    ''' <summary>A NAK of the file header brings the same header again.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadResendsFileHeaderOnNak(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            cable.MakeFile(work, "one.bin", 3001)
+            p.C.XferAddFile("one.bin")
+            p.C.XferStart = True
+            Assert.StartsWith("S ", NextPacket(cable))
+            cable.PeerWrite(Packet("Y"c, 0, "p% @-#Y1~ "))
+            Dim header = NextPacket(cable)
+            Assert.StartsWith("F!one.bin", header)
+            cable.PeerWrite(Packet("N"c, 1, ""))
+            Assert.Equal(header, NextPacket(cable))
+        End Using
+    End Sub
+
+    ''' <summary>An acknowledgement of the block before (a late duplicate) brings the same block again, not the next one under its number.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadResendsBlockOnStaleAck(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            Dim block = FirstBlock(cable, p, work)
+            cable.PeerWrite(Packet("Y"c, 1, ""))
+            Assert.Equal(block, NextPacket(cable, 3000))
+        End Using
+    End Sub
+
+    ''' <summary>A sender that answers with NAKs only: the sixth in a row ends the download.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub DownloadGivesUpAfterSixNaks(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 1, work, peer)
+            p.C.XferStart = True
+            Thread.Sleep(500)
+            cable.PeerWrite(Packet("S"c, 0, "p% @-#Y1~ "))
+            Assert.StartsWith("Y ", NextPacket(cable))
+            For i = 1 To 6
+                cable.PeerWrite(Packet("N"c, 1, ""))
+                Thread.Sleep(300)
+            Next
+            Assert.True(p.Saw("AbortTransfer", 3000), String.Join(" ", p.Log))
+        End Using
+    End Sub
+
+    ''' <summary>A receiver that NAKs a block again and again: each NAK brings the block back, and the sixth in a row ends the upload.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub UploadGivesUpAfterSixNaks(part As String)
+        Using cable As New Cable()
+            Dim work As String = Nothing, peer As String = Nothing
+            Dim p = Start(cable, part, 0, work, peer)
+            Dim block = FirstBlock(cable, p, work)
+            For i = 1 To 5
+                cable.PeerWrite(Packet("N"c, 2, ""))
+                Assert.Equal(block, NextPacket(cable))
+            Next
+            cable.PeerWrite(Packet("N"c, 2, ""))
+            Assert.True(p.Saw("AbortTransfer", 3000), String.Join(" ", p.Log))
+        End Using
+    End Sub
+
 End Class

@@ -95,6 +95,8 @@ NextState:
                     If SerialNative.StopRequested = True Then GoTo StopAll
                     SerialNative.ClearReceiveQueue()
                     SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
+                    ' Resends below go through RestoreSavedBuffer: DecodeHeader reuses TransmitBuffer, so
+                    ' encoding the header again would send the reply just read in place of the name.
                     Do
                         If SerialNative.StopRequested = True Then GoTo StopAll
                         SerialTransfer.DecodeHeader()
@@ -106,7 +108,8 @@ NextState:
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
                                 m_bStartedOK = True
-                                Exit Do
+                                SerialTransfer.RestoreSavedBuffer()
+                                Continue Do
                             End If
                             SerialNative.TimeoutTicks = 0
                             SerialNative.RetryCount = 0
@@ -123,16 +126,17 @@ NextState:
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
-                            SerialNative.RetryCount = 0
                             m_bStartedOK = True
-                            Exit Do
+                            SerialTransfer.RestoreSavedBuffer()
+                            Continue Do
                         End If
                         If SerialNative.PacketType = 66 Then GoTo StopAll
                         If m_bNotExecuteProcedure = True Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
                             m_bNotExecuteProcedure = False
                             m_bStartedOK = True
-                            Exit Do
+                            SerialTransfer.RestoreSavedBuffer()
+                            Continue Do
                         End If
                     Loop
                 Loop
@@ -160,10 +164,12 @@ NextState:
                         If SerialNative.PacketType = 89 Then
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
+                                ' The same block goes out again; leaving this loop would read the
+                                ' next one under this block number.
+                                SerialTransfer.RestoreSavedBuffer()
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 m_bStartedOK = True
-                                Exit Do
+                                Continue Do
                             End If
                             SerialNative.TimeoutTicks = 0
                             m_bStartedOK = False
@@ -182,7 +188,6 @@ NextState:
                             If CheckErrors() = False Then GoTo StopAll
                             SerialTransfer.RestoreSavedBuffer()
                             SerialNative.TimeoutTicks = 0
-                            SerialNative.RetryCount = 0
                             m_bStartedOK = True
                         Else
                             If SerialNative.PacketType = 66 Then GoTo StopAll
@@ -219,7 +224,6 @@ NextState:
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 m_bStartedOK = True
                                 Exit Do
                             End If
@@ -256,7 +260,6 @@ NextState:
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
-                            SerialNative.RetryCount = 0
                             m_bStartedOK = True
                             Exit Do
                         End If

@@ -104,7 +104,6 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        SerialNative.RetryCount = 0
                         m_bStartedOK = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
@@ -126,6 +125,8 @@ KReceiveAgain:
                         m_bStartedOK = False
                         SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                         CloseHandle(SerialNative.FileHandle)
+                        ' Marked closed, so a later close does not hit a reused handle.
+                        SerialNative.FileHandle = -1
                         RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                         SerialNative.State = 90 'Z
                         GoTo KReceiveAgain
@@ -135,7 +136,6 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        SerialNative.RetryCount = 0
                         m_bStartedOK = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
@@ -172,7 +172,6 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        SerialNative.RetryCount = 0
                         m_bStartedOK = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         ' Type 66 ('B') after end of file is the only normal finish; it returns

@@ -121,6 +121,8 @@ loopState2:
                         If SerialNative.StopRequested Then GoTo EndSub
                         SerialNative.ClearReceiveQueue()
                         SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
+                        ' Resends below go through RestoreSavedBuffer: DecodeHeader reuses TransmitBuffer, so
+                        ' encoding the header again would send the reply just read in place of the name.
                         While True
                             If SerialNative.StopRequested Then GoTo EndSub
                             SerialTransfer.DecodeHeader()
@@ -132,7 +134,8 @@ loopState2:
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
                                     _awaitingAck = True
-                                    GoTo loopState2
+                                    SerialTransfer.RestoreSavedBuffer()
+                                    Continue While
                                 End If
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
@@ -149,9 +152,9 @@ loopState2:
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
-                                GoTo loopState2
+                                SerialTransfer.RestoreSavedBuffer()
+                                Continue While
                             End If
                             If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
@@ -162,7 +165,8 @@ loopState2:
 
                                 _retryOnTimeout = False
                                 _awaitingAck = True
-                                GoTo loopState2
+                                SerialTransfer.RestoreSavedBuffer()
+                                Continue While
                             End If
                         End While
                     End While
@@ -193,10 +197,12 @@ loopState3:
                             If SerialNative.PacketType = 89 Then
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
+                                    ' The same block goes out again; loopState3 would encode the
+                                    ' next one under this sequence number.
+                                    SerialTransfer.RestoreSavedBuffer()
                                     SerialNative.TimeoutTicks = 0
-                                    SerialNative.RetryCount = 0
                                     _awaitingAck = True
-                                    GoTo loopState3
+                                    Continue While
                                 End If
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
@@ -219,7 +225,6 @@ loopState3:
                                 ' waiting in this inner loop.
                                 SerialTransfer.RestoreSavedBuffer()
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Else
                                 If SerialNative.PacketType = 66 Then GoTo EndSub
@@ -266,7 +271,6 @@ loopState4:
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
                                     SerialNative.TimeoutTicks = 0
-                                    SerialNative.RetryCount = 0
                                     _awaitingAck = True
                                     GoTo loopState4
                                 End If
@@ -303,7 +307,6 @@ loopState4:
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                                 GoTo loopState4
                             End If

@@ -147,7 +147,6 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
@@ -179,6 +178,8 @@ Partial Public Class PocketPC
                                 _awaitingAck = False
                                 SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 CloseHandle(SerialNative.FileHandle)
+                                ' Marked closed, so a later close does not hit a reused handle.
+                                SerialNative.FileHandle = -1
                                 RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                 SerialNative.State = 90
                                 Continue Do
@@ -191,7 +192,6 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             Case 66
                                 ReleaseTransfer()
@@ -245,7 +245,6 @@ Partial Public Class PocketPC
                                     Exit Sub
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                SerialNative.RetryCount = 0
                                 _awaitingAck = True
                             ' In the Z state a 66 header ends the transfer normally with
                             ' FinishTransfer, unlike the other states, where 66 aborts through
