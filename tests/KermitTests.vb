@@ -53,15 +53,15 @@ Public Class KermitTests
             Dim work As String = Nothing, peer As String = Nothing
             Dim p = Start(cable, part, 1, work, peer)
             cable.MakeFile(peer, "one.bin", 3001)
-            cable.MakeFile(peer, "two.txt", 1234)
+            cable.MakeFile(peer, "two#0000.txt", 1234)
             p.C.XferStart = True
-            Dim k = Kermit(cable, peer, "msend one.bin two.txt")
+            Dim k = Kermit(cable, peer, "msend one.bin two?0000.txt")
             Assert.True(p.Saw("FinishTransfer", 60000), String.Join(" ", p.Log))
             Assert.True(k.WaitForExit(20000))
             Assert.Equal(0, k.ExitCode)
             Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "one.bin")), File.ReadAllBytes(Path.Combine(work, "one.bin")))
-            Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "two.txt")), File.ReadAllBytes(Path.Combine(work, "two.txt")))
-            Assert.Equal("StartFile:one.bin FinishFile:one.bin StartFile:two.txt FinishFile:two.txt FinishTransfer", Files(p))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(peer, "two#0000.txt")), File.ReadAllBytes(Path.Combine(work, "two#0000.txt")))
+            Assert.Equal("StartFile:one.bin FinishFile:one.bin StartFile:two#0000.txt FinishFile:two#0000.txt FinishTransfer", Files(p))
         End Using
     End Sub
 

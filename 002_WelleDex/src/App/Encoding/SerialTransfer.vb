@@ -822,24 +822,46 @@ Module SerialTransfer
 
 	Friend Sub ParseHeader()
 		Dim index As Integer
+		Dim current, repeatCount, flag As Byte
 		SerialNative.FileLength = 0 'length of the file
 		'check the validity of the characters in the contents of the packet and copy it
 		Dim readingName As Boolean 'loop control
 		readingName = True
 		SerialNative.FilePath = ""
-		' The name ends at a null or space; ':' and '\' are dropped rather than ending it, so
-		' "C:\a.txt" yields "Ca.txt". Digits after the name build the length, other chars are
-		' skipped, and a null or space ends it: "a.txt", null, "2500" gives length 2500.
+		' The name ends at a null, a space stays in it; ':' and '\' are dropped rather than ending
+		' it, so "C:\a.txt" yields "Ca.txt". Digits after the name build the length, other chars
+		' are skipped, and a null or space ends it: "a.txt", null, "2500" gives length 2500.
+		' The chars come prefixed as in a D packet and are decoded as WriteEncodedOutput does, so
+		' "a~$0.txt" names "a0000.txt".
 		For index = HeaderIndex To HeaderIndex + SerialNative.ContentLength - 1
+			current = SerialNative.TransmitBuffer(index)
+			repeatCount = 1
+			If UseCompression And current = RepeatPrefix Then
+				repeatCount = ShiftDown32(SerialNative.TransmitBuffer(index + 1))
+				index += 2
+				current = SerialNative.TransmitBuffer(index)
+			End If
+			flag = 0
+			If UseCommentPrefix And current = CommentPrefix Then
+				flag = &H80
+				index += 1
+				current = SerialNative.TransmitBuffer(index)
+			End If
+			If current = ControlPrefix Then
+				index += 1
+				current = SerialNative.TransmitBuffer(index)
+				If (current And &H7F) > 62 And (current And &H7F) < 96 Then current = ToggleBit6(current)
+			End If
+			current = current Or flag
 			'if one of these characters, stop
-			If Not (SerialNative.TransmitBuffer(index) = &H3A) And Not (SerialNative.TransmitBuffer(index) = &H5C) And readingName And Not (SerialNative.TransmitBuffer(index) = &H0) Then
+			If Not (current = &H3A) And Not (current = &H5C) And readingName And Not (current = &H0) Then
 				'append to the filename
-				SerialNative.FilePath = SerialNative.FilePath & Chr(SerialNative.TransmitBuffer(index))
-			ElseIf readingName And (SerialNative.TransmitBuffer(index) = &H0 Or SerialNative.TransmitBuffer(index) = &H20) Then
+				SerialNative.FilePath = SerialNative.FilePath & New String(Chr(current), repeatCount)
+			ElseIf readingName And (current = &H0 Or current = &H20) Then
 				readingName = False
-			ElseIf Not readingName And SerialNative.TransmitBuffer(index) >= &H30 And SerialNative.TransmitBuffer(index) <= &H39 Then
-				SerialNative.FileLength = SerialNative.FileLength * &HA + CInt(SerialNative.TransmitBuffer(index)) - CInt(&H30)
-			ElseIf Not readingName And (SerialNative.TransmitBuffer(index) = &H0 Or SerialNative.TransmitBuffer(index) = &H20) Then
+			ElseIf Not readingName And current >= &H30 And current <= &H39 Then
+				SerialNative.FileLength = SerialNative.FileLength * &HA + CInt(current) - CInt(&H30)
+			ElseIf Not readingName And (current = &H0 Or current = &H20) Then
 				'end of file length
 				Exit For
 			End If
