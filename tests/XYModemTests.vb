@@ -87,21 +87,26 @@ Public Class XYModemTests
         Next
     End Sub
 
-    ''' <summary>Two files to rb, which purges its input before it asks for each header with 'C'.</summary>
+    ''' <summary>
+    ''' Two files to rb, which purges its input before it asks for each header with 'C'; as YModem, and as
+    ''' YModem-G, which rb's 'C' moves to YModem.
+    ''' </summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemUpload(part As String)
-        Using cable As New Cable()
-            Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
-            Dim p = Ready(part, src, 0, 3)
-            p.C.XferAddFile("a.bin")
-            p.C.XferAddFile("b.bin")
-            Dim peer = cable.StartPeer("rb", dst)
-            p.C.XferStart = True
-            Finished(p, Nothing)
-            SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
-            SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
-            If Not peer.HasExited Then peer.Kill()
-        End Using
+        For Each protocol In {3, 4}
+            Using cable As New Cable()
+                Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
+                Dim p = Ready(part, src, 0, protocol)
+                p.C.XferAddFile("a.bin")
+                p.C.XferAddFile("b.bin")
+                Dim peer = cable.StartPeer("rb", dst)
+                p.C.XferStart = True
+                Finished(p, Nothing)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+                SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
+                If Not peer.HasExited Then peer.Kill()
+            End Using
+        Next
     End Sub
 
     ''' <summary>Two files from sb; also the order of the events and what XferCurr* says during and after.</summary>

@@ -103,11 +103,19 @@ WaitForStart:
                         '------------------------------------------------------------------------------- Protokollumschaltung
                         If SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pYModemG) Then
                             m_enumProtocol = enumProtocol.pYModem
+                            ' 'C' is the start byte from now on, as in YModem.
+                            SerialNative.SingleByteToSend = 67
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = False
                             Exit Do
                         ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
                             m_enumProtocol = enumProtocol.pXModem1K
                             SerialNative.XModemBlockSize = 1024
                             BLOCK_SIZE = 2
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = False
                             Exit Do
                         End If
                         '-------------------------------------------------------------------------------

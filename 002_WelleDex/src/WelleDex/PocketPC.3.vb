@@ -83,7 +83,11 @@ WAITFORSTART:
                     'this is old protocol do not let G work
                     _activeProtocol = enumProtocol.pYModem
                     ' The receiver asked with 'C', not 'G', so the transfer falls back to YModem
-                    ' with an acknowledgement after every block.
+                    ' with an acknowledgement after every block, and 'C' is the start byte from now on.
+                    SerialNative.SingleByteToSend = &H43
+                    SerialNative.TimeoutTicks = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = False
                     Exit Do
                 ElseIf SerialNative.TxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pXModemChecksum Then
                     ' A checksum sender that sees 'C' switches to 1K blocks with a two-byte CRC.
@@ -91,6 +95,9 @@ WAITFORSTART:
                     'upgrade this to 1k
                     SerialNative.XModemBlockSize = 1024
                     _eventMask = 2
+                    SerialNative.TimeoutTicks = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = False
                     Exit Do
                 End If
             End If
