@@ -109,6 +109,28 @@ Public Class XYModemTests
         Next
     End Sub
 
+    ''' <summary>The test, as receiver, answers the header with ACK 'C' a moment later and NAKs block 1 once: block 1 follows that reply and comes again.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub YModemUploadWaitsForHeaderReply(part As String)
+        Using cable As New Cable()
+            Dim src = Folder(cable, "src", 1000)
+            Dim p = Ready(part, src, 0, 3)
+            p.C.XferAddFile("a.bin")
+            p.C.XferStart = True
+            cable.PeerWrite({67})
+            Assert.Equal(0, CInt(cable.PeerRead(1029, 10000)(1)))
+            Threading.Thread.Sleep(300) ' the receiver opens its file
+            cable.PeerWrite({6, 67})
+            Assert.Equal(1, CInt(cable.PeerRead(1029, 10000)(1)))
+            cable.PeerWrite({21})
+            Assert.Equal(1, CInt(cable.PeerRead(1029, 10000)(1)))
+            cable.PeerWrite({6})
+            Assert.Equal(4, CInt(cable.PeerRead(1, 10000)(0)))
+            cable.PeerWrite({6, 67})
+            Finished(p, Nothing)
+        End Using
+    End Sub
+
     ''' <summary>Two files from sb; also the order of the events and what XferCurr* says during and after.</summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemDownloadTwoFiles(part As String)

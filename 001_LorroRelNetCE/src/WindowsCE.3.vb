@@ -229,9 +229,34 @@ WechselNachYModemG:
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
                 SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
 
-                ' The header is sent without waiting for an acknowledgement; the first data block
-                ' follows directly.
                 SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
+
+                ' The receiver acknowledges the header and asks for the data with its start byte
+                ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
+                ' read as the reply to block 1.
+                SerialNative.TimeoutTicks = 0
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = True
+                Do
+                    If SerialNative.StopRequested Then
+                        TrThread_Close()
+                        Exit Sub
+                    End If
+                    Dim AnzChars As Integer
+                    AnzChars = SerialNative.GetInputQueueLength
+                    If AnzChars >= 1 Then
+                        SerialNative.WriteBuffer(AnzChars)
+                        If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then Exit Do
+                    End If
+                    If m_bNotExecuteProcedure = True Then
+                        If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo Err_Syst
+                        m_bNotExecuteProcedure = False
+                        m_bStartedOK = True
+                    End If
+                    Call Sleep(10)
+                Loop
+                SerialNative.TimeoutTicks = 0
+                m_bStartedOK = False
                 '-------------------------------------------------------------------------------
             ElseIf m_enumProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()

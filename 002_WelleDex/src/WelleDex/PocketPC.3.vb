@@ -196,6 +196,29 @@ REDOTHETRANSFER:
                 ' For a 1024-byte CRC block that is 1024 + 4 + 1 = 1029 bytes, and for a 128-byte
                 ' checksum block 128 + 4 + 0 = 132.
                 SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
+
+                ' The receiver acknowledges the header and asks for the data with its start byte
+                ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
+                ' read as the reply to block 1.
+                SerialNative.TimeoutTicks = 0
+                _retryOnTimeout = False
+                _awaitingAck = True
+                Do
+                    If SerialNative.StopRequested = True Then GoTo PROC_EXIT
+                    DataLength = SerialNative.GetInputQueueLength()
+                    If DataLength >= 1 Then
+                        SerialNative.WriteBuffer(DataLength)
+                        If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then Exit Do
+                    End If
+                    If _retryOnTimeout Then
+                        If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then GoTo PROC_ERR
+                        _retryOnTimeout = False
+                        _awaitingAck = True
+                    End If
+                    Sleep(10)
+                Loop
+                SerialNative.TimeoutTicks = 0
+                _awaitingAck = False
             ElseIf _activeProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()
             End If
