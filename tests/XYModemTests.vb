@@ -157,6 +157,27 @@ Public Class XYModemTests
         End Using
     End Sub
 
+    ''' <summary>The test, as sender, loses the ACK of the last block and sends that block again before EOT: the file holds it once.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub XModemDownloadRepeatedLastBlock(part As String)
+        Using cable As New Cable()
+            Dim dst = Folder(cable, "dst")
+            Dim p = Ready(part, dst, 1, 0)
+            p.C.XferSetDstFile("in.bin")
+            p.C.XferStart = True
+            Assert.Equal(21, CInt(cable.PeerRead(1, 10000)(0)))
+            Dim data = Enumerable.Range(0, 128).Select(Function(i) CByte(i)).ToArray()
+            Dim block = {CByte(1), CByte(1), CByte(254)}.Concat(data).Concat({CByte(data.Sum(Function(b) CInt(b)) Mod 256)}).ToArray()
+            For i = 1 To 2
+                cable.PeerWrite(block)
+                Assert.Equal(6, CInt(cable.PeerRead(1, 10000)(0)))
+            Next
+            cable.PeerWrite({4})
+            Assert.True(p.Saw("FinishTransfer", WaitMs), String.Join(",", p.Log))
+            Assert.Equal(data, File.ReadAllBytes(Path.Combine(dst, "in.bin")))
+        End Using
+    End Sub
+
     ''' <summary>sb streams 1K blocks and then 128-byte ones without waiting.</summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemGDownload(part As String)

@@ -187,14 +187,18 @@ Xmodem_init:
                 End If
 
             ElseIf SerialNative.TxBuffer(0) = EOT Then 'end of file
-                ' Length of the final block without its padding, derived from the full block size.
-                bytes_received = CInt(TableBuilder.FindLastNonMarker(block_skip))
+                ' Only a block marked ready is still unwritten: a resent duplicate was written once
+                ' already, and a header (an empty file) is no data.
+                If buffer_nonempty Then
+                    ' Length of the final block without its padding, derived from the full block size.
+                    bytes_received = CInt(TableBuilder.FindLastNonMarker(block_skip))
 
-                SerialNative.OldBytesTransferred = SerialNative.BytesTransferred 'monitoring stat
-                SerialNative.WriteBlocks(3, bytes_received) 'last block without padding
-                TotalByteReceived = TotalByteReceived + bytes_received
-                SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1 'monitoring stat
-                SerialNative.BytesTransferred = TotalByteReceived 'monitoring stat
+                    SerialNative.OldBytesTransferred = SerialNative.BytesTransferred 'monitoring stat
+                    SerialNative.WriteBlocks(3, bytes_received) 'last block without padding
+                    TotalByteReceived = TotalByteReceived + bytes_received
+                    SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1 'monitoring stat
+                    SerialNative.BytesTransferred = TotalByteReceived 'monitoring stat
+                End If
 
                 CloseHandle(SerialNative.FileHandle)
 

@@ -152,12 +152,16 @@ NextPacket:
                 GoTo Fail
             End If
         ElseIf SerialNative.TxBuffer(0) = 4 Then
-            packetLength = CInt(TableBuilder.FindLastNonMarker(_lastError))
-            SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-            SerialNative.WriteBlocks(3, packetLength)
-            _readLength = _readLength + packetLength
-            SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1
-            SerialNative.BytesTransferred = _readLength
+            ' Only a block marked ready is still unwritten: a resent duplicate was written once
+            ' already, and a header (an empty file) is no data.
+            If _portReady = True Then
+                packetLength = CInt(TableBuilder.FindLastNonMarker(_lastError))
+                SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
+                SerialNative.WriteBlocks(3, packetLength)
+                _readLength = _readLength + packetLength
+                SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1
+                SerialNative.BytesTransferred = _readLength
+            End If
             CloseHandle(SerialNative.FileHandle)
             If OneBlockDoneEvent IsNot Nothing Then
                 OneBlockDoneEvent.Invoke()
