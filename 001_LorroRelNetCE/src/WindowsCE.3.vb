@@ -167,8 +167,8 @@ WechselNachYModemG:
         Ausgabe_Datei = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.ErrorMessages(SerialNative.FileIndex)
         SerialNative.FileHandle = CreateFile(Ausgabe_Datei, &H80000000, 0, 0, 3, 128, 0)
 
-        ' A file that cannot be opened is reported and skipped. If it was the last one, control
-        ' falls through to the EOT sequence.
+        ' A file that cannot be opened is reported and skipped. If it was the last one, a YModem
+        ' batch ends with its closing header and XModem ends in an error.
         If SerialNative.FileHandle = -1 Then
             RaiseEvent HasError(Messages.GetString(924) & SerialNative.ErrorMessages(SerialNative.FileIndex))
 
@@ -178,6 +178,8 @@ WechselNachYModemG:
                 Call CloseHandle(SerialNative.FileHandle)
                 GoTo WechselNachYModemG
             End If
+            If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then GoTo BatchEnd
+            GoTo Err_Syst
             '-------------------------------------------------------------------------------
         Else
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHigh)

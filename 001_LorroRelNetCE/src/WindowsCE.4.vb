@@ -470,7 +470,6 @@ Xmodem_init:
             Else
                 buffer_nonempty = False
                 SerialNative.ReceiveBuffer(0) = NAK
-                SerialNative.WriteChunks(0, 1)
                 If m_enumProtocol <> enumProtocol.pYModemG Then
                     SerialNative.WriteChunks(0, 1)
                 End If

@@ -132,7 +132,7 @@ REDOTHETRANSFER:
         SerialNative.FileHandle = CreateFile(sourceFile, &H80000000, 0, 0, 3, 128, 0)
 
         ' -1 is the invalid handle value. The file is reported and skipped. If it was the last
-        ' file, control falls through to the end-of-file signal below.
+        ' file, a YModem batch ends with its closing header and XModem ends in an error.
         If SerialNative.FileHandle = -1 Then
             If HasErrorEvent IsNot Nothing Then
                 HasErrorEvent.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileIndex))
@@ -142,6 +142,8 @@ REDOTHETRANSFER:
                 CloseHandle(SerialNative.FileHandle)
                 GoTo REDOTHETRANSFER
             End If
+            If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then GoTo ENDBATCH
+            GoTo PROC_ERR
         Else
             'Get the length of the file 
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHighWord)

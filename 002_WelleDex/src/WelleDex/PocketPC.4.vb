@@ -382,7 +382,6 @@ NextPacket:
         Else
             _portReady = False
             SerialNative.ReceiveBuffer(0) = 21
-            SerialNative.WriteChunks(0, 1)
             If _activeProtocol <> enumProtocol.pYModemG Then
                 SerialNative.WriteChunks(0, 1)
             End If
