@@ -87,20 +87,47 @@ Public Class XYModemTests
         Next
     End Sub
 
-    ''' <summary>Two files to rb, which purges its input before it asks for each header with 'C'.</summary>
+    ''' <summary>
+    ''' Two files to rb, which purges its input before it asks for each header with 'C'; as YModem, and as
+    ''' YModem-G, which rb's 'C' moves to YModem.
+    ''' </summary>
     <Theory, InlineData("002"), InlineData("001")>
     Public Sub YModemUpload(part As String)
+        For Each protocol In {3, 4}
+            Using cable As New Cable()
+                Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
+                Dim p = Ready(part, src, 0, protocol)
+                p.C.XferAddFile("a.bin")
+                p.C.XferAddFile("b.bin")
+                Dim peer = cable.StartPeer("rb", dst)
+                p.C.XferStart = True
+                Finished(p, Nothing)
+                SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
+                SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
+                If Not peer.HasExited Then peer.Kill()
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>The test, as receiver, answers the header with ACK 'C' a moment later and NAKs block 1 once: block 1 follows that reply and comes again.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub YModemUploadWaitsForHeaderReply(part As String)
         Using cable As New Cable()
-            Dim src = Folder(cable, "src", 3000, 1500), dst = Folder(cable, "dst")
+            Dim src = Folder(cable, "src", 1000)
             Dim p = Ready(part, src, 0, 3)
             p.C.XferAddFile("a.bin")
-            p.C.XferAddFile("b.bin")
-            Dim peer = cable.StartPeer("rb", dst)
             p.C.XferStart = True
+            cable.PeerWrite({67})
+            Assert.Equal(0, CInt(cable.PeerRead(1029, 10000)(1)))
+            Threading.Thread.Sleep(300) ' the receiver opens its file
+            cable.PeerWrite({6, 67})
+            Assert.Equal(1, CInt(cable.PeerRead(1029, 10000)(1)))
+            cable.PeerWrite({21})
+            Assert.Equal(1, CInt(cable.PeerRead(1029, 10000)(1)))
+            cable.PeerWrite({6})
+            Assert.Equal(4, CInt(cable.PeerRead(1, 10000)(0)))
+            cable.PeerWrite({6, 67})
             Finished(p, Nothing)
-            SameBytes(Path.Combine(src, "a.bin"), Path.Combine(dst, "a.bin"))
-            SameBytes(Path.Combine(src, "b.bin"), Path.Combine(dst, "b.bin"))
-            If Not peer.HasExited Then peer.Kill()
         End Using
     End Sub
 
@@ -127,6 +154,27 @@ Public Class XYModemTests
             Assert.Equal("b.bin", CStr(p.C.XferCurrFileName))
             Assert.Equal(1500, CInt(p.C.XferCurrFileSize))
             Assert.Equal(1500, CInt(p.C.XferCurrBytes))
+        End Using
+    End Sub
+
+    ''' <summary>The test, as sender, loses the ACK of the last block and sends that block again before EOT: the file holds it once.</summary>
+    <Theory, InlineData("002"), InlineData("001")>
+    Public Sub XModemDownloadRepeatedLastBlock(part As String)
+        Using cable As New Cable()
+            Dim dst = Folder(cable, "dst")
+            Dim p = Ready(part, dst, 1, 0)
+            p.C.XferSetDstFile("in.bin")
+            p.C.XferStart = True
+            Assert.Equal(21, CInt(cable.PeerRead(1, 10000)(0)))
+            Dim data = Enumerable.Range(0, 128).Select(Function(i) CByte(i)).ToArray()
+            Dim block = {CByte(1), CByte(1), CByte(254)}.Concat(data).Concat({CByte(data.Sum(Function(b) CInt(b)) Mod 256)}).ToArray()
+            For i = 1 To 2
+                cable.PeerWrite(block)
+                Assert.Equal(6, CInt(cable.PeerRead(1, 10000)(0)))
+            Next
+            cable.PeerWrite({4})
+            Assert.True(p.Saw("FinishTransfer", WaitMs), String.Join(",", p.Log))
+            Assert.Equal(data, File.ReadAllBytes(Path.Combine(dst, "in.bin")))
         End Using
     End Sub
 

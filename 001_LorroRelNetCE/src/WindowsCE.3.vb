@@ -103,11 +103,19 @@ WaitForStart:
                         '------------------------------------------------------------------------------- Protokollumschaltung
                         If SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pYModemG) Then
                             m_enumProtocol = enumProtocol.pYModem
+                            ' 'C' is the start byte from now on, as in YModem.
+                            SerialNative.SingleByteToSend = 67
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = False
                             Exit Do
                         ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
                             m_enumProtocol = enumProtocol.pXModem1K
                             SerialNative.XModemBlockSize = 1024
                             BLOCK_SIZE = 2
+                            SerialNative.TimeoutTicks = 0
+                            m_bNotExecuteProcedure = False
+                            m_bStartedOK = False
                             Exit Do
                         End If
                         '-------------------------------------------------------------------------------
@@ -159,8 +167,8 @@ WechselNachYModemG:
         Ausgabe_Datei = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.ErrorMessages(SerialNative.FileIndex)
         SerialNative.FileHandle = CreateFile(Ausgabe_Datei, &H80000000, 0, 0, 3, 128, 0)
 
-        ' A file that cannot be opened is reported and skipped. If it was the last one, control
-        ' falls through to the EOT sequence.
+        ' A file that cannot be opened is reported and skipped. If it was the last one, a YModem
+        ' batch ends with its closing header and XModem ends in an error.
         If SerialNative.FileHandle = -1 Then
             RaiseEvent HasError(Messages.GetString(924) & SerialNative.ErrorMessages(SerialNative.FileIndex))
 
@@ -170,6 +178,8 @@ WechselNachYModemG:
                 Call CloseHandle(SerialNative.FileHandle)
                 GoTo WechselNachYModemG
             End If
+            If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then GoTo BatchEnd
+            GoTo Err_Syst
             '-------------------------------------------------------------------------------
         Else
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHigh)
@@ -221,9 +231,34 @@ WechselNachYModemG:
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
                 SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
 
-                ' The header is sent without waiting for an acknowledgement; the first data block
-                ' follows directly.
                 SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
+
+                ' The receiver acknowledges the header and asks for the data with its start byte
+                ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
+                ' read as the reply to block 1.
+                SerialNative.TimeoutTicks = 0
+                m_bNotExecuteProcedure = False
+                m_bStartedOK = True
+                Do
+                    If SerialNative.StopRequested Then
+                        TrThread_Close()
+                        Exit Sub
+                    End If
+                    Dim AnzChars As Integer
+                    AnzChars = SerialNative.GetInputQueueLength
+                    If AnzChars >= 1 Then
+                        SerialNative.WriteBuffer(AnzChars)
+                        If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then Exit Do
+                    End If
+                    If m_bNotExecuteProcedure = True Then
+                        If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo Err_Syst
+                        m_bNotExecuteProcedure = False
+                        m_bStartedOK = True
+                    End If
+                    Call Sleep(10)
+                Loop
+                SerialNative.TimeoutTicks = 0
+                m_bStartedOK = False
                 '-------------------------------------------------------------------------------
             ElseIf m_enumProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()

@@ -83,7 +83,11 @@ WAITFORSTART:
                     'this is old protocol do not let G work
                     _activeProtocol = enumProtocol.pYModem
                     ' The receiver asked with 'C', not 'G', so the transfer falls back to YModem
-                    ' with an acknowledgement after every block.
+                    ' with an acknowledgement after every block, and 'C' is the start byte from now on.
+                    SerialNative.SingleByteToSend = &H43
+                    SerialNative.TimeoutTicks = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = False
                     Exit Do
                 ElseIf SerialNative.TxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pXModemChecksum Then
                     ' A checksum sender that sees 'C' switches to 1K blocks with a two-byte CRC.
@@ -91,6 +95,9 @@ WAITFORSTART:
                     'upgrade this to 1k
                     SerialNative.XModemBlockSize = 1024
                     _eventMask = 2
+                    SerialNative.TimeoutTicks = 0
+                    _retryOnTimeout = False
+                    _awaitingAck = False
                     Exit Do
                 End If
             End If
@@ -125,7 +132,7 @@ REDOTHETRANSFER:
         SerialNative.FileHandle = CreateFile(sourceFile, &H80000000, 0, 0, 3, 128, 0)
 
         ' -1 is the invalid handle value. The file is reported and skipped. If it was the last
-        ' file, control falls through to the end-of-file signal below.
+        ' file, a YModem batch ends with its closing header and XModem ends in an error.
         If SerialNative.FileHandle = -1 Then
             If HasErrorEvent IsNot Nothing Then
                 HasErrorEvent.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileIndex))
@@ -135,6 +142,8 @@ REDOTHETRANSFER:
                 CloseHandle(SerialNative.FileHandle)
                 GoTo REDOTHETRANSFER
             End If
+            If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then GoTo ENDBATCH
+            GoTo PROC_ERR
         Else
             'Get the length of the file 
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHighWord)
@@ -189,6 +198,29 @@ REDOTHETRANSFER:
                 ' For a 1024-byte CRC block that is 1024 + 4 + 1 = 1029 bytes, and for a 128-byte
                 ' checksum block 128 + 4 + 0 = 132.
                 SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
+
+                ' The receiver acknowledges the header and asks for the data with its start byte
+                ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
+                ' read as the reply to block 1.
+                SerialNative.TimeoutTicks = 0
+                _retryOnTimeout = False
+                _awaitingAck = True
+                Do
+                    If SerialNative.StopRequested = True Then GoTo PROC_EXIT
+                    DataLength = SerialNative.GetInputQueueLength()
+                    If DataLength >= 1 Then
+                        SerialNative.WriteBuffer(DataLength)
+                        If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then Exit Do
+                    End If
+                    If _retryOnTimeout Then
+                        If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then GoTo PROC_ERR
+                        _retryOnTimeout = False
+                        _awaitingAck = True
+                    End If
+                    Sleep(10)
+                Loop
+                SerialNative.TimeoutTicks = 0
+                _awaitingAck = False
             ElseIf _activeProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()
             End If
