@@ -8,7 +8,8 @@
  *   ports  - CreateFile("COMn" or "COMn:") opens the device named by the environment variable COREDLL_COMn
  *            (for example one end of a socat pty pair) in raw mode; SetupComm, GetCommState, SetCommState,
  *            ClearCommError, PurgeComm, ReadFile (returns at once with what
- *            has arrived), WriteFile (writes all); an OVERLAPPED pointer is ignored, the call completes at once;
+ *            has arrived), WriteFile (writes all); an OVERLAPPED call completes at once, and a read keeps
+ *            its count there (InternalHigh) for GetOverlappedResult;
  *   lines  - the environment variable COREDLL_COMn_LINES names a text file holding one decimal word:
  *            input lines CTS 16, DSR 32, RING 64, RLSD 128 (written by the far end) and output lines
  *            DTR 1, RTS 2, BREAK 4 (written here by EscapeCommFunction); GetCommModemStatus reads the input lines;
@@ -231,9 +232,9 @@ int CloseHandle(int h)
     return 1;
 }
 
-int ReadFile(int h, unsigned char *buf, int n, int *nread, void *overlapped)
+int ReadFile(int h, unsigned char *buf, int n, int *nread, int *overlapped)
 {
-    (void)overlapped;           /* completes at once */
+    /* completes at once; the count goes to nread and, as InternalHigh, to the OVERLAPPED */
     Entry e;
     int got = 0;
     if (nread) *nread = 0;
@@ -246,6 +247,14 @@ int ReadFile(int h, unsigned char *buf, int n, int *nread, void *overlapped)
         break;                  /* end of file, or nothing more has arrived at the port */
     }
     if (nread) *nread = got;
+    if (overlapped) overlapped[1] = got;
+    return 1;
+}
+
+int GetOverlappedResult(int h, const int *overlapped, int *transferred, int wait)
+{
+    (void)h; (void)wait;        /* every call has completed */
+    *transferred = overlapped[1];
     return 1;
 }
 

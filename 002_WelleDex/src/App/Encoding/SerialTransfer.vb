@@ -86,11 +86,12 @@ Module SerialTransfer
 		Dim bytesRead As Integer
 		ReDim SerialNative.ChunkBuffer(count - 1)
 		result = ReadFileOverlapped(SerialNative.PortHandle, SerialNative.ChunkBuffer, count, bytesRead, SerialNative.SharedInstance)
-		' 997 is ERROR_IO_PENDING; the wait is capped at 500 ms and only bytesRead bytes are
-		' copied.
+		' 997 is ERROR_IO_PENDING; the wait is capped at 500 ms, GetOverlappedResult then gives
+		' the count read so far, and only bytesRead bytes are copied.
 		If result = 0 AndAlso GetLastError() = 997 Then
 			'Reading is pending, wait for completion
 			WaitForSingleObject(SerialNative.SharedInstance.EventHandle, 500)
+			GetOverlappedResult(SerialNative.PortHandle, SerialNative.SharedInstance, bytesRead, 0)
 		End If
 		Array.Copy(SerialNative.ChunkBuffer, 0, PacketBuffer, offset, bytesRead)
 		Sleep(10)
