@@ -151,14 +151,21 @@ Public Class KermitTests
         Return rest.Substring(1, 1) & rest.Substring(0, 1) & rest.Substring(2, rest.Length - 4)
     End Function
 
-    ''' <summary>Plays the receiver up to the first data block of an upload and returns that block.</summary>
-    Private Shared Function FirstBlock(cable As Cable, p As Part, work As String) As String
+    ''' <summary>Plays the receiver up to the file header of an upload of one.bin and returns that header.</summary>
+    Private Shared Function FileHeader(cable As Cable, p As Part, work As String) As String
         cable.MakeFile(work, "one.bin", 3001)
         p.C.XferAddFile("one.bin")
         p.C.XferStart = True
         Assert.StartsWith("S ", NextPacket(cable))
         cable.PeerWrite(Packet("Y"c, 0, "p% @-#Y1~ "))
-        Assert.StartsWith("F!", NextPacket(cable))
+        Dim header = NextPacket(cable)
+        Assert.StartsWith("F!one.bin", header)
+        Return header
+    End Function
+
+    ''' <summary>Plays the receiver up to the first data block of an upload and returns that block.</summary>
+    Private Shared Function FirstBlock(cable As Cable, p As Part, work As String) As String
+        FileHeader(cable, p, work)
         cable.PeerWrite(Packet("Y"c, 1, ""))
         Dim block = NextPacket(cable)
         Assert.StartsWith("D""", block)
@@ -171,13 +178,7 @@ Public Class KermitTests
         Using cable As New Cable()
             Dim work As String = Nothing, peer As String = Nothing
             Dim p = Start(cable, part, 0, work, peer)
-            cable.MakeFile(work, "one.bin", 3001)
-            p.C.XferAddFile("one.bin")
-            p.C.XferStart = True
-            Assert.StartsWith("S ", NextPacket(cable))
-            cable.PeerWrite(Packet("Y"c, 0, "p% @-#Y1~ "))
-            Dim header = NextPacket(cable)
-            Assert.StartsWith("F!one.bin", header)
+            Dim header = FileHeader(cable, p, work)
             cable.PeerWrite(Packet("N"c, 1, ""))
             Assert.Equal(header, NextPacket(cable))
         End Using

@@ -100,14 +100,7 @@ Public Class PortTests
             Dim rest As Byte() = p.C.InputData
             Assert.Equal("ef", Encoding.ASCII.GetString(rest, 0, 2))
             Assert.Equal(0, p.C.AvailDataCount)
-        End Using
-    End Sub
-
-    <Theory, InlineData("002"), InlineData("001")>
-    Public Sub ReadGivesOnlyWhatArrived(part As String)
-        Using cable As New Cable()
-            Dim p As New Part(part)
-            p.Open()
+            ' A read of more than has arrived gives just what arrived.
             cable.PeerWrite(Encoding.ASCII.GetBytes("abc"))
             Thread.Sleep(300)
             Assert.Equal(Encoding.ASCII.GetBytes("abc"), CType(p.C.Read(10), Byte()))
