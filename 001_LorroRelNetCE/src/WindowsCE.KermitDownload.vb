@@ -6,7 +6,7 @@ Partial Public Class WindowsCE
 
 
 
-    Private Sub RealTransfer()
+    Private Sub KermitReceive()
         Dim kt As Integer
         Dim sZipFilename As String
 

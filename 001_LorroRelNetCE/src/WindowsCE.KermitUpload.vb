@@ -8,7 +8,7 @@ Partial Public Class WindowsCE
     ''' Runs the whole send as a state machine. A jump to NextState re-enters the Select with the
     ''' new State, and any runtime error jumps to StopAll, which tears everything down.
     ''' </summary>
-    Private Sub ConnectionLoop()
+    Private Sub KermitSend()
         On Error GoTo StopAll
         ' Runs only while the port is wanted open (PortOpen); otherwise the loop returns at once.
         If m_PortOpen = False Then Exit Sub

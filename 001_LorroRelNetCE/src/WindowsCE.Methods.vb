@@ -189,14 +189,14 @@ WorkDirErr:
             ElseIf m_enumProtocol = enumProtocol.pZModem Then
                 LorroRelReceiverStart()
             Else
-                RealTransfer()
+                KermitReceive()
             End If
         ElseIf m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K Or m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG Then
             VBasic_Send()
         ElseIf m_enumProtocol = enumProtocol.pZModem Then
             ZModemSend()
         Else
-            ConnectionLoop()
+            KermitSend()
         End If
     End Sub
 
