@@ -192,7 +192,7 @@ WorkDirErr:
                 KermitReceive()
             End If
         ElseIf m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K Or m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG Then
-            VBasic_Send()
+            XModemSend()
         ElseIf m_enumProtocol = enumProtocol.pZModem Then
             ZModemSend()
         Else

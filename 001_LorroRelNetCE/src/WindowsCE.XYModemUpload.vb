@@ -1,7 +1,7 @@
 Partial Public Class WindowsCE
 
-    Private Sub VBasic_Send()
-        '------------------------------------------------------------------------------- VBasic_Send
+    Private Sub XModemSend()
+        '------------------------------------------------------------------------------- XModemSend
 
         Dim FileSizeHigh As Integer
 
@@ -144,7 +144,7 @@ WaitForStart:
         If SerialNative.FileIndex >= SerialNative.FileCount Then GoTo BatchEnd
 
 
-WechselNachYModemG:
+OpenNextFile:
 
         If SerialNative.StopRequested Then
 
@@ -155,7 +155,7 @@ WechselNachYModemG:
 
         ' Data blocks are numbered from 1; block 0 is the YModem header.
         SerialNative.PacketNumber = 1
-        VBasic_CancelXSend = False
+        m_bResendBlock = False
 
         SerialNative.StopRequested = False
 
@@ -176,7 +176,7 @@ WechselNachYModemG:
             If SerialNative.FileIndex < SerialNative.FileCount Then
 
                 Call CloseHandle(SerialNative.FileHandle)
-                GoTo WechselNachYModemG
+                GoTo OpenNextFile
             End If
             If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then GoTo BatchEnd
             GoTo Err_Syst
@@ -266,7 +266,7 @@ WechselNachYModemG:
 
 
             '-------------------------------------------------------------------------------
-Err_Repeat:
+SendBlock:
 
             Do ' Block senden
 
@@ -283,9 +283,9 @@ Err_Repeat:
                 End If
 
 
-                ' After a NAK, VBasic_CancelXSend is True, so the buffer is kept and the same
+                ' After a NAK, m_bResendBlock is True, so the buffer is kept and the same
                 ' block is sent again; ReceiveBuffer must not change between a send and its retry.
-                If Not VBasic_CancelXSend Then
+                If Not m_bResendBlock Then
                     SerialNative.RetryCount = 0
 
                     ' The block number wraps at 256, e.g. block 300 is sent as 44 with complement
@@ -370,21 +370,21 @@ Err_Repeat:
                             SerialNative.WriteBuffer(AnzChars)
                             ' Only the first byte of what arrived is examined.
                             If SerialNative.TxBuffer(0) = 6 Then ' ACK
-                                VBasic_CancelXSend = False
+                                m_bResendBlock = False
                                 SerialNative.PacketNumber += 1
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
                                 m_bNotExecuteProcedure = False
                                 m_bStartedOK = False
-                                GoTo Err_Repeat
+                                GoTo SendBlock
                             ElseIf SerialNative.TxBuffer(0) = 21 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
-                                VBasic_CancelXSend = True
+                                m_bResendBlock = True
                                 If Not CheckErrors() Then
                                     GoTo Err_Syst
                                 End If
                                 SerialNative.TimeoutTicks = 0
                                 m_bStartedOK = False
-                                GoTo Err_Repeat
+                                GoTo SendBlock
                             ElseIf SerialNative.TxBuffer(0) = 24 Then ' CAN
                                 ' One CAN is not enough: the five bytes read next must all be CAN
                                 ' to abort.
@@ -417,13 +417,13 @@ Err_Repeat:
                 ' GoTo or Exit Sub, so for other protocols the block number advances in the ACK
                 ' branch instead.
                 SerialNative.PacketNumber += 1
-                VBasic_CancelXSend = False
+                m_bResendBlock = False
 
             Loop
         End If
 
         '------------------------------------------------------------------------------- EOT
-Err_SendEOT:
+SendEOT:
 
         If SerialNative.StopRequested Then
             TrThread_Close()
@@ -461,7 +461,7 @@ Err_SendEOT:
                 m_bNotExecuteProcedure = False
                 m_bStartedOK = False
                 ' Any reply other than ACK sends EOT again.
-                GoTo Err_SendEOT
+                GoTo SendEOT
                 '-------------------------------------------------------------------------------
             End If
 
@@ -473,7 +473,7 @@ Err_SendEOT:
                 m_bNotExecuteProcedure = False
                 m_bStartedOK = True
                 Call Sleep(10)
-                GoTo Err_SendEOT
+                GoTo SendEOT
             End If
         Loop
         '-------------------------------------------------------------------------------

@@ -76,7 +76,7 @@ Partial Public Class WindowsCE
     Private m_iBytesTotal As Integer
     Private m_iThreshold As Integer
     Private m_iBlockSize As Integer
-    Private VBasic_CancelXSend As Boolean
+    Private m_bResendBlock As Boolean
     Private BLOCK_SIZE As Integer
     Private buffer_nonempty As Boolean
     Private cb_block_nr As Integer
