@@ -26,7 +26,7 @@ KReceiveAgain:
         If SerialNative.StopRequested Then GoTo TransExit
         SerialNative.TimeoutTicks = 0
         SerialNative.RetryCount = 0
-        m_bStartedOK = True
+        m_bCountTimeout = True
         While True
             If SerialNative.StopRequested Then GoTo TransExit
             Select Case SerialNative.State
@@ -41,22 +41,22 @@ KReceiveAgain:
                         SerialTransfer.NormalizeFlags()
                         SerialTransfer.WriteHeaderBytes()
                         SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, SerialNative.DataLength)
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         SerialNative.State = 70 'F
                         GoTo KReceiveAgain
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         SerialNative.TimeoutTicks = 0
                         SerialNative.RetryCount = 0
-                        m_bStartedOK = True
+                        m_bCountTimeout = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
                     Else
-                        If (m_bNotExecuteProcedure) Then
+                        If (m_bTimedOut) Then
                             ' Floating division, so this gives up once TimeoutTicks reaches
                             ' 300.
                             If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo TransExit
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                             Sleep(10)
                         Else
                             Sleep(10)
@@ -66,7 +66,7 @@ KReceiveAgain:
                     SerialTransfer.DecodeHeader()
                     If SerialNative.StopRequested Then GoTo TransExit
                     If (SerialNative.PacketType = 70) Then
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         ' Any handle still open from an earlier file is closed before FileHandle is
                         ' overwritten.
                         CloseHandle(SerialNative.FileHandle)
@@ -104,25 +104,25 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        m_bStartedOK = True
+                        m_bCountTimeout = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
-                    ElseIf (m_bNotExecuteProcedure) Then
+                    ElseIf (m_bTimedOut) Then
                         If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo TransExit
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                     End If
                 Case 68 'D
                     SerialTransfer.DecodeHeader()
                     If SerialNative.StopRequested Then GoTo TransExit
                     If (SerialNative.PacketType = 68) Then
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         SerialTransfer.WriteEncodedOutput()
                         SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                         RaiseEvent OneBlockDone()
                         GoTo KReceiveAgain
                     ElseIf (SerialNative.PacketType = 90) Then
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                         CloseHandle(SerialNative.FileHandle)
                         ' Marked closed, so a later close does not hit a reused handle.
@@ -136,19 +136,19 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        m_bStartedOK = True
+                        m_bCountTimeout = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         GoTo TransExit
-                    ElseIf (m_bNotExecuteProcedure) Then
+                    ElseIf (m_bTimedOut) Then
                         If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo TransExit
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                     End If
                 Case 90 'Z
                     SerialTransfer.DecodeHeader()
                     If SerialNative.StopRequested Then GoTo TransExit
                     If (SerialNative.PacketType = 70) Then
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         CloseHandle(SerialNative.FileHandle)
                         SerialTransfer.ParseHeader()
                         SerialNative.binaryReceiveFile = SerialNative.FilePath
@@ -172,21 +172,21 @@ KReceiveAgain:
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
                         SerialNative.TimeoutTicks = 0
-                        m_bStartedOK = True
+                        m_bCountTimeout = True
                     ElseIf (SerialNative.PacketType = 66) Then
                         ' Type 66 ('B') after end of file is the only normal finish; it returns
                         ' directly, so TrThread_Close and AbortTransfer never run here.
                         SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         Sleep(100)
                         SerialNative.ClearReceiveQueue()
                         SerialNative.TransferInProgress = False
                         RaiseEvent FinishTransfer()
                         Exit Sub
-                    ElseIf (m_bNotExecuteProcedure) Then
+                    ElseIf (m_bTimedOut) Then
                         If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo TransExit
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                     End If
                 Case Else
                     Exit Sub
@@ -231,7 +231,7 @@ TransExit:
         ' own, such as from an error or an unexpected 'B'.
         If Not SerialNative.StopRequested Then RaiseEvent AbortTransfer()
         ' The timer stops counting, as on the finish paths; a stop seen in a reply wait left it on.
-        m_bStartedOK = False
+        m_bCountTimeout = False
         SerialNative.TransferInProgress = False
         CloseHandle(SerialNative.FileHandle)
         If (Not m_XferThread Is Nothing) Then m_XferThread = Nothing

@@ -28,8 +28,8 @@ NextState:
         ' count toward the timeout of the next.
         SerialNative.TimeoutTicks = 0
         SerialNative.RetryCount = 0
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = True
+        m_bTimedOut = False
+        m_bCountTimeout = True
         Select Case SerialNative.State
             Case 83
                 Do
@@ -54,7 +54,7 @@ NextState:
                         If SerialNative.PacketType = 89 Then
                             SerialNative.TimeoutTicks = 0
                             SerialNative.RetryCount = 0
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             SerialTransfer.ReadHeaderBytes()
                             SerialTransfer.NormalizeFlags()
                             ' Block numbers wrap at 64, so 63 is followed by 0. The receiver's
@@ -71,16 +71,16 @@ NextState:
                             GoTo NextState
                         End If
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
-                            m_bStartedOK = True
+                            m_bCountTimeout = True
                             Exit Do
                         End If
                         If SerialNative.PacketType = 66 Then GoTo StopAll
-                        If m_bNotExecuteProcedure = True Then
+                        If m_bTimedOut = True Then
                             ' Gives up once TimeoutTicks reaches 300, because 300 / 50 = 6. Below
                             ' that, the command is resent.
                             If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                             Exit Do
                         End If
                         Sleep(100)
@@ -89,8 +89,8 @@ NextState:
             Case 70
                 SerialNative.TimeoutTicks = 0
                 SerialNative.RetryCount = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Do
                     If SerialNative.StopRequested = True Then GoTo StopAll
                     SerialNative.ClearReceiveQueue()
@@ -107,13 +107,13 @@ NextState:
                             ' without advancing.
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
-                                m_bStartedOK = True
+                                m_bCountTimeout = True
                                 SerialTransfer.RestoreSavedBuffer()
                                 Continue Do
                             End If
                             SerialNative.TimeoutTicks = 0
                             SerialNative.RetryCount = 0
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             ' A new file starts its block data from position 0 with no final block
                             ' seen.
                             SerialNative.FileComplete = 0
@@ -126,15 +126,15 @@ NextState:
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
-                            m_bStartedOK = True
+                            m_bCountTimeout = True
                             SerialTransfer.RestoreSavedBuffer()
                             Continue Do
                         End If
                         If SerialNative.PacketType = 66 Then GoTo StopAll
-                        If m_bNotExecuteProcedure = True Then
+                        If m_bTimedOut = True Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                             SerialTransfer.RestoreSavedBuffer()
                             Continue Do
                         End If
@@ -143,8 +143,8 @@ NextState:
             Case 68
                 SerialNative.TimeoutTicks = 0
                 SerialNative.RetryCount = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Do
                     If SerialNative.StopRequested = True Then GoTo StopAll
                     ' The next block is read before it is sent. Every path that resends in this
@@ -168,11 +168,11 @@ NextState:
                                 ' next one under this block number.
                                 SerialTransfer.RestoreSavedBuffer()
                                 SerialNative.TimeoutTicks = 0
-                                m_bStartedOK = True
+                                m_bCountTimeout = True
                                 Continue Do
                             End If
                             SerialNative.TimeoutTicks = 0
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                             ' FileComplete becomes nonzero only through EncodeBuffer. The file
                             ' handle is closed only after the final block has been acknowledged,
@@ -188,14 +188,14 @@ NextState:
                             If CheckErrors() = False Then GoTo StopAll
                             SerialTransfer.RestoreSavedBuffer()
                             SerialNative.TimeoutTicks = 0
-                            m_bStartedOK = True
+                            m_bCountTimeout = True
                         Else
                             If SerialNative.PacketType = 66 Then GoTo StopAll
-                            If m_bNotExecuteProcedure = True Then
+                            If m_bTimedOut = True Then
                                 If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
                                 SerialTransfer.RestoreSavedBuffer()
-                                m_bNotExecuteProcedure = False
-                                m_bStartedOK = True
+                                m_bTimedOut = False
+                                m_bCountTimeout = True
                                 Sleep(100)
                             End If
                         End If
@@ -204,8 +204,8 @@ NextState:
             Case 90
                 SerialNative.TimeoutTicks = 0
                 SerialNative.RetryCount = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Do
                     If SerialNative.StopRequested = True Then
                         TrThread_Close()
@@ -224,11 +224,11 @@ NextState:
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                 If CheckErrors() = False Then GoTo StopAll
                                 SerialNative.TimeoutTicks = 0
-                                m_bStartedOK = True
+                                m_bCountTimeout = True
                                 Exit Do
                             End If
                             SerialNative.TimeoutTicks = 0
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                             ' The next file is taken only after state 90 has been acknowledged.
                             ' FileIndex is valid only while it is below
@@ -249,7 +249,7 @@ NextState:
                                 ' reply. The thread then ends normally through FinishTransfer
                                 ' instead of TrThread_Close.
                                 SerialTransfer.EncodeHeader(66, SerialNative.SequenceNumber, 0)
-                                m_bStartedOK = False
+                                m_bCountTimeout = False
                                 SerialNative.TransferInProgress = False
                                 m_XferThread = Nothing
                                 RaiseEvent FinishTransfer()
@@ -260,7 +260,7 @@ NextState:
                         If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                             If CheckErrors() = False Then GoTo StopAll
                             SerialNative.TimeoutTicks = 0
-                            m_bStartedOK = True
+                            m_bCountTimeout = True
                             Exit Do
                         End If
                         ' A 66 from the partner at this point stops the transfer, just as it does
@@ -269,10 +269,10 @@ NextState:
                             TrThread_Close()
                             Exit Sub
                         End If
-                        If m_bNotExecuteProcedure = True Then
+                        If m_bTimedOut = True Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo StopAll
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                             Exit Do
                         End If
                     Loop

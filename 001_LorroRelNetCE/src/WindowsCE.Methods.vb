@@ -32,7 +32,7 @@ WorkDirErr:
         ' Both polling loops are signalled first; the 300 ms delay at the end covers their 150 ms
         ' and 50 ms sleeps before they exit.
         m_bEnabled = True
-        m_bStopBuffer = True
+        m_bStopTimeout = True
         If SerialNative.TransferInProgress Then
             SerialNative.StopRequested = True
             SerialNative.TransferInProgress = False
@@ -82,15 +82,15 @@ WorkDirErr:
         Dim u As Integer
         ' One tick is 150 ms, so each 50 ticks is 7.5 s. A count of 50 gives warning 1 and a count
         ' of 300 gives the error after five warnings.
-        Do While Not m_bStopBuffer
+        Do While Not m_bStopTimeout
             Thread.Sleep(150)
-            If m_bStartedOK = True Then
+            If m_bCountTimeout = True Then
                 SerialNative.TimeoutTicks = SerialNative.TimeoutTicks + 1
                 If SerialNative.TimeoutTicks Mod 50 = 0 Then
-                    ' Counting stops after each report until m_bStartedOK is set again.
+                    ' Counting stops after each report until m_bCountTimeout is set again.
                     ' TimeoutTicks is not reset here, so later reports continue the numbering.
-                    m_bStartedOK = False
-                    m_bNotExecuteProcedure = True
+                    m_bCountTimeout = False
+                    m_bTimedOut = True
                     u = CInt(SerialNative.TimeoutTicks / 50)
                     If u < 6 Then
                         RaiseEvent HasWarning(Messages.GetString(440) & u & Messages.GetString(513))

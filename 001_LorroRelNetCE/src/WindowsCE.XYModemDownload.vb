@@ -69,8 +69,8 @@ Partial Public Class WindowsCE
         RaiseEvent DoInit()
 
         SerialNative.TimeoutTicks = 0
-        m_bNotExecuteProcedure = False ' added for support for restart transfer
-        m_bStartedOK = True ' added for support for restart transfer
+        m_bTimedOut = False ' added for support for restart transfer
+        m_bCountTimeout = True ' added for support for restart transfer
 
         'Sending init sequence for xmodem protocol
 Xmodem_init:
@@ -102,14 +102,14 @@ Xmodem_init:
             'read the data when coming
             If readed >= 1 Then 'incoming data expected
                 SerialNative.TimeoutTicks = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = False
+                m_bTimedOut = False
+                m_bCountTimeout = False
 
                 Exit While 'must exit to read the data
             End If
 
             'if 3 seconds nothing is happened, stop the reception, otherwise resend the init sequence
-            If m_bNotExecuteProcedure Then
+            If m_bTimedOut Then
 
                 ' "/" is floating division, so this gives up once TimeoutTicks reaches 300.
                 ' Otherwise the start character is sent again.
@@ -119,8 +119,8 @@ Xmodem_init:
                     Exit Sub
                 End If
 
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Sleep(10)
                 GoTo Xmodem_init
             End If
@@ -212,7 +212,7 @@ Xmodem_init:
                     SerialNative.ReceiveBuffer(0) = ACK
                     SerialNative.WriteChunks(0, 1)
 
-                    m_bStartedOK = False
+                    m_bCountTimeout = False
                     SerialNative.TransferInProgress = False
 
                     ' Released before FinishTransfer is raised.
@@ -275,7 +275,7 @@ Xmodem_init:
 
                 'reset count
                 SerialNative.TimeoutTicks = 0
-                m_bStartedOK = True
+                m_bCountTimeout = True
                 While True
                     If SerialNative.StopRequested Then
                         TrThread_Close()
@@ -296,7 +296,7 @@ Xmodem_init:
                     ' packet. The check bytes therefore start at index 3 + XModemBlockSize.
                     If i = (SerialNative.XModemBlockSize + 4 + BLOCK_SIZE - 1) Then 'whole packet received
                         SerialNative.TimeoutTicks = 0
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         Exit While
                     End If
 
@@ -304,7 +304,7 @@ Xmodem_init:
                     ' taken as complete.
                     If i = (SerialNative.XModemBlockSize + 4 + BLOCK_SIZE - 2) And retry_nr = 6 Then
                         SerialNative.TimeoutTicks = 0
-                        m_bStartedOK = False
+                        m_bCountTimeout = False
                         Exit While
                     End If
 
@@ -320,15 +320,15 @@ Xmodem_init:
                     Else
                         retry_nr = retry_nr + 1
 
-                        If m_bNotExecuteProcedure Then
+                        If m_bTimedOut Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then 'no incoming data
                                 SerialNative.TransferInProgress = False
                                 TrThread_Close()
                                 Exit Sub
                             End If
 
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                         End If
                     End If
 
@@ -373,7 +373,7 @@ Xmodem_init:
                         If reception_finished Then 'empty header: all files received
                             SerialNative.ReceiveBuffer(0) = ACK
                             SerialNative.WriteChunks(0, 1)
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             SerialNative.TransferInProgress = False
                             m_XferThread = Nothing 'release
 
@@ -476,7 +476,7 @@ Xmodem_init:
             End If
 
             SerialNative.TimeoutTicks = 0
-            m_bStartedOK = True
+            m_bCountTimeout = True
 
             'waiting for the next data
             While True
@@ -488,19 +488,19 @@ Xmodem_init:
                 readed = SerialNative.GetInputQueueLength()
                 If readed >= 1 Then
                     SerialNative.TimeoutTicks = 0
-                    m_bStartedOK = False
+                    m_bCountTimeout = False
                     Exit While
                 End If
 
-                If m_bNotExecuteProcedure Then
+                If m_bTimedOut Then
                     If SerialNative.TimeoutTicks / 50 >= 6 Then 'no incoming data
                         SerialNative.TransferInProgress = False
                         TrThread_Close()
                         Exit Sub
                     End If
 
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
                 End If
             End While
         End While

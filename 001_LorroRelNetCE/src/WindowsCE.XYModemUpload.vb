@@ -67,7 +67,7 @@ Err_Syst:
         SerialNative.FileIndex = 0
         ' YModem: the receiver asks for every header, the closing empty one too, with its start byte.
 WaitForStart:
-        m_bStartedOK = True
+        m_bCountTimeout = True
 
 
         Do
@@ -84,8 +84,8 @@ WaitForStart:
                 ' Sending begins only when the last byte received is the start character.
                 If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = False
+                    m_bTimedOut = False
+                    m_bCountTimeout = False
                     Exit Do
                 Else
                     ' Five CAN bytes at the end of the input abort the transfer.
@@ -95,7 +95,7 @@ WaitForStart:
                             ' Sendebreak
                             '------------------------------------------------------------------------------- Sequenz CAN
                             SerialNative.StopRequested = False
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             GoTo Err_Syst
                             '-------------------------------------------------------------------------------
                         End If
@@ -106,16 +106,16 @@ WaitForStart:
                             ' 'C' is the start byte from now on, as in YModem.
                             SerialNative.SingleByteToSend = 67
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = False
+                            m_bTimedOut = False
+                            m_bCountTimeout = False
                             Exit Do
                         ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
                             m_enumProtocol = enumProtocol.pXModem1K
                             SerialNative.XModemBlockSize = 1024
                             BLOCK_SIZE = 2
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = False
+                            m_bTimedOut = False
+                            m_bCountTimeout = False
                             Exit Do
                         End If
                         '-------------------------------------------------------------------------------
@@ -126,13 +126,13 @@ WaitForStart:
             End If
 
 
-            If m_bNotExecuteProcedure = True Then
+            If m_bTimedOut = True Then
                 ' Gives up once the timeout counter reaches 300 (300 / 50 = 6).
                 If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo Err_Syst
                 Else
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
                     Call Sleep(10)
                 End If
             Else
@@ -237,8 +237,8 @@ OpenNextFile:
                 ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
                 ' read as the reply to block 1.
                 SerialNative.TimeoutTicks = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Do
                     If SerialNative.StopRequested Then
                         TrThread_Close()
@@ -250,15 +250,15 @@ OpenNextFile:
                         SerialNative.WriteBuffer(AnzChars)
                         If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then Exit Do
                     End If
-                    If m_bNotExecuteProcedure = True Then
+                    If m_bTimedOut = True Then
                         If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo Err_Syst
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                     End If
                     Call Sleep(10)
                 Loop
                 SerialNative.TimeoutTicks = 0
-                m_bStartedOK = False
+                m_bCountTimeout = False
                 '-------------------------------------------------------------------------------
             ElseIf m_enumProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()
@@ -354,8 +354,8 @@ SendBlock:
                 '-------------------------------------------------------------------------------
                 If m_enumProtocol <> enumProtocol.pYModemG Then
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
 
                     Do
 
@@ -374,8 +374,8 @@ SendBlock:
                                 SerialNative.PacketNumber += 1
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
-                                m_bNotExecuteProcedure = False
-                                m_bStartedOK = False
+                                m_bTimedOut = False
+                                m_bCountTimeout = False
                                 GoTo SendBlock
                             ElseIf SerialNative.TxBuffer(0) = 21 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
                                 m_bResendBlock = True
@@ -383,7 +383,7 @@ SendBlock:
                                     GoTo Err_Syst
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                m_bStartedOK = False
+                                m_bCountTimeout = False
                                 GoTo SendBlock
                             ElseIf SerialNative.TxBuffer(0) = 24 Then ' CAN
                                 ' One CAN is not enough: the five bytes read next must all be CAN
@@ -398,12 +398,12 @@ SendBlock:
 
                         End If
 
-                        If m_bNotExecuteProcedure = True Then
+                        If m_bTimedOut = True Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then
                                 GoTo Err_Syst
                             Else
-                                m_bNotExecuteProcedure = False
-                                m_bStartedOK = True
+                                m_bTimedOut = False
+                                m_bCountTimeout = True
                             End If
 
                         Else
@@ -436,8 +436,8 @@ SendEOT:
         SerialNative.WriteChunks(0, 1)
         Call Sleep(10)
 
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = True
+        m_bTimedOut = False
+        m_bCountTimeout = True
 
         Do
 
@@ -453,25 +453,25 @@ SendEOT:
                 SerialNative.WriteBuffer(1)
                 If SerialNative.TxBuffer(0) = 6 Then ' ACK
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = False
+                    m_bTimedOut = False
+                    m_bCountTimeout = False
                     Exit Do
                 End If
                 '------------------------------------------------------------------------------- Fehlbedingung
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = False
+                m_bTimedOut = False
+                m_bCountTimeout = False
                 ' Any reply other than ACK sends EOT again.
                 GoTo SendEOT
                 '-------------------------------------------------------------------------------
             End If
 
             ' On timeout EOT is sent again, until the counter reaches 300.
-            If m_bNotExecuteProcedure = True Then
+            If m_bTimedOut = True Then
                 If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo Err_Syst
                 End If
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Call Sleep(10)
                 GoTo SendEOT
             End If
@@ -506,7 +506,7 @@ BatchEnd:
 
         End If
 
-        m_bStartedOK = False
+        m_bCountTimeout = False
         SerialNative.TransferInProgress = False
         m_XferThread = Nothing
 

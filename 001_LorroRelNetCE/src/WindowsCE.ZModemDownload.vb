@@ -24,15 +24,15 @@ Partial Public Class WindowsCE
         On Error GoTo GOTO_QUIT
         If SerialNative.StopRequested Then GoTo GOTO_QUIT
         SerialNative.TimeoutTicks = 0
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = True
+        m_bTimedOut = False
+        m_bCountTimeout = True
         RaiseEvent DoInit()
         Do
             If SerialNative.StopRequested Then GoTo GOTO_QUIT
             ReadResult = SerialPortDriver.ReceiveFrame()
             Select Case SerialNative.ReceivedCommand
                 Case 0
-                    m_bStartedOK = False
+                    m_bCountTimeout = False
                     SerialNative.HeaderBytes(3) = 0
                     SerialNative.HeaderBytes(2) = 0
                     SerialNative.HeaderBytes(1) = 0
@@ -43,21 +43,21 @@ Partial Public Class WindowsCE
                     SerialPortDriver.SendHexEncodedFrame()
                     Exit Do
                 Case 2
-                    m_bStartedOK = False
+                    m_bCountTimeout = False
                     SerialPortDriver.SplitWord(0)
                     SerialNative.TransmitCommand = 3
                     SerialPortDriver.SendHexEncodedFrame()
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
                     Sleep(10)
                 Case 16
                     GoTo GOTO_QUIT
                 Case Else
-                    If m_bNotExecuteProcedure Then
+                    If m_bTimedOut Then
                         If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                         Sleep(10)
                     Else
                         Sleep(10)
@@ -66,24 +66,24 @@ Partial Public Class WindowsCE
         Loop
         Do
             SerialNative.TimeoutTicks = 0
-            m_bNotExecuteProcedure = False
-            m_bStartedOK = True
+            m_bTimedOut = False
+            m_bCountTimeout = True
             Do
                 If SerialNative.StopRequested Then GoTo GOTO_QUIT
                 ReadResult = SerialPortDriver.ReceiveFrame()
                 If ReadResult = -1 Or ReadResult = -2 Then
-                    If m_bNotExecuteProcedure Then
+                    If m_bTimedOut Then
                         If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                         Sleep(100)
                     End If
                 Else
                     Select Case SerialNative.ReceivedCommand
                         Case 4
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = False
+                            m_bTimedOut = False
+                            m_bCountTimeout = False
                             If SerialNative.UseChecksum Then
                                 BlockResult = SerialPortDriver.ReadFrameWithChecksum()
                             Else
@@ -116,8 +116,8 @@ Partial Public Class WindowsCE
                             GoTo GOTO_QUIT
                         Case 10
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                             Do
                                 If SerialNative.StopRequested Then GoTo GOTO_QUIT
                                 If SerialNative.UseChecksum Then
@@ -127,16 +127,16 @@ Partial Public Class WindowsCE
                                 End If
                                 If SerialNative.StopRequested Then GoTo GOTO_QUIT
                                 If BlockResult = 361 Then
-                                    m_bStartedOK = False
+                                    m_bCountTimeout = False
                                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
                                     SerialPortDriver.StartWrite()
                                     BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
                                     SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()
                                     SerialNative.TimeoutTicks = 0
-                                    m_bStartedOK = True
+                                    m_bCountTimeout = True
                                 ElseIf BlockResult = 363 Then
-                                    m_bStartedOK = False
+                                    m_bCountTimeout = False
                                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
                                     SerialPortDriver.StartWrite()
                                     BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
@@ -147,7 +147,7 @@ Partial Public Class WindowsCE
                                     SerialPortDriver.SendHexEncodedFrame()
                                     Exit Do
                                 ElseIf BlockResult = 360 Then
-                                    m_bStartedOK = False
+                                    m_bCountTimeout = False
                                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
                                     SerialPortDriver.StartWrite()
                                     BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
@@ -162,28 +162,28 @@ Partial Public Class WindowsCE
                                         SerialNative.TransmitCommand = 1
                                         SerialPortDriver.SendHexEncodedFrame()
                                         SerialNative.TimeoutTicks = 0
-                                        m_bStartedOK = True
+                                        m_bCountTimeout = True
                                         Exit Do
                                     End If
                                     SerialNative.TimeoutTicks = 0
-                                    m_bStartedOK = True
+                                    m_bCountTimeout = True
                                 Else
                                     If SerialNative.ReceivedCommand = 16 Then
                                         SerialNative.StopRequested = False
                                         GoTo GOTO_QUIT
                                     End If
-                                    If m_bNotExecuteProcedure Then
+                                    If m_bTimedOut Then
                                         If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
-                                        m_bNotExecuteProcedure = False
-                                        m_bStartedOK = True
+                                        m_bTimedOut = False
+                                        m_bCountTimeout = True
                                     End If
                                 End If
                             Loop
                             Exit Do
                         Case 8
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = False
+                            m_bTimedOut = False
+                            m_bCountTimeout = False
                             Sleep(10)
                             SerialNative.TransmitCommand = 8
                             SerialPortDriver.SplitWord(0)
@@ -192,7 +192,7 @@ Partial Public Class WindowsCE
                             If ReadResult <> 79 Then GoTo GOTO_QUIT
                             ReadResult = SerialPortDriver.ReadFilteredByte()
                             If ReadResult <> 79 Then GoTo GOTO_QUIT
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             SerialNative.TransferInProgress = False
                             m_XferThread = Nothing
                             RaiseEvent FinishTransfer()
@@ -201,20 +201,20 @@ Partial Public Class WindowsCE
                             SerialNative.StopRequested = False
                             GoTo GOTO_QUIT
                         Case 2
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             SerialPortDriver.SplitWord(0)
                             SerialNative.TransmitCommand = 3
                             SerialPortDriver.SendHexEncodedFrame()
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                             Sleep(10)
                             Exit Do
                         Case Else
-                            If m_bNotExecuteProcedure Then
+                            If m_bTimedOut Then
                                 If (SerialNative.TimeoutTicks / 50) >= 6 Then GoTo GOTO_QUIT
-                                m_bNotExecuteProcedure = False
-                                m_bStartedOK = True
+                                m_bTimedOut = False
+                                m_bCountTimeout = True
                             End If
                     End Select
                 End If

@@ -26,8 +26,8 @@ Partial Public Class WindowsCE
         End If
 
         SerialNative.TimeoutTicks = 0
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = True
+        m_bTimedOut = False
+        m_bCountTimeout = True
 
         ' PacketSize stays 0 until the handshake reply sets it.
         Dim ptr, letti, PacketSize, n As Integer
@@ -55,13 +55,13 @@ MYDOTRANSFER:
                     Exit While
                 End If
 
-                If m_bNotExecuteProcedure Then
+                If m_bTimedOut Then
                     'BLOCCO
                     If SerialNative.TimeoutTicks / 50 >= 6 Then
                         GoTo ERRFINE
                     End If
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
                     Sleep(10)
                     GoTo MYDOTRANSFER
                 End If
@@ -80,8 +80,8 @@ MYDOTRANSFER:
                 SerialNative.TransmitCommand = 3
                 SerialPortDriver.SendHexEncodedFrame()
                 SerialNative.TimeoutTicks = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
             Else
                 If SerialNative.ReceivedCommand = 1 Then
                     ' The pause size is little-endian from the reply. HeaderBytes(0) = 0 and
@@ -92,8 +92,8 @@ MYDOTRANSFER:
                     SerialNative.TransparentMode = (SerialNative.HeaderBytes(3) And 64) <> 0
                     SerialNative.IsLastCompressMode = (SerialNative.HeaderBytes(3) And 128) <> 0
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = False
+                    m_bTimedOut = False
+                    m_bCountTimeout = False
                     Exit While
                 End If
                 If SerialNative.ReceivedCommand = 16 Then
@@ -135,8 +135,8 @@ LOOPTOSENDTHEWHOLEFILE:
         SerialNative.ClearReceiveQueue()
         SerialPortDriver.SendPayloadFrame()
         SerialNative.TimeoutTicks = 0
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = True
+        m_bTimedOut = False
+        m_bCountTimeout = True
 
         While True
             n = SerialPortDriver.ReceiveFrame()
@@ -163,20 +163,20 @@ LOOPTOSENDTHEWHOLEFILE:
                     GoTo L_DICHIARAFATTO
             End Select
 
-            If m_bNotExecuteProcedure Then
+            If m_bTimedOut Then
                 'BLOCCO
                 If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo ERRFINE
                 End If
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
             End If
         End While
 
 L_RECEIVEOFFSET:
         SerialNative.TimeoutTicks = 0
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = False
+        m_bTimedOut = False
+        m_bCountTimeout = False
         StartOffset = SerialPortDriver.ComposeWord()
         FirstOffset = StartOffset
 
@@ -234,8 +234,8 @@ LOOPTOSENDTHEWHOLEFILE2:
                     SerialPortDriver.SplitWord(OffsetPointer)
                     SerialPortDriver.SendHexEncodedFrame()
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
 
                     While True
                         If SerialNative.StopRequested Then
@@ -249,13 +249,13 @@ LOOPTOSENDTHEWHOLEFILE2:
 
                         n = SerialPortDriver.ReceiveFrame()
 
-                        If m_bNotExecuteProcedure Then
+                        If m_bTimedOut Then
                             'BLOCCO
                             If SerialNative.TimeoutTicks / 50 >= 6 Then
                                 GoTo ERRFINE
                             End If
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                         Else
                             If SerialNative.ReceivedCommand = 1 Then
                                 Exit While
@@ -265,15 +265,15 @@ LOOPTOSENDTHEWHOLEFILE2:
                     End While
 
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = False
+                    m_bTimedOut = False
+                    m_bCountTimeout = False
                     Exit While
                 End If
 
                 If SerialNative.ConfirmCode = 107 And SerialNative.BytesInTransmitBuffer >= 0 Then
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
 
                     While True
                         If SerialNative.StopRequested Then
@@ -283,20 +283,20 @@ LOOPTOSENDTHEWHOLEFILE2:
 
                         n = SerialPortDriver.ReceiveFrame()
 
-                        If m_bNotExecuteProcedure Then
+                        If m_bTimedOut Then
                             'BLOCCO
                             If SerialNative.TimeoutTicks / 50 >= 6 Then
                                 GoTo ERRFINE
                             End If
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = True
+                            m_bTimedOut = False
+                            m_bCountTimeout = True
                         Else
                             ' ReceivedCommand 3 ends the pause. The byte count since the last pause is
                             ' cleared and the current offset is sent again before streaming goes
                             ' on.
                             If SerialNative.ReceivedCommand = 3 Then
                                 BytesSincePause = 0
-                                m_bStartedOK = False
+                                m_bCountTimeout = False
                                 SerialNative.TransmitCommand = 10
                                 SerialPortDriver.SplitWord(OffsetPointer)
                                 SerialPortDriver.SendIdentifyFrame()
@@ -348,8 +348,8 @@ LOOPTOSENDTHEWHOLEFILE2:
 
 FATTO:
         SerialNative.TimeoutTicks = 0
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = False
+        m_bTimedOut = False
+        m_bCountTimeout = False
 
         CloseHandle(SerialNative.FileHandle)
         RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
@@ -388,7 +388,7 @@ L_ATTENDICHIUSURA:
         SerialNative.ReceiveBuffer(0) = 79
         SerialNative.ReceiveBuffer(1) = 79
         SerialNative.WriteChunks(0, 2)
-        m_bStartedOK = False
+        m_bCountTimeout = False
         SerialNative.TransferInProgress = False
 
         ' The thread reference is cleared before FinishTransfer, so handlers see no transfer

@@ -8,7 +8,7 @@ Partial Public Class WindowsCE
     Private m_bSetBuffer As Boolean = False
     Private m_bEnabled As Boolean = True
     Private StatusThreadRunning As Boolean
-    Private m_bStopBuffer As Boolean
+    Private m_bStopTimeout As Boolean
 
 #Region "Public Declarations"
 
@@ -90,13 +90,13 @@ Partial Public Class WindowsCE
 
     Private m_XferThread As Thread
     Private StatusThread As Thread
-    Private m_BufferThread As Thread
+    Private m_TimeoutThread As Thread
 
     Private m_bPortOpened As Boolean = False
-    Private m_bBufferStarted As Boolean = False
+    Private m_bTimeoutStarted As Boolean = False
     Private m_bIsReadyToSend As Boolean
-    Private m_bStartedOK As Boolean
-    Private m_bNotExecuteProcedure As Boolean
+    Private m_bCountTimeout As Boolean
+    Private m_bTimedOut As Boolean
     Private StatusbarDCD As Boolean
     Private StatusbarCTS As Boolean
     Private StatusbarDSR As Boolean
@@ -472,17 +472,17 @@ ErrorHandler:
                         SerialNative.StopRequested = False
                         GC.Collect()
                         SerialNative.TransferInProgress = True
-                        ' The buffer thread is created only once and outlives individual
-                        ' transfers; later transfers reuse it. m_bStopBuffer is cleared before
+                        ' The timeout thread is created only once and outlives individual
+                        ' transfers; later transfers reuse it. m_bStopTimeout is cleared before
                         ' Start so the new thread does not see a stop request left from
                         ' earlier.
-                        If Not m_bBufferStarted Then
-                            m_BufferThread = New Thread(AddressOf Timeout)
-                            m_bBufferStarted = True
-                            m_bStopBuffer = False
-                            m_BufferThread.Start()
+                        If Not m_bTimeoutStarted Then
+                            m_TimeoutThread = New Thread(AddressOf Timeout)
+                            m_bTimeoutStarted = True
+                            m_bStopTimeout = False
+                            m_TimeoutThread.Start()
                         End If
-                        m_bStartedOK = True
+                        m_bCountTimeout = True
                         ' A new transfer thread is created for every transfer. The setter
                         ' returns immediately, and progress and completion arrive through the
                         ' StartFile, OneBlockDone, FinishFile and FinishTransfer events.
