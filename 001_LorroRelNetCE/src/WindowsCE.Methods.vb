@@ -31,7 +31,7 @@ WorkDirErr:
     Public Sub CleanUp()
         ' Both polling loops are signalled first; the 300 ms delay at the end covers their 150 ms
         ' and 50 ms sleeps before they exit.
-        m_bEnabled = True
+        m_bStopMonitor = True
         m_bStopTimeout = True
         If SerialNative.TransferInProgress Then
             SerialNative.StopRequested = True
@@ -48,9 +48,9 @@ WorkDirErr:
         Dim buffer(Count - 1) As Byte
         If SerialNative.IsPortOpen Then
             ' The monitor is paused so its GetInputQueueLength poll does not run during this read.
-            m_bIsReadyToSend = False
+            m_bPortIdle = False
             buffer = SerialNative.ReadBytes(Count)
-            m_bIsReadyToSend = True
+            m_bPortIdle = True
         End If
         Return buffer
     End Function
@@ -106,9 +106,9 @@ WorkDirErr:
 
     Private Sub StatusMonitor()
         Dim q, dwRetVal As Long
-        Do While Not m_bEnabled
+        Do While Not m_bStopMonitor
             Thread.Sleep(50)
-            If m_bIsReadyToSend = False Then
+            If m_bPortIdle = False Then
                 q = 0
             ElseIf Not SerialNative.TransferInProgress And SerialNative.PortHandle > 0 Then
                 GetCommModemStatus(SerialNative.PortHandle, dwRetVal)
@@ -273,8 +273,8 @@ WorkDirErr:
             If m_RThreshold > 0 And Not StatusThreadRunning Then
                 StatusThread = New Thread(AddressOf StatusMonitor)
                 StatusThreadRunning = True
-                m_bEnabled = False
-                m_bIsReadyToSend = True
+                m_bStopMonitor = False
+                m_bPortIdle = True
                 StatusThread.Start()
             End If
 

@@ -6,7 +6,7 @@ Partial Public Class WindowsCE
 
     Private m_bFirstOpen As Boolean = True
     Private m_bSetBuffer As Boolean = False
-    Private m_bEnabled As Boolean = True
+    Private m_bStopMonitor As Boolean = True
     Private StatusThreadRunning As Boolean
     Private m_bStopTimeout As Boolean
 
@@ -94,7 +94,7 @@ Partial Public Class WindowsCE
 
     Private m_bPortOpened As Boolean = False
     Private m_bTimeoutStarted As Boolean = False
-    Private m_bIsReadyToSend As Boolean
+    Private m_bPortIdle As Boolean
     Private m_bCountTimeout As Boolean
     Private m_bTimedOut As Boolean
     Private StatusbarDCD As Boolean
@@ -243,11 +243,11 @@ ErrorHandler:
     <DefaultValue(0)> _
     Public ReadOnly Property AvailDataCount() As Integer
         Get
-            ' m_bIsReadyToSend is False only while the port is accessed and is set back to
+            ' m_bPortIdle is False only while the port is accessed and is set back to
             ' True afterwards. The read, write and XferStop members follow the same pattern.
-            m_bIsReadyToSend = False
+            m_bPortIdle = False
             m_AvailByteCount = SerialNative.GetInputQueueLength()
-            m_bIsReadyToSend = True
+            m_bPortIdle = True
             Return m_AvailByteCount
         End Get
     End Property
@@ -315,9 +315,9 @@ ErrorHandler:
             ' When the port is closed, the count is 0 and the caller receives this empty array.
             Dim buffer(m_AvailByteCount - 1) As Byte
             If SerialNative.IsPortOpen Then
-                m_bIsReadyToSend = False
+                m_bPortIdle = False
                 buffer = SerialNative.ReadBytes(m_AvailByteCount)
-                m_bIsReadyToSend = True
+                m_bPortIdle = True
             End If
             result = buffer
             Return result
@@ -341,9 +341,9 @@ ErrorHandler:
                 ' SerialNative.ReceiveBuffer keeps what it holds. When the port is closed,
                 ' nothing is sent and no error is raised.
                 Dim written As Integer
-                m_bIsReadyToSend = False
+                m_bPortIdle = False
                 SerialNative.WriteFile(SerialNative.PortHandle, value, value.Length, written, 0)
-                m_bIsReadyToSend = True
+                m_bPortIdle = True
             End If
         End Set
     End Property
@@ -415,7 +415,7 @@ ErrorHandler:
                 CloseCommPort()
                 SerialNative.PortHandle = -1
                 SerialNative.IsPortOpen = False
-                m_bIsReadyToSend = False
+                m_bPortIdle = False
             End If
         End Set
     End Property
@@ -500,7 +500,7 @@ ErrorHandler:
             ' end. The transfer finishes asynchronously.
             m_bStopFileTransmission = value
             SerialNative.StopRequested = value
-            m_bIsReadyToSend = True
+            m_bPortIdle = True
         End Set
     End Property
 
