@@ -2,7 +2,7 @@ Imports System.Threading
 
 Partial Public Class WindowsCE
 
-    Dim _HasFile As Boolean
+    Dim _WorkDirExists As Boolean
 
 
 
@@ -249,7 +249,7 @@ TransExit:
             ' Return 0 converts to False.
             Return 0
         End If
-        If (Not _HasFile) Then
+        If (Not _WorkDirExists) Then
             GetFilenames = False
             RaiseEvent HasError("Filename: '" & SerialNative.WorkDir & "' missing!")
             Return 0

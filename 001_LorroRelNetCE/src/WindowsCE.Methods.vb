@@ -7,24 +7,24 @@ Partial Public Class WindowsCE
             Return SerialNative.WorkDir
         End Get
         Set(ByVal value As String)
-            ' Any exception while checking the path leaves _HasFile False instead of
+            ' Any exception while checking the path leaves _WorkDirExists False instead of
             ' propagating.
             On Error GoTo WorkDirErr
             SerialNative.WorkDir = value
-            _HasFile = True
+            _WorkDirExists = True
             ' Only one trailing character is removed, so the stored path never ends with that
             ' separator.
             If SerialNative.WorkDir.EndsWith(Messages.GetString(110)) Then
                 SerialNative.WorkDir = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - 1)
             End If
             If System.IO.Directory.Exists(SerialNative.WorkDir) Then
-                _HasFile = True
+                _WorkDirExists = True
             Else
-                _HasFile = False
+                _WorkDirExists = False
             End If
             Exit Property
 WorkDirErr:
-            _HasFile = False
+            _WorkDirExists = False
         End Set
     End Property
 
