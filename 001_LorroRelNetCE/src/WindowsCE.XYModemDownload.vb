@@ -31,38 +31,38 @@ Partial Public Class WindowsCE
 
         If m_enumProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
-            BLOCK_SIZE = 1
+            CHECK_SIZE = 1
             SerialNative.SingleByteToSend = 21
-            PREPACKET_SIZE = 1
-            POSTPACKET_SIZE = 1
+            START_CHAR_128 = 1
+            START_CHAR_1K = 1
             SerialNative.CurrentFileSize = 0
         ElseIf m_enumProtocol = enumProtocol.pXModemCRC Then
             SerialNative.XModemBlockSize = 128
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67
-            PREPACKET_SIZE = 1
-            POSTPACKET_SIZE = 1
+            START_CHAR_128 = 1
+            START_CHAR_1K = 1
             SerialNative.CurrentFileSize = 0
         ElseIf m_enumProtocol = enumProtocol.pXModem1K Then
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67
-            PREPACKET_SIZE = 1
-            POSTPACKET_SIZE = 2
+            START_CHAR_128 = 1
+            START_CHAR_1K = 2
             SerialNative.CurrentFileSize = 0
         ElseIf m_enumProtocol = enumProtocol.pYModem Then
             ' CurrentFileSize is not cleared for YModem because each header sets it.
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67
-            PREPACKET_SIZE = 1
-            POSTPACKET_SIZE = 2
+            START_CHAR_128 = 1
+            START_CHAR_1K = 2
         ElseIf m_enumProtocol = enumProtocol.pYModemG Then
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 71
-            PREPACKET_SIZE = 1
-            POSTPACKET_SIZE = 2
+            START_CHAR_128 = 1
+            START_CHAR_1K = 2
         End If
 
         SerialNative.StatusText = ""
@@ -98,9 +98,9 @@ Xmodem_init:
                 Exit Sub
             End If
 
-            readed = SerialNative.GetInputQueueLength() 'available from serial port buffer
+            read_count = SerialNative.GetInputQueueLength() 'available from serial port buffer
             'read the data when coming
-            If readed >= 1 Then 'incoming data expected
+            If read_count >= 1 Then 'incoming data expected
                 SerialNative.TimeoutTicks = 0
                 m_bTimedOut = False
                 m_bCountTimeout = False
@@ -169,8 +169,8 @@ Xmodem_init:
             End If
 
             ' Only the lead byte is read here; the loop below reads the rest of the block clamped.
-            readed = 1
-            SerialNative.WriteBuffer(readed) 'move incoming data to buffer
+            read_count = 1
+            SerialNative.WriteBuffer(read_count) 'move incoming data to buffer
 
             '======================================================================
 
@@ -191,7 +191,7 @@ Xmodem_init:
                 ' already, and a header (an empty file) is no data.
                 If buffer_nonempty Then
                     ' Length of the final block without its padding, derived from the full block size.
-                    bytes_received = CInt(TableBuilder.FindLastNonMarker(block_skip))
+                    bytes_received = CInt(TableBuilder.FindLastNonMarker(block_length))
 
                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred 'monitoring stat
                     SerialNative.WriteBlocks(3, bytes_received) 'last block without padding
@@ -242,10 +242,10 @@ Xmodem_init:
                 cb_block_nr = 0
                 SerialNative.intReceivedBlocks = 0 'monitoring stat
 
-            ElseIf SerialNative.TxBuffer(0) = PREPACKET_SIZE Or SerialNative.TxBuffer(0) = POSTPACKET_SIZE Then ' = SOH or STX
+            ElseIf SerialNative.TxBuffer(0) = START_CHAR_128 Or SerialNative.TxBuffer(0) = START_CHAR_1K Then ' = SOH or STX
 
                 ' SOH (1) means a 128-byte packet and STX (2) a 1024-byte one. In checksum and CRC
-                ' XModem, PREPACKET_SIZE and POSTPACKET_SIZE are both 1, so only SOH is accepted
+                ' XModem, START_CHAR_128 and START_CHAR_1K are both 1, so only SOH is accepted
                 ' there.
                 If SerialNative.TxBuffer(0) = 1 Then
                     SerialNative.XModemBlockSize = 128
@@ -259,13 +259,13 @@ Xmodem_init:
                 ' TransmitBuffer is refilled only below.
                 If buffer_nonempty Then ' previous block is ready
                     cb_block_nr = SerialNative.TransmitBuffer(1)
-                    TotalByteReceived = TotalByteReceived + block_skip
+                    TotalByteReceived = TotalByteReceived + block_length
                     SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1 'monitoring stat
                     SerialNative.BytesTransferred = TotalByteReceived 'monitoring stat
 
                     RaiseEvent OneBlockDone()
 
-                    SerialNative.WriteBlocks(3, block_skip) 'streaming data to file
+                    SerialNative.WriteBlocks(3, block_length) 'streaming data to file
 
                     buffer_nonempty = False 'no outstanding 
                 End If
@@ -285,7 +285,7 @@ Xmodem_init:
                     'from buffer to TransmitBuffer
                     'TransmitBuffer are data in  PACKET SIZE + CHECKSUM
                     'checksum can by cyclic or simple
-                    For j = 0 To readed - 1
+                    For j = 0 To read_count - 1
                         SerialNative.TransmitBuffer(i) = SerialNative.TxBuffer(j)
                         i += 1
                     Next
@@ -294,7 +294,7 @@ Xmodem_init:
                     ' the data, then 1 checksum byte or 2 CRC bytes. For example 128 + 4 + 1 - 1 =
                     ' 132 bytes for checksum mode, and 1024 + 4 + 2 - 1 = 1029 for a 1K CRC
                     ' packet. The check bytes therefore start at index 3 + XModemBlockSize.
-                    If i = (SerialNative.XModemBlockSize + 4 + BLOCK_SIZE - 1) Then 'whole packet received
+                    If i = (SerialNative.XModemBlockSize + 4 + CHECK_SIZE - 1) Then 'whole packet received
                         SerialNative.TimeoutTicks = 0
                         m_bCountTimeout = False
                         Exit While
@@ -302,21 +302,21 @@ Xmodem_init:
 
                     ' Once retry_nr equals exactly 6, a packet one byte short of a full one is
                     ' taken as complete.
-                    If i = (SerialNative.XModemBlockSize + 4 + BLOCK_SIZE - 2) And retry_nr = 6 Then
+                    If i = (SerialNative.XModemBlockSize + 4 + CHECK_SIZE - 2) And retry_nr = 6 Then
                         SerialNative.TimeoutTicks = 0
                         m_bCountTimeout = False
                         Exit While
                     End If
 
-                    readed = SerialNative.GetInputQueueLength()
-                    If readed >= 1 Then
+                    read_count = SerialNative.GetInputQueueLength()
+                    If read_count >= 1 Then
                         ' Reads no more than the bytes still missing from this packet, so bytes of
                         ' the next packet stay in the port buffer.
-                        If readed > (SerialNative.XModemBlockSize + 4 + BLOCK_SIZE - 1 - i) Then
-                            readed = SerialNative.XModemBlockSize + 4 + BLOCK_SIZE - 1 - i
+                        If read_count > (SerialNative.XModemBlockSize + 4 + CHECK_SIZE - 1 - i) Then
+                            read_count = SerialNative.XModemBlockSize + 4 + CHECK_SIZE - 1 - i
                         End If
 
-                        SerialNative.WriteBuffer(readed)
+                        SerialNative.WriteBuffer(read_count)
                     Else
                         retry_nr = retry_nr + 1
 
@@ -441,7 +441,7 @@ Xmodem_init:
                     ElseIf (cb_block_nr = SerialNative.TransmitBuffer(1) - 1 And cb_block_nr < 255) Or (SerialNative.TransmitBuffer(1) = 0 And cb_block_nr = 255) Then
                         'this block get is continues or there is a roll over
                         buffer_nonempty = True
-                        block_skip = SerialNative.XModemBlockSize
+                        block_length = SerialNative.XModemBlockSize
 
                         SerialNative.ReceiveBuffer(0) = ACK
                         ' No ACK in YModem-G, because the sender does not wait for one.
@@ -485,8 +485,8 @@ Xmodem_init:
                     Exit Sub
                 End If
 
-                readed = SerialNative.GetInputQueueLength()
-                If readed >= 1 Then
+                read_count = SerialNative.GetInputQueueLength()
+                If read_count >= 1 Then
                     SerialNative.TimeoutTicks = 0
                     m_bCountTimeout = False
                     Exit While

@@ -24,34 +24,34 @@ Err_Syst:
             SerialNative.XModemBlockSize = 128
             ' 21 (NAK) is the start character in checksum mode; 67 and 71 below are 'C' and 'G'.
             SerialNative.SingleByteToSend = 21
-            ' BLOCK_SIZE is the number of check bytes after the data: 1 for the checksum, 2
+            ' CHECK_SIZE is the number of check bytes after the data: 1 for the checksum, 2
             ' for a CRC.
-            BLOCK_SIZE = 1
+            CHECK_SIZE = 1
             ' XModem sends a single file. For YModem, FileCount is left as XferAddFile set it.
             SerialNative.FileCount = 1
         ElseIf m_enumProtocol = enumProtocol.pXModemCRC Then
             '------------------------------------------------------------------------------- XModemCRC
             SerialNative.XModemBlockSize = 128
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67
             SerialNative.FileCount = 1
         ElseIf m_enumProtocol = enumProtocol.pXModem1K Then
             '------------------------------------------------------------------------------- XModem1K
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67 ' C
             SerialNative.FileCount = 1
 
         ElseIf m_enumProtocol = enumProtocol.pYModem Then
             '------------------------------------------------------------------------------- YModem
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67 ' C
 
         ElseIf m_enumProtocol = enumProtocol.pYModemG Then
             '------------------------------------------------------------------------------- YModemG
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 71 ' G
 
         End If
@@ -112,7 +112,7 @@ WaitForStart:
                         ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
                             m_enumProtocol = enumProtocol.pXModem1K
                             SerialNative.XModemBlockSize = 1024
-                            BLOCK_SIZE = 2
+                            CHECK_SIZE = 2
                             SerialNative.TimeoutTicks = 0
                             m_bTimedOut = False
                             m_bCountTimeout = False
@@ -231,7 +231,7 @@ OpenNextFile:
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
                 SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
 
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (CHECK_SIZE - 1))
 
                 ' The receiver acknowledges the header and asks for the data with its start byte
                 ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
@@ -325,9 +325,9 @@ SendBlock:
                 ' Discards stale input so an old byte is not read as the reply to this block.
                 SerialNative.ClearReceiveQueue()
                 ' The frame runs from Buffer(0) to Buffer(3 + size) with a checksum, or to
-                ' Buffer(4 + size) with a CRC. BLOCK_SIZE - 1 adds the second CRC byte, e.g.
+                ' Buffer(4 + size) with a CRC. CHECK_SIZE - 1 adds the second CRC byte, e.g.
                 ' 128 + 4 + 0 = 132 and 1024 + 4 + 1 = 1029.
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (CHECK_SIZE - 1))
 
                 ' Progress counts the bytes read so far, before the receiver has acknowledged the
                 ' block.

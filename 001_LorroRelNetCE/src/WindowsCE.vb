@@ -77,13 +77,13 @@ Partial Public Class WindowsCE
     Private m_iThreshold As Integer
     Private m_iBlockSize As Integer
     Private m_bResendBlock As Boolean
-    Private BLOCK_SIZE As Integer
+    Private CHECK_SIZE As Integer
     Private buffer_nonempty As Boolean
     Private cb_block_nr As Integer
-    Private block_skip As Integer
-    Private PREPACKET_SIZE As Byte
-    Private POSTPACKET_SIZE As Byte
-    Private readed As Integer
+    Private block_length As Integer
+    Private START_CHAR_128 As Byte
+    Private START_CHAR_1K As Byte
+    Private read_count As Integer
     Private m_bHandshake As Boolean
     Private TotalByteReceived As Integer
     Private m_RTS As Integer
