@@ -8,7 +8,7 @@ Partial Public Class WindowsCE
 
     Private Sub KermitReceive()
         Dim kt As Integer
-        Dim sZipFilename As String
+        Dim sRemoteFilename As String
 
         ' Returns with no event when the port is not wanted open (PortOpen).
         If Not m_PortOpen Then Exit Sub
@@ -72,7 +72,7 @@ KReceiveAgain:
                         CloseHandle(SerialNative.FileHandle)
                         SerialTransfer.ParseHeader()
                         SerialNative.binaryReceiveFile = SerialNative.FilePath
-                        sZipFilename = SerialNative.FilePath
+                        sRemoteFilename = SerialNative.FilePath
                         ' The name is joined to WorkDir with the separator slot, the one XferWorkDir
                         ' strips.
                         SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.FilePath

@@ -294,19 +294,19 @@ SendBlock:
                     SerialNative.ReceiveBuffer(2) = 255 - SerialNative.ReceiveBuffer(1)
                     ' Holds the bytes sent before this block.
                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-                    Dim a2 As Integer = SerialNative.ReadBlocks(3, SerialNative.XModemBlockSize, False)
-                    AnzTotal += a2
+                    Dim BlockBytes As Integer = SerialNative.ReadBlocks(3, SerialNative.XModemBlockSize, False)
+                    AnzTotal += BlockBytes
 
                     ' A final read of 128 bytes or fewer goes out as a 128-byte SOH block rather
                     ' than a padded 1024-byte one. XModemBlockSize is not restored afterwards in
                     ' this method.
-                    If SerialNative.XModemBlockSize = 1024 And a2 <= 128 Then
+                    If SerialNative.XModemBlockSize = 1024 And BlockBytes <= 128 Then
                         SerialNative.XModemBlockSize = 128
                         SerialNative.ReceiveBuffer(0) = 1 ' SOH
                     End If
 
-                    If a2 < SerialNative.XModemBlockSize Then
-                        TableBuilder.ResetRange(3 + a2, SerialNative.XModemBlockSize - a2)
+                    If BlockBytes < SerialNative.XModemBlockSize Then
+                        TableBuilder.ResetRange(3 + BlockBytes, SerialNative.XModemBlockSize - BlockBytes)
                     End If
 
                     If m_enumProtocol = enumProtocol.pXModemChecksum Then

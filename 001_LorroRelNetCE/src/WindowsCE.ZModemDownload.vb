@@ -20,7 +20,7 @@ Partial Public Class WindowsCE
 
     Private Sub LorroRelReceiverStart()
         Dim BytesReceived As Integer
-        Dim BlockResult, Size, ReadResult, Checksum As Integer
+        Dim BlockResult, Size, ReadResult, EndOffset As Integer
         On Error GoTo GOTO_QUIT
         If SerialNative.StopRequested Then GoTo GOTO_QUIT
         SerialNative.TimeoutTicks = 0
@@ -155,7 +155,7 @@ Partial Public Class WindowsCE
                                     RaiseEvent OneBlockDone()
                                     BlockResult = SerialPortDriver.ReceiveFrame()
                                     If SerialNative.ReceivedCommand = 11 Then
-                                        Checksum = SerialPortDriver.ComposeWord()
+                                        EndOffset = SerialPortDriver.ComposeWord()
                                         CloseHandle(SerialNative.FileHandle)
                                         RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                         SerialPortDriver.SplitWord(0)
