@@ -216,7 +216,7 @@ OpenNextFile:
                 Next
                 SerialNative.ReceiveBuffer(3 + Len(FileName)) = 0
 
-                Dim FSize As String = "" & CStr(SerialNative.FileSizeTotal)
+                Dim FSize As String = CStr(SerialNative.FileSizeTotal)
                 For ei = 1 To Len(FSize)
                     SerialNative.ReceiveBuffer(3 + Len(FileName) + ei) = Asc(Mid(FSize, ei, 1))
                 Next
