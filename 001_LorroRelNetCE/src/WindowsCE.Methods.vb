@@ -114,48 +114,48 @@ WorkDirErr:
                 GetCommModemStatus(SerialNative.PortHandle, dwRetVal)
                 ' The masks 128, 16, 32 and 64 are the Win32 RLSD, CTS, DSR and RING status bits.
                 ' Events fire only when a bit changes from the cached value.
-                If (dwRetVal And 128) = 128 Then
+                If (dwRetVal And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then
                     If StatusbarDCD = False Then
                         StatusbarDCD = True
                         RaiseEvent CDChanged()
                     End If
-                ElseIf (dwRetVal And 128) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemRlsdOn) = 0 Then
                     If StatusbarDCD = True Then
                         StatusbarDCD = False
                         RaiseEvent CDChanged()
                     End If
                 End If
 
-                If (dwRetVal And 16) = 16 Then
+                If (dwRetVal And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then
                     If StatusbarCTS = False Then
                         StatusbarCTS = True
                         RaiseEvent CTSChanged()
                     End If
-                ElseIf (dwRetVal And 16) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemCtsOn) = 0 Then
                     If StatusbarCTS = True Then
                         StatusbarCTS = False
                         RaiseEvent CTSChanged()
                     End If
                 End If
 
-                If (dwRetVal And 32) = 32 Then
+                If (dwRetVal And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then
                     If StatusbarDSR = False Then
                         StatusbarDSR = True
                         RaiseEvent DSRChanged()
                     End If
-                ElseIf (dwRetVal And 32) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemDsrOn) = 0 Then
                     If StatusbarDSR = True Then
                         StatusbarDSR = False
                         RaiseEvent DSRChanged()
                     End If
                 End If
 
-                If (dwRetVal And 64) = 64 Then
+                If (dwRetVal And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then
                     If StatusbarRI = False Then
                         StatusbarRI = True
                         RaiseEvent RingChanged()
                     End If
-                ElseIf (dwRetVal And 64) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemRingOn) = 0 Then
                     If StatusbarRI = True Then
                         StatusbarRI = False
                         RaiseEvent RingChanged()

@@ -180,7 +180,7 @@ Partial Public Class WindowsCE
             ' line. The call's return value is not tested, and any exception jumps to
             ' ErrorHandler, so failures read as 0.
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
-            If (lStatus And 128) = 128 Then
+            If (lStatus And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then
                 Return 1
             End If
             Return 0
@@ -197,7 +197,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 64 (0x40) is MS_RING_ON, the ring indicator.
-            If (lStatus And 64) = 64 Then
+            If (lStatus And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then
                 Return 1
             End If
             Return 0
@@ -214,7 +214,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 32 (0x20) is MS_DSR_ON, data-set-ready.
-            If (lStatus And 32) = 32 Then
+            If (lStatus And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then
                 Return 1
             End If
             Return 0
@@ -231,7 +231,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 16 (0x10) is MS_CTS_ON, clear-to-send.
-            If (lStatus And 16) = 16 Then
+            If (lStatus And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then
                 Return 1
             End If
             Return 0
