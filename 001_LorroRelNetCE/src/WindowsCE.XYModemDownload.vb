@@ -32,7 +32,7 @@ Partial Public Class WindowsCE
         If m_enumProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
             CHECK_SIZE = 1
-            SerialNative.SingleByteToSend = 21
+            SerialNative.SingleByteToSend = NAK
             START_CHAR_128 = 1
             START_CHAR_1K = 1
             SerialNative.CurrentFileSize = 0

@@ -23,7 +23,7 @@ Err_Syst:
             '------------------------------------------------------------------------------- XModemChecksum
             SerialNative.XModemBlockSize = 128
             ' 21 (NAK) is the start character in checksum mode; 67 and 71 below are 'C' and 'G'.
-            SerialNative.SingleByteToSend = 21
+            SerialNative.SingleByteToSend = NAK
             ' CHECK_SIZE is the number of check bytes after the data: 1 for the checksum, 2
             ' for a CRC.
             CHECK_SIZE = 1
@@ -91,7 +91,7 @@ WaitForStart:
                     ' Five CAN bytes at the end of the input abort the transfer.
                     If AnzChars >= 5 Then
                         ' CAN,CAN,CAN,CAN,CAN
-                        If SerialNative.TxBuffer(AnzChars - 1) = 24 And SerialNative.TxBuffer(AnzChars - 2) = 24 And SerialNative.TxBuffer(AnzChars - 3) = 24 And SerialNative.TxBuffer(AnzChars - 4) = 24 And SerialNative.TxBuffer(AnzChars - 5) = 24 Then
+                        If SerialNative.TxBuffer(AnzChars - 1) = CAN And SerialNative.TxBuffer(AnzChars - 2) = CAN And SerialNative.TxBuffer(AnzChars - 3) = CAN And SerialNative.TxBuffer(AnzChars - 4) = CAN And SerialNative.TxBuffer(AnzChars - 5) = CAN Then
                             ' Sendebreak
                             '------------------------------------------------------------------------------- Sequenz CAN
                             SerialNative.StopRequested = False
@@ -369,7 +369,7 @@ SendBlock:
                         If AnzChars >= 1 Then
                             SerialNative.WriteBuffer(AnzChars)
                             ' Only the first byte of what arrived is examined.
-                            If SerialNative.TxBuffer(0) = 6 Then ' ACK
+                            If SerialNative.TxBuffer(0) = ACK Then
                                 m_bResendBlock = False
                                 SerialNative.PacketNumber += 1
                                 SerialNative.TimeoutTicks = 0
@@ -377,7 +377,7 @@ SendBlock:
                                 m_bTimedOut = False
                                 m_bCountTimeout = False
                                 GoTo SendBlock
-                            ElseIf SerialNative.TxBuffer(0) = 21 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
+                            ElseIf SerialNative.TxBuffer(0) = NAK Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
                                 m_bResendBlock = True
                                 If Not CheckErrors() Then
                                     GoTo Err_Syst
@@ -385,11 +385,11 @@ SendBlock:
                                 SerialNative.TimeoutTicks = 0
                                 m_bCountTimeout = False
                                 GoTo SendBlock
-                            ElseIf SerialNative.TxBuffer(0) = 24 Then ' CAN
+                            ElseIf SerialNative.TxBuffer(0) = CAN Then
                                 ' One CAN is not enough: the five bytes read next must all be CAN
                                 ' to abort.
                                 SerialNative.WriteBuffer(5)
-                                If SerialNative.TxBuffer(0) = 24 And SerialNative.TxBuffer(1) = 24 And SerialNative.TxBuffer(2) = 24 And SerialNative.TxBuffer(3) = 24 And SerialNative.TxBuffer(4) = 24 Then
+                                If SerialNative.TxBuffer(0) = CAN And SerialNative.TxBuffer(1) = CAN And SerialNative.TxBuffer(2) = CAN And SerialNative.TxBuffer(3) = CAN And SerialNative.TxBuffer(4) = CAN Then
                                     GoTo Err_Syst
                                     '------------------------------------------------------------------------------- Fehlbedingung
                                 End If
@@ -430,7 +430,7 @@ SendEOT:
             Exit Sub
         End If
 
-        SerialNative.ReceiveBuffer(0) = 4 ' EOT
+        SerialNative.ReceiveBuffer(0) = EOT
 
         SerialNative.ClearReceiveQueue()
         SerialNative.WriteChunks(0, 1)
@@ -451,7 +451,7 @@ SendEOT:
             If AnzChars >= 1 Then
                 ' Only the reply byte is taken; a start byte right behind the ACK stays for WaitForStart.
                 SerialNative.WriteBuffer(1)
-                If SerialNative.TxBuffer(0) = 6 Then ' ACK
+                If SerialNative.TxBuffer(0) = ACK Then
                     SerialNative.TimeoutTicks = 0
                     m_bTimedOut = False
                     m_bCountTimeout = False
