@@ -272,12 +272,12 @@ TransExit:
                     RaiseEvent HasError("File:" & f & " can not found!")
 
                 Else
-                    Dim FileSize As New System.IO.FileInfo(f)
-                    If FileSize.Length = 0 Then
+                    Dim FInfo As New System.IO.FileInfo(f)
+                    If FInfo.Length = 0 Then
                         GetFilenames = False
                         RaiseEvent HasError("File:" & f & "is an Empty File!")
                     End If
-                    FileSize = Nothing
+                    FInfo = Nothing
 
                 End If
             Next
