@@ -310,7 +310,6 @@ ErrorHandler:
     Public ReadOnly Property InputData() As Byte()
         Get
             m_AvailByteCount = SerialNative.GetInputQueueLength()
-            Dim result() As Byte
             ' VB sizes arrays by upper bound, so this array is m_AvailByteCount bytes long.
             ' When the port is closed, the count is 0 and the caller receives this empty array.
             Dim buffer(m_AvailByteCount - 1) As Byte
@@ -319,8 +318,7 @@ ErrorHandler:
                 buffer = SerialNative.ReadBytes(m_AvailByteCount)
                 m_bPortIdle = True
             End If
-            result = buffer
-            Return result
+            Return buffer
         End Get
     End Property
 
