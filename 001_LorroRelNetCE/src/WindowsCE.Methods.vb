@@ -7,32 +7,32 @@ Partial Public Class WindowsCE
             Return SerialNative.WorkDir
         End Get
         Set(ByVal value As String)
-            ' Any exception while checking the path leaves _HasFile False instead of
+            ' Any exception while checking the path leaves _WorkDirExists False instead of
             ' propagating.
             On Error GoTo WorkDirErr
             SerialNative.WorkDir = value
-            _HasFile = True
+            _WorkDirExists = True
             ' Only one trailing character is removed, so the stored path never ends with that
             ' separator.
             If SerialNative.WorkDir.EndsWith(Messages.GetString(110)) Then
                 SerialNative.WorkDir = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - 1)
             End If
             If System.IO.Directory.Exists(SerialNative.WorkDir) Then
-                _HasFile = True
+                _WorkDirExists = True
             Else
-                _HasFile = False
+                _WorkDirExists = False
             End If
             Exit Property
 WorkDirErr:
-            _HasFile = False
+            _WorkDirExists = False
         End Set
     End Property
 
     Public Sub CleanUp()
         ' Both polling loops are signalled first; the 300 ms delay at the end covers their 150 ms
         ' and 50 ms sleeps before they exit.
-        m_bEnabled = True
-        m_bStopBuffer = True
+        m_bStopMonitor = True
+        m_bStopTimeout = True
         If SerialNative.TransferInProgress Then
             SerialNative.StopRequested = True
             SerialNative.TransferInProgress = False
@@ -48,9 +48,9 @@ WorkDirErr:
         Dim buffer(Count - 1) As Byte
         If SerialNative.IsPortOpen Then
             ' The monitor is paused so its GetInputQueueLength poll does not run during this read.
-            m_bIsReadyToSend = False
+            m_bPortIdle = False
             buffer = SerialNative.ReadBytes(Count)
-            m_bIsReadyToSend = True
+            m_bPortIdle = True
         End If
         Return buffer
     End Function
@@ -82,15 +82,15 @@ WorkDirErr:
         Dim u As Integer
         ' One tick is 150 ms, so each 50 ticks is 7.5 s. A count of 50 gives warning 1 and a count
         ' of 300 gives the error after five warnings.
-        Do While Not m_bStopBuffer
+        Do While Not m_bStopTimeout
             Thread.Sleep(150)
-            If m_bStartedOK = True Then
+            If m_bCountTimeout = True Then
                 SerialNative.TimeoutTicks = SerialNative.TimeoutTicks + 1
                 If SerialNative.TimeoutTicks Mod 50 = 0 Then
-                    ' Counting stops after each report until m_bStartedOK is set again.
+                    ' Counting stops after each report until m_bCountTimeout is set again.
                     ' TimeoutTicks is not reset here, so later reports continue the numbering.
-                    m_bStartedOK = False
-                    m_bNotExecuteProcedure = True
+                    m_bCountTimeout = False
+                    m_bTimedOut = True
                     u = CInt(SerialNative.TimeoutTicks / 50)
                     If u < 6 Then
                         RaiseEvent HasWarning(Messages.GetString(440) & u & Messages.GetString(513))
@@ -106,56 +106,56 @@ WorkDirErr:
 
     Private Sub StatusMonitor()
         Dim q, dwRetVal As Long
-        Do While Not m_bEnabled
+        Do While Not m_bStopMonitor
             Thread.Sleep(50)
-            If m_bIsReadyToSend = False Then
+            If m_bPortIdle = False Then
                 q = 0
             ElseIf Not SerialNative.TransferInProgress And SerialNative.PortHandle > 0 Then
                 GetCommModemStatus(SerialNative.PortHandle, dwRetVal)
                 ' The masks 128, 16, 32 and 64 are the Win32 RLSD, CTS, DSR and RING status bits.
                 ' Events fire only when a bit changes from the cached value.
-                If (dwRetVal And 128) = 128 Then
+                If (dwRetVal And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then
                     If StatusbarDCD = False Then
                         StatusbarDCD = True
                         RaiseEvent CDChanged()
                     End If
-                ElseIf (dwRetVal And 128) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemRlsdOn) = 0 Then
                     If StatusbarDCD = True Then
                         StatusbarDCD = False
                         RaiseEvent CDChanged()
                     End If
                 End If
 
-                If (dwRetVal And 16) = 16 Then
+                If (dwRetVal And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then
                     If StatusbarCTS = False Then
                         StatusbarCTS = True
                         RaiseEvent CTSChanged()
                     End If
-                ElseIf (dwRetVal And 16) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemCtsOn) = 0 Then
                     If StatusbarCTS = True Then
                         StatusbarCTS = False
                         RaiseEvent CTSChanged()
                     End If
                 End If
 
-                If (dwRetVal And 32) = 32 Then
+                If (dwRetVal And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then
                     If StatusbarDSR = False Then
                         StatusbarDSR = True
                         RaiseEvent DSRChanged()
                     End If
-                ElseIf (dwRetVal And 32) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemDsrOn) = 0 Then
                     If StatusbarDSR = True Then
                         StatusbarDSR = False
                         RaiseEvent DSRChanged()
                     End If
                 End If
 
-                If (dwRetVal And 64) = 64 Then
+                If (dwRetVal And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then
                     If StatusbarRI = False Then
                         StatusbarRI = True
                         RaiseEvent RingChanged()
                     End If
-                ElseIf (dwRetVal And 64) = 0 Then
+                ElseIf (dwRetVal And SerialNative.ModemRingOn) = 0 Then
                     If StatusbarRI = True Then
                         StatusbarRI = False
                         RaiseEvent RingChanged()
@@ -189,14 +189,14 @@ WorkDirErr:
             ElseIf m_enumProtocol = enumProtocol.pZModem Then
                 LorroRelReceiverStart()
             Else
-                RealTransfer()
+                KermitReceive()
             End If
         ElseIf m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K Or m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG Then
-            VBasic_Send()
+            XModemSend()
         ElseIf m_enumProtocol = enumProtocol.pZModem Then
             ZModemSend()
         Else
-            ConnectionLoop()
+            KermitSend()
         End If
     End Sub
 
@@ -273,8 +273,8 @@ WorkDirErr:
             If m_RThreshold > 0 And Not StatusThreadRunning Then
                 StatusThread = New Thread(AddressOf StatusMonitor)
                 StatusThreadRunning = True
-                m_bEnabled = False
-                m_bIsReadyToSend = True
+                m_bStopMonitor = False
+                m_bPortIdle = True
                 StatusThread.Start()
             End If
 

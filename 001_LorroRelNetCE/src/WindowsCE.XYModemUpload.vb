@@ -1,7 +1,7 @@
 Partial Public Class WindowsCE
 
-    Private Sub VBasic_Send()
-        '------------------------------------------------------------------------------- VBasic_Send
+    Private Sub XModemSend()
+        '------------------------------------------------------------------------------- XModemSend
 
         Dim FileSizeHigh As Integer
 
@@ -23,35 +23,35 @@ Err_Syst:
             '------------------------------------------------------------------------------- XModemChecksum
             SerialNative.XModemBlockSize = 128
             ' 21 (NAK) is the start character in checksum mode; 67 and 71 below are 'C' and 'G'.
-            SerialNative.SingleByteToSend = 21
-            ' BLOCK_SIZE is the number of check bytes after the data: 1 for the checksum, 2
+            SerialNative.SingleByteToSend = NAK
+            ' CHECK_SIZE is the number of check bytes after the data: 1 for the checksum, 2
             ' for a CRC.
-            BLOCK_SIZE = 1
+            CHECK_SIZE = 1
             ' XModem sends a single file. For YModem, FileCount is left as XferAddFile set it.
             SerialNative.FileCount = 1
         ElseIf m_enumProtocol = enumProtocol.pXModemCRC Then
             '------------------------------------------------------------------------------- XModemCRC
             SerialNative.XModemBlockSize = 128
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67
             SerialNative.FileCount = 1
         ElseIf m_enumProtocol = enumProtocol.pXModem1K Then
             '------------------------------------------------------------------------------- XModem1K
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67 ' C
             SerialNative.FileCount = 1
 
         ElseIf m_enumProtocol = enumProtocol.pYModem Then
             '------------------------------------------------------------------------------- YModem
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 67 ' C
 
         ElseIf m_enumProtocol = enumProtocol.pYModemG Then
             '------------------------------------------------------------------------------- YModemG
             SerialNative.XModemBlockSize = 1024
-            BLOCK_SIZE = 2
+            CHECK_SIZE = 2
             SerialNative.SingleByteToSend = 71 ' G
 
         End If
@@ -67,7 +67,7 @@ Err_Syst:
         SerialNative.FileIndex = 0
         ' YModem: the receiver asks for every header, the closing empty one too, with its start byte.
 WaitForStart:
-        m_bStartedOK = True
+        m_bCountTimeout = True
 
 
         Do
@@ -84,18 +84,18 @@ WaitForStart:
                 ' Sending begins only when the last byte received is the start character.
                 If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = False
+                    m_bTimedOut = False
+                    m_bCountTimeout = False
                     Exit Do
                 Else
                     ' Five CAN bytes at the end of the input abort the transfer.
                     If AnzChars >= 5 Then
                         ' CAN,CAN,CAN,CAN,CAN
-                        If SerialNative.TxBuffer(AnzChars - 1) = 24 And SerialNative.TxBuffer(AnzChars - 2) = 24 And SerialNative.TxBuffer(AnzChars - 3) = 24 And SerialNative.TxBuffer(AnzChars - 4) = 24 And SerialNative.TxBuffer(AnzChars - 5) = 24 Then
+                        If SerialNative.TxBuffer(AnzChars - 1) = CAN And SerialNative.TxBuffer(AnzChars - 2) = CAN And SerialNative.TxBuffer(AnzChars - 3) = CAN And SerialNative.TxBuffer(AnzChars - 4) = CAN And SerialNative.TxBuffer(AnzChars - 5) = CAN Then
                             ' Sendebreak
                             '------------------------------------------------------------------------------- Sequenz CAN
                             SerialNative.StopRequested = False
-                            m_bStartedOK = False
+                            m_bCountTimeout = False
                             GoTo Err_Syst
                             '-------------------------------------------------------------------------------
                         End If
@@ -106,16 +106,16 @@ WaitForStart:
                             ' 'C' is the start byte from now on, as in YModem.
                             SerialNative.SingleByteToSend = 67
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = False
+                            m_bTimedOut = False
+                            m_bCountTimeout = False
                             Exit Do
                         ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
                             m_enumProtocol = enumProtocol.pXModem1K
                             SerialNative.XModemBlockSize = 1024
-                            BLOCK_SIZE = 2
+                            CHECK_SIZE = 2
                             SerialNative.TimeoutTicks = 0
-                            m_bNotExecuteProcedure = False
-                            m_bStartedOK = False
+                            m_bTimedOut = False
+                            m_bCountTimeout = False
                             Exit Do
                         End If
                         '-------------------------------------------------------------------------------
@@ -126,13 +126,13 @@ WaitForStart:
             End If
 
 
-            If m_bNotExecuteProcedure = True Then
+            If m_bTimedOut = True Then
                 ' Gives up once the timeout counter reaches 300 (300 / 50 = 6).
                 If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo Err_Syst
                 Else
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
                     Call Sleep(10)
                 End If
             Else
@@ -144,7 +144,7 @@ WaitForStart:
         If SerialNative.FileIndex >= SerialNative.FileCount Then GoTo BatchEnd
 
 
-WechselNachYModemG:
+OpenNextFile:
 
         If SerialNative.StopRequested Then
 
@@ -155,7 +155,7 @@ WechselNachYModemG:
 
         ' Data blocks are numbered from 1; block 0 is the YModem header.
         SerialNative.PacketNumber = 1
-        VBasic_CancelXSend = False
+        m_bResendBlock = False
 
         SerialNative.StopRequested = False
 
@@ -176,7 +176,7 @@ WechselNachYModemG:
             If SerialNative.FileIndex < SerialNative.FileCount Then
 
                 Call CloseHandle(SerialNative.FileHandle)
-                GoTo WechselNachYModemG
+                GoTo OpenNextFile
             End If
             If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then GoTo BatchEnd
             GoTo Err_Syst
@@ -216,7 +216,7 @@ WechselNachYModemG:
                 Next
                 SerialNative.ReceiveBuffer(3 + Len(FileName)) = 0
 
-                Dim FSize As String = "" & CStr(SerialNative.FileSizeTotal)
+                Dim FSize As String = CStr(SerialNative.FileSizeTotal)
                 For ei = 1 To Len(FSize)
                     SerialNative.ReceiveBuffer(3 + Len(FileName) + ei) = Asc(Mid(FSize, ei, 1))
                 Next
@@ -231,14 +231,14 @@ WechselNachYModemG:
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
                 SerialNative.ReceiveBuffer(4 + SerialNative.XModemBlockSize) = SerialNative.CrcLowByte
 
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (CHECK_SIZE - 1))
 
                 ' The receiver acknowledges the header and asks for the data with its start byte
                 ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
                 ' read as the reply to block 1.
                 SerialNative.TimeoutTicks = 0
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Do
                     If SerialNative.StopRequested Then
                         TrThread_Close()
@@ -250,15 +250,15 @@ WechselNachYModemG:
                         SerialNative.WriteBuffer(AnzChars)
                         If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then Exit Do
                     End If
-                    If m_bNotExecuteProcedure = True Then
+                    If m_bTimedOut = True Then
                         If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo Err_Syst
-                        m_bNotExecuteProcedure = False
-                        m_bStartedOK = True
+                        m_bTimedOut = False
+                        m_bCountTimeout = True
                     End If
                     Call Sleep(10)
                 Loop
                 SerialNative.TimeoutTicks = 0
-                m_bStartedOK = False
+                m_bCountTimeout = False
                 '-------------------------------------------------------------------------------
             ElseIf m_enumProtocol = enumProtocol.pYModemG Then
                 SerialNative.ClearReceiveQueue()
@@ -266,7 +266,7 @@ WechselNachYModemG:
 
 
             '-------------------------------------------------------------------------------
-Err_Repeat:
+SendBlock:
 
             Do ' Block senden
 
@@ -283,9 +283,9 @@ Err_Repeat:
                 End If
 
 
-                ' After a NAK, VBasic_CancelXSend is True, so the buffer is kept and the same
+                ' After a NAK, m_bResendBlock is True, so the buffer is kept and the same
                 ' block is sent again; ReceiveBuffer must not change between a send and its retry.
-                If Not VBasic_CancelXSend Then
+                If Not m_bResendBlock Then
                     SerialNative.RetryCount = 0
 
                     ' The block number wraps at 256, e.g. block 300 is sent as 44 with complement
@@ -294,19 +294,19 @@ Err_Repeat:
                     SerialNative.ReceiveBuffer(2) = 255 - SerialNative.ReceiveBuffer(1)
                     ' Holds the bytes sent before this block.
                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-                    Dim a2 As Integer = SerialNative.ReadBlocks(3, SerialNative.XModemBlockSize, False)
-                    AnzTotal += a2
+                    Dim BlockBytes As Integer = SerialNative.ReadBlocks(3, SerialNative.XModemBlockSize, False)
+                    AnzTotal += BlockBytes
 
                     ' A final read of 128 bytes or fewer goes out as a 128-byte SOH block rather
                     ' than a padded 1024-byte one. XModemBlockSize is not restored afterwards in
                     ' this method.
-                    If SerialNative.XModemBlockSize = 1024 And a2 <= 128 Then
+                    If SerialNative.XModemBlockSize = 1024 And BlockBytes <= 128 Then
                         SerialNative.XModemBlockSize = 128
                         SerialNative.ReceiveBuffer(0) = 1 ' SOH
                     End If
 
-                    If a2 < SerialNative.XModemBlockSize Then
-                        TableBuilder.ResetRange(3 + a2, SerialNative.XModemBlockSize - a2)
+                    If BlockBytes < SerialNative.XModemBlockSize Then
+                        TableBuilder.ResetRange(3 + BlockBytes, SerialNative.XModemBlockSize - BlockBytes)
                     End If
 
                     If m_enumProtocol = enumProtocol.pXModemChecksum Then
@@ -325,9 +325,9 @@ Err_Repeat:
                 ' Discards stale input so an old byte is not read as the reply to this block.
                 SerialNative.ClearReceiveQueue()
                 ' The frame runs from Buffer(0) to Buffer(3 + size) with a checksum, or to
-                ' Buffer(4 + size) with a CRC. BLOCK_SIZE - 1 adds the second CRC byte, e.g.
+                ' Buffer(4 + size) with a CRC. CHECK_SIZE - 1 adds the second CRC byte, e.g.
                 ' 128 + 4 + 0 = 132 and 1024 + 4 + 1 = 1029.
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (BLOCK_SIZE - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (CHECK_SIZE - 1))
 
                 ' Progress counts the bytes read so far, before the receiver has acknowledged the
                 ' block.
@@ -354,8 +354,8 @@ Err_Repeat:
                 '-------------------------------------------------------------------------------
                 If m_enumProtocol <> enumProtocol.pYModemG Then
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = True
+                    m_bTimedOut = False
+                    m_bCountTimeout = True
 
                     Do
 
@@ -369,27 +369,27 @@ Err_Repeat:
                         If AnzChars >= 1 Then
                             SerialNative.WriteBuffer(AnzChars)
                             ' Only the first byte of what arrived is examined.
-                            If SerialNative.TxBuffer(0) = 6 Then ' ACK
-                                VBasic_CancelXSend = False
+                            If SerialNative.TxBuffer(0) = ACK Then
+                                m_bResendBlock = False
                                 SerialNative.PacketNumber += 1
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
-                                m_bNotExecuteProcedure = False
-                                m_bStartedOK = False
-                                GoTo Err_Repeat
-                            ElseIf SerialNative.TxBuffer(0) = 21 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
-                                VBasic_CancelXSend = True
+                                m_bTimedOut = False
+                                m_bCountTimeout = False
+                                GoTo SendBlock
+                            ElseIf SerialNative.TxBuffer(0) = NAK Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
+                                m_bResendBlock = True
                                 If Not CheckErrors() Then
                                     GoTo Err_Syst
                                 End If
                                 SerialNative.TimeoutTicks = 0
-                                m_bStartedOK = False
-                                GoTo Err_Repeat
-                            ElseIf SerialNative.TxBuffer(0) = 24 Then ' CAN
+                                m_bCountTimeout = False
+                                GoTo SendBlock
+                            ElseIf SerialNative.TxBuffer(0) = CAN Then
                                 ' One CAN is not enough: the five bytes read next must all be CAN
                                 ' to abort.
                                 SerialNative.WriteBuffer(5)
-                                If SerialNative.TxBuffer(0) = 24 And SerialNative.TxBuffer(1) = 24 And SerialNative.TxBuffer(2) = 24 And SerialNative.TxBuffer(3) = 24 And SerialNative.TxBuffer(4) = 24 Then
+                                If SerialNative.TxBuffer(0) = CAN And SerialNative.TxBuffer(1) = CAN And SerialNative.TxBuffer(2) = CAN And SerialNative.TxBuffer(3) = CAN And SerialNative.TxBuffer(4) = CAN Then
                                     GoTo Err_Syst
                                     '------------------------------------------------------------------------------- Fehlbedingung
                                 End If
@@ -398,12 +398,12 @@ Err_Repeat:
 
                         End If
 
-                        If m_bNotExecuteProcedure = True Then
+                        If m_bTimedOut = True Then
                             If SerialNative.TimeoutTicks / 50 >= 6 Then
                                 GoTo Err_Syst
                             Else
-                                m_bNotExecuteProcedure = False
-                                m_bStartedOK = True
+                                m_bTimedOut = False
+                                m_bCountTimeout = True
                             End If
 
                         Else
@@ -417,27 +417,27 @@ Err_Repeat:
                 ' GoTo or Exit Sub, so for other protocols the block number advances in the ACK
                 ' branch instead.
                 SerialNative.PacketNumber += 1
-                VBasic_CancelXSend = False
+                m_bResendBlock = False
 
             Loop
         End If
 
         '------------------------------------------------------------------------------- EOT
-Err_SendEOT:
+SendEOT:
 
         If SerialNative.StopRequested Then
             TrThread_Close()
             Exit Sub
         End If
 
-        SerialNative.ReceiveBuffer(0) = 4 ' EOT
+        SerialNative.ReceiveBuffer(0) = EOT
 
         SerialNative.ClearReceiveQueue()
         SerialNative.WriteChunks(0, 1)
         Call Sleep(10)
 
-        m_bNotExecuteProcedure = False
-        m_bStartedOK = True
+        m_bTimedOut = False
+        m_bCountTimeout = True
 
         Do
 
@@ -451,29 +451,29 @@ Err_SendEOT:
             If AnzChars >= 1 Then
                 ' Only the reply byte is taken; a start byte right behind the ACK stays for WaitForStart.
                 SerialNative.WriteBuffer(1)
-                If SerialNative.TxBuffer(0) = 6 Then ' ACK
+                If SerialNative.TxBuffer(0) = ACK Then
                     SerialNative.TimeoutTicks = 0
-                    m_bNotExecuteProcedure = False
-                    m_bStartedOK = False
+                    m_bTimedOut = False
+                    m_bCountTimeout = False
                     Exit Do
                 End If
                 '------------------------------------------------------------------------------- Fehlbedingung
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = False
+                m_bTimedOut = False
+                m_bCountTimeout = False
                 ' Any reply other than ACK sends EOT again.
-                GoTo Err_SendEOT
+                GoTo SendEOT
                 '-------------------------------------------------------------------------------
             End If
 
             ' On timeout EOT is sent again, until the counter reaches 300.
-            If m_bNotExecuteProcedure = True Then
+            If m_bTimedOut = True Then
                 If SerialNative.TimeoutTicks / 50 >= 6 Then
                     GoTo Err_Syst
                 End If
-                m_bNotExecuteProcedure = False
-                m_bStartedOK = True
+                m_bTimedOut = False
+                m_bCountTimeout = True
                 Call Sleep(10)
-                GoTo Err_SendEOT
+                GoTo SendEOT
             End If
         Loop
         '-------------------------------------------------------------------------------
@@ -506,7 +506,7 @@ BatchEnd:
 
         End If
 
-        m_bStartedOK = False
+        m_bCountTimeout = False
         SerialNative.TransferInProgress = False
         m_XferThread = Nothing
 

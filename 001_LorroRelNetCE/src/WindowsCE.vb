@@ -6,9 +6,9 @@ Partial Public Class WindowsCE
 
     Private m_bFirstOpen As Boolean = True
     Private m_bSetBuffer As Boolean = False
-    Private m_bEnabled As Boolean = True
+    Private m_bStopMonitor As Boolean = True
     Private StatusThreadRunning As Boolean
-    Private m_bStopBuffer As Boolean
+    Private m_bStopTimeout As Boolean
 
 #Region "Public Declarations"
 
@@ -76,27 +76,27 @@ Partial Public Class WindowsCE
     Private m_iBytesTotal As Integer
     Private m_iThreshold As Integer
     Private m_iBlockSize As Integer
-    Private VBasic_CancelXSend As Boolean
-    Private BLOCK_SIZE As Integer
+    Private m_bResendBlock As Boolean
+    Private CHECK_SIZE As Integer
     Private buffer_nonempty As Boolean
     Private cb_block_nr As Integer
-    Private block_skip As Integer
-    Private PREPACKET_SIZE As Byte
-    Private POSTPACKET_SIZE As Byte
-    Private readed As Integer
+    Private block_length As Integer
+    Private START_CHAR_128 As Byte
+    Private START_CHAR_1K As Byte
+    Private read_count As Integer
     Private m_bHandshake As Boolean
     Private TotalByteReceived As Integer
     Private m_RTS As Integer
 
     Private m_XferThread As Thread
     Private StatusThread As Thread
-    Private m_BufferThread As Thread
+    Private m_TimeoutThread As Thread
 
     Private m_bPortOpened As Boolean = False
-    Private m_bBufferStarted As Boolean = False
-    Private m_bIsReadyToSend As Boolean
-    Private m_bStartedOK As Boolean
-    Private m_bNotExecuteProcedure As Boolean
+    Private m_bTimeoutStarted As Boolean = False
+    Private m_bPortIdle As Boolean
+    Private m_bCountTimeout As Boolean
+    Private m_bTimedOut As Boolean
     Private StatusbarDCD As Boolean
     Private StatusbarCTS As Boolean
     Private StatusbarDSR As Boolean
@@ -180,7 +180,7 @@ Partial Public Class WindowsCE
             ' line. The call's return value is not tested, and any exception jumps to
             ' ErrorHandler, so failures read as 0.
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
-            If (lStatus And 128) = 128 Then
+            If (lStatus And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then
                 Return 1
             End If
             Return 0
@@ -197,7 +197,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 64 (0x40) is MS_RING_ON, the ring indicator.
-            If (lStatus And 64) = 64 Then
+            If (lStatus And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then
                 Return 1
             End If
             Return 0
@@ -214,7 +214,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 32 (0x20) is MS_DSR_ON, data-set-ready.
-            If (lStatus And 32) = 32 Then
+            If (lStatus And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then
                 Return 1
             End If
             Return 0
@@ -231,7 +231,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             lRet = CInt(GetCommModemStatus(SerialNative.PortHandle, lStatus))
             ' Bit 16 (0x10) is MS_CTS_ON, clear-to-send.
-            If (lStatus And 16) = 16 Then
+            If (lStatus And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then
                 Return 1
             End If
             Return 0
@@ -243,11 +243,11 @@ ErrorHandler:
     <DefaultValue(0)> _
     Public ReadOnly Property AvailDataCount() As Integer
         Get
-            ' m_bIsReadyToSend is False only while the port is accessed and is set back to
+            ' m_bPortIdle is False only while the port is accessed and is set back to
             ' True afterwards. The read, write and XferStop members follow the same pattern.
-            m_bIsReadyToSend = False
+            m_bPortIdle = False
             m_AvailByteCount = SerialNative.GetInputQueueLength()
-            m_bIsReadyToSend = True
+            m_bPortIdle = True
             Return m_AvailByteCount
         End Get
     End Property
@@ -310,17 +310,15 @@ ErrorHandler:
     Public ReadOnly Property InputData() As Byte()
         Get
             m_AvailByteCount = SerialNative.GetInputQueueLength()
-            Dim result() As Byte
             ' VB sizes arrays by upper bound, so this array is m_AvailByteCount bytes long.
             ' When the port is closed, the count is 0 and the caller receives this empty array.
             Dim buffer(m_AvailByteCount - 1) As Byte
             If SerialNative.IsPortOpen Then
-                m_bIsReadyToSend = False
+                m_bPortIdle = False
                 buffer = SerialNative.ReadBytes(m_AvailByteCount)
-                m_bIsReadyToSend = True
+                m_bPortIdle = True
             End If
-            result = buffer
-            Return result
+            Return buffer
         End Get
     End Property
 
@@ -341,9 +339,9 @@ ErrorHandler:
                 ' SerialNative.ReceiveBuffer keeps what it holds. When the port is closed,
                 ' nothing is sent and no error is raised.
                 Dim written As Integer
-                m_bIsReadyToSend = False
+                m_bPortIdle = False
                 SerialNative.WriteFile(SerialNative.PortHandle, value, value.Length, written, 0)
-                m_bIsReadyToSend = True
+                m_bPortIdle = True
             End If
         End Set
     End Property
@@ -415,7 +413,7 @@ ErrorHandler:
                 CloseCommPort()
                 SerialNative.PortHandle = -1
                 SerialNative.IsPortOpen = False
-                m_bIsReadyToSend = False
+                m_bPortIdle = False
             End If
         End Set
     End Property
@@ -472,17 +470,17 @@ ErrorHandler:
                         SerialNative.StopRequested = False
                         GC.Collect()
                         SerialNative.TransferInProgress = True
-                        ' The buffer thread is created only once and outlives individual
-                        ' transfers; later transfers reuse it. m_bStopBuffer is cleared before
+                        ' The timeout thread is created only once and outlives individual
+                        ' transfers; later transfers reuse it. m_bStopTimeout is cleared before
                         ' Start so the new thread does not see a stop request left from
                         ' earlier.
-                        If Not m_bBufferStarted Then
-                            m_BufferThread = New Thread(AddressOf Timeout)
-                            m_bBufferStarted = True
-                            m_bStopBuffer = False
-                            m_BufferThread.Start()
+                        If Not m_bTimeoutStarted Then
+                            m_TimeoutThread = New Thread(AddressOf Timeout)
+                            m_bTimeoutStarted = True
+                            m_bStopTimeout = False
+                            m_TimeoutThread.Start()
                         End If
-                        m_bStartedOK = True
+                        m_bCountTimeout = True
                         ' A new transfer thread is created for every transfer. The setter
                         ' returns immediately, and progress and completion arrive through the
                         ' StartFile, OneBlockDone, FinishFile and FinishTransfer events.
@@ -500,7 +498,7 @@ ErrorHandler:
             ' end. The transfer finishes asynchronously.
             m_bStopFileTransmission = value
             SerialNative.StopRequested = value
-            m_bIsReadyToSend = True
+            m_bPortIdle = True
         End Set
     End Property
 
