@@ -108,7 +108,7 @@ Module SerialPortDriver
         '-       the byte read as an integer
         '-       -2 if timed out or the transfer is stopped
 
-        On Error GoTo RCErr
+        On Error GoTo readFailed
 
         Dim waitCount As Integer = 0
         Dim available As Integer
@@ -138,7 +138,7 @@ Module SerialPortDriver
                     (SerialNative.TxBuffer(0) <> 145) And _
                     (SerialNative.TxBuffer(0) <> 147) Then
                     result = SerialNative.TxBuffer(0)
-                    GoTo RCDone
+                    GoTo done
                 End If
             End If
             ' Only if no byte is readily available
@@ -146,13 +146,13 @@ Module SerialPortDriver
             waitCount = waitCount + 1
             If waitCount > 1000 Or SerialNative.StopRequested Then
                 result = &HFFFFFFFE
-                GoTo RCDone
+                GoTo done
             End If
 
         Loop
 
-RCErr:
-RCDone:
+readFailed:
+done:
         Return result
 
     End Function
@@ -618,21 +618,21 @@ done:
                     received = ReadFilteredByte()
                     If received < 0 Then
                         result = received
-                        GoTo RCAsBinDone
+                        GoTo done
                     End If
                 End If
                 If received = &H18 Then
                     received = ReadFilteredByte()
                     If received < 0 Then
                         result = received
-                        GoTo RCAsBinDone
+                        GoTo done
                     End If
                 End If
                 If received = &H18 Then
                     received = ReadFilteredByte()
                     If received < 0 Then
                         result = received
-                        GoTo RCAsBinDone
+                        GoTo done
                     End If
                 End If
                 If (received = &H18) Then
@@ -654,7 +654,7 @@ done:
             End If
         End If
 
-RCAsBinDone:
+done:
         ReadUnescapedByte = result
 
     End Function
@@ -667,7 +667,7 @@ RCAsBinDone:
         value = ReadHexByte()
         If value = -1 Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
 
         SerialNative.ReceivedCommand = value
@@ -684,7 +684,7 @@ RCAsBinDone:
             value = ReadHexByte()
             If value = -1 Then
                 result = -1
-                GoTo MTMGetASCIIPNPCCommandDone
+                GoTo done
             End If
             SerialNative.HeaderBytes(index) = value
             SerialNative.TransmitBuffer(index + 1) = value
@@ -694,20 +694,20 @@ RCAsBinDone:
         value = ReadHexByte()
         If value = -1 Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
         Dim checkReceived As Byte = value
 
         value = ReadHexByte()
         If value = -1 Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
         Dim crcReceived As Byte = value
 
         If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
 
         ' The two line-end bytes after the CRC are consumed without being checked.
@@ -715,7 +715,7 @@ RCAsBinDone:
         lineEnd = ReadFilteredByte()
         result = SerialNative.ReceivedCommand
 
-MTMGetASCIIPNPCCommandDone:
+done:
         ReceiveHexFrame = result
 
     End Function
@@ -732,7 +732,7 @@ MTMGetASCIIPNPCCommandDone:
         value = ReadUnescapedByte()
         If value < 0 Or value > &HFF Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
 
         SerialNative.ReceivedCommand = value
@@ -747,7 +747,7 @@ MTMGetASCIIPNPCCommandDone:
             value = ReadUnescapedByte()
             If SerialNative.ShiftRight(value, 8) <> 0 Then
                 result = -1
-                GoTo MTMGetPNPCCommandDone
+                GoTo done
             End If
             SerialNative.HeaderBytes(index) = (value And &HFF)
             SerialNative.TransmitBuffer(index + 1) = (value And &HFF)
@@ -759,25 +759,25 @@ MTMGetASCIIPNPCCommandDone:
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
         Dim checkReceived As Byte = (value And &HFF)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
         Dim crcReceived As Byte = (value And &HFF)
 
         If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
 
         result = SerialNative.ReceivedCommand
 
-MTMGetPNPCCommandDone:
+done:
         ReceiveIdentifyFrame = result
 
     End Function
@@ -794,7 +794,7 @@ MTMGetPNPCCommandDone:
         value = ReadUnescapedByte()
         If value < 0 Or value > &HFF Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
 
         SerialNative.ReceivedCommand = value
@@ -811,7 +811,7 @@ MTMGetPNPCCommandDone:
             value = ReadUnescapedByte()
             If SerialNative.ShiftRight(value, 8) <> 0 Then
                 result = -1
-                GoTo MTMGetBinPNPCCommandDone
+                GoTo done
             End If
             SerialNative.HeaderBytes(index) = (value And 255)
             SerialNative.TransmitBuffer(index + 1) = (value And 255)
@@ -820,28 +820,28 @@ MTMGetPNPCCommandDone:
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(5) = (value And 255)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(6) = (value And 255)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(7) = (value And 255)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(8) = (value And 255)
 
@@ -851,12 +851,12 @@ MTMGetPNPCCommandDone:
 
         If SerialNative.Crc32Value <> &HDEBB20E3 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
 
         result = SerialNative.ReceivedCommand
 
-MTMGetBinPNPCCommandDone:
+done:
         ReceiveCrcFrame = result
 
     End Function
@@ -883,7 +883,7 @@ MTMGetBinPNPCCommandDone:
                  (value = &H16B) Then
                     If SerialNative.ReceivedByteCount > UBound(SerialNative.TransmitBuffer) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     SerialNative.TransmitBuffer(SerialNative.ReceivedByteCount) = (value And &HFF)
                     SerialNative.ComputeCrc16(0, SerialNative.ReceivedByteCount + 1, True)
@@ -894,7 +894,7 @@ MTMGetBinPNPCCommandDone:
                     If (checkReceived <> SerialNative.CrcHighByte) Or _
                     (crcReceived <> SerialNative.CrcLowByte) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     Exit Do
                 End If
@@ -917,7 +917,7 @@ MTMGetBinPNPCCommandDone:
             ' byte that the CRC check appends.
             If SerialNative.ReceivedByteCount >= UBound(SerialNative.TransmitBuffer) Then
                 result = -1
-                GoTo cRCAsBinStringDone
+                GoTo done
             End If
             SerialNative.TransmitBuffer(SerialNative.ReceivedByteCount) = (value And &HFF)
             SerialNative.ReceivedByteCount = SerialNative.ReceivedByteCount + 1
@@ -926,7 +926,7 @@ MTMGetBinPNPCCommandDone:
         checkReceived = SerialNative.TxBuffer(0)
         result = value
 
-cRCAsBinStringDone:
+done:
         Return result
 
     End Function
@@ -956,7 +956,7 @@ cRCAsBinStringDone:
                 (value = &H16B) Then
                     If dataIndex > UBound(SerialNative.TransmitBuffer) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     SerialNative.TransmitBuffer(dataIndex) = (value And &HFF)
                     SerialNative.ReceivedByteCount = dataIndex
@@ -972,7 +972,7 @@ cRCAsBinStringDone:
                     (crcByte1 <> (SerialNative.ShiftRight(SerialNative.Crc32Value, 8) And &HFF)) Or _
                     (crcByte0 <> (SerialNative.ShiftRight(SerialNative.Crc32Value, 0) And &HFF)) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     Exit Do
                 End If
@@ -992,7 +992,7 @@ cRCAsBinStringDone:
             End If
             If dataIndex > UBound(SerialNative.TransmitBuffer) Then
                 result = -1
-                GoTo cRCAsBinStringDone
+                GoTo done
             End If
             SerialNative.TransmitBuffer(dataIndex) = (value And &HFF)
             dataIndex = dataIndex + 1
@@ -1000,7 +1000,7 @@ cRCAsBinStringDone:
 
         result = value
 
-cRCAsBinStringDone:
+done:
         Return result
 
     End Function
@@ -1033,7 +1033,7 @@ cRCAsBinStringDone:
                 If received <> &H2A Then
                     SerialNative.ReceivedCommand = -1
                     result = -1
-                    GoTo RCAsBinCommandDone
+                    GoTo done
                 End If
             End If
 
@@ -1074,7 +1074,7 @@ cRCAsBinStringDone:
             End If
         End If
 
-RCAsBinCommandDone:
+done:
         Return result
 
     End Function
