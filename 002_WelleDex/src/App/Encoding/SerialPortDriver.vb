@@ -419,7 +419,7 @@ done:
             SerialNative.TransmitBuffer(index + 1) = SerialNative.HeaderBytes(index)
         Next
 
-        ' The CRC-16 over TransmitBuffer(0..4) is left in CheckNumber and CrcValue, which are read
+        ' The CRC-16 over TransmitBuffer(0..4) is left in CrcHighByte and CrcLowByte, which are read
         ' next.
         SerialNative.ComputeCrc16(0, 5, True)
         SerialNative.TransmitBuffer(&H5) = SerialNative.CrcHighByte
@@ -696,16 +696,16 @@ done:
             result = -1
             GoTo done
         End If
-        Dim checkReceived As Byte = value
+        Dim crcHighReceived As Byte = value
 
         value = ReadHexByte()
         If value = -1 Then
             result = -1
             GoTo done
         End If
-        Dim crcReceived As Byte = value
+        Dim crcLowReceived As Byte = value
 
-        If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
+        If (crcHighReceived <> SerialNative.CrcHighByte) Or (crcLowReceived <> SerialNative.CrcLowByte) Then
             result = -1
             GoTo done
         End If
@@ -752,7 +752,7 @@ done:
             SerialNative.HeaderBytes(index) = (value And &HFF)
             SerialNative.TransmitBuffer(index + 1) = (value And &HFF)
         Next index
-        ' The computed pair in CheckNumber and CrcValue is compared below with the two bytes
+        ' The computed pair in CrcHighByte and CrcLowByte is compared below with the two bytes
         ' received.
         SerialNative.ComputeCrc16(&H0, &H5, True)
 
@@ -761,16 +761,16 @@ done:
             result = -1
             GoTo done
         End If
-        Dim checkReceived As Byte = (value And &HFF)
+        Dim crcHighReceived As Byte = (value And &HFF)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
             GoTo done
         End If
-        Dim crcReceived As Byte = (value And &HFF)
+        Dim crcLowReceived As Byte = (value And &HFF)
 
-        If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
+        If (crcHighReceived <> SerialNative.CrcHighByte) Or (crcLowReceived <> SerialNative.CrcLowByte) Then
             result = -1
             GoTo done
         End If
@@ -871,7 +871,7 @@ done:
 
         SerialNative.ReceivedByteCount = &H0
         Dim value As Integer
-        Dim checkReceived As Byte
+        Dim crcHighReceived As Byte
         Dim result As Integer
 
         Do
@@ -888,11 +888,11 @@ done:
                     SerialNative.TransmitBuffer(SerialNative.ReceivedByteCount) = (value And &HFF)
                     SerialNative.ComputeCrc16(0, SerialNative.ReceivedByteCount + 1, True)
 
-                    checkReceived = ReadUnescapedByte() And &HFF
-                    Dim crcReceived As Byte = ReadUnescapedByte() And &HFF
+                    crcHighReceived = ReadUnescapedByte() And &HFF
+                    Dim crcLowReceived As Byte = ReadUnescapedByte() And &HFF
 
-                    If (checkReceived <> SerialNative.CrcHighByte) Or _
-                    (crcReceived <> SerialNative.CrcLowByte) Then
+                    If (crcHighReceived <> SerialNative.CrcHighByte) Or _
+                    (crcLowReceived <> SerialNative.CrcLowByte) Then
                         result = -1
                         GoTo done
                     End If
@@ -923,7 +923,7 @@ done:
             SerialNative.ReceivedByteCount = SerialNative.ReceivedByteCount + 1
         Loop
 
-        checkReceived = SerialNative.TxBuffer(0)
+        crcHighReceived = SerialNative.TxBuffer(0)
         result = value
 
 done:
