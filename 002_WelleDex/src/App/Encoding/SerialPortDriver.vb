@@ -493,11 +493,11 @@ done:
         SerialNative.ReceiveBuffer(&HF) = ToHexLow(SerialNative.CrcHighByte)
         SerialNative.ReceiveBuffer(&H10) = ToHexHigh(SerialNative.CrcLowByte)
         SerialNative.ReceiveBuffer(&H11) = ToHexLow(SerialNative.CrcLowByte)
-        SerialNative.ReceiveBuffer(&H12) = &HD
+        SerialNative.ReceiveBuffer(&H12) = CarriageReturn
         SerialNative.ReceiveBuffer(&H13) = &H8A
         ' Commands 8 and 3 are sent without the trailing XON.
         If (SerialNative.TransmitCommand <> &H8) And (SerialNative.TransmitCommand <> &H3) Then
-            SerialNative.ReceiveBuffer(&H14) = &H11
+            SerialNative.ReceiveBuffer(&H14) = Xon
             SerialNative.WriteChunks(0, 21)
         Else
             SerialNative.WriteChunks(0, 20)
