@@ -385,7 +385,7 @@ done:
     ''' <summary>
     ''' Sends eight &amp;H18 bytes followed by eight &amp;H08 bytes, 16 in total.
     ''' </summary>
-    Friend Sub SendPreamble()
+    Friend Sub SendCancelSequence()
 
         Dim index As Integer
 
@@ -405,7 +405,7 @@ done:
     ''' Sends "*" &amp;H18 "A" raw, then the command, the four header bytes and the CRC-16 pair,
     ''' each escaped. The three header bytes must go out unescaped so ReceiveFrame can match them.
     ''' </summary>
-    Friend Sub SendIdentifyFrame()
+    Friend Sub SendBinaryFrame()
 
 
         SerialNative.ReceiveBuffer(0) = &H2A
@@ -509,7 +509,7 @@ done:
 
         BuildEscapedFrame()
         ' The confirm code is placed after the payload so the CRC-16 covers payload plus code.
-        ' ReadRawFrame stores the terminator's low byte in the same position before checking, so
+        ' ReadPayloadFrame stores the terminator's low byte in the same position before checking, so
         ' both sides sum the same bytes. TransmitBuffer needs room for BytesInTransmitBuffer + 1
         ' bytes.
         SerialNative.TransmitBuffer(SerialNative.BytesInTransmitBuffer) = SerialNative.ConfirmCode And &HFF
@@ -724,7 +724,7 @@ done:
     ''' Uses the same fields as the hex frame, in escaped binary. A marker or negative value in any
     ''' header or CRC byte rejects the frame with -1.
     ''' </summary>
-    Friend Function ReceiveIdentifyFrame() As Integer
+    Friend Function ReceiveBinaryFrame() As Integer
 
         Dim result As Integer
         Dim value As Integer
@@ -778,7 +778,7 @@ done:
         result = SerialNative.ReceivedCommand
 
 done:
-        ReceiveIdentifyFrame = result
+        ReceiveBinaryFrame = result
 
     End Function
 
@@ -867,7 +867,7 @@ done:
     ''' terminator's low byte. ReceivedByteCount counts data bytes only. Returns the terminator
     ''' marker, &amp;H10 for the &amp;H110 marker, or -1 on overflow or CRC mismatch.
     ''' </summary>
-    Friend Function ReadRawFrame() As Integer
+    Friend Function ReadPayloadFrame() As Integer
 
         SerialNative.ReceivedByteCount = &H0
         Dim value As Integer
@@ -932,7 +932,7 @@ done:
     End Function
 
     ''' <summary>
-    ''' Works like ReadRawFrame, except the terminator is followed by four CRC-32 bytes. They arrive
+    ''' Works like ReadPayloadFrame, except the terminator is followed by four CRC-32 bytes. They arrive
     ''' most significant first, the order SendFrameCopy writes them in.
     ''' </summary>
     Friend Function ReadFrameWithChecksum() As Integer
@@ -1006,8 +1006,8 @@ done:
     End Function
 
     ''' <summary>
-    ''' Dispatches on the frame header: "**" &amp;H18 "B" is a hex frame, "*" &amp;H18 "A" an
-    ''' identify frame and "*" &amp;H18 "C" a CRC-32 frame, matching the Send routines. FrameType
+    ''' Dispatches on the frame header: "**" &amp;H18 "B" is a hex frame, "*" &amp;H18 "A" a
+    ''' binary frame and "*" &amp;H18 "C" a CRC-32 frame, matching the Send routines. FrameType
     ''' records the letter. Any other sequence gives -1 and sets ReceivedCommand to -1.
     ''' </summary>
     Friend Function ReceiveFrame() As Integer
@@ -1059,7 +1059,7 @@ done:
 
                 If received = &H41 Then
                     SerialNative.FrameType = &H41
-                    result = ReceiveIdentifyFrame()
+                    result = ReceiveBinaryFrame()
                 ElseIf received = &H43 Then
                     SerialNative.FrameType = &H43
                     result = ReceiveCrcFrame()
@@ -1152,7 +1152,7 @@ done:
     ''' or space right after the name's terminator leaves FileSize at 0. Example: "data/a.txt" NUL
     ''' "2500" NUL gives FilePath "data/a.txt" and FileSize 2500.
     ''' </summary>
-    Friend Sub ParsePortName()
+    Friend Sub ParseFileHeader()
 
         Dim index As Integer
         Dim inFileName As Boolean
@@ -1190,7 +1190,7 @@ done:
     ''' Writes the ReceivedByteCount bytes of TransmitBuffer to FileHandle with no OVERLAPPED
     ''' pointer, so the call completes before returning.
     ''' </summary>
-    Friend Sub StartWrite()
+    Friend Sub WriteReceivedBlock()
 
         writeOverlapped.EventHandle = SerialNative.WriteEventHandle
         Dim writeResult As Integer
