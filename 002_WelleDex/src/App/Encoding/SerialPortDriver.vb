@@ -108,7 +108,7 @@ Module SerialPortDriver
         '-       the byte read as an integer
         '-       -2 if timed out or the transfer is stopped
 
-        On Error GoTo RCErr
+        On Error GoTo readFailed
 
         Dim waitCount As Integer = 0
         Dim available As Integer
@@ -138,7 +138,7 @@ Module SerialPortDriver
                     (SerialNative.TxBuffer(0) <> 145) And _
                     (SerialNative.TxBuffer(0) <> 147) Then
                     result = SerialNative.TxBuffer(0)
-                    GoTo RCDone
+                    GoTo done
                 End If
             End If
             ' Only if no byte is readily available
@@ -146,13 +146,13 @@ Module SerialPortDriver
             waitCount = waitCount + 1
             If waitCount > 1000 Or SerialNative.StopRequested Then
                 result = &HFFFFFFFE
-                GoTo RCDone
+                GoTo done
             End If
 
         Loop
 
-RCErr:
-RCDone:
+readFailed:
+done:
         Return result
 
     End Function
@@ -385,7 +385,7 @@ done:
     ''' <summary>
     ''' Sends eight &amp;H18 bytes followed by eight &amp;H08 bytes, 16 in total.
     ''' </summary>
-    Friend Sub SendPreamble()
+    Friend Sub SendCancelSequence()
 
         Dim index As Integer
 
@@ -405,7 +405,7 @@ done:
     ''' Sends "*" &amp;H18 "A" raw, then the command, the four header bytes and the CRC-16 pair,
     ''' each escaped. The three header bytes must go out unescaped so ReceiveFrame can match them.
     ''' </summary>
-    Friend Sub SendIdentifyFrame()
+    Friend Sub SendBinaryFrame()
 
 
         SerialNative.ReceiveBuffer(0) = &H2A
@@ -419,7 +419,7 @@ done:
             SerialNative.TransmitBuffer(index + 1) = SerialNative.HeaderBytes(index)
         Next
 
-        ' The CRC-16 over TransmitBuffer(0..4) is left in CheckNumber and CrcValue, which are read
+        ' The CRC-16 over TransmitBuffer(0..4) is left in CrcHighByte and CrcLowByte, which are read
         ' next.
         SerialNative.ComputeCrc16(0, 5, True)
         SerialNative.TransmitBuffer(&H5) = SerialNative.CrcHighByte
@@ -493,11 +493,11 @@ done:
         SerialNative.ReceiveBuffer(&HF) = ToHexLow(SerialNative.CrcHighByte)
         SerialNative.ReceiveBuffer(&H10) = ToHexHigh(SerialNative.CrcLowByte)
         SerialNative.ReceiveBuffer(&H11) = ToHexLow(SerialNative.CrcLowByte)
-        SerialNative.ReceiveBuffer(&H12) = &HD
+        SerialNative.ReceiveBuffer(&H12) = CarriageReturn
         SerialNative.ReceiveBuffer(&H13) = &H8A
         ' Commands 8 and 3 are sent without the trailing XON.
         If (SerialNative.TransmitCommand <> &H8) And (SerialNative.TransmitCommand <> &H3) Then
-            SerialNative.ReceiveBuffer(&H14) = &H11
+            SerialNative.ReceiveBuffer(&H14) = Xon
             SerialNative.WriteChunks(0, 21)
         Else
             SerialNative.WriteChunks(0, 20)
@@ -509,7 +509,7 @@ done:
 
         BuildEscapedFrame()
         ' The confirm code is placed after the payload so the CRC-16 covers payload plus code.
-        ' ReadRawFrame stores the terminator's low byte in the same position before checking, so
+        ' ReadPayloadFrame stores the terminator's low byte in the same position before checking, so
         ' both sides sum the same bytes. TransmitBuffer needs room for BytesInTransmitBuffer + 1
         ' bytes.
         SerialNative.TransmitBuffer(SerialNative.BytesInTransmitBuffer) = SerialNative.ConfirmCode And &HFF
@@ -618,21 +618,21 @@ done:
                     received = ReadFilteredByte()
                     If received < 0 Then
                         result = received
-                        GoTo RCAsBinDone
+                        GoTo done
                     End If
                 End If
                 If received = &H18 Then
                     received = ReadFilteredByte()
                     If received < 0 Then
                         result = received
-                        GoTo RCAsBinDone
+                        GoTo done
                     End If
                 End If
                 If received = &H18 Then
                     received = ReadFilteredByte()
                     If received < 0 Then
                         result = received
-                        GoTo RCAsBinDone
+                        GoTo done
                     End If
                 End If
                 If (received = &H18) Then
@@ -654,7 +654,7 @@ done:
             End If
         End If
 
-RCAsBinDone:
+done:
         ReadUnescapedByte = result
 
     End Function
@@ -667,7 +667,7 @@ RCAsBinDone:
         value = ReadHexByte()
         If value = -1 Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
 
         SerialNative.ReceivedCommand = value
@@ -684,7 +684,7 @@ RCAsBinDone:
             value = ReadHexByte()
             If value = -1 Then
                 result = -1
-                GoTo MTMGetASCIIPNPCCommandDone
+                GoTo done
             End If
             SerialNative.HeaderBytes(index) = value
             SerialNative.TransmitBuffer(index + 1) = value
@@ -694,20 +694,20 @@ RCAsBinDone:
         value = ReadHexByte()
         If value = -1 Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
-        Dim checkReceived As Byte = value
+        Dim crcHighReceived As Byte = value
 
         value = ReadHexByte()
         If value = -1 Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
-        Dim crcReceived As Byte = value
+        Dim crcLowReceived As Byte = value
 
-        If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
+        If (crcHighReceived <> SerialNative.CrcHighByte) Or (crcLowReceived <> SerialNative.CrcLowByte) Then
             result = -1
-            GoTo MTMGetASCIIPNPCCommandDone
+            GoTo done
         End If
 
         ' The two line-end bytes after the CRC are consumed without being checked.
@@ -715,7 +715,7 @@ RCAsBinDone:
         lineEnd = ReadFilteredByte()
         result = SerialNative.ReceivedCommand
 
-MTMGetASCIIPNPCCommandDone:
+done:
         ReceiveHexFrame = result
 
     End Function
@@ -724,7 +724,7 @@ MTMGetASCIIPNPCCommandDone:
     ''' Uses the same fields as the hex frame, in escaped binary. A marker or negative value in any
     ''' header or CRC byte rejects the frame with -1.
     ''' </summary>
-    Friend Function ReceiveIdentifyFrame() As Integer
+    Friend Function ReceiveBinaryFrame() As Integer
 
         Dim result As Integer
         Dim value As Integer
@@ -732,7 +732,7 @@ MTMGetASCIIPNPCCommandDone:
         value = ReadUnescapedByte()
         If value < 0 Or value > &HFF Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
 
         SerialNative.ReceivedCommand = value
@@ -747,38 +747,38 @@ MTMGetASCIIPNPCCommandDone:
             value = ReadUnescapedByte()
             If SerialNative.ShiftRight(value, 8) <> 0 Then
                 result = -1
-                GoTo MTMGetPNPCCommandDone
+                GoTo done
             End If
             SerialNative.HeaderBytes(index) = (value And &HFF)
             SerialNative.TransmitBuffer(index + 1) = (value And &HFF)
         Next index
-        ' The computed pair in CheckNumber and CrcValue is compared below with the two bytes
+        ' The computed pair in CrcHighByte and CrcLowByte is compared below with the two bytes
         ' received.
         SerialNative.ComputeCrc16(&H0, &H5, True)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
-        Dim checkReceived As Byte = (value And &HFF)
+        Dim crcHighReceived As Byte = (value And &HFF)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
-        Dim crcReceived As Byte = (value And &HFF)
+        Dim crcLowReceived As Byte = (value And &HFF)
 
-        If (checkReceived <> SerialNative.CrcHighByte) Or (crcReceived <> SerialNative.CrcLowByte) Then
+        If (crcHighReceived <> SerialNative.CrcHighByte) Or (crcLowReceived <> SerialNative.CrcLowByte) Then
             result = -1
-            GoTo MTMGetPNPCCommandDone
+            GoTo done
         End If
 
         result = SerialNative.ReceivedCommand
 
-MTMGetPNPCCommandDone:
-        ReceiveIdentifyFrame = result
+done:
+        ReceiveBinaryFrame = result
 
     End Function
 
@@ -794,7 +794,7 @@ MTMGetPNPCCommandDone:
         value = ReadUnescapedByte()
         If value < 0 Or value > &HFF Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
 
         SerialNative.ReceivedCommand = value
@@ -811,7 +811,7 @@ MTMGetPNPCCommandDone:
             value = ReadUnescapedByte()
             If SerialNative.ShiftRight(value, 8) <> 0 Then
                 result = -1
-                GoTo MTMGetBinPNPCCommandDone
+                GoTo done
             End If
             SerialNative.HeaderBytes(index) = (value And 255)
             SerialNative.TransmitBuffer(index + 1) = (value And 255)
@@ -820,28 +820,28 @@ MTMGetPNPCCommandDone:
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(5) = (value And 255)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(6) = (value And 255)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(7) = (value And 255)
 
         value = ReadUnescapedByte()
         If SerialNative.ShiftRight(value, 8) <> 0 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
         SerialNative.TransmitBuffer(8) = (value And 255)
 
@@ -851,12 +851,12 @@ MTMGetPNPCCommandDone:
 
         If SerialNative.Crc32Value <> &HDEBB20E3 Then
             result = -1
-            GoTo MTMGetBinPNPCCommandDone
+            GoTo done
         End If
 
         result = SerialNative.ReceivedCommand
 
-MTMGetBinPNPCCommandDone:
+done:
         ReceiveCrcFrame = result
 
     End Function
@@ -867,11 +867,11 @@ MTMGetBinPNPCCommandDone:
     ''' terminator's low byte. ReceivedByteCount counts data bytes only. Returns the terminator
     ''' marker, &amp;H10 for the &amp;H110 marker, or -1 on overflow or CRC mismatch.
     ''' </summary>
-    Friend Function ReadRawFrame() As Integer
+    Friend Function ReadPayloadFrame() As Integer
 
         SerialNative.ReceivedByteCount = &H0
         Dim value As Integer
-        Dim checkReceived As Byte
+        Dim crcHighReceived As Byte
         Dim result As Integer
 
         Do
@@ -883,18 +883,18 @@ MTMGetBinPNPCCommandDone:
                  (value = &H16B) Then
                     If SerialNative.ReceivedByteCount > UBound(SerialNative.TransmitBuffer) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     SerialNative.TransmitBuffer(SerialNative.ReceivedByteCount) = (value And &HFF)
                     SerialNative.ComputeCrc16(0, SerialNative.ReceivedByteCount + 1, True)
 
-                    checkReceived = ReadUnescapedByte() And &HFF
-                    Dim crcReceived As Byte = ReadUnescapedByte() And &HFF
+                    crcHighReceived = ReadUnescapedByte() And &HFF
+                    Dim crcLowReceived As Byte = ReadUnescapedByte() And &HFF
 
-                    If (checkReceived <> SerialNative.CrcHighByte) Or _
-                    (crcReceived <> SerialNative.CrcLowByte) Then
+                    If (crcHighReceived <> SerialNative.CrcHighByte) Or _
+                    (crcLowReceived <> SerialNative.CrcLowByte) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     Exit Do
                 End If
@@ -917,22 +917,22 @@ MTMGetBinPNPCCommandDone:
             ' byte that the CRC check appends.
             If SerialNative.ReceivedByteCount >= UBound(SerialNative.TransmitBuffer) Then
                 result = -1
-                GoTo cRCAsBinStringDone
+                GoTo done
             End If
             SerialNative.TransmitBuffer(SerialNative.ReceivedByteCount) = (value And &HFF)
             SerialNative.ReceivedByteCount = SerialNative.ReceivedByteCount + 1
         Loop
 
-        checkReceived = SerialNative.TxBuffer(0)
+        crcHighReceived = SerialNative.TxBuffer(0)
         result = value
 
-cRCAsBinStringDone:
+done:
         Return result
 
     End Function
 
     ''' <summary>
-    ''' Works like ReadRawFrame, except the terminator is followed by four CRC-32 bytes. They arrive
+    ''' Works like ReadPayloadFrame, except the terminator is followed by four CRC-32 bytes. They arrive
     ''' most significant first, the order SendFrameCopy writes them in.
     ''' </summary>
     Friend Function ReadFrameWithChecksum() As Integer
@@ -956,7 +956,7 @@ cRCAsBinStringDone:
                 (value = &H16B) Then
                     If dataIndex > UBound(SerialNative.TransmitBuffer) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     SerialNative.TransmitBuffer(dataIndex) = (value And &HFF)
                     SerialNative.ReceivedByteCount = dataIndex
@@ -972,7 +972,7 @@ cRCAsBinStringDone:
                     (crcByte1 <> (SerialNative.ShiftRight(SerialNative.Crc32Value, 8) And &HFF)) Or _
                     (crcByte0 <> (SerialNative.ShiftRight(SerialNative.Crc32Value, 0) And &HFF)) Then
                         result = -1
-                        GoTo cRCAsBinStringDone
+                        GoTo done
                     End If
                     Exit Do
                 End If
@@ -992,7 +992,7 @@ cRCAsBinStringDone:
             End If
             If dataIndex > UBound(SerialNative.TransmitBuffer) Then
                 result = -1
-                GoTo cRCAsBinStringDone
+                GoTo done
             End If
             SerialNative.TransmitBuffer(dataIndex) = (value And &HFF)
             dataIndex = dataIndex + 1
@@ -1000,14 +1000,14 @@ cRCAsBinStringDone:
 
         result = value
 
-cRCAsBinStringDone:
+done:
         Return result
 
     End Function
 
     ''' <summary>
-    ''' Dispatches on the frame header: "**" &amp;H18 "B" is a hex frame, "*" &amp;H18 "A" an
-    ''' identify frame and "*" &amp;H18 "C" a CRC-32 frame, matching the Send routines. FrameType
+    ''' Dispatches on the frame header: "**" &amp;H18 "B" is a hex frame, "*" &amp;H18 "A" a
+    ''' binary frame and "*" &amp;H18 "C" a CRC-32 frame, matching the Send routines. FrameType
     ''' records the letter. Any other sequence gives -1 and sets ReceivedCommand to -1.
     ''' </summary>
     Friend Function ReceiveFrame() As Integer
@@ -1033,7 +1033,7 @@ cRCAsBinStringDone:
                 If received <> &H2A Then
                     SerialNative.ReceivedCommand = -1
                     result = -1
-                    GoTo RCAsBinCommandDone
+                    GoTo done
                 End If
             End If
 
@@ -1059,7 +1059,7 @@ cRCAsBinStringDone:
 
                 If received = &H41 Then
                     SerialNative.FrameType = &H41
-                    result = ReceiveIdentifyFrame()
+                    result = ReceiveBinaryFrame()
                 ElseIf received = &H43 Then
                     SerialNative.FrameType = &H43
                     result = ReceiveCrcFrame()
@@ -1074,7 +1074,7 @@ cRCAsBinStringDone:
             End If
         End If
 
-RCAsBinCommandDone:
+done:
         Return result
 
     End Function
@@ -1152,7 +1152,7 @@ RCAsBinCommandDone:
     ''' or space right after the name's terminator leaves FileSize at 0. Example: "data/a.txt" NUL
     ''' "2500" NUL gives FilePath "data/a.txt" and FileSize 2500.
     ''' </summary>
-    Friend Sub ParsePortName()
+    Friend Sub ParseFileHeader()
 
         Dim index As Integer
         Dim inFileName As Boolean
@@ -1190,7 +1190,7 @@ RCAsBinCommandDone:
     ''' Writes the ReceivedByteCount bytes of TransmitBuffer to FileHandle with no OVERLAPPED
     ''' pointer, so the call completes before returning.
     ''' </summary>
-    Friend Sub StartWrite()
+    Friend Sub WriteReceivedBlock()
 
         writeOverlapped.EventHandle = SerialNative.WriteEventHandle
         Dim writeResult As Integer
