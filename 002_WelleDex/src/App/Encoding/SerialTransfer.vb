@@ -82,13 +82,11 @@ Module SerialTransfer
 	Private PacketBuffer(4096) As Byte	'completed packets
 
 	Friend Function ReadChunk(ByVal offset As Integer, ByVal count As Integer) As Integer
-		Dim result As Integer
 		Dim bytesRead As Integer
 		ReDim SerialNative.ChunkBuffer(count - 1)
-		result = ReadFileOverlapped(SerialNative.PortHandle, SerialNative.ChunkBuffer, count, bytesRead, SerialNative.SharedInstance)
 		' 997 is ERROR_IO_PENDING; the wait is capped at 500 ms, GetOverlappedResult then gives
 		' the count read so far, and only bytesRead bytes are copied.
-		If result = 0 AndAlso GetLastError() = 997 Then
+		If ReadFileOverlapped(SerialNative.PortHandle, SerialNative.ChunkBuffer, count, bytesRead, SerialNative.SharedInstance) = 0 AndAlso GetLastError() = SerialNative.ErrorIoPending Then
 			'Reading is pending, wait for completion
 			WaitForSingleObject(SerialNative.SharedInstance.EventHandle, 500)
 			GetOverlappedResult(SerialNative.PortHandle, SerialNative.SharedInstance, bytesRead, 0)
@@ -734,10 +732,10 @@ Module SerialTransfer
 		End If
 		' These bits are tested even when DataLength is below 10, in which case FileProperties
 		' still holds its earlier value.
-		If (FileProperties And &H4) <> 0 Then
+		If (FileProperties And PropertyTxDelay) <> 0 Then
 			TxDelay = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &HA))	'Tx Delay
 		End If
-		If (FileProperties And &H2) <> 0 Then
+		If (FileProperties And PropertyFileSize) <> 0 Then
 			' Base-95 pair: chars &H2A and &H6A give 10 * 95 + 74 = 1024.
 			MaxFileSize = 95 * ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &HB))	'Maximum File Size
 			MaxFileSize += ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &HC))	'Maximum File Size
@@ -762,10 +760,10 @@ Module SerialTransfer
 			UseCompression = False
 		End If
 		' Only the file-size bit survives; the TxDelay bit is always cleared.
-		Dim properties As Byte = &H0
-		If (FileProperties And &H2) <> 0 Then	'If file size property set, do checks
-			properties = properties Or &H2
-			If (MaxFileSize > &H400) And FileProperties <> &H0 Then
+		Dim properties As Byte = PropertyNone
+		If (FileProperties And PropertyFileSize) <> 0 Then	'If file size property set, do checks
+			properties = properties Or PropertyFileSize
+			If (MaxFileSize > &H400) And FileProperties <> PropertyNone Then
 				MaxFileSize = &H400	'Max File size is 1024
 			ElseIf MaxFileSize < 0 Then
 				MaxFileSize = -1	'OO RANGE means "nolimit" can not be expressed
@@ -779,8 +777,8 @@ Module SerialTransfer
 		' builds the attribute packet with the file name and its length
 		SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(index)
 		' GENERIC_READ, no sharing, OPEN_EXISTING, normal attributes; -1 is INVALID_HANDLE_VALUE.
-		SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H80000000, 0, 0, 3, &H80, 0)
-		If SerialNative.FileHandle = -1 Then Return False
+		SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericRead, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
+		If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then Return False
 		Dim fileSizeHigh As Integer
 		' Only the low 32 bits of the size are kept.
 		SerialNative.FileLength = GetFileSize(SerialNative.FileHandle, fileSizeHigh) 'read the length
@@ -811,7 +809,7 @@ Module SerialTransfer
 		SerialNative.EncodedLength += 1
 		'Attrib (length of file to follow)
 		Dim lengthText As String
-		lengthText = "" & CStr(SerialNative.FileLength)
+		lengthText = CStr(SerialNative.FileLength)
 		For charIndex = 1 To Len(lengthText)
 			SerialNative.TransmitBuffer(SerialNative.EncodedLength) = Asc(Mid(lengthText, charIndex, 1))
 			SerialNative.EncodedLength += 1
@@ -861,7 +859,7 @@ Module SerialTransfer
 			ElseIf readingName And (current = &H0 Or current = &H20) Then
 				readingName = False
 			ElseIf Not readingName And current >= &H30 And current <= &H39 Then
-				SerialNative.FileLength = SerialNative.FileLength * &HA + CInt(current) - CInt(&H30)
+				SerialNative.FileLength = SerialNative.FileLength * &HA + current - &H30
 			ElseIf Not readingName And (current = &H0 Or current = &H20) Then
 				'end of file length
 				Exit For
