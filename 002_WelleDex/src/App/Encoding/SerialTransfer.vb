@@ -45,23 +45,23 @@ Module SerialTransfer
 
 	Private MaxPacketSize As Integer	'Max Packet Size
 	Private PacketTimeout As Integer
-	Private ProtocolVersion As Integer
-	Private TransferMode As Byte		'Mode
-	Private EndPrefix As Byte		'* prefix (actual)
+	Private PadCount As Integer
+	Private PadChar As Byte		'Pad char
+	Private PacketTerminator As Byte		'* prefix (actual)
 	Private ControlPrefix As Byte		'& prefix (actual)
-	Private CommentPrefix As Byte		'Comment prefix
-	Private EncodingType As Byte		'Encoding Type
+	Private HighBitPrefix As Byte		'High bit prefix
+	Private CheckType As Byte		'Check Type
 	Private RepeatPrefix As Byte		'Repeat prefix
 	Private FileProperties As Byte		'Binary File Properties
 	Private TxDelay As Integer
 	Private MaxFileSize As Integer
 	Private UseCompression As Boolean	'Append Compression
-	Private UseCommentPrefix As Boolean	'Comment Flag
+	Private UseHighBitPrefix As Boolean	'High bit Flag
 
 	''' <summary>
 	''' Set by DecodeHeader to 4 for a short header and 7 for an extended one.
 	''' </summary>
-	Private HeaderIndex As Integer	'the index of the header part of the packet
+	Private DataIndex As Integer	'the index of the data part of the packet
 	Private SavedLength As Integer	'the output pointers that are saved at push
 
 	'packet prefix to encode
@@ -198,9 +198,9 @@ Module SerialTransfer
 	''' and &amp;H33; any other type counts as &amp;H33.
 	''' </summary>
 	Friend Function GetModeWidth() As Integer
-		If EncodingType = &H31 Then
+		If CheckType = &H31 Then
 			Return 3
-		ElseIf EncodingType = &H32 Then
+		ElseIf CheckType = &H32 Then
 			Return 4
 		Else '&H33
 			Return 5
@@ -212,7 +212,7 @@ Module SerialTransfer
 	''' </summary>
 	Friend Sub UpdateChecksum(ByVal value As Byte)
 		'Appends the current char to check sum
-		If EncodingType = &H31 Or EncodingType = &H32 Then
+		If CheckType = &H31 Or CheckType = &H32 Then
 			SerialNative.Checksum += value
 		End If
 	End Sub 'UpdateChecksum
@@ -220,13 +220,13 @@ Module SerialTransfer
 	Friend Sub EncodeHeader(ByVal packetType As Byte, ByVal sequence As Integer, ByVal length As Integer)
 		'Encode
 		Dim i, totalLength As Integer
-		' These mode bytes are written out before the header is built, because the header reuses
+		' These pad bytes are written out before the header is built, because the header reuses
 		' the same buffer positions from index 0.
-		If ProtocolVersion > 0 Then '/VER>0 sends report prefixes
-			For i = 0 To ProtocolVersion - 1
-				SerialNative.ReceiveBuffer(i) = TransferMode
+		If PadCount > 0 Then '/PadCount>0 sends pad chars
+			For i = 0 To PadCount - 1
+				SerialNative.ReceiveBuffer(i) = PadChar
 			Next
-			SerialNative.WriteChunks(0, ProtocolVersion)
+			SerialNative.WriteChunks(0, PadCount)
 		End If
 
 		'encode packet header
@@ -290,21 +290,21 @@ Module SerialTransfer
 		Next
 
 		'if binary file properites on
-		If EncodingType = &H31 Then
+		If CheckType = &H31 Then
 			SerialNative.Checksum = SerialNative.Checksum And &HFF
 			' Type &H31 check: keep the low 8 bits, add bits 6 and up back in, keep 6 bits; a sum
 			' of &H1C5 gives 197, then 197 + 3 = 200, then 200 And 63 = 8, sent as char 40.
 			SerialNative.Checksum = (SerialNative.ShiftRight(SerialNative.Checksum, 6) + SerialNative.Checksum) And &H3F
 			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32(SerialNative.Checksum)
 			SerialNative.EncodedLength += 1
-		ElseIf EncodingType = &H32 Then
+		ElseIf CheckType = &H32 Then
 			' Type &H32 sends the checksum as two 6-bit chars, high part first; a sum of 1000
 			' gives 15 and 40, sent as 47 and 72.
 			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32(SerialNative.ShiftRight(SerialNative.Checksum, 6) And &H3F)
 			SerialNative.EncodedLength += 1
 			SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = ShiftUp32(SerialNative.Checksum And &H3F)
 			SerialNative.EncodedLength += 1
-		ElseIf EncodingType = &H33 Then
+		ElseIf CheckType = &H33 Then
 			SerialNative.ComputeCrc16(0, SerialNative.EncodedLength, True)	'prog_reset checksum calculateion
 			' Type &H33 splits the CRC into three groups, bits 12 and up, bits 6 to 11 and bits 0
 			' to 5, each shifted into the printable range.
@@ -318,7 +318,7 @@ Module SerialTransfer
 
 		' The copy kept after sending lets RestoreSavedBuffer resend the identical packet, with
 		' the same sequence number, without encoding it again.
-		SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = EndPrefix
+		SerialNative.ReceiveBuffer(SerialNative.EncodedLength) = PacketTerminator
 		SerialNative.EncodedLength += 1
 		SerialNative.WriteChunks(0, SerialNative.EncodedLength)
 		For i = 0 To SerialNative.EncodedLength - 1
@@ -393,7 +393,7 @@ Module SerialTransfer
 			If ShiftDown32(SerialNative.TxBuffer(0)) <> headerSum Then Return False
 			UpdateChecksum(SerialNative.TxBuffer(0))
 			SerialNative.TransmitBuffer(6) = ShiftDown32(SerialNative.TxBuffer(0))	'header checksum
-			HeaderIndex = 7
+			DataIndex = 7
 		Else
 			' The short length char also counts sequence, type and check chars, so they are taken
 			' off; char &H70 means 80, leaving 77 data bytes with type &H31.
@@ -408,37 +408,37 @@ Module SerialTransfer
 			SerialNative.PacketType = SerialNative.TxBuffer(0)
 			UpdateChecksum(SerialNative.TxBuffer(0))
 			SerialNative.TransmitBuffer(3) = SerialNative.TxBuffer(0)
-			HeaderIndex = 4
+			DataIndex = 4
 		End If
 		'the data and its terminating null must fit into the packet buffer
-		If SerialNative.DataLength < 0 OrElse HeaderIndex + SerialNative.DataLength >= SerialNative.TransmitBuffer.Length Then Return False
+		If SerialNative.DataLength < 0 OrElse DataIndex + SerialNative.DataLength >= SerialNative.TransmitBuffer.Length Then Return False
 		For index = 0 To SerialNative.DataLength - 1
 			If Not TryReadByte() Then Return False
-			SerialNative.TransmitBuffer(HeaderIndex + index) = SerialNative.TxBuffer(0)
+			SerialNative.TransmitBuffer(DataIndex + index) = SerialNative.TxBuffer(0)
 			UpdateChecksum(SerialNative.TxBuffer(0))
 		Next
 
-		SerialNative.TransmitBuffer(HeaderIndex + SerialNative.DataLength) = &H0	'null terminate the data
+		SerialNative.TransmitBuffer(DataIndex + SerialNative.DataLength) = &H0	'null terminate the data
 
 		SerialNative.ContentLength = SerialNative.DataLength
 
 		' Each branch mirrors the check in EncodeHeader; on a mismatch or timeout the buffers are
 		' left partly filled.
-		If EncodingType = &H31 Then
+		If CheckType = &H31 Then
 			'read the binary file properties, just check the byte agains the checksum, also the
 			'total length of content begins at the first byte of HTYP up to checksume
 			SerialNative.Checksum = SerialNative.Checksum And &HFF
 			SerialNative.Checksum = (SerialNative.ShiftRight(SerialNative.Checksum, 6) + SerialNative.Checksum) And &H3F
 			If Not TryReadByte() Then Return False
 			If SerialNative.Checksum <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
-		ElseIf EncodingType = &H32 Then
+		ElseIf CheckType = &H32 Then
 			If Not TryReadByte() Then Return False
 			If (SerialNative.ShiftRight(SerialNative.Checksum, 6) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
 			If (SerialNative.Checksum And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
-		ElseIf EncodingType = &H33 Then
+		ElseIf CheckType = &H33 Then
 			'checksum prog_reset
-			SerialNative.ComputeCrc16(0, HeaderIndex + SerialNative.DataLength, True)
+			SerialNative.ComputeCrc16(0, DataIndex + SerialNative.DataLength, True)
 			If Not TryReadByte() Then Return False
 			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 12) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
@@ -498,7 +498,7 @@ Module SerialTransfer
 		Dim modeWidth, runLength As Integer
 		Dim packetFull As Boolean
 		Dim continueRun As Boolean
-		Dim isCommentChar As Boolean
+		Dim isHighBitPrefixChar As Boolean
 		Dim savedPointer As Integer
 
 		modeWidth = GetModeWidth()
@@ -553,26 +553,26 @@ Module SerialTransfer
 			End If
 			lowBits = current And &H7F
 			highBit = current And &H80
-			isCommentChar = False
-			If UseCommentPrefix Then
-				' With the comment prefix on, a set high bit is sent as a leading CommentPrefix,
-				' and the comment prefix character itself is escaped with ControlPrefix.
-				If current = CommentPrefix Or current = (CommentPrefix Or &H80) Then
+			isHighBitPrefixChar = False
+			If UseHighBitPrefix Then
+				' With the high bit prefix on, a set high bit is sent as a leading HighBitPrefix,
+				' and the high bit prefix character itself is escaped with ControlPrefix.
+				If current = HighBitPrefix Or current = (HighBitPrefix Or &H80) Then
 					If highBit > 0 Then
-						SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = CommentPrefix
+						SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = HighBitPrefix
 						SerialNative.EncodeIndex += 1
 					End If
 					SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = ControlPrefix
 					SerialNative.EncodeIndex += 1
-					SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = CommentPrefix
+					SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = HighBitPrefix
 					SerialNative.EncodeIndex += 1
-					isCommentChar = True
+					isHighBitPrefixChar = True
 				ElseIf highBit > 0 Then
-					SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = CommentPrefix
+					SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = HighBitPrefix
 					SerialNative.EncodeIndex += 1
 				End If
 			End If
-			If Not isCommentChar Then
+			If Not isHighBitPrefixChar Then
 				' Control chars go out as ControlPrefix plus the byte with bit 6 flipped: &H0D is
 				' sent as the prefix and &H4D.
 				If lowBits < &H20 Or lowBits = &H7F Then
@@ -586,13 +586,13 @@ Module SerialTransfer
 					SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = ControlPrefix
 					SerialNative.EncodeIndex += 1
 				End If
-				' The high bit is always cleared here; without the comment prefix it is not
+				' The high bit is always cleared here; without the high bit prefix it is not
 				' carried in any other way.
 				SerialNative.TransmitBuffer(SerialNative.EncodeIndex) = current And &H7F
 				SerialNative.EncodeIndex += 1
 			End If
 			SerialNative.PagePointer += 1
-			' One source byte adds at most five chars (repeat prefix, count, comment prefix,
+			' One source byte adds at most five chars (repeat prefix, count, high bit prefix,
 			' control prefix, char), so stopping above MaxPacketSize - modeWidth - 6 keeps the
 			' data at MaxPacketSize - modeWidth - 1 or less; with 80 and type &H31 it stops above
 			' 71 and reaches at most 76.
@@ -602,17 +602,17 @@ Module SerialTransfer
 
 	Friend Sub WriteEncodedOutput()
 		'copy the packet data from TransmitBuffer to the PageBuffer, decompress it and write it to the file.
-		'HeaderIndex is the first element of the data previously decoded from the packet.
+		'DataIndex is the first element of the data previously decoded from the packet.
 		Dim current, masked, flag As Byte
 		Dim repeatCount As Byte
 		Dim i As Integer
 		Dim bytesWritten As Integer
-		Dim inputPointer As Integer = HeaderIndex 'the input reader pointer
+		Dim inputPointer As Integer = DataIndex 'the input reader pointer
 		SerialNative.PagePointer = 0
 
-		' Reverses EncodeBuffer: an optional RepeatPrefix and count, an optional CommentPrefix for
+		' Reverses EncodeBuffer: an optional RepeatPrefix and count, an optional HighBitPrefix for
 		' the high bit, an optional ControlPrefix, then the char.
-		Do While inputPointer < HeaderIndex + SerialNative.ContentLength
+		Do While inputPointer < DataIndex + SerialNative.ContentLength
 			'The contents of the packet is copied to the PageBuffer
 			current = SerialNative.TransmitBuffer(inputPointer)
 			repeatCount = 1
@@ -625,8 +625,8 @@ Module SerialTransfer
 				current = SerialNative.TransmitBuffer(inputPointer)
 			End If
 			flag = 0
-			If UseCommentPrefix And current = CommentPrefix Then
-				'if comment flag set and char is the comment prefix, add high bit to the flag
+			If UseHighBitPrefix And current = HighBitPrefix Then
+				'if high bit flag set and char is the high bit prefix, add high bit to the flag
 				flag = &H80
 				inputPointer += 1	'go to the next char
 				current = SerialNative.TransmitBuffer(inputPointer)
@@ -670,12 +670,12 @@ Module SerialTransfer
 		'init values
 		MaxPacketSize = 80	'Max Packet Size
 		PacketTimeout = &H5
-		ProtocolVersion = &H0
-		TransferMode = &H0	'Mode
-		EndPrefix = &HD	'* prefix (actual)
+		PadCount = &H0
+		PadChar = &H0	'Pad char
+		PacketTerminator = &HD	'* prefix (actual)
 		ControlPrefix = &H23	'& prefix (actual)
-		CommentPrefix = &H26
-		EncodingType = &H31
+		HighBitPrefix = &H26
+		CheckType = &H31
 		RepeatPrefix = &H7E
 		FileProperties = &H0	'Binary File Properites
 		TxDelay = &H0
@@ -684,15 +684,15 @@ Module SerialTransfer
 
 	Friend Sub WriteHeaderBytes()
 		' The field order must match the offsets in ReadHeaderBytes; counts and sizes are shifted
-		' into printable chars, the mode has bit 6 flipped and the prefixes go as they are.
+		' into printable chars, the pad char has bit 6 flipped and the prefixes go as they are.
 		SerialNative.TransmitBuffer(0) = ShiftUp32(MaxPacketSize)
 		SerialNative.TransmitBuffer(1) = ShiftUp32(PacketTimeout)
-		SerialNative.TransmitBuffer(2) = ShiftUp32(ProtocolVersion)
-		SerialNative.TransmitBuffer(3) = ToggleBit6(TransferMode)
-		SerialNative.TransmitBuffer(4) = ShiftUp32(EndPrefix)
+		SerialNative.TransmitBuffer(2) = ShiftUp32(PadCount)
+		SerialNative.TransmitBuffer(3) = ToggleBit6(PadChar)
+		SerialNative.TransmitBuffer(4) = ShiftUp32(PacketTerminator)
 		SerialNative.TransmitBuffer(5) = ControlPrefix
-		SerialNative.TransmitBuffer(6) = CommentPrefix
-		' Offset 7 always announces type &H31, whatever EncodingType holds.
+		SerialNative.TransmitBuffer(6) = HighBitPrefix
+		' Offset 7 always announces type &H31, whatever CheckType holds.
 		SerialNative.TransmitBuffer(7) = &H31
 		SerialNative.TransmitBuffer(8) = RepeatPrefix
 		SerialNative.TransmitBuffer(9) = ShiftUp32(FileProperties)
@@ -707,49 +707,49 @@ Module SerialTransfer
 
 	Friend Sub ReadHeaderBytes()
 		'parse the packet and set the global variables
-		MaxPacketSize = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &H0))	'Packet Size
-		PacketTimeout = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &H1))	'Packet Time out
-		ProtocolVersion = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &H2))	'Protocol Version
-		TransferMode = ToggleBit6(SerialNative.TransmitBuffer(HeaderIndex + &H3))	'Mode
-		EndPrefix = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &H4))	'* prefix
-		ControlPrefix = SerialNative.TransmitBuffer(HeaderIndex + &H5)	'& prefix 
+		MaxPacketSize = ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &H0))	'Packet Size
+		PacketTimeout = ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &H1))	'Packet Time out
+		PadCount = ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &H2))	'Pad Count
+		PadChar = ToggleBit6(SerialNative.TransmitBuffer(DataIndex + &H3))	'Pad char
+		PacketTerminator = ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &H4))	'* prefix
+		ControlPrefix = SerialNative.TransmitBuffer(DataIndex + &H5)	'& prefix 
 		If SerialNative.DataLength >= 7 Then
-			UseCommentPrefix = True
-			CommentPrefix = SerialNative.TransmitBuffer(HeaderIndex + &H6)	'comment prefix
+			UseHighBitPrefix = True
+			HighBitPrefix = SerialNative.TransmitBuffer(DataIndex + &H6)	'high bit prefix
 		Else
-			UseCommentPrefix = False
+			UseHighBitPrefix = False
 		End If
 		' Offset 7, the peer's check type, is not taken: this side always announces &H31 (see
 		' WriteHeaderBytes), so both sides use type &H31.
 		If SerialNative.DataLength >= 9 Then
 			UseCompression = True
-			RepeatPrefix = SerialNative.TransmitBuffer(HeaderIndex + &H8)	'repeat prefix
+			RepeatPrefix = SerialNative.TransmitBuffer(DataIndex + &H8)	'repeat prefix
 		Else
 			UseCompression = False
 		End If
 		If SerialNative.DataLength >= 10 Then
-			FileProperties = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &H9))	'Attribute
+			FileProperties = ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &H9))	'Attribute
 		End If
 		' These bits are tested even when DataLength is below 10, in which case FileProperties
 		' still holds its earlier value.
 		If (FileProperties And PropertyTxDelay) <> 0 Then
-			TxDelay = ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &HA))	'Tx Delay
+			TxDelay = ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &HA))	'Tx Delay
 		End If
 		If (FileProperties And PropertyFileSize) <> 0 Then
 			' Base-95 pair: chars &H2A and &H6A give 10 * 95 + 74 = 1024.
-			MaxFileSize = 95 * ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &HB))	'Maximum File Size
-			MaxFileSize += ShiftDown32(SerialNative.TransmitBuffer(HeaderIndex + &HC))	'Maximum File Size
+			MaxFileSize = 95 * ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &HB))	'Maximum File Size
+			MaxFileSize += ShiftDown32(SerialNative.TransmitBuffer(DataIndex + &HC))	'Maximum File Size
 		End If
 	End Sub
 
 	Friend Sub NormalizeFlags()
 		'Correct some values
-		If CommentPrefix = &H59 Or CommentPrefix = &H26 And UseCommentPrefix Then
-			CommentPrefix = &H26
-			UseCommentPrefix = True
+		If HighBitPrefix = &H59 Or HighBitPrefix = &H26 And UseHighBitPrefix Then
+			HighBitPrefix = &H26
+			UseHighBitPrefix = True
 		Else
-			CommentPrefix = &H20
-			UseCommentPrefix = False
+			HighBitPrefix = &H20
+			UseHighBitPrefix = False
 		End If
 		' A repeat prefix from &H21 to &H3E enables compression even if it was off; one from &H60
 		' to &H7E keeps it only when it is already on; anything else turns compression off.
@@ -832,7 +832,7 @@ Module SerialTransfer
 		' are skipped, and a null or space ends it: "a.txt", null, "2500" gives length 2500.
 		' The chars come prefixed as in a D packet and are decoded as WriteEncodedOutput does, so
 		' "a~$0.txt" names "a0000.txt".
-		For index = HeaderIndex To HeaderIndex + SerialNative.ContentLength - 1
+		For index = DataIndex To DataIndex + SerialNative.ContentLength - 1
 			current = SerialNative.TransmitBuffer(index)
 			repeatCount = 1
 			If UseCompression And current = RepeatPrefix Then
@@ -841,7 +841,7 @@ Module SerialTransfer
 				current = SerialNative.TransmitBuffer(index)
 			End If
 			flag = 0
-			If UseCommentPrefix And current = CommentPrefix Then
+			If UseHighBitPrefix And current = HighBitPrefix Then
 				flag = &H80
 				index += 1
 				current = SerialNative.TransmitBuffer(index)
