@@ -59,7 +59,7 @@ Module SerialTransfer
 	Private UseHighBitPrefix As Boolean	'High bit Flag
 
 	''' <summary>
-	''' Set by DecodeHeader to 4 for a short header and 7 for an extended one.
+	''' Set by ReceivePacket to 4 for a short header and 7 for an extended one.
 	''' </summary>
 	Private DataIndex As Integer	'the index of the data part of the packet
 	Private SavedLength As Integer	'the output pointers that are saved at push
@@ -131,7 +131,7 @@ Module SerialTransfer
 	End Function 'TryReadByte
 
 	''' <summary>
-	''' The length 9 passed to EncodeHeader must equal the number of message bytes stored.
+	''' The length 9 passed to SendPacket must equal the number of message bytes stored.
 	''' </summary>
 	Friend Sub SendCancelMessage()
 		'Send error packet with the text "Cancelled"
@@ -144,7 +144,7 @@ Module SerialTransfer
 		SerialNative.TransmitBuffer(6) = &H6C 'l
 		SerialNative.TransmitBuffer(7) = &H65 'e
 		SerialNative.TransmitBuffer(8) = &H64 'd
-		EncodeHeader(&H45, SerialNative.SequenceNumber, 9)
+		SendPacket(&H45, SerialNative.SequenceNumber, 9)
 	End Sub
 
 	''' <summary>
@@ -217,7 +217,7 @@ Module SerialTransfer
 		End If
 	End Sub 'UpdateChecksum
 
-	Friend Sub EncodeHeader(ByVal packetType As Byte, ByVal sequence As Integer, ByVal length As Integer)
+	Friend Sub SendPacket(ByVal packetType As Byte, ByVal sequence As Integer, ByVal length As Integer)
 		'Encode
 		Dim i, totalLength As Integer
 		' These pad bytes are written out before the header is built, because the header reuses
@@ -249,7 +249,7 @@ Module SerialTransfer
 			SerialNative.EncodedLength = 4
 		Else
 			'encode the length into the extended header
-			' The header check and the block check both sum the chars as sent, as DecodeHeader does.
+			' The header check and the block check both sum the chars as sent, as ReceivePacket does.
 			Dim headerSum As Object = 0
 			totalLength -= 2
 			SerialNative.ReceiveBuffer(1) = ShiftUp32(0)
@@ -328,7 +328,7 @@ Module SerialTransfer
 	End Sub
 
 	''' <summary>
-	''' Resends the packet last built by EncodeHeader; every EncodeHeader call replaces the saved
+	''' Resends the packet last built by SendPacket; every SendPacket call replaces the saved
 	''' copy.
 	''' </summary>
 	Friend Sub RestoreSavedBuffer()
@@ -345,7 +345,7 @@ Module SerialTransfer
 	''' The Object holds a Boolean: True only when the header, data and check chars all match, False
 	''' on a timeout or any mismatch.
 	''' </summary>
-	Friend Function DecodeHeader() As Object
+	Friend Function ReceivePacket() As Object
 		'checks the validity of the incoming packet, Return True if the packet is recognized,
 		' check for <len><seq><type><data><checksum> packets
 		Dim headerSum As Integer
@@ -422,7 +422,7 @@ Module SerialTransfer
 
 		SerialNative.ContentLength = SerialNative.DataLength
 
-		' Each branch mirrors the check in EncodeHeader; on a mismatch or timeout the buffers are
+		' Each branch mirrors the check in SendPacket; on a mismatch or timeout the buffers are
 		' left partly filled.
 		If CheckType = &H31 Then
 			'read the binary file properties, just check the byte agains the checksum, also the
@@ -447,7 +447,7 @@ Module SerialTransfer
 			If (SerialNative.Crc16Value And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
 		End If
 		Return True
-	End Function 'DecodeHeader
+	End Function 'ReceivePacket
 
 	Friend Function ReadFileIntoBuffer(ByVal offset As Integer, ByVal count As Integer) As Integer
 		'reads chunks of number of bytes from the file and copies them to the PageBuffer
