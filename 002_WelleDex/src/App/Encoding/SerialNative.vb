@@ -525,7 +525,7 @@ Module SerialNative
     ''' New Byte(4096) creates 4097 elements, indexes 0 to 4096. The offset + length limits of the
     ''' chunk routines follow from this size.
     ''' </summary>
-    Friend TxBuffer() As Byte = New Byte(4096) {}
+    Friend RxBuffer() As Byte = New Byte(4096) {}
 
     Friend ReceiveBuffer() As Byte = New Byte(4096) {} 'contents of text/file to send or receive
     Friend TransmitBuffer() As Byte = New Byte(4096) {}
@@ -640,14 +640,14 @@ Module SerialNative
     End Function
 
     ''' <summary>
-    ''' Reads up to count bytes from PortHandle into TxBuffer, then pauses 10 ms. count must not
-    ''' exceed TxBuffer's 4097 bytes. Any error jumps to L0, and the sub returns without reporting
+    ''' Reads up to count bytes from PortHandle into RxBuffer, then pauses 10 ms. count must not
+    ''' exceed RxBuffer's 4097 bytes. Any error jumps to L0, and the sub returns without reporting
     ''' it.
     ''' </summary>
-    Friend Sub WriteBuffer(ByVal count As Integer)
+    Friend Sub FillRxBuffer(ByVal count As Integer)
         Dim bytesRead As Integer
         On Error GoTo L0
-        Dim result As Integer = ReadFile(PortHandle, TxBuffer, count, bytesRead, 0)
+        Dim result As Integer = ReadFile(PortHandle, RxBuffer, count, bytesRead, 0)
         Sleep(10)
         Exit Sub
 L0:
