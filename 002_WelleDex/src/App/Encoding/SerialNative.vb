@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Namespace App.Encoding
 Module SerialNative
 #Region " P/Invoke "
-    Friend SharedInstance As Overlapped
+    Friend ReadOverlapped As Overlapped
     Friend Const ModemCtsOn = 16L
     Friend Const ModemDsrOn = 32L
     Friend Const ModemRingOn = 64L
@@ -530,7 +530,7 @@ Module SerialNative
     Friend ReceiveBuffer() As Byte = New Byte(4096) {} 'contents of text/file to send or receive
     Friend TransmitBuffer() As Byte = New Byte(4096) {}
 #End Region
-    Friend ErrorMessages() As String = New String(50) {}
+    Friend FileList() As String = New String(50) {}
     ''' <summary>
     ''' One entry per byte value, filled by BuildCrc32Table.
     ''' </summary>
