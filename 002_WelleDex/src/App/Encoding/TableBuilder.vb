@@ -1,7 +1,7 @@
 Namespace App.Encoding
     Friend Module TableBuilder
 
-        Friend Sub ResetRange(ByVal startIndex As Integer, ByVal count As Integer)
+        Friend Sub PadRange(ByVal startIndex As Integer, ByVal count As Integer)
             Dim c As Integer
 
             For c = 0 To count - 1
@@ -9,7 +9,7 @@ Namespace App.Encoding
             Next
         End Sub
 
-        Friend Function FindLastNonMarker(ByVal length As Integer) As Object
+        Friend Function UnpaddedLength(ByVal length As Integer) As Object
             Dim c As Integer
             Dim d As Integer
 
@@ -23,10 +23,10 @@ Namespace App.Encoding
                 End If
             Next
 
-            FindLastNonMarker = d
+            UnpaddedLength = d
         End Function
 
-        Friend Sub InitializeTables()
+        Friend Sub SendEndOfBatch()
             SerialNative.ReceiveBuffer(0) = 1
             SerialNative.ReceiveBuffer(1) = 0
             SerialNative.ReceiveBuffer(2) = 255
@@ -62,7 +62,7 @@ Namespace App.Encoding
             ComputeChecksum = sum Mod 256
         End Function
 
-        Friend Sub InitializeCodeLengths()
+        Friend Sub SendCancelSequence()
             Dim c As Integer
 
             For c = 0 To 2 ' Bytes 0 through 2
