@@ -660,8 +660,7 @@ L0:
     ''' </summary>
     Friend Function ReadBlocks(ByVal offset As Integer, ByVal length As Integer, ByVal intoTransmit As Boolean) As Integer
         Dim result, total, index, bytesRead, blockCount As Integer
-        ' ReadChunkSize has the same value but is not referenced here.
-        Dim chunkSize As Integer = 1200
+        Dim chunkSize As Integer = ReadChunkSize
         Dim lastSize As Integer
         Dim remaining As Integer = length
         If remaining = 0 Then
@@ -715,7 +714,7 @@ L0:
     ''' </summary>
     Friend Sub WriteBlocks(ByVal offset As Integer, ByVal length As Integer)
         Dim result, index, bytesWritten, blockCount As Integer
-        Dim chunkSize As Integer = 1200
+        Dim chunkSize As Integer = WriteChunkSize
         Dim lastSize As Integer
         Dim remaining As Integer = length
         If remaining = 0 Then
