@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Namespace App.Encoding
 Module SerialNative
 #Region " P/Invoke "
-    Friend SharedInstance As Overlapped
+    Friend ReadOverlapped As Overlapped
     Friend Const ModemCtsOn = 16L
     Friend Const ModemDsrOn = 32L
     Friend Const ModemRingOn = 64L
@@ -127,18 +127,18 @@ Module SerialNative
     Friend Const ListIndex17 = 17
     Friend Const ListIndex18 = 18
     Friend Const ListIndex19 = 19
-    Friend Const CommandCode1 = 104
-    Friend Const CommandCode2 = 105
-    Friend Const CommandCode3 = 106
-    Friend Const CommandCode4 = 107
-    Friend Const CommandCode5 = 108
-    Friend Const CommandCode6 = 109
-    Friend Const CommandCode7 = 256
-    Friend Const CommandCode8 = 360
-    Friend Const CommandCode9 = 361
-    Friend Const CommandCode10 = 362
-    Friend Const CommandCode11 = 363
-    Friend Const CommandCode12 = 272
+    Friend Const ZCrcE = 104
+    Friend Const ZCrcG = 105
+    Friend Const ZCrcQ = 106
+    Friend Const ZCrcW = 107
+    Friend Const ZRub0 = 108
+    Friend Const ZRub1 = 109
+    Friend Const GotOr = 256
+    Friend Const GotCrcE = 360
+    Friend Const GotCrcG = 361
+    Friend Const GotCrcQ = 362
+    Friend Const GotCrcW = 363
+    Friend Const GotCan = 272
     Friend Const ReturnCode0 = 0
     Friend Const ReturnCodeMinus1 = -1
     Friend Const ReturnCodeMinus2 = -2
@@ -525,12 +525,12 @@ Module SerialNative
     ''' New Byte(4096) creates 4097 elements, indexes 0 to 4096. The offset + length limits of the
     ''' chunk routines follow from this size.
     ''' </summary>
-    Friend TxBuffer() As Byte = New Byte(4096) {}
+    Friend RxBuffer() As Byte = New Byte(4096) {}
 
     Friend ReceiveBuffer() As Byte = New Byte(4096) {} 'contents of text/file to send or receive
     Friend TransmitBuffer() As Byte = New Byte(4096) {}
 #End Region
-    Friend ErrorMessages() As String = New String(50) {}
+    Friend FileList() As String = New String(50) {}
     ''' <summary>
     ''' One entry per byte value, filled by BuildCrc32Table.
     ''' </summary>
@@ -640,14 +640,14 @@ Module SerialNative
     End Function
 
     ''' <summary>
-    ''' Reads up to count bytes from PortHandle into TxBuffer, then pauses 10 ms. count must not
-    ''' exceed TxBuffer's 4097 bytes. Any error jumps to L0, and the sub returns without reporting
+    ''' Reads up to count bytes from PortHandle into RxBuffer, then pauses 10 ms. count must not
+    ''' exceed RxBuffer's 4097 bytes. Any error jumps to L0, and the sub returns without reporting
     ''' it.
     ''' </summary>
-    Friend Sub WriteBuffer(ByVal count As Integer)
+    Friend Sub FillRxBuffer(ByVal count As Integer)
         Dim bytesRead As Integer
         On Error GoTo L0
-        Dim result As Integer = ReadFile(PortHandle, TxBuffer, count, bytesRead, 0)
+        Dim result As Integer = ReadFile(PortHandle, RxBuffer, count, bytesRead, 0)
         Sleep(10)
         Exit Sub
 L0:
@@ -660,8 +660,7 @@ L0:
     ''' </summary>
     Friend Function ReadBlocks(ByVal offset As Integer, ByVal length As Integer, ByVal intoTransmit As Boolean) As Integer
         Dim result, total, index, bytesRead, blockCount As Integer
-        ' ReadChunkSize has the same value but is not referenced here.
-        Dim chunkSize As Integer = 1200
+        Dim chunkSize As Integer = ReadChunkSize
         Dim lastSize As Integer
         Dim remaining As Integer = length
         If remaining = 0 Then
@@ -715,7 +714,7 @@ L0:
     ''' </summary>
     Friend Sub WriteBlocks(ByVal offset As Integer, ByVal length As Integer)
         Dim result, index, bytesWritten, blockCount As Integer
-        Dim chunkSize As Integer = 1200
+        Dim chunkSize As Integer = WriteChunkSize
         Dim lastSize As Integer
         Dim remaining As Integer = length
         If remaining = 0 Then
