@@ -16,7 +16,7 @@ Partial Public Class PocketPC
     '#####################################################################################################################
 #Region " Class-related things "
 
-    Private Sub RunTransfer3()
+    Private Sub KermitReceive()
         If Not _dataReady Then Exit Sub
         If SerialNative.StopRequested Then
             ReleaseTransfer()

@@ -16,7 +16,7 @@ Partial Public Class PocketPC
     ''' reply. On reply 89 it moves on, on 69 or 78 it sends again, and on 66 it stops. Every
     ''' failure path ends at EndSub, which calls ReleaseTransfer.
     ''' </summary>
-    Private Sub RunTransfer5()
+    Private Sub KermitSend()
         ' Any runtime error also jumps to EndSub, so a fault anywhere still releases the transfer.
         On Error GoTo EndSub
         If _dataReady = False Then Exit Sub

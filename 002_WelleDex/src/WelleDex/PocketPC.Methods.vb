@@ -94,15 +94,15 @@ Partial Public Class PocketPC
                 ' starts.
                 GC.Collect()
                 SerialNative.TransferInProgress = True
-                ' _writerStopped is never cleared here, so at most one progress thread is started.
+                ' _writerStopped is never cleared here, so at most one timeout thread is started.
                 If Not _writerStopped Then
-                    _eventThread = New Thread(New ThreadStart(AddressOf ProgressLoop))
+                    _eventThread = New Thread(New ThreadStart(AddressOf TimeoutLoop))
                     _writerStopped = True
                     _flushOnClose = False
                     _eventThread.Start()
                 End If
                 _awaitingAck = True
-                _workerThread = New Thread(New ThreadStart(AddressOf RunTransfer4))
+                _workerThread = New Thread(New ThreadStart(AddressOf DoTransfer))
                 _workerThread.Start()
             End If
         End Set
@@ -168,7 +168,7 @@ ErrorHandler:
     End Property
 
     Public Sub CleanUp()
-        ' Setting both flags ends the poll and progress loops within one 100 ms sleep.
+        ' Setting both flags ends the poll and timeout loops within one 100 ms sleep.
         _overlappedEnabled = True : _flushOnClose = True
         If SerialNative.TransferInProgress Then SerialNative.StopRequested = True : SerialNative.TransferInProgress = False : ReleaseTransfer()
         ClosePort()
@@ -221,7 +221,7 @@ ErrorHandler:
     End Function
 
     '等待状态所需时间计算器,时间单位100 毫秒
-    Private Sub ProgressLoop()
+    Private Sub TimeoutLoop()
         Dim iLoopCount As Integer
         ' The loop runs until CleanUp sets _flushOnClose, checking it every 100 ms.
         While Not (_flushOnClose)
@@ -317,7 +317,7 @@ ErrorHandler:
         End While
     End Sub
 
-    Private Sub RunTransfer4()
+    Private Sub DoTransfer()
         ' All buffer counters are reset before each run so nothing left from a previous transfer
         ' is reused.
         SerialPortDriver.BufferLength = 0 : SerialPortDriver.BufferIndex = 0 : SerialTransfer.BufferedCount = 0 : SerialTransfer.ReadPosition = 0
@@ -328,17 +328,17 @@ ErrorHandler:
             If (_activeProtocol = PocketPC.enumProtocol.pXModemChecksum Or _activeProtocol = PocketPC.enumProtocol.pXModemCRC Or _activeProtocol = PocketPC.enumProtocol.pXModem1K Or _activeProtocol = PocketPC.enumProtocol.pYModem Or _activeProtocol = PocketPC.enumProtocol.pYModemG) Then
                 ReceiveFile()
             ElseIf _activeProtocol = PocketPC.enumProtocol.pZModem Then    'ZModem
-                RunTransfer()
+                ZModemReceive()
             Else
-                RunTransfer3()
+                KermitReceive()
             End If
         Else
             If (_activeProtocol = PocketPC.enumProtocol.pXModemChecksum Or _activeProtocol = PocketPC.enumProtocol.pXModemCRC Or _activeProtocol = PocketPC.enumProtocol.pXModem1K Or _activeProtocol = PocketPC.enumProtocol.pYModem Or _activeProtocol = PocketPC.enumProtocol.pYModemG) Then
                 SendFile()
             ElseIf _activeProtocol = PocketPC.enumProtocol.pZModem Then    'ZModem
-                RunTransfer2()
+                ZModemSend()
             Else
-                RunTransfer5()
+                KermitSend()
             End If
         End If
     End Sub

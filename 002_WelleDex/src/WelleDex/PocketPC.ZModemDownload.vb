@@ -17,7 +17,7 @@ Partial Public Class PocketPC
 	''' <summary>
 	''' Main function for file transfer.
 	''' </summary>
-	Private Sub RunTransfer()
+	Private Sub ZModemReceive()
 		Dim nowrecived As Integer
 		' Any runtime error in this method jumps to st, so the transfer is always released rather
 		' than left half open.

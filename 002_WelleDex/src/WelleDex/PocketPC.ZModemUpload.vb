@@ -11,7 +11,7 @@ Partial Public Class PocketPC
     ''' Any runtime error in this method jumps to XErr, which releases the transfer, so every exit
     ''' path ends in either ReleaseTransfer or FinishTransfer.
     ''' </summary>
-    Private Sub RunTransfer2()
+    Private Sub ZModemSend()
         On Error GoTo XErr
         Dim word, readCount, ackWindow, reply As Integer
         If SerialNative.StopRequested Then GoTo XErr
