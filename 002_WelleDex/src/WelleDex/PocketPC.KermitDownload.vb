@@ -79,11 +79,11 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    ' This is floating division: with _totalBlocks at 10 the
-                                    ' transfer gives up once DataIn reaches 60. Retrying on
+                                    ' This is floating division: with _timeoutTenths at 10 the
+                                    ' transfer gives up once TimeoutTicks reaches 60. Retrying on
                                     ' timeout is one-shot, because the flag is cleared below and
                                     ' must be set again before the next retry.
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -153,7 +153,7 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -198,7 +198,7 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -264,7 +264,7 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If

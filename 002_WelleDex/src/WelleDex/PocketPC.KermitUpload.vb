@@ -96,9 +96,9 @@ loopState1:
                             If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
 
-                                ' Gives up once ProcessedBlocks reaches six times _totalBlocks.
-                                ' For example, with _totalBlocks = 4 it stops at 24.
-                                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                ' Gives up once TimeoutTicks reaches six times _timeoutTenths.
+                                ' For example, with _timeoutTenths = 4 it stops at 24.
+                                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                     GoTo EndSub
                                 End If
 
@@ -159,7 +159,7 @@ loopState2:
                             If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
 
-                                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                     GoTo EndSub
                                 End If
 
@@ -230,7 +230,7 @@ loopState3:
                                 If SerialNative.PacketType = 66 Then GoTo EndSub
                                 If _retryOnTimeout Then
 
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         GoTo EndSub
                                     End If
 
@@ -318,7 +318,7 @@ loopState4:
                             End If
                             If _retryOnTimeout Then
 
-                                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                     GoTo EndSub
                                 End If
 

@@ -34,7 +34,7 @@ Partial Public Class PocketPC
             ClosePort()
             SerialNative.PortHandle = -1
             SerialNative.IsPortOpen = False
-            _inputLocked = False
+            _pollAllowed = False
         End Set
     End Property
 
@@ -94,12 +94,12 @@ Partial Public Class PocketPC
                 ' starts.
                 GC.Collect()
                 SerialNative.TransferInProgress = True
-                ' _writerStopped is never cleared here, so at most one timeout thread is started.
-                If Not _writerStopped Then
-                    _eventThread = New Thread(New ThreadStart(AddressOf TimeoutLoop))
-                    _writerStopped = True
-                    _flushOnClose = False
-                    _eventThread.Start()
+                ' _timeoutLoopStarted is never cleared here, so at most one timeout thread is started.
+                If Not _timeoutLoopStarted Then
+                    _timeoutThread = New Thread(New ThreadStart(AddressOf TimeoutLoop))
+                    _timeoutLoopStarted = True
+                    _stopTimeoutLoop = False
+                    _timeoutThread.Start()
                 End If
                 _awaitingAck = True
                 _workerThread = New Thread(New ThreadStart(AddressOf DoTransfer))
@@ -116,7 +116,7 @@ Partial Public Class PocketPC
             ' Stop is only requested here; the transfer thread must see StopRequested to end.
             _readRequested = Value
             SerialNative.StopRequested = Value
-            _inputLocked = True
+            _pollAllowed = True
         End Set
     End Property
 
@@ -169,7 +169,7 @@ ErrorHandler:
 
     Public Sub CleanUp()
         ' Setting both flags ends the poll and timeout loops within one 100 ms sleep.
-        _overlappedEnabled = True : _flushOnClose = True
+        _stopStatusPoll = True : _stopTimeoutLoop = True
         If SerialNative.TransferInProgress Then SerialNative.StopRequested = True : SerialNative.TransferInProgress = False : ReleaseTransfer()
         ClosePort()
         ' The 300 ms pause gives those threads time to see the flags.
@@ -183,7 +183,7 @@ ErrorHandler:
         ' zero bytes are returned.
         Dim tBuf As Byte() = New Byte(Count - 1) {}
         If SerialNative.IsPortOpen Then
-            _inputLocked = False : tBuf = SerialNative.ReadBytes(Count) : _inputLocked = True
+            _pollAllowed = False : tBuf = SerialNative.ReadBytes(Count) : _pollAllowed = True
         End If
         Read = tBuf
     End Function
@@ -223,19 +223,19 @@ ErrorHandler:
     '等待状态所需时间计算器,时间单位100 毫秒
     Private Sub TimeoutLoop()
         Dim iLoopCount As Integer
-        ' The loop runs until CleanUp sets _flushOnClose, checking it every 100 ms.
-        While Not (_flushOnClose)
+        ' The loop runs until CleanUp sets _stopTimeoutLoop, checking it every 100 ms.
+        While Not (_stopTimeoutLoop)
             System.Threading.Thread.Sleep(100)
             If Not (_awaitingAck) Then
                 iLoopCount = 0
             Else
                 SerialNative.TimeoutTicks = SerialNative.TimeoutTicks + 1
-                ' _totalBlocks must be nonzero, since Mod by zero throws. With 30, a timeout is
+                ' _timeoutTenths must be nonzero, since Mod by zero throws. With 30, a timeout is
                 ' flagged every 3 seconds.
-                If (SerialNative.TimeoutTicks Mod _totalBlocks = 0) Then
+                If (SerialNative.TimeoutTicks Mod _timeoutTenths = 0) Then
                     _awaitingAck = False
                     _retryOnTimeout = True
-                    iLoopCount = CInt(SerialNative.TimeoutTicks / _totalBlocks)
+                    iLoopCount = CInt(SerialNative.TimeoutTicks / _timeoutTenths)
                     ' The first five timeouts raise warnings; from the sixth on, an error is
                     ' raised instead.
                     If iLoopCount < 6 Then
@@ -251,11 +251,11 @@ ErrorHandler:
     '检查串口状态线程
     Private Sub StatusPollLoop()
         Dim i As Long, dwModemStatus As Long
-        While Not (_overlappedEnabled)
+        While Not (_stopStatusPoll)
             System.Threading.Thread.Sleep(100)
-            ' Polling is skipped while Read has _inputLocked False, so the two never compete for
+            ' Polling is skipped while Read has _pollAllowed False, so the two never compete for
             ' the port.
-            If Not (_inputLocked) Then
+            If Not (_pollAllowed) Then
                 i = 0
             ElseIf Not SerialNative.TransferInProgress And SerialNative.IsPortOpen Then
                 GetCommModemStatus(SerialNative.PortHandle, dwModemStatus)
@@ -413,11 +413,11 @@ ErrorHandler:
         ' Line states start as False, so any line already high fires its handler once on the first
         ' poll.
         SerialNative.IsPortOpen = True : _modemStatusChanged = False : _carrierActive = False : _breakActive = False : _commReady = False
-        If _commEventsEnabled Then
-            _writeThread = New Thread(New ThreadStart(AddressOf StatusPollLoop))
+        If _statusPollPending Then
+            _statusThread = New Thread(New ThreadStart(AddressOf StatusPollLoop))
             ' The flag is cleared so reopening the port starts no second poll thread until it is
             ' enabled again.
-            _overlappedEnabled = False : _commEventsEnabled = False : _inputLocked = True : _writeThread.Start()
+            _stopStatusPoll = False : _statusPollPending = False : _pollAllowed = True : _statusThread.Start()
         End If
         Exit Sub
 ErrorHandler:

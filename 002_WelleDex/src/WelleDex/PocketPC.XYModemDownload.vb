@@ -92,7 +92,7 @@ SendStart:
                 Exit While
             End If
             If _retryOnTimeout = True Then
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo Fail
                 End If
                 _retryOnTimeout = False
@@ -258,7 +258,7 @@ NextPacket:
                 Else
                     idleCount = idleCount + 1
                     If _retryOnTimeout = True Then
-                        If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                        If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                             GoTo Fail
                         End If
                         _retryOnTimeout = False
@@ -403,7 +403,7 @@ WaitData:
                 GoTo NextPacket
             End If
             If _retryOnTimeout = True Then
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo Fail
                 End If
                 _retryOnTimeout = False

@@ -103,8 +103,8 @@ WAITFORSTART:
             End If
             If _retryOnTimeout Then
                 ' While a retry is flagged, the transfer gives up once the elapsed total reaches
-                ' six times _totalBlocks. With 10 blocks that is 60.
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                ' six times _timeoutTenths. With 10 that is 60.
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo PROC_ERR
                 Else
                     _retryOnTimeout = False
@@ -213,7 +213,7 @@ REDOTHETRANSFER:
                         If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then Exit Do
                     End If
                     If _retryOnTimeout Then
-                        If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then GoTo PROC_ERR
+                        If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then GoTo PROC_ERR
                         _retryOnTimeout = False
                         _awaitingAck = True
                     End If
@@ -328,7 +328,7 @@ SendNextPacket:
                             End If
                         End If
                         If _retryOnTimeout = True Then
-                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                 GoTo PROC_ERR
                             Else
                                 _retryOnTimeout = False
@@ -379,7 +379,7 @@ SendAnotherPacket:
             End If
 
             If _retryOnTimeout Then
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo PROC_ERR
                 Else
                     _retryOnTimeout = False

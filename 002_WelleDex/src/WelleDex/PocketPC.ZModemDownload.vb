@@ -55,9 +55,9 @@ Partial Public Class PocketPC
 				Exit Sub
 			End If
 			If Me._retryOnTimeout Then
-				' This is floating division, so 30 timeouts over 5 blocks gives 6.0 and the
+				' This is floating division, so 30 ticks over a _timeoutTenths of 5 give 6.0 and the
 				' session is abandoned.
-				If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
+				If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
 				Me._retryOnTimeout = False
 				Me._awaitingAck = True
 				Sleep(10)
@@ -83,7 +83,7 @@ reconnect:
 
 			If bytesrecived = -1 Or bytesrecived = -2 Then
 				If Me._retryOnTimeout Then
-					If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
+					If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 					Sleep(100)
@@ -218,7 +218,7 @@ reconnect:
 								GoTo st
 							End If
 							If Me._retryOnTimeout Then
-								If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
+								If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
 								Me._retryOnTimeout = False
 								Me._awaitingAck = True
 							End If
@@ -254,7 +254,7 @@ reconnect:
 					GoTo st
 				End If
 				If Me._retryOnTimeout Then
-					If SerialNative.TimeoutTicks / Me._totalBlocks >= 6 Then GoTo st
+					If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 				End If

@@ -40,9 +40,9 @@ Handshake:
                     Exit Do
                 End If
                 If _retryOnTimeout Then
-                    ' Gives up once the timeout count reaches six per block, e.g. with
-                    ' _totalBlocks = 2 the transfer aborts at 12 ticks.
-                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                    ' Gives up once the timeout count reaches six times _timeoutTenths, e.g. with
+                    ' _timeoutTenths = 2 the transfer aborts at 12 ticks.
+                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                         GoTo XErr
                     End If
                     _retryOnTimeout = False
@@ -137,7 +137,7 @@ NextFile:
                     GoTo Finish
             End Select
             If _retryOnTimeout Then
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo XErr
                 End If
                 _retryOnTimeout = False
@@ -215,7 +215,7 @@ SendBlock:
                         End If
                         reply = SerialPortDriver.ReceiveFrame()
                         If _retryOnTimeout Then
-                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                 GoTo XErr
                             End If
                             _retryOnTimeout = False
@@ -243,7 +243,7 @@ SendBlock:
                         End If
                         reply = SerialPortDriver.ReceiveFrame()
                         If _retryOnTimeout Then
-                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                 GoTo XErr
                             End If
                             _retryOnTimeout = False

@@ -12,14 +12,14 @@ Partial Public Class PocketPC
 
 
     Private _isKeyAccepted As Boolean = False
-    Private _overlappedEnabled As Boolean
-    Private _flushOnClose As Boolean
-    Private _commEventsEnabled As Boolean
+    Private _stopStatusPoll As Boolean
+    Private _stopTimeoutLoop As Boolean
+    Private _statusPollPending As Boolean
 
     ''' <summary>
     ''' Holds TimeOutInterval in tenths. The initial 50 corresponds to an interval of 5.
     ''' </summary>
-    Private _totalBlocks As Integer = 50
+    Private _timeoutTenths As Integer = 50
     ''' <summary>
     ''' VB string literals do not escape backslashes, so this path holds two backslash characters.
     ''' </summary>
@@ -71,12 +71,12 @@ Partial Public Class PocketPC
     Private _readLength As Integer
     Private _bytesSent As Integer
     Private _workerThread As System.Threading.Thread
-    Private _writeThread As System.Threading.Thread
-    Private _eventThread As System.Threading.Thread
+    Private _statusThread As System.Threading.Thread
+    Private _timeoutThread As System.Threading.Thread
     Private _readerStopped As Boolean
 
-    Private _writerStopped As Boolean
-    Private _inputLocked As Boolean
+    Private _timeoutLoopStarted As Boolean
+    Private _pollAllowed As Boolean
     Private _awaitingAck As Boolean
     Private _retryOnTimeout As Boolean
     Private _modemStatusChanged As Boolean
@@ -219,11 +219,11 @@ Partial Public Class PocketPC
 
     Public Sub New()
 
-        ' The port starts with overlapped I/O and comm events enabled, and the output is not
-        ' flushed on close.
-        _flushOnClose = False
-        _overlappedEnabled = True
-        _commEventsEnabled = True
+        ' The timeout loop may run, and the status poll is stopped until the first open starts
+        ' it.
+        _stopTimeoutLoop = False
+        _stopStatusPoll = True
+        _statusPollPending = True
 
     End Sub
 
@@ -289,12 +289,12 @@ ErrorHandler:
     <DefaultValueAttribute(0)>
     Public ReadOnly Property AvailDataCount() As Integer
         Get
-            ' _inputLocked stays False while the queue is queried and is set back to True
+            ' _pollAllowed stays False while the queue is queried and is set back to True
             ' afterwards. The other buffer members follow the same pattern.
-            _inputLocked = False
+            _pollAllowed = False
             ' The count is cached in _availableCount, which InputData also overwrites.
             _availableCount = SerialNative.GetInputQueueLength()
-            _inputLocked = True
+            _pollAllowed = True
             Return _availableCount
         End Get
     End Property
@@ -315,15 +315,15 @@ ErrorHandler:
         Get
             ' The setting is stored in tenths, so integer division returns the whole value. For
             ' example, 5 is stored as 50 and reads back as 5.
-            Return _totalBlocks \ 10
+            Return _timeoutTenths \ 10
         End Get
         Set(ByVal value As Integer)
             ' Zero or a negative value is replaced by the floor of 10, which reads back as 1. A
             ' value above Integer.MaxValue \ 10 overflows the multiplication and throws.
             If value < 1 Then
-                _totalBlocks = 10
+                _timeoutTenths = 10
             Else
-                _totalBlocks = value * 10
+                _timeoutTenths = value * 10
             End If
         End Set
     End Property
@@ -378,10 +378,10 @@ ErrorHandler:
             ' closed, the count is 0 and this empty array is what the caller gets.
             Dim data(_availableCount - 1) As Byte
             If SerialNative.IsPortOpen Then
-                _inputLocked = False
+                _pollAllowed = False
                 ' The array read from the port replaces the one allocated above.
                 data = SerialNative.ReadBytes(_availableCount)
-                _inputLocked = True
+                _pollAllowed = True
             End If
             Return data
         End Get
@@ -403,9 +403,9 @@ ErrorHandler:
                 ' The bytes are written straight from value, so any length goes out and
                 ' SerialNative.ReceiveBuffer keeps what it holds.
                 Dim written As Integer
-                _inputLocked = False
+                _pollAllowed = False
                 SerialNative.WriteFile(SerialNative.PortHandle, value, value.Length, written, 0)
-                _inputLocked = True
+                _pollAllowed = True
             End If
         End Set
     End Property
