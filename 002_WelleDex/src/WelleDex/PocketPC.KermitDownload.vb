@@ -17,7 +17,7 @@ Partial Public Class PocketPC
 #Region " Class-related things "
 
     Private Sub KermitReceive()
-        If Not _dataReady Then Exit Sub
+        If Not _portOpenValue Then Exit Sub
         If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub
@@ -363,7 +363,7 @@ L0:
             End If
             Return False
         End If
-        If Not _disposing Then
+        If Not _workDirExists Then
             ValidateTransfer = False
             RaiseEvent HasError(Messages.GetString(1246) & _
                 SerialNative.WorkDir & Messages.GetString(1271))

@@ -19,7 +19,7 @@ Partial Public Class PocketPC
     Private Sub KermitSend()
         ' Any runtime error also jumps to EndSub, so a fault anywhere still releases the transfer.
         On Error GoTo EndSub
-        If _dataReady = False Then Exit Sub
+        If _portOpenValue = False Then Exit Sub
         If SerialNative.StopRequested Then
 ' This label sits inside the If block but is the target of every GoTo EndSub.
 EndSub:

@@ -19,10 +19,10 @@ Partial Public Class PocketPC
     '正常在通讯过程中此属性必须设为 True
     Public WriteOnly Property PortOpen() As Boolean
         Set(ByVal Value As Boolean)
-            _dataReady = Value
+            _portOpenValue = Value
             ' Opening a port that is already open only reports an error and leaves the port as it
             ' is.
-            If _dataReady = True Then
+            If _portOpenValue = True Then
                 If SerialNative.IsPortOpen Then
                     If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(4))
                     Exit Property
@@ -67,7 +67,7 @@ Partial Public Class PocketPC
     '*设定值：可选( True - 开始传输)
     Public WriteOnly Property XferStart() As Boolean
         Set(ByVal Value As Boolean)
-            _transferInProgress = Value
+            _xferStartValue = Value
             If Not Value Then Return
             If Not SerialNative.IsPortOpen Then
                 If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(_portName & Messages.GetString(65))
@@ -114,7 +114,7 @@ Partial Public Class PocketPC
     Public WriteOnly Property XferStop() As Boolean
         Set(ByVal Value As Boolean)
             ' Stop is only requested here; the transfer thread must see StopRequested to end.
-            _readRequested = Value
+            _xferStopValue = Value
             SerialNative.StopRequested = Value
             _pollAllowed = True
         End Set
@@ -156,14 +156,14 @@ Partial Public Class PocketPC
         Set(ByVal Value As String)
             On Error GoTo ErrorHandler
             SerialNative.WorkDir = Value
-            _disposing = True
+            _workDirExists = True
             ' Only one trailing character matching Messages.GetString(1) is removed.
             If SerialNative.WorkDir.EndsWith(Messages.GetString(1)) Then SerialNative.WorkDir = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - 1)
-            ' _disposing records whether the directory exists; any exception also leaves it False.
-            If Directory.Exists(SerialNative.WorkDir) Then _disposing = True Else _disposing = False
+            ' _workDirExists records whether the directory exists; any exception also leaves it False.
+            If Directory.Exists(SerialNative.WorkDir) Then _workDirExists = True Else _workDirExists = False
             Exit Property
 ErrorHandler:
-            _disposing = False
+            _workDirExists = False
         End Set
     End Property
 
@@ -387,8 +387,8 @@ ErrorHandler:
         If _flowControlValue = PocketPC.enumFlowControl.fcXonXoff Then
             dcb.Flags = CShort(dcb.Flags Or 256 Or 512)
             limitRatio = 0.25
-            dcb.XonChar = _xoffChar
-            dcb.XoffChar = _xonChar
+            dcb.XonChar = _xonChar
+            dcb.XoffChar = _xoffChar
             ' At a ratio of 0.25, an input buffer of 4096 bytes gives a limit of 1024.
             dcb.XoffLimit = CShort(limitRatio * _inputBufferSize)
             dcb.Padding = CShort(limitRatio * _outputBufferSize)

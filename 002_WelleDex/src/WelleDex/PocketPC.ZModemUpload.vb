@@ -210,7 +210,7 @@ SendBlock:
                             Exit Sub
                         End If
                         Sleep(10)
-                        If ackWindow = 0 And _portOpen Then
+                        If ackWindow = 0 And _slowMode Then
                             Sleep(500)
                         End If
                         reply = SerialPortDriver.ReceiveFrame()

@@ -25,7 +25,7 @@ Partial Public Class PocketPC
     ''' </summary>
     Private Const DataFolderPath As String = "System Data\\USB NC"
     Private _baudRateValue As Integer = 9600
-    Private _portOpen As Boolean
+    Private _slowMode As Boolean
     Private _dataBitsValue As enumDataBits = enumDataBits.db8Bits
     Private _flowControlValue As enumFlowControl = enumFlowControl.fcNone
     Private _inputBufferSize As Integer
@@ -34,10 +34,10 @@ Partial Public Class PocketPC
     Private _portName As String = Messages.GetString(1524)
     Private _stopBitsValue As enumStopBits = enumStopBits.sb1Bit
 
-    Private _dataReady As Boolean
+    Private _portOpenValue As Boolean
     Private _availableCount As Integer
-    Private _xonChar As Byte = 19
-    Private _xoffChar As Byte = 17
+    Private _xoffChar As Byte = 19
+    Private _xonChar As Byte = 17
     Private _readTimeoutMs As Integer
     Private _writeTimeoutMs As Integer
     Private _statusWord As Short
@@ -48,11 +48,11 @@ Partial Public Class PocketPC
     Private _currentAction As enumAction
     Private _activeProtocol As enumProtocol
     Private _lastMessage As String
-    Private _transferInProgress As Boolean
-    Private _readRequested As Boolean
+    Private _xferStartValue As Boolean
+    Private _xferStopValue As Boolean
     Private _writeRequested As Boolean
     Private _threadRunning As Boolean
-    Private _disposing As Boolean
+    Private _workDirExists As Boolean
     Private _eventHandle As Integer
     Private _eventSignaled As Boolean
 
