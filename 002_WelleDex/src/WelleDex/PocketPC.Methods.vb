@@ -262,49 +262,49 @@ ErrorHandler:
                 ' 128 is MS_RLSD_ON (carrier detect). Each line's handler fires only on a change,
                 ' rising or falling.
                 If (dwModemStatus And 128) = 128 Then
-                    If Not (_modemStatusChanged) Then
-                        _modemStatusChanged = True
+                    If Not (_cdOn) Then
+                        _cdOn = True
                         If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 128) = 0 Then
-                    If _modemStatusChanged Then
-                        _modemStatusChanged = False
+                    If _cdOn Then
+                        _cdOn = False
                         If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
                 End If
                 ' 16 is MS_CTS_ON.
                 If (dwModemStatus And 16) = 16 Then
-                    If Not (_carrierActive) Then
-                        _carrierActive = True
+                    If Not (_ctsOn) Then
+                        _ctsOn = True
                         If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 16) = 0 Then
-                    If _carrierActive Then
-                        _carrierActive = False
+                    If _ctsOn Then
+                        _ctsOn = False
                         If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
                 End If
                 ' 32 is MS_DSR_ON.
                 If (dwModemStatus And 32) = 32 Then
-                    If Not (_breakActive) Then
-                        _breakActive = True
+                    If Not (_dsrOn) Then
+                        _dsrOn = True
                         If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 32) = 0 Then
-                    If _breakActive Then
-                        _breakActive = False
+                    If _dsrOn Then
+                        _dsrOn = False
                         If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
                 End If
                 ' 64 is MS_RING_ON.
                 If (dwModemStatus And 64) = 64 Then
-                    If Not (_commReady) Then
-                        _commReady = True
+                    If Not (_ringOn) Then
+                        _ringOn = True
                         If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
                 ElseIf (dwModemStatus And 64) = 0 Then
-                    If _commReady Then
-                        _commReady = False
+                    If _ringOn Then
+                        _ringOn = False
                         If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
                 End If
@@ -412,7 +412,7 @@ ErrorHandler:
         End If
         ' Line states start as False, so any line already high fires its handler once on the first
         ' poll.
-        SerialNative.IsPortOpen = True : _modemStatusChanged = False : _carrierActive = False : _breakActive = False : _commReady = False
+        SerialNative.IsPortOpen = True : _cdOn = False : _ctsOn = False : _dsrOn = False : _ringOn = False
         If _statusPollPending Then
             _statusThread = New Thread(New ThreadStart(AddressOf StatusPollLoop))
             ' The flag is cleared so reopening the port starts no second poll thread until it is

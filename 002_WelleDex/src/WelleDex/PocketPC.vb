@@ -79,12 +79,12 @@ Partial Public Class PocketPC
     Private _pollAllowed As Boolean
     Private _awaitingAck As Boolean
     Private _retryOnTimeout As Boolean
-    Private _modemStatusChanged As Boolean
-    Private _carrierActive As Boolean
+    Private _cdOn As Boolean
+    Private _ctsOn As Boolean
 
-    Private _breakActive As Boolean
+    Private _dsrOn As Boolean
 
-    Private _commReady As Boolean
+    Private _ringOn As Boolean
 
 #End Region
 
