@@ -148,19 +148,19 @@ FileResume:
         SerialNative.TimeoutTicks = 0
         _retryOnTimeout = False
         _awaitingAck = False
-        _fileHandle = SerialPortDriver.ComposeWord()
+        _startOffset = SerialPortDriver.ComposeWord()
         ' The first resume offset is kept so later resumes can compute progress relative to it.
-        _bytesTransferred = _fileHandle
+        _firstOffset = _startOffset
 ResumeAt:
         Do
-            _currentOffset = _fileHandle
+            _currentOffset = _startOffset
             SerialNative.TransmitCommand = 10
             SerialPortDriver.SplitWord(_currentOffset)
             SerialPortDriver.SendIdentifyFrame()
             SerialNative.BlockCount = 0
             _bytesSent = 0
             ' Moves the file position to the resume offset, counted from the start of the file.
-            SetFilePointer(SerialNative.FileHandle, _fileHandle, 0, 0)
+            SetFilePointer(SerialNative.FileHandle, _startOffset, 0, 0)
             If ackWindow = 0 Then
                 SerialNative.ClearReceiveQueue()
             End If
@@ -273,11 +273,11 @@ SendBlock:
                     Sleep(10)
                     reply = SerialPortDriver.ReceiveFrame()
                     If SerialNative.ReceivedCommand = 9 Then
-                        _fileHandle = SerialPortDriver.ComposeWord()
+                        _startOffset = SerialPortDriver.ComposeWord()
                         ' Progress is measured from the first resume offset and clamped at zero.
                         ' For example, a first resume at 2048 followed by a request for 1024 gives
                         ' -1024, which is stored as 0.
-                        SerialNative.BytesTransferred = _fileHandle - _bytesTransferred
+                        SerialNative.BytesTransferred = _startOffset - _firstOffset
                         If SerialNative.BytesTransferred < 0 Then
                             SerialNative.BytesTransferred = 0
                         End If

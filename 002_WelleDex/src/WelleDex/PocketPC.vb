@@ -56,9 +56,9 @@ Partial Public Class PocketPC
     Private _eventHandle As Integer
     Private _eventSignaled As Boolean
 
-    Private _fileHandle As Integer
+    Private _startOffset As Integer
     Private _currentOffset As Integer
-    Private _bytesTransferred As Integer
+    Private _firstOffset As Integer
     Private _waitingForEvent As Boolean
     Private _eventMask As Integer
     Private _portReady As Boolean
