@@ -21,41 +21,41 @@ Partial Public Class PocketPC
             GoTo Fail
         End If
 
-        ' _eventMask is the number of check bytes per block (1 for checksum, 2 for CRC). The two
+        ' _checkByteCount is the number of check bytes per block (1 for checksum, 2 for CRC). The two
         ' YModem branches leave binaryReceivedFileSize alone because the header block sets it.
         If _activeProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
-            _eventMask = 1
+            _checkByteCount = 1
             SerialNative.SingleByteToSend = 21
-            _xonLimit = 1
-            _xoffLimit = 1
+            _smallBlockHeader = 1
+            _largeBlockHeader = 1
             SerialNative.CurrentFileSize = 0
         ElseIf _activeProtocol = enumProtocol.pXModemCRC Then
             SerialNative.XModemBlockSize = 128
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = 67
-            _xonLimit = 1
-            _xoffLimit = 1
+            _smallBlockHeader = 1
+            _largeBlockHeader = 1
             SerialNative.CurrentFileSize = 0
         ElseIf _activeProtocol = enumProtocol.pXModem1K Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = 67
-            _xonLimit = 1
-            _xoffLimit = 2
+            _smallBlockHeader = 1
+            _largeBlockHeader = 2
             SerialNative.CurrentFileSize = 0
         ElseIf _activeProtocol = enumProtocol.pYModem Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = 67
-            _xonLimit = 1
-            _xoffLimit = 2
+            _smallBlockHeader = 1
+            _largeBlockHeader = 2
         ElseIf _activeProtocol = enumProtocol.pYModemG Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = 71
-            _xonLimit = 1
-            _xoffLimit = 2
+            _smallBlockHeader = 1
+            _largeBlockHeader = 2
         End If
 
         SerialNative.StatusText = Messages.GetString(850)
@@ -84,8 +84,8 @@ SendStart:
                 ReleaseTransfer()
                 Exit Sub
             End If
-            _pollIntervalMs = SerialNative.GetInputQueueLength()
-            If _pollIntervalMs >= 1 Then
+            _readCount = SerialNative.GetInputQueueLength()
+            If _readCount >= 1 Then
                 SerialNative.TimeoutTicks = 0
                 _retryOnTimeout = False
                 _awaitingAck = False
@@ -130,9 +130,9 @@ SendStart:
             End If
         End If
 
-        _readLength = 0
-        _portReady = False
-        _retryCount = 0
+        _totalBytesReceived = 0
+        _blockPending = False
+        _lastBlockNumber = 0
         SerialNative.intReceivedBlocks = 0
 
 NextPacket:
@@ -141,8 +141,8 @@ NextPacket:
             Exit Sub
         End If
         ' Only the lead byte is read here; the loop below reads the rest of the block clamped.
-        _pollIntervalMs = 1
-        SerialNative.WriteBuffer(_pollIntervalMs)
+        _readCount = 1
+        SerialNative.WriteBuffer(_readCount)
         ' A lone CAN (24) does not abort. The transfer stops only when the next five bytes are all
         ' CAN as well.
         If SerialNative.TxBuffer(0) = 24 Then
@@ -154,13 +154,13 @@ NextPacket:
         ElseIf SerialNative.TxBuffer(0) = 4 Then
             ' Only a block marked ready is still unwritten: a resent duplicate was written once
             ' already, and a header (an empty file) is no data.
-            If _portReady = True Then
-                packetLength = CInt(TableBuilder.FindLastNonMarker(_lastError))
+            If _blockPending = True Then
+                packetLength = CInt(TableBuilder.FindLastNonMarker(_pendingBlockLength))
                 SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
                 SerialNative.WriteBlocks(3, packetLength)
-                _readLength = _readLength + packetLength
+                _totalBytesReceived = _totalBytesReceived + packetLength
                 SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1
-                SerialNative.BytesTransferred = _readLength
+                SerialNative.BytesTransferred = _totalBytesReceived
             End If
             CloseHandle(SerialNative.FileHandle)
             If OneBlockDoneEvent IsNot Nothing Then
@@ -191,14 +191,14 @@ NextPacket:
                     SerialNative.WriteChunks(0, 2)
                 End If
             End If
-            _readLength = 0
-            _portReady = False
-            _retryCount = 0
+            _totalBytesReceived = 0
+            _blockPending = False
+            _lastBlockNumber = 0
             SerialNative.intReceivedBlocks = 0
             SerialNative.TimeoutTicks = 0
             _awaitingAck = True
             GoTo WaitData
-        ElseIf SerialNative.TxBuffer(0) = _xonLimit Or SerialNative.TxBuffer(0) = _xoffLimit Then
+        ElseIf SerialNative.TxBuffer(0) = _smallBlockHeader Or SerialNative.TxBuffer(0) = _largeBlockHeader Then
             ' The header byte sets the length of each block separately, so a 1K sender may still
             ' mix in 128-byte blocks.
             If SerialNative.TxBuffer(0) = 1 Then
@@ -208,18 +208,18 @@ NextPacket:
             End If
             ' The previously accepted block is still in TransmitBuffer. It must be written to the
             ' file before the loop below overwrites that buffer with the new block.
-            If _portReady = True Then
+            If _blockPending = True Then
                 ' This records the accepted block number, which the sequence check compares
                 ' against.
-                _retryCount = SerialNative.TransmitBuffer(1)
-                _readLength = _readLength + _lastError
+                _lastBlockNumber = SerialNative.TransmitBuffer(1)
+                _totalBytesReceived = _totalBytesReceived + _pendingBlockLength
                 SerialNative.intReceivedBlocks = SerialNative.intReceivedBlocks + 1
-                SerialNative.BytesTransferred = _readLength
+                SerialNative.BytesTransferred = _totalBytesReceived
                 If OneBlockDoneEvent IsNot Nothing Then
                     OneBlockDoneEvent.Invoke()
                 End If
-                SerialNative.WriteBlocks(3, _lastError)
-                _portReady = False
+                SerialNative.WriteBlocks(3, _pendingBlockLength)
+                _blockPending = False
             End If
             received = 0
             SerialNative.TimeoutTicks = 0
@@ -230,31 +230,31 @@ NextPacket:
                     ReleaseTransfer()
                     Exit Sub
                 End If
-                For index = 0 To _pollIntervalMs - 1
+                For index = 0 To _readCount - 1
                     SerialNative.TransmitBuffer(received) = SerialNative.TxBuffer(index)
                     received = received + 1
                 Next
                 ' A full block is 3 header bytes, the data and the check bytes. For example,
                 ' checksum mode is 128+4+1-1 = 132 bytes, and 1K CRC mode is 1024+4+2-1 = 1029.
-                If received = SerialNative.XModemBlockSize + 4 + _eventMask - 1 Then
+                If received = SerialNative.XModemBlockSize + 4 + _checkByteCount - 1 Then
                     SerialNative.TimeoutTicks = 0
                     _awaitingAck = False
                     Exit Do
                 End If
-                If received = SerialNative.XModemBlockSize + 4 + _eventMask - 2 And idleCount = 6 Then
+                If received = SerialNative.XModemBlockSize + 4 + _checkByteCount - 2 And idleCount = 6 Then
                     fallbackProtocol = enumProtocol.pXModemChecksum
                     SerialNative.TimeoutTicks = 0
                     _awaitingAck = False
                     Exit Do
                 End If
-                _pollIntervalMs = SerialNative.GetInputQueueLength()
-                If _pollIntervalMs >= 1 Then
+                _readCount = SerialNative.GetInputQueueLength()
+                If _readCount >= 1 Then
                     ' The read is clamped so that bytes belonging to the following block are not
                     ' pulled into this one.
-                    If _pollIntervalMs > SerialNative.XModemBlockSize + 4 + _eventMask - 1 - received Then
-                        _pollIntervalMs = SerialNative.XModemBlockSize + 4 + _eventMask - 1 - received
+                    If _readCount > SerialNative.XModemBlockSize + 4 + _checkByteCount - 1 - received Then
+                        _readCount = SerialNative.XModemBlockSize + 4 + _checkByteCount - 1 - received
                     End If
-                    SerialNative.WriteBuffer(_pollIntervalMs)
+                    SerialNative.WriteBuffer(_readCount)
                 Else
                     idleCount = idleCount + 1
                     If _retryOnTimeout = True Then
@@ -291,8 +291,8 @@ NextPacket:
             If packetOK = True Then
                 ' Block 0 arriving before any data is the YModem header. If its name field is
                 ' empty (a NUL first), the sender is ending the batch.
-                If SerialNative.TransmitBuffer(1) = 0 And _readLength = 0 Then
-                    _portReady = False
+                If SerialNative.TransmitBuffer(1) = 0 And _totalBytesReceived = 0 Then
+                    _blockPending = False
                     nameEmpty = SerialNative.TransmitBuffer(3) = 0
                     If nameEmpty = True Then
                         SerialNative.ReceiveBuffer(0) = 6
@@ -352,11 +352,11 @@ NextPacket:
                             End If
                         End If
                     End If
-                ElseIf _retryCount = SerialNative.TransmitBuffer(1) - 1 And _retryCount < 255 Or SerialNative.TransmitBuffer(1) = 0 And _retryCount = 255 Then
-                    _portReady = True
+                ElseIf _lastBlockNumber = SerialNative.TransmitBuffer(1) - 1 And _lastBlockNumber < 255 Or SerialNative.TransmitBuffer(1) = 0 And _lastBlockNumber = 255 Then
+                    _blockPending = True
                     ' The whole block size is counted. Padding in the last block is handled by the
                     ' EOT path.
-                    _lastError = SerialNative.XModemBlockSize
+                    _pendingBlockLength = SerialNative.XModemBlockSize
                     SerialNative.ReceiveBuffer(0) = 6
                     If _activeProtocol <> enumProtocol.pYModemG Then
                         SerialNative.WriteChunks(0, 1)
@@ -364,7 +364,7 @@ NextPacket:
                 Else
                     ' A repeated block is acknowledged but not marked ready, so its data is not
                     ' written a second time.
-                    _portReady = False
+                    _blockPending = False
                     SerialNative.ReceiveBuffer(0) = 6
                     If _activeProtocol <> enumProtocol.pYModemG Then
                         SerialNative.WriteChunks(0, 1)
@@ -373,14 +373,14 @@ NextPacket:
             Else
                 ' A failed check is answered with NAK so the sender retransmits. The bad data is
                 ' never marked ready.
-                _portReady = False
+                _blockPending = False
                 SerialNative.ReceiveBuffer(0) = 21
                 If _activeProtocol <> enumProtocol.pYModemG Then
                     SerialNative.WriteChunks(0, 1)
                 End If
             End If
         Else
-            _portReady = False
+            _blockPending = False
             SerialNative.ReceiveBuffer(0) = 21
             If _activeProtocol <> enumProtocol.pYModemG Then
                 SerialNative.WriteChunks(0, 1)
@@ -396,8 +396,8 @@ WaitData:
                 ReleaseTransfer()
                 Exit Sub
             End If
-            _pollIntervalMs = SerialNative.GetInputQueueLength()
-            If _pollIntervalMs >= 1 Then
+            _readCount = SerialNative.GetInputQueueLength()
+            If _readCount >= 1 Then
                 SerialNative.TimeoutTicks = 0
                 _awaitingAck = False
                 GoTo NextPacket

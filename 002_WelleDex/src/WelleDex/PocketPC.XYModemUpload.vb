@@ -13,32 +13,32 @@ Partial Public Class PocketPC
         ' A break already set before the start counts as an error, not a plain exit.
         If SerialNative.StopRequested = True Then GoTo PROC_ERR
 
-        ' SingleByteToSend is the start byte expected from the receiver. _eventMask is the number
+        ' SingleByteToSend is the start byte expected from the receiver. _checkByteCount is the number
         ' of trailer bytes: 1 for a checksum, 2 for a CRC. XModem sends a single file.
         If _activeProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
             SerialNative.SingleByteToSend = &H15
-            _eventMask = 1
+            _checkByteCount = 1
             SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pXModemCRC Then
             SerialNative.XModemBlockSize = 128
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H43
             SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pXModem1K Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H43
             SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pYModem Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H43
 
             'G version of Ymodem is enabled
         ElseIf _activeProtocol = enumProtocol.pYModemG Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H47
         End If
 
@@ -94,7 +94,7 @@ WAITFORSTART:
                     _activeProtocol = enumProtocol.pXModem1K
                     'upgrade this to 1k
                     SerialNative.XModemBlockSize = 1024
-                    _eventMask = 2
+                    _checkByteCount = 2
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
@@ -120,7 +120,7 @@ WAITFORSTART:
 REDOTHETRANSFER:
         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
         SerialNative.PacketNumber = 1
-        _waitingForEvent = False
+        _resendBlock = False
         SerialNative.StopRequested = False
         BytesSent = 0
         Dim sourceFile As String
@@ -197,7 +197,7 @@ REDOTHETRANSFER:
                 ' The frame is a 3-byte header, the data, then one checksum byte or two CRC bytes.
                 ' For a 1024-byte CRC block that is 1024 + 4 + 1 = 1029 bytes, and for a 128-byte
                 ' checksum block 128 + 4 + 0 = 132.
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_checkByteCount - 1))
 
                 ' The receiver acknowledges the header and asks for the data with its start byte
                 ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
@@ -231,10 +231,10 @@ SendNextPacket:
                     CloseHandle(SerialNative.FileHandle)
                     Exit Do
                 End If
-                ' When _waitingForEvent is True the previous frame is still in ReceiveBuffer, so a
+                ' When _resendBlock is True the previous frame is still in ReceiveBuffer, so a
                 ' retry resends it unchanged without reading the file again or moving the packet
                 ' number.
-                If _waitingForEvent = False Then
+                If _resendBlock = False Then
                     SerialNative.RetryCount = 0
                     ' Block numbers wrap modulo 256 and byte 2 holds the ones' complement. Packet
                     ' 257 is sent as 1 with 254.
@@ -277,7 +277,7 @@ SendNextPacket:
                 ' Clearing the queue first keeps an old reply from being read as the answer to
                 ' this frame.
                 SerialNative.ClearReceiveQueue()
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_checkByteCount - 1))
 
                 ' Progress counts the block as sent before it is acknowledged.
                 SerialNative.BytesTransferred = BytesSent
@@ -304,7 +304,7 @@ SendNextPacket:
 
                             'Look for an Ack
                             If SerialNative.TxBuffer(0) = &H6 Then
-                                _waitingForEvent = False
+                                _resendBlock = False
                                 SerialNative.PacketNumber = SerialNative.PacketNumber + 1
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
@@ -313,7 +313,7 @@ SendNextPacket:
                                 Exit Do
                                 'Is the other end waiting for us to resend ?
                             ElseIf SerialNative.TxBuffer(0) = &H15 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then
-                                _waitingForEvent = True
+                                _resendBlock = True
                                 If TryRetry() = False Then GoTo PROC_ERR
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
@@ -338,7 +338,7 @@ SendNextPacket:
                     Loop
                 Else
                     SerialNative.PacketNumber = SerialNative.PacketNumber + 1
-                    _waitingForEvent = False
+                    _resendBlock = False
                 End If
             Loop
         End If

@@ -59,16 +59,16 @@ Partial Public Class PocketPC
     Private _startOffset As Integer
     Private _currentOffset As Integer
     Private _firstOffset As Integer
-    Private _waitingForEvent As Boolean
-    Private _eventMask As Integer
-    Private _portReady As Boolean
-    Private _retryCount As Integer
-    Private _lastError As Integer
-    Private _xonLimit As Byte
-    Private _xoffLimit As Byte
-    Private _pollIntervalMs As Integer
+    Private _resendBlock As Boolean
+    Private _checkByteCount As Integer
+    Private _blockPending As Boolean
+    Private _lastBlockNumber As Integer
+    Private _pendingBlockLength As Integer
+    Private _smallBlockHeader As Byte
+    Private _largeBlockHeader As Byte
+    Private _readCount As Integer
     Private _rtsHandshake As Boolean
-    Private _readLength As Integer
+    Private _totalBytesReceived As Integer
     Private _bytesSent As Integer
     Private _workerThread As System.Threading.Thread
     Private _statusThread As System.Threading.Thread
