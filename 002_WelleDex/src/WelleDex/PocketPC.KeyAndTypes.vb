@@ -118,22 +118,22 @@ Partial Public Class PocketPC
 	Public Delegate Sub StartFileEventHandler(ByVal FileName As String)
 
 	Private Structure CommConfig
-		Friend Ident As Integer
-		Friend Kind As Short
-		Friend Status As Short
-		Friend Header As DeviceControlBlock
-		Friend Offset As Integer
-		Friend Length As Integer
-		Friend Checksum As Integer
-		Friend Attempt As Short
+		Friend Size As Integer
+		Friend Version As Short
+		Friend Reserved As Short
+		Friend Dcb As DeviceControlBlock
+		Friend ProviderSubType As Integer
+		Friend ProviderOffset As Integer
+		Friend ProviderSize As Integer
+		Friend ProviderData As Short
 	End Structure
 
 	Private Structure OverlappedBuffer
-		Friend ReadInterval As Integer
-		Friend ReadTotalConstant As Integer
-		Friend ReadTotalMultiplier As Integer
-		Friend WriteTotalConstant As Integer
-		Friend WriteTotalMultiplier As Integer
+		Friend Internal As Integer
+		Friend InternalHigh As Integer
+		Friend Offset As Integer
+		Friend OffsetHigh As Integer
+		Friend EventHandle As Integer
 	End Structure
 
 	Private Structure CommStatus
@@ -143,21 +143,21 @@ Partial Public Class PocketPC
 	End Structure
 
 	Private Structure CommTimeouts
-		Friend SlotIndex As Integer
-		Friend SlotCount As Integer
-		Friend SlotSize As Integer
-		Friend SlotOffset As Integer
-		Friend SlotLimit As Integer
+		Friend ReadIntervalTimeout As Integer
+		Friend ReadTotalTimeoutMultiplier As Integer
+		Friend ReadTotalTimeoutConstant As Integer
+		Friend WriteTotalTimeoutMultiplier As Integer
+		Friend WriteTotalTimeoutConstant As Integer
 	End Structure
 
 	Private Structure DeviceControlBlock
 		Friend Length As Integer
-		Friend BaudRate2 As Integer
+		Friend BaudRate As Integer
 		Friend Flags As Short
+		Friend FlagsHigh As Short
 		Friend Reserved As Short
 		Friend XonLimit As Short
 		Friend XoffLimit As Short
-		Friend Padding As Short
 		Friend ByteSize As Byte
 		Friend ParityMode As Byte
 		Friend StopBitsMode As Byte

@@ -363,11 +363,11 @@ ErrorHandler:
         End If
         SetupComm(SerialNative.PortHandle, _inputBufferSize, _outputBufferSize)
         With CommTime
-            .SlotIndex = -1
-            .SlotSize = 0
-            .SlotCount = 0
-            .SlotLimit = 0
-            .SlotOffset = 0
+            .ReadIntervalTimeout = -1
+            .ReadTotalTimeoutConstant = 0
+            .ReadTotalTimeoutMultiplier = 0
+            .WriteTotalTimeoutConstant = 0
+            .WriteTotalTimeoutMultiplier = 0
         End With
         'API函数，检索指定通信设备的当前配置
         If GetCommState(SerialNative.PortHandle, dcb) = 0 Then
@@ -377,7 +377,7 @@ ErrorHandler:
         End If
         ' Bit 1 of the Win32 DCB flags is binary mode, which Windows serial drivers require.
         dcb.Flags = CShort(dcb.Flags Or 1)
-        dcb.BaudRate2 = _baudRateValue
+        dcb.BaudRate = _baudRateValue
         dcb.ParityMode = CByte(_parityValue)
         ' The enum value is offset by 4 to give the bit count, e.g. a value of 4 gives 8 data
         ' bits.
@@ -390,8 +390,8 @@ ErrorHandler:
             dcb.XonChar = _xonChar
             dcb.XoffChar = _xoffChar
             ' At a ratio of 0.25, an input buffer of 4096 bytes gives a limit of 1024.
-            dcb.XoffLimit = CShort(limitRatio * _inputBufferSize)
-            dcb.Padding = CShort(limitRatio * _outputBufferSize)
+            dcb.XonLimit = CShort(limitRatio * _inputBufferSize)
+            dcb.XoffLimit = CShort(limitRatio * _outputBufferSize)
         ElseIf _flowControlValue = PocketPC.enumFlowControl.fcHardware Then
             ' Hardware mode sets CTS and DSR output flow control, RTS handshake and DTR enabled.
             dcb.Flags = CShort(dcb.Flags Or 4 Or 8192 Or 16)
