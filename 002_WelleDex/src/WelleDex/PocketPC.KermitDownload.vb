@@ -321,7 +321,7 @@ Partial Public Class PocketPC
     Private Sub ReleaseTransfer()
         ' Any error while sending the cancel jumps to the cleanup below, so the flag, the file
         ' handle and the thread reference are still reset.
-        On Error GoTo L0
+        On Error GoTo Release
         If SerialNative.StopRequested Then
             If _activeProtocol = enumProtocol.pXModemChecksum Or _activeProtocol = enumProtocol.pXModemCRC Or _activeProtocol = enumProtocol.pXModem1K Or _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
                 TableBuilder.InitializeCodeLengths()
@@ -331,7 +331,7 @@ Partial Public Class PocketPC
                 SerialTransfer.SendCancelMessage()
             End If
         End If
-L0:
+Release:
         If Not SerialNative.StopRequested Then
             RaiseEvent AbortTransfer()
         End If
@@ -350,7 +350,7 @@ L0:
     ''' or empty one raises its own error.
     ''' </summary>
     Private Function ValidateTransfer() As Boolean
-        On Error GoTo L0
+        On Error GoTo Invalid
         Dim fiTemp As FileInfo
         Dim i As Integer
         ValidateTransfer = True
@@ -406,7 +406,7 @@ L0:
         Exit Function
 ' Any runtime error during the checks, such as reading file information, makes the transfer
 ' invalid.
-L0:
+Invalid:
         Return False
     End Function
 #End Region

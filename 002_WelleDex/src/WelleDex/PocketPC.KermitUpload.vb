@@ -35,7 +35,7 @@ EndSub:
         RaiseEvent DoInit()
 ' Every accepted reply jumps back here, so the next state starts with its counters and flags
 ' reset.
-Loop1:
+NextState:
         While True
             If SerialNative.StopRequested Then
                 ReleaseTransfer()
@@ -49,7 +49,7 @@ Loop1:
 
             Select Case SerialNative.State
                 Case 83
-loopState1:
+SendInit:
                     While True
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
@@ -85,13 +85,13 @@ loopState1:
                                     GoTo EndSub
                                 End If
                                 RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
-                                GoTo Loop1
+                                GoTo NextState
                             End If
                             ' Here a negative reply resends the announcement without going through
                             ' TryRetry, so this state has no retry limit.
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 _awaitingAck = True
-                                GoTo loopState1
+                                GoTo SendInit
                             End If
                             If SerialNative.PacketType = 66 Then GoTo EndSub
                             If _retryOnTimeout Then
@@ -104,7 +104,7 @@ loopState1:
 
                                 _retryOnTimeout = False
                                 _awaitingAck = True
-                                GoTo loopState1
+                                GoTo SendInit
                             End If
                             ' Polls about every 100 ms while waiting for the announcement reply.
                             Sleep(100)
@@ -116,7 +116,7 @@ loopState1:
                     _retryOnTimeout = False
                     _awaitingAck = True
 
-loopState2:
+SendFileHeader:
                     While True
                         If SerialNative.StopRequested Then GoTo EndSub
                         SerialNative.ClearReceiveQueue()
@@ -147,7 +147,7 @@ loopState2:
                                 SerialNative.PagePointer = 0
                                 SerialNative.State = 68
                                 SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
-                                GoTo Loop1
+                                GoTo NextState
                             End If
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
@@ -177,7 +177,7 @@ loopState2:
                     _retryOnTimeout = False
                     _awaitingAck = True
 
-loopState3:
+SendData:
                     While True
                         If SerialNative.StopRequested Then GoTo EndSub
                         ' The next block is prepared before its header goes out. CurrentBlockSize
@@ -197,7 +197,7 @@ loopState3:
                             If SerialNative.PacketType = 89 Then
                                 If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
                                     If Not TryRetry() Then GoTo EndSub
-                                    ' The same block goes out again; loopState3 would encode the
+                                    ' The same block goes out again; SendData would encode the
                                     ' next one under this sequence number.
                                     SerialTransfer.RestoreSavedBuffer()
                                     SerialNative.TimeoutTicks = 0
@@ -217,7 +217,7 @@ loopState3:
                                     CloseHandle(SerialNative.FileHandle)
                                     RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
                                 End If
-                                GoTo Loop1
+                                GoTo NextState
                             End If
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
@@ -251,7 +251,7 @@ loopState3:
                     _retryOnTimeout = False
                     _awaitingAck = True
 
-loopState4:
+SendEndOfFile:
                     While True
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
@@ -272,7 +272,7 @@ loopState4:
                                     If Not TryRetry() Then GoTo EndSub
                                     SerialNative.TimeoutTicks = 0
                                     _awaitingAck = True
-                                    GoTo loopState4
+                                    GoTo SendEndOfFile
                                 End If
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
@@ -302,13 +302,13 @@ loopState4:
                                     Exit Sub
 
                                 End If
-                                GoTo Loop1
+                                GoTo NextState
                             End If
                             If SerialNative.PacketType = 69 Or SerialNative.PacketType = 78 Then
                                 If Not TryRetry() Then GoTo EndSub
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = True
-                                GoTo loopState4
+                                GoTo SendEndOfFile
                             End If
                             ' A 66 reply at end of file releases the transfer directly instead of
                             ' going through EndSub.
@@ -324,7 +324,7 @@ loopState4:
 
                                 _retryOnTimeout = False
                                 _awaitingAck = True
-                                GoTo loopState4
+                                GoTo SendEndOfFile
                             End If
                         End While
                     End While

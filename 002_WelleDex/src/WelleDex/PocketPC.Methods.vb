@@ -222,12 +222,12 @@ ErrorHandler:
 
     '等待状态所需时间计算器,时间单位100 毫秒
     Private Sub TimeoutLoop()
-        Dim iLoopCount As Integer
+        Dim timeoutCount As Integer
         ' The loop runs until CleanUp sets _stopTimeoutLoop, checking it every 100 ms.
         While Not (_stopTimeoutLoop)
             System.Threading.Thread.Sleep(100)
             If Not (_awaitingAck) Then
-                iLoopCount = 0
+                timeoutCount = 0
             Else
                 SerialNative.TimeoutTicks = SerialNative.TimeoutTicks + 1
                 ' _timeoutTenths must be nonzero, since Mod by zero throws. With 30, a timeout is
@@ -235,11 +235,11 @@ ErrorHandler:
                 If (SerialNative.TimeoutTicks Mod _timeoutTenths = 0) Then
                     _awaitingAck = False
                     _retryOnTimeout = True
-                    iLoopCount = CInt(SerialNative.TimeoutTicks / _timeoutTenths)
+                    timeoutCount = CInt(SerialNative.TimeoutTicks / _timeoutTenths)
                     ' The first five timeouts raise warnings; from the sixth on, an error is
                     ' raised instead.
-                    If iLoopCount < 6 Then
-                        If Not (HasWarningEvent Is Nothing) Then HasWarningEvent.Invoke(Messages.GetString(331) & iLoopCount & Messages.GetString(404))
+                    If timeoutCount < 6 Then
+                        If Not (HasWarningEvent Is Nothing) Then HasWarningEvent.Invoke(Messages.GetString(331) & timeoutCount & Messages.GetString(404))
                     Else
                         If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(415))
                     End If
@@ -250,13 +250,13 @@ ErrorHandler:
 
     '检查串口状态线程
     Private Sub StatusPollLoop()
-        Dim i As Long, dwModemStatus As Long
+        Dim queueLength As Long, dwModemStatus As Long
         While Not (_stopStatusPoll)
             System.Threading.Thread.Sleep(100)
             ' Polling is skipped while Read has _pollAllowed False, so the two never compete for
             ' the port.
             If Not (_pollAllowed) Then
-                i = 0
+                queueLength = 0
             ElseIf Not SerialNative.TransferInProgress And SerialNative.IsPortOpen Then
                 GetCommModemStatus(SerialNative.PortHandle, dwModemStatus)
                 ' 128 is MS_RLSD_ON (carrier detect). Each line's handler fires only on a change,
@@ -309,10 +309,10 @@ ErrorHandler:
                     End If
                 End If
                 Sleep(10)
-                i = SerialNative.GetInputQueueLength()
+                queueLength = SerialNative.GetInputQueueLength()
                 ' A threshold of 0 or less turns the OnComm event off; otherwise it fires on every
                 ' poll while enough bytes are queued.
-                If i >= _readThreshold And i > 0 And _readThreshold > 0 Then If Not (OnCommEvent Is Nothing) Then OnCommEvent.Invoke(CInt(i))
+                If queueLength >= _readThreshold And queueLength > 0 And _readThreshold > 0 Then If Not (OnCommEvent Is Nothing) Then OnCommEvent.Invoke(CInt(queueLength))
             End If
         End While
     End Sub

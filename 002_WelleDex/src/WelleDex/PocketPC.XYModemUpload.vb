@@ -173,22 +173,22 @@ REDOTHETRANSFER:
                 'we have a file sothis is not the usual pakcet
                 SerialNative.ReceiveBuffer(1) = 0
                 SerialNative.ReceiveBuffer(2) = 255
-                Dim FnameH As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
+                Dim FileName As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
                 Dim nCnt As Integer
-                For nCnt = 1 To Len(FnameH)
-                    SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FnameH, nCnt, 1))
+                For nCnt = 1 To Len(FileName)
+                    SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FileName, nCnt, 1))
                 Next
 
-                SerialNative.ReceiveBuffer(3 + Len(FnameH)) = 0
-                Dim FnameL As String = "" & SerialNative.FileSizeTotal
+                SerialNative.ReceiveBuffer(3 + Len(FileName)) = 0
+                Dim FileSizeText As String = "" & SerialNative.FileSizeTotal
 
-                For nCnt = 1 To Len(FnameL)
-                    SerialNative.ReceiveBuffer(3 + Len(FnameH) + nCnt) = Asc(Mid(FnameL, nCnt, 1))
+                For nCnt = 1 To Len(FileSizeText)
+                    SerialNative.ReceiveBuffer(3 + Len(FileName) + nCnt) = Asc(Mid(FileSizeText, nCnt, 1))
                 Next
 
-                SerialNative.ReceiveBuffer(3 + Len(FnameH) + Len(FnameL) + 1) = 0
+                SerialNative.ReceiveBuffer(3 + Len(FileName) + Len(FileSizeText) + 1) = 0
 
-                TableBuilder.ResetRange(3 + Len(FnameH) + 2 + Len(FnameL), 1024 - Len(FnameH) - Len(FnameL) - 2)
+                TableBuilder.ResetRange(3 + Len(FileName) + 2 + Len(FileSizeText), 1024 - Len(FileName) - Len(FileSizeText) - 2)
                 SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
 
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
@@ -343,7 +343,7 @@ SendNextPacket:
             Loop
         End If
 
-SendAnotherPacket:
+SendEot:
         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
         ' EOT (4). Any reply other than ACK, or a timeout under the limit, sends EOT again.
@@ -374,7 +374,7 @@ SendAnotherPacket:
                     'Unexpected results ! File Transfer ERROR !!
                     _retryOnTimeout = False
                     _awaitingAck = False
-                    GoTo SendAnotherPacket
+                    GoTo SendEot
                 End If
             End If
 
@@ -385,7 +385,7 @@ SendAnotherPacket:
                     _retryOnTimeout = False
                     _awaitingAck = True
                     Sleep(10)
-                    GoTo SendAnotherPacket
+                    GoTo SendEot
                 End If
             End If
         Loop

@@ -18,11 +18,11 @@ Partial Public Class PocketPC
 	''' Main function for file transfer.
 	''' </summary>
 	Private Sub ZModemReceive()
-		Dim nowrecived As Integer
-		' Any runtime error in this method jumps to st, so the transfer is always released rather
+		Dim fileBytesReceived As Integer
+		' Any runtime error in this method jumps to Fail, so the transfer is always released rather
 		' than left half open.
-		On Error GoTo st
-		If SerialNative.StopRequested Then GoTo st
+		On Error GoTo Fail
+		If SerialNative.StopRequested Then GoTo Fail
 
 		SerialNative.TimeoutTicks = 0
 		Me._retryOnTimeout = False
@@ -32,7 +32,7 @@ Partial Public Class PocketPC
 
 		Dim reply As Integer
 		Dim blockCount As Integer
-		Dim bytesrecived As Integer
+		Dim readResult As Integer
 
 		While (True)
 			If SerialNative.StopRequested Then
@@ -40,7 +40,7 @@ Partial Public Class PocketPC
 				Exit Sub
 			End If
 
-			bytesrecived = SerialPortDriver.ReceiveFrame()
+			readResult = SerialPortDriver.ReceiveFrame()
 
 			If SerialNative.ReceivedCommand = 0 Then
 				Me._awaitingAck = False
@@ -57,7 +57,7 @@ Partial Public Class PocketPC
 			If Me._retryOnTimeout Then
 				' This is floating division, so 30 ticks over a _timeoutTenths of 5 give 6.0 and the
 				' session is abandoned.
-				If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
+				If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo Fail
 				Me._retryOnTimeout = False
 				Me._awaitingAck = True
 				Sleep(10)
@@ -79,11 +79,11 @@ reconnect:
 				Exit Sub
 			End If
 
-			bytesrecived = SerialPortDriver.ReceiveFrame()
+			readResult = SerialPortDriver.ReceiveFrame()
 
-			If bytesrecived = -1 Or bytesrecived = -2 Then
+			If readResult = -1 Or readResult = -2 Then
 				If Me._retryOnTimeout Then
-					If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
+					If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo Fail
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 					Sleep(100)
@@ -109,7 +109,7 @@ reconnect:
 						' refused.
 						If Not IsNameWithinFolder(SerialNative.FilePath) Then
 							If Not Me.HasErrorEvent Is Nothing Then Me.HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
-							GoTo st
+							GoTo Fail
 						End If
 						SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 						' Opens the file for writing only, with no sharing, and replaces any
@@ -119,7 +119,7 @@ reconnect:
 						If SerialNative.FileHandle = -1 Then
 							If Not Me.HasErrorEvent Is Nothing Then Me.HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
 							CloseHandle(SerialNative.FileHandle)
-							GoTo st
+							GoTo Fail
 						End If
 						If Not Me.StartFileEvent Is Nothing Then Me.StartFileEvent.Invoke(SerialNative.binaryReceiveFile)
 
@@ -131,13 +131,13 @@ reconnect:
 						' Acknowledges the header with a byte count of zero. The checksum is
 						' cleared so that the new file's blocks are summed from zero.
 						SerialNative.TransmitCommand = 9
-						nowrecived = 0
-						SerialPortDriver.SplitWord(nowrecived)
+						fileBytesReceived = 0
+						SerialPortDriver.SplitWord(fileBytesReceived)
 						SerialPortDriver.SendHexEncodedFrame()
 						SerialNative.Checksum = 0
 						GoTo reconnect
 					End If
-					GoTo st
+					GoTo Fail
 				End If
 
 				If SerialNative.ReceivedCommand = 10 Then
@@ -169,9 +169,9 @@ reconnect:
 							' Keep the start of this block before FileOffset moves past it.
 							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 							SerialPortDriver.StartWrite()
-							' nowrecived is reset only at a file header, so it is the byte total
+							' fileBytesReceived is reset only at a file header, so it is the byte total
 							' for the current file.
-							nowrecived += SerialNative.ReceivedByteCount
+							fileBytesReceived += SerialNative.ReceivedByteCount
 							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
 							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
 							SerialNative.TimeoutTicks = 0
@@ -180,18 +180,18 @@ reconnect:
 							Me._awaitingAck = False
 							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 							SerialPortDriver.StartWrite()
-							nowrecived += SerialNative.ReceivedByteCount
+							fileBytesReceived += SerialNative.ReceivedByteCount
 							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
 							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
 							SerialNative.TransmitCommand = 3
-							SerialPortDriver.SplitWord(nowrecived)
+							SerialPortDriver.SplitWord(fileBytesReceived)
 							SerialPortDriver.SendHexEncodedFrame()
 							GoTo reconnect
 						ElseIf reply = 360 Then
 							Me._awaitingAck = False
 							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
 							SerialPortDriver.StartWrite()
-							nowrecived += SerialNative.ReceivedByteCount
+							fileBytesReceived += SerialNative.ReceivedByteCount
 							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
 							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
 
@@ -215,10 +215,10 @@ reconnect:
 							' the release runs.
 							If SerialNative.ReceivedCommand = 16 Then
 								SerialNative.StopRequested = False
-								GoTo st
+								GoTo Fail
 							End If
 							If Me._retryOnTimeout Then
-								If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
+								If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo Fail
 								Me._retryOnTimeout = False
 								Me._awaitingAck = True
 							End If
@@ -236,10 +236,10 @@ reconnect:
 					SerialNative.TransmitCommand = 8
 					SerialPortDriver.SplitWord(0)
 					SerialPortDriver.SendHexEncodedFrame()
-					bytesrecived = SerialPortDriver.ReadFilteredByte()
-					If bytesrecived <> 79 Then GoTo st
-					bytesrecived = SerialPortDriver.ReadFilteredByte()
-					If bytesrecived <> 79 Then GoTo st
+					readResult = SerialPortDriver.ReadFilteredByte()
+					If readResult <> 79 Then GoTo Fail
+					readResult = SerialPortDriver.ReadFilteredByte()
+					If readResult <> 79 Then GoTo Fail
 					Me._awaitingAck = False
 					' These are cleared before the finish handler runs, so the handler sees the
 					' transfer as already ended.
@@ -251,10 +251,10 @@ reconnect:
 
 				If SerialNative.ReceivedCommand = 16 Then
 					SerialNative.StopRequested = False
-					GoTo st
+					GoTo Fail
 				End If
 				If Me._retryOnTimeout Then
-					If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo st
+					If SerialNative.TimeoutTicks / Me._timeoutTenths >= 6 Then GoTo Fail
 					Me._retryOnTimeout = False
 					Me._awaitingAck = True
 				End If
@@ -262,7 +262,7 @@ reconnect:
 		End While
 		Exit Sub
 
-st:
+Fail:
 		Me.ReleaseTransfer()
 	End Sub
 End Class
