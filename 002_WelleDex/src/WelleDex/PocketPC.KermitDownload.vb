@@ -117,11 +117,11 @@ Partial Public Class PocketPC
                                     ' Asks for write access with no sharing and creation mode 2,
                                     ' which replaces any existing file of that name. The value -1
                                     ' is the CreateFile failure result.
-                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
                                 Else
-                                    SerialNative.FileHandle = -1
+                                    SerialNative.FileHandle = SerialNative.InvalidHandleValue
                                 End If
-                                If SerialNative.FileHandle = -1 Then
+                                If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
                                     'we cannot open the file!
                                     RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ReleaseTransfer()
@@ -179,7 +179,7 @@ Partial Public Class PocketPC
                                 SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 CloseHandle(SerialNative.FileHandle)
                                 ' Marked closed, so a later close does not hit a reused handle.
-                                SerialNative.FileHandle = -1
+                                SerialNative.FileHandle = SerialNative.InvalidHandleValue
                                 RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                 SerialNative.State = 90
                                 Continue Do
@@ -221,11 +221,11 @@ Partial Public Class PocketPC
                                 SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 
                                 If IsRelativeFileName(SerialNative.binaryReceiveFile) Then
-                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
                                 Else
-                                    SerialNative.FileHandle = -1
+                                    SerialNative.FileHandle = SerialNative.InvalidHandleValue
                                 End If
-                                If SerialNative.FileHandle = -1 Then
+                                If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
                                     'we cannot open the file!
                                     RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ' Unlike the F state, this one answers with a 66 header before

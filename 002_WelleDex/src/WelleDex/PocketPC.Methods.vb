@@ -32,7 +32,7 @@ Partial Public Class PocketPC
             End If
             ' Any False value closes the port and resets the handle, even if it was never opened.
             ClosePort()
-            SerialNative.PortHandle = -1
+            SerialNative.PortHandle = SerialNative.InvalidHandleValue
             SerialNative.IsPortOpen = False
             _pollAllowed = False
         End Set
@@ -261,48 +261,48 @@ ErrorHandler:
                 GetCommModemStatus(SerialNative.PortHandle, dwModemStatus)
                 ' 128 is MS_RLSD_ON (carrier detect). Each line's handler fires only on a change,
                 ' rising or falling.
-                If (dwModemStatus And 128) = 128 Then
+                If (dwModemStatus And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then
                     If Not (_cdOn) Then
                         _cdOn = True
                         If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 128) = 0 Then
+                ElseIf (dwModemStatus And SerialNative.ModemRlsdOn) = 0 Then
                     If _cdOn Then
                         _cdOn = False
                         If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
                 End If
                 ' 16 is MS_CTS_ON.
-                If (dwModemStatus And 16) = 16 Then
+                If (dwModemStatus And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then
                     If Not (_ctsOn) Then
                         _ctsOn = True
                         If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 16) = 0 Then
+                ElseIf (dwModemStatus And SerialNative.ModemCtsOn) = 0 Then
                     If _ctsOn Then
                         _ctsOn = False
                         If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
                 End If
                 ' 32 is MS_DSR_ON.
-                If (dwModemStatus And 32) = 32 Then
+                If (dwModemStatus And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then
                     If Not (_dsrOn) Then
                         _dsrOn = True
                         If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 32) = 0 Then
+                ElseIf (dwModemStatus And SerialNative.ModemDsrOn) = 0 Then
                     If _dsrOn Then
                         _dsrOn = False
                         If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
                 End If
                 ' 64 is MS_RING_ON.
-                If (dwModemStatus And 64) = 64 Then
+                If (dwModemStatus And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then
                     If Not (_ringOn) Then
                         _ringOn = True
                         If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 64) = 0 Then
+                ElseIf (dwModemStatus And SerialNative.ModemRingOn) = 0 Then
                     If _ringOn Then
                         _ringOn = False
                         If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
@@ -356,8 +356,8 @@ ErrorHandler:
         ComPort = _portName & Messages.GetString(595)
         ' Win32 CreateFile with read and write access, no sharing (another open of the port
         ' fails), OPEN_EXISTING and normal attributes.
-        SerialNative.PortHandle = CreateFile(ComPort, &HC0000000, 0, 0, 3, 128, 0)
-        If SerialNative.PortHandle = -1 Then       'INVALID_HANDLE_VALUE = -1 – If the function fails, the return value is INVALID_HANDLE_VALUE.
+        SerialNative.PortHandle = CreateFile(ComPort, &HC0000000, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
+        If SerialNative.PortHandle = SerialNative.InvalidHandleValue Then       'INVALID_HANDLE_VALUE = -1 – If the function fails, the return value is INVALID_HANDLE_VALUE.
             If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
             Return
         End If
@@ -427,7 +427,7 @@ ErrorHandler:
 
     '关闭串口
     Private Sub ClosePort()
-        CloseHandle(SerialNative.PortHandle) : SerialNative.IsPortOpen = False : SerialNative.PortHandle = -1
+        CloseHandle(SerialNative.PortHandle) : SerialNative.IsPortOpen = False : SerialNative.PortHandle = SerialNative.InvalidHandleValue
         ' A running transfer is told to stop once its port is gone.
         If SerialNative.TransferInProgress Then SerialNative.StopRequested = True
     End Sub

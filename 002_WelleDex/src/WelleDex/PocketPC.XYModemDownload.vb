@@ -114,8 +114,8 @@ SendStart:
         If _activeProtocol <> enumProtocol.pYModem And _activeProtocol <> enumProtocol.pYModemG Then
             fileName = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.binaryReceiveFile
             ' GENERIC_WRITE with CREATE_ALWAYS, so any existing file of that name is truncated.
-            SerialNative.FileHandle = CreateFile(fileName, &H40000000, 0, 0, 2, 128, 0)
-            If SerialNative.FileHandle = -1 Then
+            SerialNative.FileHandle = CreateFile(fileName, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
+            If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
                 If HasErrorEvent IsNot Nothing Then
                     HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                 End If
@@ -330,8 +330,8 @@ NextPacket:
                         End While
 
                         fileName = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.binaryReceiveFile
-                        SerialNative.FileHandle = CreateFile(fileName, &H40000000, 0, 0, 2, 128, 0)
-                        If SerialNative.FileHandle = -1 Then
+                        SerialNative.FileHandle = CreateFile(fileName, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
+                        If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
                             If HasErrorEvent IsNot Nothing Then
                                 HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile & Messages.GetString(635))
                             End If

@@ -129,11 +129,11 @@ REDOTHETRANSFER:
         sourceFile = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileIndex)
 
         ' Read access, no sharing, open existing only, normal attributes.
-        SerialNative.FileHandle = CreateFile(sourceFile, &H80000000, 0, 0, 3, 128, 0)
+        SerialNative.FileHandle = CreateFile(sourceFile, SerialNative.GenericRead, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
 
         ' -1 is the invalid handle value. The file is reported and skipped. If it was the last
         ' file, a YModem batch ends with its closing header and XModem ends in an error.
-        If SerialNative.FileHandle = -1 Then
+        If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
             If HasErrorEvent IsNot Nothing Then
                 HasErrorEvent.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileIndex))
             End If

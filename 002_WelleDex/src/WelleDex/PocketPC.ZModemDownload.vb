@@ -114,9 +114,9 @@ reconnect:
 						SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 						' Opens the file for writing only, with no sharing, and replaces any
 						' existing file of that name.
-						SerialNative.FileHandle = CreateFile(SerialNative.FilePath, 1073741824, 0, 0, 2, 128, 0)
+						SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
 						' A return of -1 means the file could not be opened.
-						If SerialNative.FileHandle = -1 Then
+						If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
 							If Not Me.HasErrorEvent Is Nothing Then Me.HasErrorEvent.Invoke(Messages.GetString(873) & SerialNative.binaryReceiveFile)
 							CloseHandle(SerialNative.FileHandle)
 							GoTo Fail

@@ -23,7 +23,7 @@ Handshake:
         Do
             SerialNative.ReceiveBuffer(0) = 114
             SerialNative.ReceiveBuffer(1) = 122
-            SerialNative.ReceiveBuffer(2) = 13
+            SerialNative.ReceiveBuffer(2) = SerialNative.CarriageReturn
             SerialNative.WriteChunks(0, 3)
             SerialNative.TransmitCommand = 0
             SerialPortDriver.SplitWord(0)

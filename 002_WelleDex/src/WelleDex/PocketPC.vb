@@ -238,7 +238,7 @@ Partial Public Class PocketPC
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' Returns 1 when bit 128 of the status word is set, whatever other lines are on. Any
             ' exception raised on the way yields 0 through the handler below.
-            If (modemStatus And 128) = 128 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -251,7 +251,7 @@ ErrorHandler:
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same bit test as CDStatus applies here, with 64.
-            If (modemStatus And 64) = 64 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -264,7 +264,7 @@ ErrorHandler:
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same bit test applies here, with 32.
-            If (modemStatus And 32) = 32 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -278,7 +278,7 @@ ErrorHandler:
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same bit test applies here, with 16. The result is narrowed to Short for
             ' this property.
-            If (modemStatus And 16) = 16 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
