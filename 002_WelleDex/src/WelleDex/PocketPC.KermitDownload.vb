@@ -32,7 +32,7 @@ Partial Public Class PocketPC
 
         Dim i As Integer
 
-        ' Every Continue Do lands here, resetting DataIn, Attempts and the ack flag before the
+        ' Every Continue Do lands here, resetting TimeoutTicks, RetryCount and the ack flag before the
         ' next header is read.
         Do
             If SerialNative.StopRequested Then
@@ -53,7 +53,7 @@ Partial Public Class PocketPC
                     Case 82 ' = "R"
                         SerialNative.ReceiveAStep = 0
                         SerialTransfer.DecodeHeader()
-                        ' Quit is read again after every decode, so a stop requested during the
+                        ' StopRequested is read again after every decode, so a stop requested during the
                         ' decode ends the transfer before the decoded header is acted on.
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
@@ -110,7 +110,7 @@ Partial Public Class PocketPC
                                 SerialNative.binaryReceiveFile = SerialNative.FilePath
                                 SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 
-                                ' The name is taken from the header and joined under MainPath, so
+                                ' The name is taken from the header and joined under WorkDir, so
                                 ' only relative names without dot segments are let through.
                                 ' Anything else takes the same path as a failed create.
                                 If IsRelativeFileName(SerialNative.binaryReceiveFile) Then
@@ -260,7 +260,7 @@ Partial Public Class PocketPC
                                 RaiseEvent FinishTransfer()
                                 ' Returns without ReleaseTransfer, so no AbortTransfer is raised.
                                 ' State 90 is only entered after the D state has closed the file
-                                ' handle, and Transferring is cleared just above.
+                                ' handle, and TransferInProgress is cleared just above.
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
@@ -280,7 +280,7 @@ Partial Public Class PocketPC
     End Sub
 
     ''' <summary>
-    ''' Accepts only names that stay under MainPath once joined to it. It rejects Nothing, any
+    ''' Accepts only names that stay under WorkDir once joined to it. It rejects Nothing, any
     ''' colon, rooted paths, and any segment made only of spaces and dots. For example "sub\a.txt"
     ''' passes, while "..\a.txt", "C:a.txt" and "\a.txt" fail. Empty segments from doubled
     ''' separators are skipped, so "a\\b" passes.
@@ -314,7 +314,7 @@ Partial Public Class PocketPC
     End Function
 
     ''' <summary>
-    ''' Cancel messages for the active protocol go out only when Quit is set, and AbortTransfer is
+    ''' Cancel messages for the active protocol go out only when StopRequested is set, and AbortTransfer is
     ''' raised only when it is not. A requested stop and a failure are therefore reported
     ''' differently.
     ''' </summary>
@@ -346,7 +346,7 @@ Release:
     End Sub
 
     ''' <summary>
-    ''' An empty MainPath stops the checks at once. Upload files are all checked, so every missing
+    ''' An empty WorkDir stops the checks at once. Upload files are all checked, so every missing
     ''' or empty one raises its own error.
     ''' </summary>
     Private Function ValidateTransfer() As Boolean
@@ -371,7 +371,7 @@ Release:
         End If
 
         Dim strTempPath As String
-        ' One trailing NEW_M(1) is stripped so the join below does not repeat it.
+        ' One trailing Messages.GetString(1) is stripped so the join below does not repeat it.
         If SerialNative.WorkDir.EndsWith(Messages.GetString(1)) Then
             strTempPath = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - Messages.GetString(1).Length)
         Else

@@ -22,7 +22,7 @@ Partial Public Class PocketPC
         End If
 
         ' _checkByteCount is the number of check bytes per block (1 for checksum, 2 for CRC). The two
-        ' YModem branches leave binaryReceivedFileSize alone because the header block sets it.
+        ' YModem branches leave CurrentFileSize alone because the header block sets it.
         If _activeProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
             _checkByteCount = 1
@@ -313,7 +313,7 @@ NextPacket:
                             index = index + 1
                         End While
                         ' Only the last path component is kept, with '/' treated as a separator,
-                        ' so the file is created directly inside BinaryRemoteFold. A name of "."
+                        ' so the file is created directly inside WorkDir. A name of "."
                         ' or ".." is emptied.
                         SerialNative.binaryReceiveFile = System.IO.Path.GetFileName(SerialNative.binaryReceiveFile.Replace("/"c, "\"c))
                         If SerialNative.binaryReceiveFile = "." Or SerialNative.binaryReceiveFile = ".." Then
@@ -412,7 +412,7 @@ WaitData:
         End While
 
 Fail:
-        ' Every failure, cancel or timeout ends here and clears blnReceiving.
+        ' Every failure, cancel or timeout ends here and clears TransferInProgress.
         SerialNative.TransferInProgress = False
         ReleaseTransfer()
 
