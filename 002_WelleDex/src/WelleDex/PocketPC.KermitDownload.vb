@@ -16,8 +16,8 @@ Partial Public Class PocketPC
     '#####################################################################################################################
 #Region " Class-related things "
 
-    Private Sub RunTransfer3()
-        If Not _dataReady Then Exit Sub
+    Private Sub KermitReceive()
+        If Not _portOpenValue Then Exit Sub
         If SerialNative.StopRequested Then
             ReleaseTransfer()
             Exit Sub
@@ -32,7 +32,7 @@ Partial Public Class PocketPC
 
         Dim i As Integer
 
-        ' Every Continue Do lands here, resetting DataIn, Attempts and the ack flag before the
+        ' Every Continue Do lands here, resetting TimeoutTicks, RetryCount and the ack flag before the
         ' next header is read.
         Do
             If SerialNative.StopRequested Then
@@ -53,7 +53,7 @@ Partial Public Class PocketPC
                     Case 82 ' = "R"
                         SerialNative.ReceiveAStep = 0
                         SerialTransfer.DecodeHeader()
-                        ' Quit is read again after every decode, so a stop requested during the
+                        ' StopRequested is read again after every decode, so a stop requested during the
                         ' decode ends the transfer before the decoded header is acted on.
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
@@ -79,11 +79,11 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    ' This is floating division: with _totalBlocks at 10 the
-                                    ' transfer gives up once DataIn reaches 60. Retrying on
+                                    ' This is floating division: with _timeoutTenths at 10 the
+                                    ' transfer gives up once TimeoutTicks reaches 60. Retrying on
                                     ' timeout is one-shot, because the flag is cleared below and
                                     ' must be set again before the next retry.
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -110,18 +110,18 @@ Partial Public Class PocketPC
                                 SerialNative.binaryReceiveFile = SerialNative.FilePath
                                 SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 
-                                ' The name is taken from the header and joined under MainPath, so
+                                ' The name is taken from the header and joined under WorkDir, so
                                 ' only relative names without dot segments are let through.
                                 ' Anything else takes the same path as a failed create.
                                 If IsRelativeFileName(SerialNative.binaryReceiveFile) Then
                                     ' Asks for write access with no sharing and creation mode 2,
                                     ' which replaces any existing file of that name. The value -1
                                     ' is the CreateFile failure result.
-                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
                                 Else
-                                    SerialNative.FileHandle = -1
+                                    SerialNative.FileHandle = SerialNative.InvalidHandleValue
                                 End If
-                                If SerialNative.FileHandle = -1 Then
+                                If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
                                     'we cannot open the file!
                                     RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ReleaseTransfer()
@@ -153,7 +153,7 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -179,7 +179,7 @@ Partial Public Class PocketPC
                                 SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
                                 CloseHandle(SerialNative.FileHandle)
                                 ' Marked closed, so a later close does not hit a reused handle.
-                                SerialNative.FileHandle = -1
+                                SerialNative.FileHandle = SerialNative.InvalidHandleValue
                                 RaiseEvent FinishFile(SerialNative.binaryReceiveFile)
                                 SerialNative.State = 90
                                 Continue Do
@@ -198,7 +198,7 @@ Partial Public Class PocketPC
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -221,11 +221,11 @@ Partial Public Class PocketPC
                                 SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FilePath
 
                                 If IsRelativeFileName(SerialNative.binaryReceiveFile) Then
-                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H40000000, 0, 0, 2, 128, 0)
+                                    SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericWrite, 0, 0, SerialNative.CreateAlways, SerialNative.FileAttributeNormal, 0)
                                 Else
-                                    SerialNative.FileHandle = -1
+                                    SerialNative.FileHandle = SerialNative.InvalidHandleValue
                                 End If
-                                If SerialNative.FileHandle = -1 Then
+                                If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
                                     'we cannot open the file!
                                     RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ' Unlike the F state, this one answers with a 66 header before
@@ -260,11 +260,11 @@ Partial Public Class PocketPC
                                 RaiseEvent FinishTransfer()
                                 ' Returns without ReleaseTransfer, so no AbortTransfer is raised.
                                 ' State 90 is only entered after the D state has closed the file
-                                ' handle, and Transferring is cleared just above.
+                                ' handle, and TransferInProgress is cleared just above.
                                 Exit Sub
                             Case Else
                                 If _retryOnTimeout Then
-                                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                         ReleaseTransfer()
                                         Exit Sub
                                     End If
@@ -280,7 +280,7 @@ Partial Public Class PocketPC
     End Sub
 
     ''' <summary>
-    ''' Accepts only names that stay under MainPath once joined to it. It rejects Nothing, any
+    ''' Accepts only names that stay under WorkDir once joined to it. It rejects Nothing, any
     ''' colon, rooted paths, and any segment made only of spaces and dots. For example "sub\a.txt"
     ''' passes, while "..\a.txt", "C:a.txt" and "\a.txt" fail. Empty segments from doubled
     ''' separators are skipped, so "a\\b" passes.
@@ -314,14 +314,14 @@ Partial Public Class PocketPC
     End Function
 
     ''' <summary>
-    ''' Cancel messages for the active protocol go out only when Quit is set, and AbortTransfer is
+    ''' Cancel messages for the active protocol go out only when StopRequested is set, and AbortTransfer is
     ''' raised only when it is not. A requested stop and a failure are therefore reported
     ''' differently.
     ''' </summary>
     Private Sub ReleaseTransfer()
         ' Any error while sending the cancel jumps to the cleanup below, so the flag, the file
         ' handle and the thread reference are still reset.
-        On Error GoTo L0
+        On Error GoTo Release
         If SerialNative.StopRequested Then
             If _activeProtocol = enumProtocol.pXModemChecksum Or _activeProtocol = enumProtocol.pXModemCRC Or _activeProtocol = enumProtocol.pXModem1K Or _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
                 TableBuilder.InitializeCodeLengths()
@@ -331,7 +331,7 @@ Partial Public Class PocketPC
                 SerialTransfer.SendCancelMessage()
             End If
         End If
-L0:
+Release:
         If Not SerialNative.StopRequested Then
             RaiseEvent AbortTransfer()
         End If
@@ -346,11 +346,11 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' An empty MainPath stops the checks at once. Upload files are all checked, so every missing
+    ''' An empty WorkDir stops the checks at once. Upload files are all checked, so every missing
     ''' or empty one raises its own error.
     ''' </summary>
     Private Function ValidateTransfer() As Boolean
-        On Error GoTo L0
+        On Error GoTo Invalid
         Dim fiTemp As FileInfo
         Dim i As Integer
         ValidateTransfer = True
@@ -363,7 +363,7 @@ L0:
             End If
             Return False
         End If
-        If Not _disposing Then
+        If Not _workDirExists Then
             ValidateTransfer = False
             RaiseEvent HasError(Messages.GetString(1246) & _
                 SerialNative.WorkDir & Messages.GetString(1271))
@@ -371,7 +371,7 @@ L0:
         End If
 
         Dim strTempPath As String
-        ' One trailing NEW_M(1) is stripped so the join below does not repeat it.
+        ' One trailing Messages.GetString(1) is stripped so the join below does not repeat it.
         If SerialNative.WorkDir.EndsWith(Messages.GetString(1)) Then
             strTempPath = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - Messages.GetString(1).Length)
         Else
@@ -406,7 +406,7 @@ L0:
         Exit Function
 ' Any runtime error during the checks, such as reading file information, makes the transfer
 ' invalid.
-L0:
+Invalid:
         Return False
     End Function
 #End Region

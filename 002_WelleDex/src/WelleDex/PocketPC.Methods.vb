@@ -19,10 +19,10 @@ Partial Public Class PocketPC
     '正常在通讯过程中此属性必须设为 True
     Public WriteOnly Property PortOpen() As Boolean
         Set(ByVal Value As Boolean)
-            _dataReady = Value
+            _portOpenValue = Value
             ' Opening a port that is already open only reports an error and leaves the port as it
             ' is.
-            If _dataReady = True Then
+            If _portOpenValue = True Then
                 If SerialNative.IsPortOpen Then
                     If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(4))
                     Exit Property
@@ -32,9 +32,9 @@ Partial Public Class PocketPC
             End If
             ' Any False value closes the port and resets the handle, even if it was never opened.
             ClosePort()
-            SerialNative.PortHandle = -1
+            SerialNative.PortHandle = SerialNative.InvalidHandleValue
             SerialNative.IsPortOpen = False
-            _inputLocked = False
+            _pollAllowed = False
         End Set
     End Property
 
@@ -67,7 +67,7 @@ Partial Public Class PocketPC
     '*设定值：可选( True - 开始传输)
     Public WriteOnly Property XferStart() As Boolean
         Set(ByVal Value As Boolean)
-            _transferInProgress = Value
+            _xferStartValue = Value
             If Not Value Then Return
             If Not SerialNative.IsPortOpen Then
                 If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(_portName & Messages.GetString(65))
@@ -94,15 +94,15 @@ Partial Public Class PocketPC
                 ' starts.
                 GC.Collect()
                 SerialNative.TransferInProgress = True
-                ' _writerStopped is never cleared here, so at most one progress thread is started.
-                If Not _writerStopped Then
-                    _eventThread = New Thread(New ThreadStart(AddressOf ProgressLoop))
-                    _writerStopped = True
-                    _flushOnClose = False
-                    _eventThread.Start()
+                ' _timeoutLoopStarted is never cleared here, so at most one timeout thread is started.
+                If Not _timeoutLoopStarted Then
+                    _timeoutThread = New Thread(New ThreadStart(AddressOf TimeoutLoop))
+                    _timeoutLoopStarted = True
+                    _stopTimeoutLoop = False
+                    _timeoutThread.Start()
                 End If
                 _awaitingAck = True
-                _workerThread = New Thread(New ThreadStart(AddressOf RunTransfer4))
+                _workerThread = New Thread(New ThreadStart(AddressOf DoTransfer))
                 _workerThread.Start()
             End If
         End Set
@@ -114,9 +114,9 @@ Partial Public Class PocketPC
     Public WriteOnly Property XferStop() As Boolean
         Set(ByVal Value As Boolean)
             ' Stop is only requested here; the transfer thread must see StopRequested to end.
-            _readRequested = Value
+            _xferStopValue = Value
             SerialNative.StopRequested = Value
-            _inputLocked = True
+            _pollAllowed = True
         End Set
     End Property
 
@@ -156,20 +156,20 @@ Partial Public Class PocketPC
         Set(ByVal Value As String)
             On Error GoTo ErrorHandler
             SerialNative.WorkDir = Value
-            _disposing = True
+            _workDirExists = True
             ' Only one trailing character matching Messages.GetString(1) is removed.
             If SerialNative.WorkDir.EndsWith(Messages.GetString(1)) Then SerialNative.WorkDir = SerialNative.WorkDir.Substring(0, SerialNative.WorkDir.Length - 1)
-            ' _disposing records whether the directory exists; any exception also leaves it False.
-            If Directory.Exists(SerialNative.WorkDir) Then _disposing = True Else _disposing = False
+            ' _workDirExists records whether the directory exists; any exception also leaves it False.
+            If Directory.Exists(SerialNative.WorkDir) Then _workDirExists = True Else _workDirExists = False
             Exit Property
 ErrorHandler:
-            _disposing = False
+            _workDirExists = False
         End Set
     End Property
 
     Public Sub CleanUp()
-        ' Setting both flags ends the poll and progress loops within one 100 ms sleep.
-        _overlappedEnabled = True : _flushOnClose = True
+        ' Setting both flags ends the poll and timeout loops within one 100 ms sleep.
+        _stopStatusPoll = True : _stopTimeoutLoop = True
         If SerialNative.TransferInProgress Then SerialNative.StopRequested = True : SerialNative.TransferInProgress = False : ReleaseTransfer()
         ClosePort()
         ' The 300 ms pause gives those threads time to see the flags.
@@ -183,7 +183,7 @@ ErrorHandler:
         ' zero bytes are returned.
         Dim tBuf As Byte() = New Byte(Count - 1) {}
         If SerialNative.IsPortOpen Then
-            _inputLocked = False : tBuf = SerialNative.ReadBytes(Count) : _inputLocked = True
+            _pollAllowed = False : tBuf = SerialNative.ReadBytes(Count) : _pollAllowed = True
         End If
         Read = tBuf
     End Function
@@ -221,25 +221,25 @@ ErrorHandler:
     End Function
 
     '等待状态所需时间计算器,时间单位100 毫秒
-    Private Sub ProgressLoop()
-        Dim iLoopCount As Integer
-        ' The loop runs until CleanUp sets _flushOnClose, checking it every 100 ms.
-        While Not (_flushOnClose)
+    Private Sub TimeoutLoop()
+        Dim timeoutCount As Integer
+        ' The loop runs until CleanUp sets _stopTimeoutLoop, checking it every 100 ms.
+        While Not (_stopTimeoutLoop)
             System.Threading.Thread.Sleep(100)
             If Not (_awaitingAck) Then
-                iLoopCount = 0
+                timeoutCount = 0
             Else
                 SerialNative.TimeoutTicks = SerialNative.TimeoutTicks + 1
-                ' _totalBlocks must be nonzero, since Mod by zero throws. With 30, a timeout is
+                ' _timeoutTenths must be nonzero, since Mod by zero throws. With 30, a timeout is
                 ' flagged every 3 seconds.
-                If (SerialNative.TimeoutTicks Mod _totalBlocks = 0) Then
+                If (SerialNative.TimeoutTicks Mod _timeoutTenths = 0) Then
                     _awaitingAck = False
                     _retryOnTimeout = True
-                    iLoopCount = CInt(SerialNative.TimeoutTicks / _totalBlocks)
+                    timeoutCount = CInt(SerialNative.TimeoutTicks / _timeoutTenths)
                     ' The first five timeouts raise warnings; from the sixth on, an error is
                     ' raised instead.
-                    If iLoopCount < 6 Then
-                        If Not (HasWarningEvent Is Nothing) Then HasWarningEvent.Invoke(Messages.GetString(331) & iLoopCount & Messages.GetString(404))
+                    If timeoutCount < 6 Then
+                        If Not (HasWarningEvent Is Nothing) Then HasWarningEvent.Invoke(Messages.GetString(331) & timeoutCount & Messages.GetString(404))
                     Else
                         If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(415))
                     End If
@@ -250,74 +250,74 @@ ErrorHandler:
 
     '检查串口状态线程
     Private Sub StatusPollLoop()
-        Dim i As Long, dwModemStatus As Long
-        While Not (_overlappedEnabled)
+        Dim queueLength As Long, dwModemStatus As Long
+        While Not (_stopStatusPoll)
             System.Threading.Thread.Sleep(100)
-            ' Polling is skipped while Read has _inputLocked False, so the two never compete for
+            ' Polling is skipped while Read has _pollAllowed False, so the two never compete for
             ' the port.
-            If Not (_inputLocked) Then
-                i = 0
+            If Not (_pollAllowed) Then
+                queueLength = 0
             ElseIf Not SerialNative.TransferInProgress And SerialNative.IsPortOpen Then
                 GetCommModemStatus(SerialNative.PortHandle, dwModemStatus)
                 ' 128 is MS_RLSD_ON (carrier detect). Each line's handler fires only on a change,
                 ' rising or falling.
-                If (dwModemStatus And 128) = 128 Then
-                    If Not (_modemStatusChanged) Then
-                        _modemStatusChanged = True
+                If (dwModemStatus And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then
+                    If Not (_cdOn) Then
+                        _cdOn = True
                         If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 128) = 0 Then
-                    If _modemStatusChanged Then
-                        _modemStatusChanged = False
+                ElseIf (dwModemStatus And SerialNative.ModemRlsdOn) = 0 Then
+                    If _cdOn Then
+                        _cdOn = False
                         If Not (CDChangedEvent Is Nothing) Then CDChangedEvent.Invoke()
                     End If
                 End If
                 ' 16 is MS_CTS_ON.
-                If (dwModemStatus And 16) = 16 Then
-                    If Not (_carrierActive) Then
-                        _carrierActive = True
+                If (dwModemStatus And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then
+                    If Not (_ctsOn) Then
+                        _ctsOn = True
                         If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 16) = 0 Then
-                    If _carrierActive Then
-                        _carrierActive = False
+                ElseIf (dwModemStatus And SerialNative.ModemCtsOn) = 0 Then
+                    If _ctsOn Then
+                        _ctsOn = False
                         If Not (CTSChangedEvent Is Nothing) Then CTSChangedEvent.Invoke()
                     End If
                 End If
                 ' 32 is MS_DSR_ON.
-                If (dwModemStatus And 32) = 32 Then
-                    If Not (_breakActive) Then
-                        _breakActive = True
+                If (dwModemStatus And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then
+                    If Not (_dsrOn) Then
+                        _dsrOn = True
                         If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 32) = 0 Then
-                    If _breakActive Then
-                        _breakActive = False
+                ElseIf (dwModemStatus And SerialNative.ModemDsrOn) = 0 Then
+                    If _dsrOn Then
+                        _dsrOn = False
                         If Not (DSRChangedEvent Is Nothing) Then DSRChangedEvent.Invoke()
                     End If
                 End If
                 ' 64 is MS_RING_ON.
-                If (dwModemStatus And 64) = 64 Then
-                    If Not (_commReady) Then
-                        _commReady = True
+                If (dwModemStatus And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then
+                    If Not (_ringOn) Then
+                        _ringOn = True
                         If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
-                ElseIf (dwModemStatus And 64) = 0 Then
-                    If _commReady Then
-                        _commReady = False
+                ElseIf (dwModemStatus And SerialNative.ModemRingOn) = 0 Then
+                    If _ringOn Then
+                        _ringOn = False
                         If Not (RingChangedEvent Is Nothing) Then RingChangedEvent.Invoke()
                     End If
                 End If
                 Sleep(10)
-                i = SerialNative.GetInputQueueLength()
+                queueLength = SerialNative.GetInputQueueLength()
                 ' A threshold of 0 or less turns the OnComm event off; otherwise it fires on every
                 ' poll while enough bytes are queued.
-                If i >= _readThreshold And i > 0 And _readThreshold > 0 Then If Not (OnCommEvent Is Nothing) Then OnCommEvent.Invoke(CInt(i))
+                If queueLength >= _readThreshold And queueLength > 0 And _readThreshold > 0 Then If Not (OnCommEvent Is Nothing) Then OnCommEvent.Invoke(CInt(queueLength))
             End If
         End While
     End Sub
 
-    Private Sub RunTransfer4()
+    Private Sub DoTransfer()
         ' All buffer counters are reset before each run so nothing left from a previous transfer
         ' is reused.
         SerialPortDriver.BufferLength = 0 : SerialPortDriver.BufferIndex = 0 : SerialTransfer.BufferedCount = 0 : SerialTransfer.ReadPosition = 0
@@ -328,17 +328,17 @@ ErrorHandler:
             If (_activeProtocol = PocketPC.enumProtocol.pXModemChecksum Or _activeProtocol = PocketPC.enumProtocol.pXModemCRC Or _activeProtocol = PocketPC.enumProtocol.pXModem1K Or _activeProtocol = PocketPC.enumProtocol.pYModem Or _activeProtocol = PocketPC.enumProtocol.pYModemG) Then
                 ReceiveFile()
             ElseIf _activeProtocol = PocketPC.enumProtocol.pZModem Then    'ZModem
-                RunTransfer()
+                ZModemReceive()
             Else
-                RunTransfer3()
+                KermitReceive()
             End If
         Else
             If (_activeProtocol = PocketPC.enumProtocol.pXModemChecksum Or _activeProtocol = PocketPC.enumProtocol.pXModemCRC Or _activeProtocol = PocketPC.enumProtocol.pXModem1K Or _activeProtocol = PocketPC.enumProtocol.pYModem Or _activeProtocol = PocketPC.enumProtocol.pYModemG) Then
                 SendFile()
             ElseIf _activeProtocol = PocketPC.enumProtocol.pZModem Then    'ZModem
-                RunTransfer2()
+                ZModemSend()
             Else
-                RunTransfer5()
+                KermitSend()
             End If
         End If
     End Sub
@@ -356,18 +356,18 @@ ErrorHandler:
         ComPort = _portName & Messages.GetString(595)
         ' Win32 CreateFile with read and write access, no sharing (another open of the port
         ' fails), OPEN_EXISTING and normal attributes.
-        SerialNative.PortHandle = CreateFile(ComPort, &HC0000000, 0, 0, 3, 128, 0)
-        If SerialNative.PortHandle = -1 Then       'INVALID_HANDLE_VALUE = -1 – If the function fails, the return value is INVALID_HANDLE_VALUE.
+        SerialNative.PortHandle = CreateFile(ComPort, &HC0000000, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
+        If SerialNative.PortHandle = SerialNative.InvalidHandleValue Then       'INVALID_HANDLE_VALUE = -1 – If the function fails, the return value is INVALID_HANDLE_VALUE.
             If Not (HasErrorEvent Is Nothing) Then HasErrorEvent.Invoke(Messages.GetString(598) & _portName & Messages.GetString(635))
             Return
         End If
         SetupComm(SerialNative.PortHandle, _inputBufferSize, _outputBufferSize)
         With CommTime
-            .SlotIndex = -1
-            .SlotSize = 0
-            .SlotCount = 0
-            .SlotLimit = 0
-            .SlotOffset = 0
+            .ReadIntervalTimeout = -1
+            .ReadTotalTimeoutConstant = 0
+            .ReadTotalTimeoutMultiplier = 0
+            .WriteTotalTimeoutConstant = 0
+            .WriteTotalTimeoutMultiplier = 0
         End With
         'API函数，检索指定通信设备的当前配置
         If GetCommState(SerialNative.PortHandle, dcb) = 0 Then
@@ -377,7 +377,7 @@ ErrorHandler:
         End If
         ' Bit 1 of the Win32 DCB flags is binary mode, which Windows serial drivers require.
         dcb.Flags = CShort(dcb.Flags Or 1)
-        dcb.BaudRate2 = _baudRateValue
+        dcb.BaudRate = _baudRateValue
         dcb.ParityMode = CByte(_parityValue)
         ' The enum value is offset by 4 to give the bit count, e.g. a value of 4 gives 8 data
         ' bits.
@@ -387,11 +387,11 @@ ErrorHandler:
         If _flowControlValue = PocketPC.enumFlowControl.fcXonXoff Then
             dcb.Flags = CShort(dcb.Flags Or 256 Or 512)
             limitRatio = 0.25
-            dcb.XonChar = _xoffChar
-            dcb.XoffChar = _xonChar
+            dcb.XonChar = _xonChar
+            dcb.XoffChar = _xoffChar
             ' At a ratio of 0.25, an input buffer of 4096 bytes gives a limit of 1024.
-            dcb.XoffLimit = CShort(limitRatio * _inputBufferSize)
-            dcb.Padding = CShort(limitRatio * _outputBufferSize)
+            dcb.XonLimit = CShort(limitRatio * _inputBufferSize)
+            dcb.XoffLimit = CShort(limitRatio * _outputBufferSize)
         ElseIf _flowControlValue = PocketPC.enumFlowControl.fcHardware Then
             ' Hardware mode sets CTS and DSR output flow control, RTS handshake and DTR enabled.
             dcb.Flags = CShort(dcb.Flags Or 4 Or 8192 Or 16)
@@ -412,12 +412,12 @@ ErrorHandler:
         End If
         ' Line states start as False, so any line already high fires its handler once on the first
         ' poll.
-        SerialNative.IsPortOpen = True : _modemStatusChanged = False : _carrierActive = False : _breakActive = False : _commReady = False
-        If _commEventsEnabled Then
-            _writeThread = New Thread(New ThreadStart(AddressOf StatusPollLoop))
+        SerialNative.IsPortOpen = True : _cdOn = False : _ctsOn = False : _dsrOn = False : _ringOn = False
+        If _statusPollPending Then
+            _statusThread = New Thread(New ThreadStart(AddressOf StatusPollLoop))
             ' The flag is cleared so reopening the port starts no second poll thread until it is
             ' enabled again.
-            _overlappedEnabled = False : _commEventsEnabled = False : _inputLocked = True : _writeThread.Start()
+            _stopStatusPoll = False : _statusPollPending = False : _pollAllowed = True : _statusThread.Start()
         End If
         Exit Sub
 ErrorHandler:
@@ -427,7 +427,7 @@ ErrorHandler:
 
     '关闭串口
     Private Sub ClosePort()
-        CloseHandle(SerialNative.PortHandle) : SerialNative.IsPortOpen = False : SerialNative.PortHandle = -1
+        CloseHandle(SerialNative.PortHandle) : SerialNative.IsPortOpen = False : SerialNative.PortHandle = SerialNative.InvalidHandleValue
         ' A running transfer is told to stop once its port is gone.
         If SerialNative.TransferInProgress Then SerialNative.StopRequested = True
     End Sub

@@ -13,32 +13,32 @@ Partial Public Class PocketPC
         ' A break already set before the start counts as an error, not a plain exit.
         If SerialNative.StopRequested = True Then GoTo PROC_ERR
 
-        ' SingleByteToSend is the start byte expected from the receiver. _eventMask is the number
+        ' SingleByteToSend is the start byte expected from the receiver. _checkByteCount is the number
         ' of trailer bytes: 1 for a checksum, 2 for a CRC. XModem sends a single file.
         If _activeProtocol = enumProtocol.pXModemChecksum Then
             SerialNative.XModemBlockSize = 128
             SerialNative.SingleByteToSend = &H15
-            _eventMask = 1
+            _checkByteCount = 1
             SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pXModemCRC Then
             SerialNative.XModemBlockSize = 128
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H43
             SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pXModem1K Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H43
             SerialNative.FileCount = 1
         ElseIf _activeProtocol = enumProtocol.pYModem Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H43
 
             'G version of Ymodem is enabled
         ElseIf _activeProtocol = enumProtocol.pYModemG Then
             SerialNative.XModemBlockSize = 1024
-            _eventMask = 2
+            _checkByteCount = 2
             SerialNative.SingleByteToSend = &H47
         End If
 
@@ -94,7 +94,7 @@ WAITFORSTART:
                     _activeProtocol = enumProtocol.pXModem1K
                     'upgrade this to 1k
                     SerialNative.XModemBlockSize = 1024
-                    _eventMask = 2
+                    _checkByteCount = 2
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
@@ -103,8 +103,8 @@ WAITFORSTART:
             End If
             If _retryOnTimeout Then
                 ' While a retry is flagged, the transfer gives up once the elapsed total reaches
-                ' six times _totalBlocks. With 10 blocks that is 60.
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                ' six times _timeoutTenths. With 10 that is 60.
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo PROC_ERR
                 Else
                     _retryOnTimeout = False
@@ -120,7 +120,7 @@ WAITFORSTART:
 REDOTHETRANSFER:
         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
         SerialNative.PacketNumber = 1
-        _waitingForEvent = False
+        _resendBlock = False
         SerialNative.StopRequested = False
         BytesSent = 0
         Dim sourceFile As String
@@ -129,11 +129,11 @@ REDOTHETRANSFER:
         sourceFile = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileIndex)
 
         ' Read access, no sharing, open existing only, normal attributes.
-        SerialNative.FileHandle = CreateFile(sourceFile, &H80000000, 0, 0, 3, 128, 0)
+        SerialNative.FileHandle = CreateFile(sourceFile, SerialNative.GenericRead, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
 
         ' -1 is the invalid handle value. The file is reported and skipped. If it was the last
         ' file, a YModem batch ends with its closing header and XModem ends in an error.
-        If SerialNative.FileHandle = -1 Then
+        If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
             If HasErrorEvent IsNot Nothing Then
                 HasErrorEvent.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileIndex))
             End If
@@ -173,22 +173,22 @@ REDOTHETRANSFER:
                 'we have a file sothis is not the usual pakcet
                 SerialNative.ReceiveBuffer(1) = 0
                 SerialNative.ReceiveBuffer(2) = 255
-                Dim FnameH As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
+                Dim FileName As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
                 Dim nCnt As Integer
-                For nCnt = 1 To Len(FnameH)
-                    SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FnameH, nCnt, 1))
+                For nCnt = 1 To Len(FileName)
+                    SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FileName, nCnt, 1))
                 Next
 
-                SerialNative.ReceiveBuffer(3 + Len(FnameH)) = 0
-                Dim FnameL As String = "" & SerialNative.FileSizeTotal
+                SerialNative.ReceiveBuffer(3 + Len(FileName)) = 0
+                Dim FileSizeText As String = "" & SerialNative.FileSizeTotal
 
-                For nCnt = 1 To Len(FnameL)
-                    SerialNative.ReceiveBuffer(3 + Len(FnameH) + nCnt) = Asc(Mid(FnameL, nCnt, 1))
+                For nCnt = 1 To Len(FileSizeText)
+                    SerialNative.ReceiveBuffer(3 + Len(FileName) + nCnt) = Asc(Mid(FileSizeText, nCnt, 1))
                 Next
 
-                SerialNative.ReceiveBuffer(3 + Len(FnameH) + Len(FnameL) + 1) = 0
+                SerialNative.ReceiveBuffer(3 + Len(FileName) + Len(FileSizeText) + 1) = 0
 
-                TableBuilder.ResetRange(3 + Len(FnameH) + 2 + Len(FnameL), 1024 - Len(FnameH) - Len(FnameL) - 2)
+                TableBuilder.ResetRange(3 + Len(FileName) + 2 + Len(FileSizeText), 1024 - Len(FileName) - Len(FileSizeText) - 2)
                 SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
 
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
@@ -197,7 +197,7 @@ REDOTHETRANSFER:
                 ' The frame is a 3-byte header, the data, then one checksum byte or two CRC bytes.
                 ' For a 1024-byte CRC block that is 1024 + 4 + 1 = 1029 bytes, and for a 128-byte
                 ' checksum block 128 + 4 + 0 = 132.
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_checkByteCount - 1))
 
                 ' The receiver acknowledges the header and asks for the data with its start byte
                 ' ('G' alone in YModem-G). Block 1 waits for that byte, so the header's ACK is not
@@ -213,7 +213,7 @@ REDOTHETRANSFER:
                         If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then Exit Do
                     End If
                     If _retryOnTimeout Then
-                        If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then GoTo PROC_ERR
+                        If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then GoTo PROC_ERR
                         _retryOnTimeout = False
                         _awaitingAck = True
                     End If
@@ -231,10 +231,10 @@ SendNextPacket:
                     CloseHandle(SerialNative.FileHandle)
                     Exit Do
                 End If
-                ' When _waitingForEvent is True the previous frame is still in ReceiveBuffer, so a
+                ' When _resendBlock is True the previous frame is still in ReceiveBuffer, so a
                 ' retry resends it unchanged without reading the file again or moving the packet
                 ' number.
-                If _waitingForEvent = False Then
+                If _resendBlock = False Then
                     SerialNative.RetryCount = 0
                     ' Block numbers wrap modulo 256 and byte 2 holds the ones' complement. Packet
                     ' 257 is sent as 1 with 254.
@@ -277,7 +277,7 @@ SendNextPacket:
                 ' Clearing the queue first keeps an old reply from being read as the answer to
                 ' this frame.
                 SerialNative.ClearReceiveQueue()
-                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_eventMask - 1))
+                SerialNative.WriteChunks(0, SerialNative.XModemBlockSize + 4 + (_checkByteCount - 1))
 
                 ' Progress counts the block as sent before it is acknowledged.
                 SerialNative.BytesTransferred = BytesSent
@@ -304,7 +304,7 @@ SendNextPacket:
 
                             'Look for an Ack
                             If SerialNative.TxBuffer(0) = &H6 Then
-                                _waitingForEvent = False
+                                _resendBlock = False
                                 SerialNative.PacketNumber = SerialNative.PacketNumber + 1
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.RetryCount = 0
@@ -313,7 +313,7 @@ SendNextPacket:
                                 Exit Do
                                 'Is the other end waiting for us to resend ?
                             ElseIf SerialNative.TxBuffer(0) = &H15 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then
-                                _waitingForEvent = True
+                                _resendBlock = True
                                 If TryRetry() = False Then GoTo PROC_ERR
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
@@ -328,7 +328,7 @@ SendNextPacket:
                             End If
                         End If
                         If _retryOnTimeout = True Then
-                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                 GoTo PROC_ERR
                             Else
                                 _retryOnTimeout = False
@@ -338,12 +338,12 @@ SendNextPacket:
                     Loop
                 Else
                     SerialNative.PacketNumber = SerialNative.PacketNumber + 1
-                    _waitingForEvent = False
+                    _resendBlock = False
                 End If
             Loop
         End If
 
-SendAnotherPacket:
+SendEot:
         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
         ' EOT (4). Any reply other than ACK, or a timeout under the limit, sends EOT again.
@@ -374,18 +374,18 @@ SendAnotherPacket:
                     'Unexpected results ! File Transfer ERROR !!
                     _retryOnTimeout = False
                     _awaitingAck = False
-                    GoTo SendAnotherPacket
+                    GoTo SendEot
                 End If
             End If
 
             If _retryOnTimeout Then
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo PROC_ERR
                 Else
                     _retryOnTimeout = False
                     _awaitingAck = True
                     Sleep(10)
-                    GoTo SendAnotherPacket
+                    GoTo SendEot
                 End If
             End If
         Loop

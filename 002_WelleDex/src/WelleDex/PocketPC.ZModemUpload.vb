@@ -11,7 +11,7 @@ Partial Public Class PocketPC
     ''' Any runtime error in this method jumps to XErr, which releases the transfer, so every exit
     ''' path ends in either ReleaseTransfer or FinishTransfer.
     ''' </summary>
-    Private Sub RunTransfer2()
+    Private Sub ZModemSend()
         On Error GoTo XErr
         Dim word, readCount, ackWindow, reply As Integer
         If SerialNative.StopRequested Then GoTo XErr
@@ -23,7 +23,7 @@ Handshake:
         Do
             SerialNative.ReceiveBuffer(0) = 114
             SerialNative.ReceiveBuffer(1) = 122
-            SerialNative.ReceiveBuffer(2) = 13
+            SerialNative.ReceiveBuffer(2) = SerialNative.CarriageReturn
             SerialNative.WriteChunks(0, 3)
             SerialNative.TransmitCommand = 0
             SerialPortDriver.SplitWord(0)
@@ -40,9 +40,9 @@ Handshake:
                     Exit Do
                 End If
                 If _retryOnTimeout Then
-                    ' Gives up once the timeout count reaches six per block, e.g. with
-                    ' _totalBlocks = 2 the transfer aborts at 12 ticks.
-                    If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                    ' Gives up once the timeout count reaches six times _timeoutTenths, e.g. with
+                    ' _timeoutTenths = 2 the transfer aborts at 12 ticks.
+                    If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                         GoTo XErr
                     End If
                     _retryOnTimeout = False
@@ -137,7 +137,7 @@ NextFile:
                     GoTo Finish
             End Select
             If _retryOnTimeout Then
-                If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                     GoTo XErr
                 End If
                 _retryOnTimeout = False
@@ -148,19 +148,19 @@ FileResume:
         SerialNative.TimeoutTicks = 0
         _retryOnTimeout = False
         _awaitingAck = False
-        _fileHandle = SerialPortDriver.ComposeWord()
+        _startOffset = SerialPortDriver.ComposeWord()
         ' The first resume offset is kept so later resumes can compute progress relative to it.
-        _bytesTransferred = _fileHandle
+        _firstOffset = _startOffset
 ResumeAt:
         Do
-            _currentOffset = _fileHandle
+            _currentOffset = _startOffset
             SerialNative.TransmitCommand = 10
             SerialPortDriver.SplitWord(_currentOffset)
             SerialPortDriver.SendIdentifyFrame()
             SerialNative.BlockCount = 0
             _bytesSent = 0
             ' Moves the file position to the resume offset, counted from the start of the file.
-            SetFilePointer(SerialNative.FileHandle, _fileHandle, 0, 0)
+            SetFilePointer(SerialNative.FileHandle, _startOffset, 0, 0)
             If ackWindow = 0 Then
                 SerialNative.ClearReceiveQueue()
             End If
@@ -210,12 +210,12 @@ SendBlock:
                             Exit Sub
                         End If
                         Sleep(10)
-                        If ackWindow = 0 And _portOpen Then
+                        If ackWindow = 0 And _slowMode Then
                             Sleep(500)
                         End If
                         reply = SerialPortDriver.ReceiveFrame()
                         If _retryOnTimeout Then
-                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                 GoTo XErr
                             End If
                             _retryOnTimeout = False
@@ -243,7 +243,7 @@ SendBlock:
                         End If
                         reply = SerialPortDriver.ReceiveFrame()
                         If _retryOnTimeout Then
-                            If SerialNative.TimeoutTicks / _totalBlocks >= 6 Then
+                            If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then
                                 GoTo XErr
                             End If
                             _retryOnTimeout = False
@@ -273,11 +273,11 @@ SendBlock:
                     Sleep(10)
                     reply = SerialPortDriver.ReceiveFrame()
                     If SerialNative.ReceivedCommand = 9 Then
-                        _fileHandle = SerialPortDriver.ComposeWord()
+                        _startOffset = SerialPortDriver.ComposeWord()
                         ' Progress is measured from the first resume offset and clamped at zero.
                         ' For example, a first resume at 2048 followed by a request for 1024 gives
                         ' -1024, which is stored as 0.
-                        SerialNative.BytesTransferred = _fileHandle - _bytesTransferred
+                        SerialNative.BytesTransferred = _startOffset - _firstOffset
                         If SerialNative.BytesTransferred < 0 Then
                             SerialNative.BytesTransferred = 0
                         End If

@@ -12,20 +12,20 @@ Partial Public Class PocketPC
 
 
     Private _isKeyAccepted As Boolean = False
-    Private _overlappedEnabled As Boolean
-    Private _flushOnClose As Boolean
-    Private _commEventsEnabled As Boolean
+    Private _stopStatusPoll As Boolean
+    Private _stopTimeoutLoop As Boolean
+    Private _statusPollPending As Boolean
 
     ''' <summary>
     ''' Holds TimeOutInterval in tenths. The initial 50 corresponds to an interval of 5.
     ''' </summary>
-    Private _totalBlocks As Integer = 50
+    Private _timeoutTenths As Integer = 50
     ''' <summary>
     ''' VB string literals do not escape backslashes, so this path holds two backslash characters.
     ''' </summary>
     Private Const DataFolderPath As String = "System Data\\USB NC"
     Private _baudRateValue As Integer = 9600
-    Private _portOpen As Boolean
+    Private _slowMode As Boolean
     Private _dataBitsValue As enumDataBits = enumDataBits.db8Bits
     Private _flowControlValue As enumFlowControl = enumFlowControl.fcNone
     Private _inputBufferSize As Integer
@@ -34,10 +34,10 @@ Partial Public Class PocketPC
     Private _portName As String = Messages.GetString(1524)
     Private _stopBitsValue As enumStopBits = enumStopBits.sb1Bit
 
-    Private _dataReady As Boolean
+    Private _portOpenValue As Boolean
     Private _availableCount As Integer
-    Private _xonChar As Byte = 19
-    Private _xoffChar As Byte = 17
+    Private _xoffChar As Byte = 19
+    Private _xonChar As Byte = 17
     Private _readTimeoutMs As Integer
     Private _writeTimeoutMs As Integer
     Private _statusWord As Short
@@ -48,43 +48,43 @@ Partial Public Class PocketPC
     Private _currentAction As enumAction
     Private _activeProtocol As enumProtocol
     Private _lastMessage As String
-    Private _transferInProgress As Boolean
-    Private _readRequested As Boolean
+    Private _xferStartValue As Boolean
+    Private _xferStopValue As Boolean
     Private _writeRequested As Boolean
     Private _threadRunning As Boolean
-    Private _disposing As Boolean
+    Private _workDirExists As Boolean
     Private _eventHandle As Integer
     Private _eventSignaled As Boolean
 
-    Private _fileHandle As Integer
+    Private _startOffset As Integer
     Private _currentOffset As Integer
-    Private _bytesTransferred As Integer
-    Private _waitingForEvent As Boolean
-    Private _eventMask As Integer
-    Private _portReady As Boolean
-    Private _retryCount As Integer
-    Private _lastError As Integer
-    Private _xonLimit As Byte
-    Private _xoffLimit As Byte
-    Private _pollIntervalMs As Integer
+    Private _firstOffset As Integer
+    Private _resendBlock As Boolean
+    Private _checkByteCount As Integer
+    Private _blockPending As Boolean
+    Private _lastBlockNumber As Integer
+    Private _pendingBlockLength As Integer
+    Private _smallBlockHeader As Byte
+    Private _largeBlockHeader As Byte
+    Private _readCount As Integer
     Private _rtsHandshake As Boolean
-    Private _readLength As Integer
+    Private _totalBytesReceived As Integer
     Private _bytesSent As Integer
     Private _workerThread As System.Threading.Thread
-    Private _writeThread As System.Threading.Thread
-    Private _eventThread As System.Threading.Thread
+    Private _statusThread As System.Threading.Thread
+    Private _timeoutThread As System.Threading.Thread
     Private _readerStopped As Boolean
 
-    Private _writerStopped As Boolean
-    Private _inputLocked As Boolean
+    Private _timeoutLoopStarted As Boolean
+    Private _pollAllowed As Boolean
     Private _awaitingAck As Boolean
     Private _retryOnTimeout As Boolean
-    Private _modemStatusChanged As Boolean
-    Private _carrierActive As Boolean
+    Private _cdOn As Boolean
+    Private _ctsOn As Boolean
 
-    Private _breakActive As Boolean
+    Private _dsrOn As Boolean
 
-    Private _commReady As Boolean
+    Private _ringOn As Boolean
 
 #End Region
 
@@ -219,11 +219,11 @@ Partial Public Class PocketPC
 
     Public Sub New()
 
-        ' The port starts with overlapped I/O and comm events enabled, and the output is not
-        ' flushed on close.
-        _flushOnClose = False
-        _overlappedEnabled = True
-        _commEventsEnabled = True
+        ' The timeout loop may run, and the status poll is stopped until the first open starts
+        ' it.
+        _stopTimeoutLoop = False
+        _stopStatusPoll = True
+        _statusPollPending = True
 
     End Sub
 
@@ -238,7 +238,7 @@ Partial Public Class PocketPC
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' Returns 1 when bit 128 of the status word is set, whatever other lines are on. Any
             ' exception raised on the way yields 0 through the handler below.
-            If (modemStatus And 128) = 128 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemRlsdOn) = SerialNative.ModemRlsdOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -251,7 +251,7 @@ ErrorHandler:
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same bit test as CDStatus applies here, with 64.
-            If (modemStatus And 64) = 64 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemRingOn) = SerialNative.ModemRingOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -264,7 +264,7 @@ ErrorHandler:
             Dim modemStatus, result As Integer
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same bit test applies here, with 32.
-            If (modemStatus And 32) = 32 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemDsrOn) = SerialNative.ModemDsrOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -278,7 +278,7 @@ ErrorHandler:
             result = GetCommModemStatus(SerialNative.PortHandle, modemStatus)
             ' The same bit test applies here, with 16. The result is narrowed to Short for
             ' this property.
-            If (modemStatus And 16) = 16 Then Return 1 Else Return 0
+            If (modemStatus And SerialNative.ModemCtsOn) = SerialNative.ModemCtsOn Then Return 1 Else Return 0
 ErrorHandler:
             Return 0
         End Get
@@ -289,12 +289,12 @@ ErrorHandler:
     <DefaultValueAttribute(0)>
     Public ReadOnly Property AvailDataCount() As Integer
         Get
-            ' _inputLocked stays False while the queue is queried and is set back to True
+            ' _pollAllowed stays False while the queue is queried and is set back to True
             ' afterwards. The other buffer members follow the same pattern.
-            _inputLocked = False
+            _pollAllowed = False
             ' The count is cached in _availableCount, which InputData also overwrites.
             _availableCount = SerialNative.GetInputQueueLength()
-            _inputLocked = True
+            _pollAllowed = True
             Return _availableCount
         End Get
     End Property
@@ -315,15 +315,15 @@ ErrorHandler:
         Get
             ' The setting is stored in tenths, so integer division returns the whole value. For
             ' example, 5 is stored as 50 and reads back as 5.
-            Return _totalBlocks \ 10
+            Return _timeoutTenths \ 10
         End Get
         Set(ByVal value As Integer)
             ' Zero or a negative value is replaced by the floor of 10, which reads back as 1. A
             ' value above Integer.MaxValue \ 10 overflows the multiplication and throws.
             If value < 1 Then
-                _totalBlocks = 10
+                _timeoutTenths = 10
             Else
-                _totalBlocks = value * 10
+                _timeoutTenths = value * 10
             End If
         End Set
     End Property
@@ -378,10 +378,10 @@ ErrorHandler:
             ' closed, the count is 0 and this empty array is what the caller gets.
             Dim data(_availableCount - 1) As Byte
             If SerialNative.IsPortOpen Then
-                _inputLocked = False
+                _pollAllowed = False
                 ' The array read from the port replaces the one allocated above.
                 data = SerialNative.ReadBytes(_availableCount)
-                _inputLocked = True
+                _pollAllowed = True
             End If
             Return data
         End Get
@@ -403,9 +403,9 @@ ErrorHandler:
                 ' The bytes are written straight from value, so any length goes out and
                 ' SerialNative.ReceiveBuffer keeps what it holds.
                 Dim written As Integer
-                _inputLocked = False
+                _pollAllowed = False
                 SerialNative.WriteFile(SerialNative.PortHandle, value, value.Length, written, 0)
-                _inputLocked = True
+                _pollAllowed = True
             End If
         End Set
     End Property
