@@ -32,7 +32,7 @@ KReceiveAgain:
             Select Case SerialNative.State
                 Case 82 'R
                     SerialNative.ReceiveAStep = 0
-                    SerialTransfer.DecodeHeader()
+                    SerialTransfer.ReceivePacket()
                     If SerialNative.StopRequested Then GoTo TransExit
                     ' Packet types are ASCII codes: 83 'S', 69 'E', 78 'N', 66 'B', 70 'F', 68
                     ' 'D', 90 'Z', 65 'A', and 89 'Y' is the ACK sent back.
@@ -40,7 +40,7 @@ KReceiveAgain:
                         SerialTransfer.ReadHeaderBytes()
                         SerialTransfer.NormalizeFlags()
                         SerialTransfer.WriteHeaderBytes()
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, SerialNative.DataLength)
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, SerialNative.DataLength)
                         m_bCountTimeout = False
                         SerialNative.State = 70 'F
                         GoTo KReceiveAgain
@@ -63,7 +63,7 @@ KReceiveAgain:
                         End If
                     End If
                 Case 70 'F
-                    SerialTransfer.DecodeHeader()
+                    SerialTransfer.ReceivePacket()
                     If SerialNative.StopRequested Then GoTo TransExit
                     If (SerialNative.PacketType = 70) Then
                         m_bCountTimeout = False
@@ -98,7 +98,7 @@ KReceiveAgain:
                             SerialNative.TransmitBuffer(kt - 1) = CByte(Asc(Mid(SerialNative.binaryReceiveFile, kt, 1)))
                         Next
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, Len(SerialNative.binaryReceiveFile))
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, Len(SerialNative.binaryReceiveFile))
                         SerialNative.State = 68 'D
                         GoTo KReceiveAgain
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
@@ -113,17 +113,17 @@ KReceiveAgain:
                         m_bCountTimeout = True
                     End If
                 Case 68 'D
-                    SerialTransfer.DecodeHeader()
+                    SerialTransfer.ReceivePacket()
                     If SerialNative.StopRequested Then GoTo TransExit
                     If (SerialNative.PacketType = 68) Then
                         m_bCountTimeout = False
                         SerialTransfer.WriteEncodedOutput()
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                         RaiseEvent OneBlockDone()
                         GoTo KReceiveAgain
                     ElseIf (SerialNative.PacketType = 90) Then
                         m_bCountTimeout = False
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                         CloseHandle(SerialNative.FileHandle)
                         ' Marked closed, so a later close does not hit a reused handle.
                         SerialNative.FileHandle = -1
@@ -131,7 +131,7 @@ KReceiveAgain:
                         SerialNative.State = 90 'Z
                         GoTo KReceiveAgain
                     ElseIf (SerialNative.PacketType = 65) Then
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                         GoTo KReceiveAgain
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
                         If Not CheckErrors() Then GoTo TransExit
@@ -145,7 +145,7 @@ KReceiveAgain:
                         m_bCountTimeout = True
                     End If
                 Case 90 'Z
-                    SerialTransfer.DecodeHeader()
+                    SerialTransfer.ReceivePacket()
                     If SerialNative.StopRequested Then GoTo TransExit
                     If (SerialNative.PacketType = 70) Then
                         m_bCountTimeout = False
@@ -162,11 +162,11 @@ KReceiveAgain:
                             RaiseEvent HasError("Can not create file: " & SerialNative.binaryReceiveFile)
                             ' Unlike the F state, a file that cannot be created here sends a type
                             ' 66 packet to the sender before leaving.
-                            SerialTransfer.EncodeHeader(66, SerialNative.ReceiveAStep, 0)
+                            SerialTransfer.SendPacket(66, SerialNative.ReceiveAStep, 0)
                             GoTo TransExit
                         End If
                         RaiseEvent StartFile(SerialNative.binaryReceiveFile)
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                         SerialNative.State = 68 'D
                         GoTo KReceiveAgain
                     ElseIf ((SerialNative.PacketType = 69) Or (SerialNative.PacketType = 78)) Then
@@ -176,7 +176,7 @@ KReceiveAgain:
                     ElseIf (SerialNative.PacketType = 66) Then
                         ' Type 66 ('B') after end of file is the only normal finish; it returns
                         ' directly, so TrThread_Close and AbortTransfer never run here.
-                        SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                        SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                         m_bCountTimeout = False
                         Sleep(100)
                         SerialNative.ClearReceiveQueue()
@@ -218,9 +218,9 @@ TransExit:
         If SerialNative.StopRequested Then
             Select Case m_enumProtocol
                 Case enumProtocol.pXModemChecksum, enumProtocol.pXModemCRC, enumProtocol.pXModem1K, enumProtocol.pYModem, enumProtocol.pYModemG
-                    TableBuilder.InitializeCodeLengths()
+                    TableBuilder.SendCancelSequence()
                 Case enumProtocol.pZModem
-                    SerialPortDriver.SendPreamble()
+                    SerialPortDriver.SendCancelSequence()
                 Case enumProtocol.pKermit
                     SerialTransfer.SendCancelMessage()
             End Select
@@ -266,7 +266,7 @@ TransExit:
             ' Every upload file is checked even after one fails, so the user sees each missing or
             ' empty file.
             For i As Integer = 0 To SerialNative.FileCount - 1
-                Dim f As String = FNTrim & Messages.GetString(110) & SerialNative.ErrorMessages(i)
+                Dim f As String = FNTrim & Messages.GetString(110) & SerialNative.FileList(i)
                 If (Not System.IO.File.Exists(f)) Then
                     GetFilenames = False
                     RaiseEvent HasError("File:" & f & " can not found!")

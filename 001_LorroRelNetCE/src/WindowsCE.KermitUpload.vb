@@ -43,13 +43,13 @@ NextState:
                     SerialTransfer.InitializeDefaults()
                     SerialTransfer.WriteHeaderBytes()
                     SerialNative.ClearReceiveQueue()
-                    SerialTransfer.EncodeHeader(83, SerialNative.SequenceNumber, 10)
+                    SerialTransfer.SendPacket(83, SerialNative.SequenceNumber, 10)
                     Do
                         If SerialNative.StopRequested = True Then
                             TrThread_Close()
                             Exit Sub
                         End If
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested = True Then GoTo StopAll
                         If SerialNative.PacketType = 89 Then
                             SerialNative.TimeoutTicks = 0
@@ -63,10 +63,10 @@ NextState:
                             SerialNative.SequenceNumber = (SerialNative.SequenceNumber + 1) Mod 64
                             SerialNative.State = 70
                             If SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) = False Then
-                                RaiseEvent HasError("Error ID:Could not find File ID in list: " & SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                RaiseEvent HasError("Error ID:Could not find File ID in list: " & SerialNative.FileList(SerialNative.FileIndex))
                                 GoTo StopAll
                             Else
-                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
                             End If
                             GoTo NextState
                         End If
@@ -94,12 +94,12 @@ NextState:
                 Do
                     If SerialNative.StopRequested = True Then GoTo StopAll
                     SerialNative.ClearReceiveQueue()
-                    SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
-                    ' Resends below go through RestoreSavedBuffer: DecodeHeader reuses TransmitBuffer, so
+                    SerialTransfer.SendPacket(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
+                    ' Resends below go through RestoreSavedBuffer: ReceivePacket reuses TransmitBuffer, so
                     ' encoding the header again would send the reply just read in place of the name.
                     Do
                         If SerialNative.StopRequested = True Then GoTo StopAll
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested = True Then GoTo StopAll
                         If SerialNative.PacketType = 89 Then
                             ' A reply of 89 carrying a different block number is taken as out of
@@ -152,14 +152,14 @@ NextState:
                     ' than the following one.
                     SerialTransfer.EncodeBuffer()
                     SerialNative.ClearReceiveQueue()
-                    SerialTransfer.EncodeHeader(68, SerialNative.SequenceNumber, SerialNative.EncodeIndex)
+                    SerialTransfer.SendPacket(68, SerialNative.SequenceNumber, SerialNative.EncodeIndex)
                     ' This total grows each time a block is sent, including resends of the same
                     ' block.
                     SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.BytesConsumed
                     RaiseEvent OneBlockDone()
                     Do
                         If SerialNative.StopRequested = True Then GoTo StopAll
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested = True Then GoTo StopAll
                         If SerialNative.PacketType = 89 Then
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
@@ -180,7 +180,7 @@ NextState:
                             If SerialNative.FileComplete <> 0 Then
                                 SerialNative.State = 90
                                 CloseHandle(SerialNative.FileHandle)
-                                RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
                             End If
                             GoTo NextState
                         End If
@@ -212,13 +212,13 @@ NextState:
                         Exit Sub
                     End If
                     SerialNative.ClearReceiveQueue()
-                    SerialTransfer.EncodeHeader(90, SerialNative.SequenceNumber, 0)
+                    SerialTransfer.SendPacket(90, SerialNative.SequenceNumber, 0)
                     Do
                         If SerialNative.StopRequested = True Then
                             TrThread_Close()
                             Exit Sub
                         End If
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested = True Then GoTo StopAll
                         If SerialNative.PacketType = 89 Then
                             If SerialNative.SequenceNumber <> SerialNative.PacketSequence Then
@@ -239,16 +239,16 @@ NextState:
                                 SerialNative.TimeoutTicks = 0
                                 SerialNative.BytesTransferred = 0
                                 If SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) = False Then
-                                    RaiseEvent HasError("Error ID:Could not find File ID in list: " & SerialNative.WorkDir & ", New =" & SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                    RaiseEvent HasError("Error ID:Could not find File ID in list: " & SerialNative.WorkDir & ", New =" & SerialNative.FileList(SerialNative.FileIndex))
                                     GoTo StopAll
                                 Else
-                                    RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                    RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
                                 End If
                             Else
                                 ' After the last file, 66 is sent once without waiting for a
                                 ' reply. The thread then ends normally through FinishTransfer
                                 ' instead of TrThread_Close.
-                                SerialTransfer.EncodeHeader(66, SerialNative.SequenceNumber, 0)
+                                SerialTransfer.SendPacket(66, SerialNative.SequenceNumber, 0)
                                 m_bCountTimeout = False
                                 SerialNative.TransferInProgress = False
                                 m_XferThread = Nothing

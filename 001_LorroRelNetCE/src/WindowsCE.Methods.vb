@@ -64,7 +64,7 @@ WorkDirErr:
         If (m_enumProtocol = enumProtocol.pXModemChecksum Or m_enumProtocol = enumProtocol.pXModemCRC Or m_enumProtocol = enumProtocol.pXModem1K) And SerialNative.FileCount >= 1 Then
             RaiseEvent HasError(Messages.GetString(361))
         Else
-            SerialNative.ErrorMessages(SerialNative.FileCount) = FileName
+            SerialNative.FileList(SerialNative.FileCount) = FileName
             SerialNative.FileCount = SerialNative.FileCount + 1
         End If
     End Sub

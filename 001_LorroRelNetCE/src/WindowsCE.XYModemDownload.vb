@@ -170,28 +170,28 @@ Xmodem_init:
 
             ' Only the lead byte is read here; the loop below reads the rest of the block clamped.
             read_count = 1
-            SerialNative.WriteBuffer(read_count) 'move incoming data to buffer
+            SerialNative.FillRxBuffer(read_count) 'move incoming data to buffer
 
             '======================================================================
 
-            If SerialNative.TxBuffer(0) = CAN Then 'first byte is CAN
+            If SerialNative.RxBuffer(0) = CAN Then 'first byte is CAN
                 ' A single CAN is not enough. Five more bytes are taken, and only five CAN bytes
                 ' in a row stop the reception.
-                SerialNative.WriteBuffer(5) 'get 5 bytes
+                SerialNative.FillRxBuffer(5) 'get 5 bytes
 
                 'sender must send five consecutive CAN characters to abort transmission
-                If SerialNative.TxBuffer(0) = CAN And SerialNative.TxBuffer(1) = CAN And SerialNative.TxBuffer(2) = CAN And SerialNative.TxBuffer(3) = CAN And SerialNative.TxBuffer(4) = CAN Then
+                If SerialNative.RxBuffer(0) = CAN And SerialNative.RxBuffer(1) = CAN And SerialNative.RxBuffer(2) = CAN And SerialNative.RxBuffer(3) = CAN And SerialNative.RxBuffer(4) = CAN Then
                     SerialNative.TransferInProgress = False
                     TrThread_Close()
                     Exit Sub 'file receiving stop
                 End If
 
-            ElseIf SerialNative.TxBuffer(0) = EOT Then 'end of file
+            ElseIf SerialNative.RxBuffer(0) = EOT Then 'end of file
                 ' Only a block marked ready is still unwritten: a resent duplicate was written once
                 ' already, and a header (an empty file) is no data.
                 If buffer_nonempty Then
                     ' Length of the final block without its padding, derived from the full block size.
-                    bytes_received = CInt(TableBuilder.FindLastNonMarker(block_length))
+                    bytes_received = CInt(TableBuilder.UnpaddedLength(block_length))
 
                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred 'monitoring stat
                     SerialNative.WriteBlocks(3, bytes_received) 'last block without padding
@@ -242,12 +242,12 @@ Xmodem_init:
                 cb_block_nr = 0
                 SerialNative.intReceivedBlocks = 0 'monitoring stat
 
-            ElseIf SerialNative.TxBuffer(0) = START_CHAR_128 Or SerialNative.TxBuffer(0) = START_CHAR_1K Then ' = SOH or STX
+            ElseIf SerialNative.RxBuffer(0) = START_CHAR_128 Or SerialNative.RxBuffer(0) = START_CHAR_1K Then ' = SOH or STX
 
                 ' SOH (1) means a 128-byte packet and STX (2) a 1024-byte one. In checksum and CRC
                 ' XModem, START_CHAR_128 and START_CHAR_1K are both 1, so only SOH is accepted
                 ' there.
-                If SerialNative.TxBuffer(0) = 1 Then
+                If SerialNative.RxBuffer(0) = 1 Then
                     SerialNative.XModemBlockSize = 128
                 Else
                     SerialNative.XModemBlockSize = 1024
@@ -255,7 +255,7 @@ Xmodem_init:
 
                 ' Data is written one packet late. A block's bytes go to the file only when the
                 ' next SOH/STX arrives, or at EOT, where the last block is trimmed by
-                ' FindLastNonMarker. TransmitBuffer(1) still holds the previous block's number here because
+                ' UnpaddedLength. TransmitBuffer(1) still holds the previous block's number here because
                 ' TransmitBuffer is refilled only below.
                 If buffer_nonempty Then ' previous block is ready
                     cb_block_nr = SerialNative.TransmitBuffer(1)
@@ -286,7 +286,7 @@ Xmodem_init:
                     'TransmitBuffer are data in  PACKET SIZE + CHECKSUM
                     'checksum can by cyclic or simple
                     For j = 0 To read_count - 1
-                        SerialNative.TransmitBuffer(i) = SerialNative.TxBuffer(j)
+                        SerialNative.TransmitBuffer(i) = SerialNative.RxBuffer(j)
                         i += 1
                     Next
 
@@ -316,7 +316,7 @@ Xmodem_init:
                             read_count = SerialNative.XModemBlockSize + 4 + CHECK_SIZE - 1 - i
                         End If
 
-                        SerialNative.WriteBuffer(read_count)
+                        SerialNative.FillRxBuffer(read_count)
                     Else
                         retry_nr = retry_nr + 1
 

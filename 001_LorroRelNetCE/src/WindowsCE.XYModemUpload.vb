@@ -80,9 +80,9 @@ WaitForStart:
             Dim AnzChars As Integer
             AnzChars = SerialNative.GetInputQueueLength
             If AnzChars >= 1 Then
-                SerialNative.WriteBuffer(AnzChars)
+                SerialNative.FillRxBuffer(AnzChars)
                 ' Sending begins only when the last byte received is the start character.
-                If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then
+                If SerialNative.RxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then
                     SerialNative.TimeoutTicks = 0
                     m_bTimedOut = False
                     m_bCountTimeout = False
@@ -91,7 +91,7 @@ WaitForStart:
                     ' Five CAN bytes at the end of the input abort the transfer.
                     If AnzChars >= 5 Then
                         ' CAN,CAN,CAN,CAN,CAN
-                        If SerialNative.TxBuffer(AnzChars - 1) = CAN And SerialNative.TxBuffer(AnzChars - 2) = CAN And SerialNative.TxBuffer(AnzChars - 3) = CAN And SerialNative.TxBuffer(AnzChars - 4) = CAN And SerialNative.TxBuffer(AnzChars - 5) = CAN Then
+                        If SerialNative.RxBuffer(AnzChars - 1) = CAN And SerialNative.RxBuffer(AnzChars - 2) = CAN And SerialNative.RxBuffer(AnzChars - 3) = CAN And SerialNative.RxBuffer(AnzChars - 4) = CAN And SerialNative.RxBuffer(AnzChars - 5) = CAN Then
                             ' Sendebreak
                             '------------------------------------------------------------------------------- Sequenz CAN
                             SerialNative.StopRequested = False
@@ -101,7 +101,7 @@ WaitForStart:
                         End If
                     Else
                         '------------------------------------------------------------------------------- Protokollumschaltung
-                        If SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pYModemG) Then
+                        If SerialNative.RxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pYModemG) Then
                             m_enumProtocol = enumProtocol.pYModem
                             ' 'C' is the start byte from now on, as in YModem.
                             SerialNative.SingleByteToSend = 67
@@ -109,7 +109,7 @@ WaitForStart:
                             m_bTimedOut = False
                             m_bCountTimeout = False
                             Exit Do
-                        ElseIf SerialNative.TxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
+                        ElseIf SerialNative.RxBuffer(AnzChars - 1) = 67 And (m_enumProtocol = enumProtocol.pXModemChecksum) Then
                             m_enumProtocol = enumProtocol.pXModem1K
                             SerialNative.XModemBlockSize = 1024
                             CHECK_SIZE = 2
@@ -164,13 +164,13 @@ OpenNextFile:
         Dim AnzTotal As Integer = 0 ' Anzahl Gesamte Bytes
         Dim Ausgabe_Datei As String
 
-        Ausgabe_Datei = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.ErrorMessages(SerialNative.FileIndex)
+        Ausgabe_Datei = SerialNative.WorkDir & Messages.GetString(110) & SerialNative.FileList(SerialNative.FileIndex)
         SerialNative.FileHandle = CreateFile(Ausgabe_Datei, &H80000000, 0, 0, 3, 128, 0)
 
         ' A file that cannot be opened is reported and skipped. If it was the last one, a YModem
         ' batch ends with its closing header and XModem ends in an error.
         If SerialNative.FileHandle = -1 Then
-            RaiseEvent HasError(Messages.GetString(924) & SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent HasError(Messages.GetString(924) & SerialNative.FileList(SerialNative.FileIndex))
 
             SerialNative.FileIndex += 1
             If SerialNative.FileIndex < SerialNative.FileCount Then
@@ -184,9 +184,9 @@ OpenNextFile:
         Else
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHigh)
             SerialNative.CurrentFileSize = SerialNative.FileSizeTotal
-            SerialNative.CurrentFileName = SerialNative.ErrorMessages(SerialNative.FileIndex)
+            SerialNative.CurrentFileName = SerialNative.FileList(SerialNative.FileIndex)
             SerialNative.BytesTransferred = 0
-            RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
             '-------------------------------------------------------------------------------
             ' Senden
             '-------------------------------------------------------------------------------
@@ -210,7 +210,7 @@ OpenNextFile:
                 ' The header data is the file name, a NUL, the size in decimal and a NUL. For
                 ' "A.TXT" of 1500 bytes that is Buffer(3..7), Buffer(8) = 0, Buffer(9..12) and
                 ' Buffer(13) = 0.
-                Dim FileName As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
+                Dim FileName As String = SerialNative.FileList(SerialNative.FileIndex)
                 For ei = 1 To Len(FileName)
                     SerialNative.ReceiveBuffer(2 + ei) = Asc(Mid(FileName, ei, 1))
                 Next
@@ -225,7 +225,7 @@ OpenNextFile:
 
                 ' In that example padding starts at Buffer(14) and runs for 1013 bytes to
                 ' Buffer(1026), the end of the 1024-byte data area.
-                TableBuilder.ResetRange(3 + Len(FileName) + 2 + Len(FSize), 1024 - Len(FileName) - Len(FSize) - 2)
+                TableBuilder.PadRange(3 + Len(FileName) + 2 + Len(FSize), 1024 - Len(FileName) - Len(FSize) - 2)
 
                 SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
@@ -247,8 +247,8 @@ OpenNextFile:
                     Dim AnzChars As Integer
                     AnzChars = SerialNative.GetInputQueueLength
                     If AnzChars >= 1 Then
-                        SerialNative.WriteBuffer(AnzChars)
-                        If SerialNative.TxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then Exit Do
+                        SerialNative.FillRxBuffer(AnzChars)
+                        If SerialNative.RxBuffer(AnzChars - 1) = SerialNative.SingleByteToSend Then Exit Do
                     End If
                     If m_bTimedOut = True Then
                         If SerialNative.TimeoutTicks / 50 >= 6 Then GoTo Err_Syst
@@ -306,7 +306,7 @@ SendBlock:
                     End If
 
                     If BlockBytes < SerialNative.XModemBlockSize Then
-                        TableBuilder.ResetRange(3 + BlockBytes, SerialNative.XModemBlockSize - BlockBytes)
+                        TableBuilder.PadRange(3 + BlockBytes, SerialNative.XModemBlockSize - BlockBytes)
                     End If
 
                     If m_enumProtocol = enumProtocol.pXModemChecksum Then
@@ -367,9 +367,9 @@ SendBlock:
                         Dim AnzChars As Integer
                         AnzChars = SerialNative.GetInputQueueLength
                         If AnzChars >= 1 Then
-                            SerialNative.WriteBuffer(AnzChars)
+                            SerialNative.FillRxBuffer(AnzChars)
                             ' Only the first byte of what arrived is examined.
-                            If SerialNative.TxBuffer(0) = ACK Then
+                            If SerialNative.RxBuffer(0) = ACK Then
                                 m_bResendBlock = False
                                 SerialNative.PacketNumber += 1
                                 SerialNative.TimeoutTicks = 0
@@ -377,7 +377,7 @@ SendBlock:
                                 m_bTimedOut = False
                                 m_bCountTimeout = False
                                 GoTo SendBlock
-                            ElseIf SerialNative.TxBuffer(0) = NAK Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
+                            ElseIf SerialNative.RxBuffer(0) = NAK Or SerialNative.RxBuffer(0) = SerialNative.SingleByteToSend Then ' NAK
                                 m_bResendBlock = True
                                 If Not CheckErrors() Then
                                     GoTo Err_Syst
@@ -385,11 +385,11 @@ SendBlock:
                                 SerialNative.TimeoutTicks = 0
                                 m_bCountTimeout = False
                                 GoTo SendBlock
-                            ElseIf SerialNative.TxBuffer(0) = CAN Then
+                            ElseIf SerialNative.RxBuffer(0) = CAN Then
                                 ' One CAN is not enough: the five bytes read next must all be CAN
                                 ' to abort.
-                                SerialNative.WriteBuffer(5)
-                                If SerialNative.TxBuffer(0) = CAN And SerialNative.TxBuffer(1) = CAN And SerialNative.TxBuffer(2) = CAN And SerialNative.TxBuffer(3) = CAN And SerialNative.TxBuffer(4) = CAN Then
+                                SerialNative.FillRxBuffer(5)
+                                If SerialNative.RxBuffer(0) = CAN And SerialNative.RxBuffer(1) = CAN And SerialNative.RxBuffer(2) = CAN And SerialNative.RxBuffer(3) = CAN And SerialNative.RxBuffer(4) = CAN Then
                                     GoTo Err_Syst
                                     '------------------------------------------------------------------------------- Fehlbedingung
                                 End If
@@ -450,8 +450,8 @@ SendEOT:
             AnzChars = SerialNative.GetInputQueueLength
             If AnzChars >= 1 Then
                 ' Only the reply byte is taken; a start byte right behind the ACK stays for WaitForStart.
-                SerialNative.WriteBuffer(1)
-                If SerialNative.TxBuffer(0) = ACK Then
+                SerialNative.FillRxBuffer(1)
+                If SerialNative.RxBuffer(0) = ACK Then
                     SerialNative.TimeoutTicks = 0
                     m_bTimedOut = False
                     m_bCountTimeout = False
@@ -484,7 +484,7 @@ SendEOT:
             Exit Sub
         End If
         Call CloseHandle(SerialNative.FileHandle)
-        RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+        RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
         '-------------------------------------------------------------------------------
 
         If SerialNative.StopRequested Then
@@ -502,7 +502,7 @@ SendEOT:
         '-------------------------------------------------------------------------------
 BatchEnd:
         If (m_enumProtocol = enumProtocol.pYModem Or m_enumProtocol = enumProtocol.pYModemG) Then
-            TableBuilder.InitializeTables()
+            TableBuilder.SendEndOfBatch()
 
         End If
 

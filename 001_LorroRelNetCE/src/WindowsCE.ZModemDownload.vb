@@ -87,10 +87,10 @@ Partial Public Class WindowsCE
                             If SerialNative.UseChecksum Then
                                 BlockResult = SerialPortDriver.ReadFrameWithChecksum()
                             Else
-                                BlockResult = SerialPortDriver.ReadRawFrame()
+                                BlockResult = SerialPortDriver.ReadPayloadFrame()
                             End If
                             If BlockResult = 363 Then
-                                SerialPortDriver.ParsePortName()
+                                SerialPortDriver.ParseFileHeader()
                                 SerialNative.binaryReceiveFile = SerialNative.FilePath
                                 If Not StaysInsideDataFolder(SerialNative.FilePath) Then
                                     RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
@@ -123,13 +123,13 @@ Partial Public Class WindowsCE
                                 If SerialNative.UseChecksum Then
                                     BlockResult = SerialPortDriver.ReadFrameWithChecksum()
                                 Else
-                                    BlockResult = SerialPortDriver.ReadRawFrame()
+                                    BlockResult = SerialPortDriver.ReadPayloadFrame()
                                 End If
                                 If SerialNative.StopRequested Then GoTo GOTO_QUIT
                                 If BlockResult = 361 Then
                                     m_bCountTimeout = False
                                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-                                    SerialPortDriver.StartWrite()
+                                    SerialPortDriver.WriteReceivedBlock()
                                     BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
                                     SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()
@@ -138,7 +138,7 @@ Partial Public Class WindowsCE
                                 ElseIf BlockResult = 363 Then
                                     m_bCountTimeout = False
                                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-                                    SerialPortDriver.StartWrite()
+                                    SerialPortDriver.WriteReceivedBlock()
                                     BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
                                     SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()
@@ -149,7 +149,7 @@ Partial Public Class WindowsCE
                                 ElseIf BlockResult = 360 Then
                                     m_bCountTimeout = False
                                     SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-                                    SerialPortDriver.StartWrite()
+                                    SerialPortDriver.WriteReceivedBlock()
                                     BytesReceived = BytesReceived + SerialNative.ReceivedByteCount
                                     SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.ReceivedByteCount
                                     RaiseEvent OneBlockDone()

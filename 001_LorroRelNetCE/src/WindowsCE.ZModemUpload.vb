@@ -122,14 +122,14 @@ LOOPTOSENDTHEWHOLEFILE:
         SerialNative.TransmitCommand = 4
         SerialPortDriver.SplitWord(0)
         SerialNative.HeaderBytes(3) = 1
-        SerialPortDriver.SendIdentifyFrame()
+        SerialPortDriver.SendBinaryFrame()
 
         If Not SerialPortDriver.OpenPort(SerialNative.FileIndex) Then
-            RaiseEvent HasError("Non riesco a leggere il file passato dal doit " & SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent HasError("Non riesco a leggere il file passato dal doit " & SerialNative.FileList(SerialNative.FileIndex))
             GoTo ERRFINE
         End If
 
-        RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+        RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
 
         SerialNative.ConfirmCode = 107
         SerialNative.ClearReceiveQueue()
@@ -185,7 +185,7 @@ L_RESTARTOFFSET:
             OffsetPointer = StartOffset
             SerialNative.TransmitCommand = 10
             SerialPortDriver.SplitWord(OffsetPointer)
-            SerialPortDriver.SendIdentifyFrame()
+            SerialPortDriver.SendBinaryFrame()
             SerialNative.BlockCount = 0
             BytesSincePause = 0
             ' Move method 0 seeks from the start of the file. Only the low 32 bits of the offset
@@ -299,7 +299,7 @@ LOOPTOSENDTHEWHOLEFILE2:
                                 m_bCountTimeout = False
                                 SerialNative.TransmitCommand = 10
                                 SerialPortDriver.SplitWord(OffsetPointer)
-                                SerialPortDriver.SendIdentifyFrame()
+                                SerialPortDriver.SendBinaryFrame()
                                 GoTo LOOPTOSENDTHEWHOLEFILE2
                             End If
                             Sleep(100)
@@ -336,7 +336,7 @@ LOOPTOSENDTHEWHOLEFILE2:
         ' goes straight to the closing exchange.
         If SerialNative.ConfirmCode = 104 Then
             CloseHandle(SerialNative.FileHandle)
-            RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
 
             SerialNative.FileIndex = SerialNative.FileIndex + 1
             If SerialNative.FileIndex < SerialNative.FileCount Then
@@ -352,7 +352,7 @@ FATTO:
         m_bCountTimeout = False
 
         CloseHandle(SerialNative.FileHandle)
-        RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+        RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
 
         SerialNative.FileIndex = SerialNative.FileIndex + 1
         If SerialNative.FileIndex < SerialNative.FileCount Then

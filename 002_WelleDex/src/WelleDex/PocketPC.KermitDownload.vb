@@ -52,7 +52,7 @@ Partial Public Class PocketPC
                 Select Case SerialNative.State
                     Case 82 ' = "R"
                         SerialNative.ReceiveAStep = 0
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         ' StopRequested is read again after every decode, so a stop requested during the
                         ' decode ends the transfer before the decoded header is acted on.
                         If SerialNative.StopRequested Then
@@ -66,7 +66,7 @@ Partial Public Class PocketPC
                                 SerialTransfer.WriteHeaderBytes()
                                 ' Header fields are read, normalized and written back before the
                                 ' reply, then the machine waits for an F header.
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, SerialNative.DataLength)
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, SerialNative.DataLength)
                                 _awaitingAck = False
                                 SerialNative.State = 70
                                 Continue Do
@@ -95,7 +95,7 @@ Partial Public Class PocketPC
                                 End If
                         End Select
                     Case 70 ' = "F"
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
@@ -138,7 +138,7 @@ Partial Public Class PocketPC
                                 ' Clears the receive queue so bytes left from before this reply
                                 ' are not decoded as the next header.
                                 SerialNative.ClearReceiveQueue()
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, Len(SerialNative.binaryReceiveFile))
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, Len(SerialNative.binaryReceiveFile))
                                 SerialNative.State = 68
                                 Continue Do
                             Case 69, 78 'E or N
@@ -162,7 +162,7 @@ Partial Public Class PocketPC
                                 End If
                         End Select
                     Case 68 ' = "D"
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
@@ -171,12 +171,12 @@ Partial Public Class PocketPC
                             Case 68
                                 _awaitingAck = False
                                 SerialTransfer.WriteEncodedOutput()
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                                 RaiseEvent OneBlockDone()
                                 Continue Do
                             Case 90
                                 _awaitingAck = False
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                                 CloseHandle(SerialNative.FileHandle)
                                 ' Marked closed, so a later close does not hit a reused handle.
                                 SerialNative.FileHandle = SerialNative.InvalidHandleValue
@@ -184,7 +184,7 @@ Partial Public Class PocketPC
                                 SerialNative.State = 90
                                 Continue Do
                             Case 65
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                                 Continue Do
                             Case 69, 78 'E or N
                                 If Not TryRetry() Then
@@ -207,7 +207,7 @@ Partial Public Class PocketPC
                                 End If
                         End Select
                     Case 90 ' = "Z"
-                        SerialTransfer.DecodeHeader()
+                        SerialTransfer.ReceivePacket()
                         If SerialNative.StopRequested Then
                             ReleaseTransfer()
                             Exit Sub
@@ -230,13 +230,13 @@ Partial Public Class PocketPC
                                     RaiseEvent HasError(Messages.GetString(873) & SerialNative.binaryReceiveFile)
                                     ' Unlike the F state, this one answers with a 66 header before
                                     ' giving up on a file it could not create.
-                                    SerialTransfer.EncodeHeader(66, SerialNative.ReceiveAStep, 0)
+                                    SerialTransfer.SendPacket(66, SerialNative.ReceiveAStep, 0)
                                     ReleaseTransfer()
                                     Exit Sub
                                 End If
 
                                 RaiseEvent StartFile(SerialNative.binaryReceiveFile)
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                                 SerialNative.State = 68
                                 Continue Do
                             Case 69, 78 'E or N
@@ -250,7 +250,7 @@ Partial Public Class PocketPC
                             ' FinishTransfer, unlike the other states, where 66 aborts through
                             ' ReleaseTransfer.
                             Case 66 ' = "B"
-                                SerialTransfer.EncodeHeader(89, SerialNative.PacketSequence, 0)
+                                SerialTransfer.SendPacket(89, SerialNative.PacketSequence, 0)
                                 _awaitingAck = False
                                 ' The pause lets bytes still arriving after the final reply be
                                 ' flushed below instead of being read by a later transfer.
@@ -324,9 +324,9 @@ Partial Public Class PocketPC
         On Error GoTo Release
         If SerialNative.StopRequested Then
             If _activeProtocol = enumProtocol.pXModemChecksum Or _activeProtocol = enumProtocol.pXModemCRC Or _activeProtocol = enumProtocol.pXModem1K Or _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
-                TableBuilder.InitializeCodeLengths()
+                TableBuilder.SendCancelSequence()
             ElseIf _activeProtocol = enumProtocol.pZModem Then
-                SerialPortDriver.SendPreamble()
+                SerialPortDriver.SendCancelSequence()
             ElseIf _activeProtocol = enumProtocol.pKermit Then
                 SerialTransfer.SendCancelMessage()
             End If
@@ -379,7 +379,7 @@ Release:
         End If
         If _currentAction = enumAction.aUpload Then
             For i = 0 To SerialNative.FileCount - 1
-                Dim strFilePath As String = strTempPath & Messages.GetString(1) & SerialNative.ErrorMessages(i)
+                Dim strFilePath As String = strTempPath & Messages.GetString(1) & SerialNative.FileList(i)
                 If Not File.Exists(strFilePath) Then
                     ValidateTransfer = False
                     RaiseEvent HasError(Messages.GetString(1306) & strFilePath & Messages.GetString(1271))

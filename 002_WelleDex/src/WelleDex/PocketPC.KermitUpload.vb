@@ -60,13 +60,13 @@ SendInit:
                         SerialTransfer.WriteHeaderBytes()
                         SerialNative.ClearReceiveQueue()
                         ' The announcement always carries 10 as its value.
-                        SerialTransfer.EncodeHeader(83, SerialNative.SequenceNumber, 10)
+                        SerialTransfer.SendPacket(83, SerialNative.SequenceNumber, 10)
                         While True
                             If SerialNative.StopRequested Then
                                 ReleaseTransfer()
                                 Exit Sub
                             End If
-                            SerialTransfer.DecodeHeader()
+                            SerialTransfer.ReceivePacket()
                             If SerialNative.StopRequested Then GoTo EndSub
                             ' An accepted announcement opens file 0 before the header is sent. If
                             ' the open fails, HasError is raised and the session ends.
@@ -81,10 +81,10 @@ SendInit:
                                 SerialNative.State = 70
 
                                 If Not SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) Then
-                                    RaiseEvent HasError(Messages.GetString(813) & SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                    RaiseEvent HasError(Messages.GetString(813) & SerialNative.FileList(SerialNative.FileIndex))
                                     GoTo EndSub
                                 End If
-                                RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
                                 GoTo NextState
                             End If
                             ' Here a negative reply resends the announcement without going through
@@ -120,12 +120,12 @@ SendFileHeader:
                     While True
                         If SerialNative.StopRequested Then GoTo EndSub
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
-                        ' Resends below go through RestoreSavedBuffer: DecodeHeader reuses TransmitBuffer, so
+                        SerialTransfer.SendPacket(70, SerialNative.SequenceNumber, SerialNative.EncodedLength)
+                        ' Resends below go through RestoreSavedBuffer: ReceivePacket reuses TransmitBuffer, so
                         ' encoding the header again would send the reply just read in place of the name.
                         While True
                             If SerialNative.StopRequested Then GoTo EndSub
-                            SerialTransfer.DecodeHeader()
+                            SerialTransfer.ReceivePacket()
                             If SerialNative.StopRequested Then GoTo EndSub
 
                             If SerialNative.PacketType = 89 Then
@@ -184,14 +184,14 @@ SendData:
                         ' and BlockBytes below describe this block.
                         SerialTransfer.EncodeBuffer()
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(68, SerialNative.SequenceNumber, SerialNative.EncodeIndex)
+                        SerialTransfer.SendPacket(68, SerialNative.SequenceNumber, SerialNative.EncodeIndex)
                         ' The byte count and OneBlockDone are updated when a block is sent, before
                         ' it is acknowledged.
                         SerialNative.BytesTransferred = SerialNative.BytesTransferred + SerialNative.BytesConsumed
                         RaiseEvent OneBlockDone()
                         While True
                             If SerialNative.StopRequested Then GoTo EndSub
-                            SerialTransfer.DecodeHeader()
+                            SerialTransfer.ReceivePacket()
                             If SerialNative.StopRequested Then GoTo EndSub
 
                             If SerialNative.PacketType = 89 Then
@@ -215,7 +215,7 @@ SendData:
                                     ' On the normal path the file handle is closed only here,
                                     ' after the last block is acknowledged.
                                     CloseHandle(SerialNative.FileHandle)
-                                    RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                    RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
                                 End If
                                 GoTo NextState
                             End If
@@ -258,13 +258,13 @@ SendEndOfFile:
                             Exit Sub
                         End If
                         SerialNative.ClearReceiveQueue()
-                        SerialTransfer.EncodeHeader(90, SerialNative.SequenceNumber, 0)
+                        SerialTransfer.SendPacket(90, SerialNative.SequenceNumber, 0)
                         While True
                             If SerialNative.StopRequested Then
                                 ReleaseTransfer()
                                 Exit Sub
                             End If
-                            SerialTransfer.DecodeHeader()
+                            SerialTransfer.ReceivePacket()
                             If SerialNative.StopRequested Then GoTo EndSub
 
                             If SerialNative.PacketType = 89 Then
@@ -286,15 +286,15 @@ SendEndOfFile:
                                     SerialNative.TimeoutTicks = 0
                                     SerialNative.BytesTransferred = 0
                                     If Not SerialTransfer.OpenFileForTransfer(SerialNative.FileIndex) Then
-                                        RaiseEvent HasError(Messages.GetString(813) & SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                        RaiseEvent HasError(Messages.GetString(813) & SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FileList(SerialNative.FileIndex))
                                         GoTo EndSub
                                     End If
-                                    RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                                    RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
                                 Else
                                     ' After the last file the closing 66 is sent without waiting
                                     ' for a reply. The success path then returns without calling
                                     ' ReleaseTransfer.
-                                    SerialTransfer.EncodeHeader(66, SerialNative.SequenceNumber, 0)
+                                    SerialTransfer.SendPacket(66, SerialNative.SequenceNumber, 0)
                                     _awaitingAck = False
                                     SerialNative.TransferInProgress = False
                                     _workerThread = Nothing

@@ -204,8 +204,8 @@ ErrorHandler:
             If Not HasErrorEvent Is Nothing Then HasErrorEvent.Invoke(Messages.GetString(252))
             Exit Sub
         End If
-        ' The file list is stored in SerialNative.ErrorMessages, indexed by the current count.
-        SerialNative.ErrorMessages(SerialNative.FileCount) = FileName
+        ' The file list is stored in SerialNative.FileList, indexed by the current count.
+        SerialNative.FileList(SerialNative.FileCount) = FileName
         SerialNative.FileCount += 1
     End Sub
 

@@ -142,20 +142,20 @@ NextPacket:
         End If
         ' Only the lead byte is read here; the loop below reads the rest of the block clamped.
         _readCount = 1
-        SerialNative.WriteBuffer(_readCount)
+        SerialNative.FillRxBuffer(_readCount)
         ' A lone CAN (24) does not abort. The transfer stops only when the next five bytes are all
         ' CAN as well.
-        If SerialNative.TxBuffer(0) = 24 Then
-            SerialNative.WriteBuffer(5)
-            If SerialNative.TxBuffer(0) = 24 And SerialNative.TxBuffer(1) = 24 And SerialNative.TxBuffer(2) = 24 And _
-            SerialNative.TxBuffer(3) = 24 And SerialNative.TxBuffer(4) = 24 Then
+        If SerialNative.RxBuffer(0) = 24 Then
+            SerialNative.FillRxBuffer(5)
+            If SerialNative.RxBuffer(0) = 24 And SerialNative.RxBuffer(1) = 24 And SerialNative.RxBuffer(2) = 24 And _
+            SerialNative.RxBuffer(3) = 24 And SerialNative.RxBuffer(4) = 24 Then
                 GoTo Fail
             End If
-        ElseIf SerialNative.TxBuffer(0) = 4 Then
+        ElseIf SerialNative.RxBuffer(0) = 4 Then
             ' Only a block marked ready is still unwritten: a resent duplicate was written once
             ' already, and a header (an empty file) is no data.
             If _blockPending = True Then
-                packetLength = CInt(TableBuilder.FindLastNonMarker(_pendingBlockLength))
+                packetLength = CInt(TableBuilder.UnpaddedLength(_pendingBlockLength))
                 SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
                 SerialNative.WriteBlocks(3, packetLength)
                 _totalBytesReceived = _totalBytesReceived + packetLength
@@ -198,10 +198,10 @@ NextPacket:
             SerialNative.TimeoutTicks = 0
             _awaitingAck = True
             GoTo WaitData
-        ElseIf SerialNative.TxBuffer(0) = _smallBlockHeader Or SerialNative.TxBuffer(0) = _largeBlockHeader Then
+        ElseIf SerialNative.RxBuffer(0) = _smallBlockHeader Or SerialNative.RxBuffer(0) = _largeBlockHeader Then
             ' The header byte sets the length of each block separately, so a 1K sender may still
             ' mix in 128-byte blocks.
-            If SerialNative.TxBuffer(0) = 1 Then
+            If SerialNative.RxBuffer(0) = 1 Then
                 SerialNative.XModemBlockSize = 128
             Else
                 SerialNative.XModemBlockSize = 1024
@@ -231,7 +231,7 @@ NextPacket:
                     Exit Sub
                 End If
                 For index = 0 To _readCount - 1
-                    SerialNative.TransmitBuffer(received) = SerialNative.TxBuffer(index)
+                    SerialNative.TransmitBuffer(received) = SerialNative.RxBuffer(index)
                     received = received + 1
                 Next
                 ' A full block is 3 header bytes, the data and the check bytes. For example,
@@ -254,7 +254,7 @@ NextPacket:
                     If _readCount > SerialNative.XModemBlockSize + 4 + _checkByteCount - 1 - received Then
                         _readCount = SerialNative.XModemBlockSize + 4 + _checkByteCount - 1 - received
                     End If
-                    SerialNative.WriteBuffer(_readCount)
+                    SerialNative.FillRxBuffer(_readCount)
                 Else
                     idleCount = idleCount + 1
                     If _retryOnTimeout = True Then

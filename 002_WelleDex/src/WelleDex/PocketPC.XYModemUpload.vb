@@ -62,10 +62,10 @@ WAITFORSTART:
             If SerialNative.StopRequested = True Then GoTo PROC_EXIT
             DataLength = SerialNative.GetInputQueueLength()
             If DataLength >= 1 Then
-                SerialNative.WriteBuffer(DataLength)
+                SerialNative.FillRxBuffer(DataLength)
                 ' Only the newest byte is tested, so an older start byte followed by noise does
                 ' not start the transfer.
-                If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then
+                If SerialNative.RxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
@@ -73,13 +73,13 @@ WAITFORSTART:
                     'Exit if we get a CAN message
                 ElseIf DataLength >= 5 Then
                     ' Five CAN bytes (24) at the end of the input mean the receiver cancelled.
-                    If (SerialNative.TxBuffer(DataLength - 1) = 24 And SerialNative.TxBuffer(DataLength - 2) = 24 And SerialNative.TxBuffer(DataLength - 3) = 24 _
-                               And SerialNative.TxBuffer(DataLength - 4) = 24 And SerialNative.TxBuffer(DataLength - 5) = 24) Then
+                    If (SerialNative.RxBuffer(DataLength - 1) = 24 And SerialNative.RxBuffer(DataLength - 2) = 24 And SerialNative.RxBuffer(DataLength - 3) = 24 _
+                               And SerialNative.RxBuffer(DataLength - 4) = 24 And SerialNative.RxBuffer(DataLength - 5) = 24) Then
                         SerialNative.StopRequested = False
                         _awaitingAck = False
                         GoTo PROC_ERR
                     End If
-                ElseIf SerialNative.TxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pYModemG Then
+                ElseIf SerialNative.RxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pYModemG Then
                     'this is old protocol do not let G work
                     _activeProtocol = enumProtocol.pYModem
                     ' The receiver asked with 'C', not 'G', so the transfer falls back to YModem
@@ -89,7 +89,7 @@ WAITFORSTART:
                     _retryOnTimeout = False
                     _awaitingAck = False
                     Exit Do
-                ElseIf SerialNative.TxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pXModemChecksum Then
+                ElseIf SerialNative.RxBuffer(DataLength - 1) = Asc("C") And _activeProtocol = enumProtocol.pXModemChecksum Then
                     ' A checksum sender that sees 'C' switches to 1K blocks with a two-byte CRC.
                     _activeProtocol = enumProtocol.pXModem1K
                     'upgrade this to 1k
@@ -126,7 +126,7 @@ REDOTHETRANSFER:
         Dim sourceFile As String
 
         'Open the file
-        sourceFile = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(SerialNative.FileIndex)
+        sourceFile = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FileList(SerialNative.FileIndex)
 
         ' Read access, no sharing, open existing only, normal attributes.
         SerialNative.FileHandle = CreateFile(sourceFile, SerialNative.GenericRead, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
@@ -135,7 +135,7 @@ REDOTHETRANSFER:
         ' file, a YModem batch ends with its closing header and XModem ends in an error.
         If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
             If HasErrorEvent IsNot Nothing Then
-                HasErrorEvent.Invoke("Unable to open the file " & SerialNative.ErrorMessages(SerialNative.FileIndex))
+                HasErrorEvent.Invoke("Unable to open the file " & SerialNative.FileList(SerialNative.FileIndex))
             End If
             SerialNative.FileIndex = SerialNative.FileIndex + 1
             If SerialNative.FileIndex < SerialNative.FileCount Then
@@ -148,11 +148,11 @@ REDOTHETRANSFER:
             'Get the length of the file 
             SerialNative.FileSizeTotal = GetFileSize(SerialNative.FileHandle, FileSizeHighWord)
             SerialNative.CurrentFileSize = SerialNative.FileSizeTotal
-            SerialNative.CurrentFileName = SerialNative.ErrorMessages(SerialNative.FileIndex)
+            SerialNative.CurrentFileName = SerialNative.FileList(SerialNative.FileIndex)
             SerialNative.BytesTransferred = 0
 
             If StartFileEvent IsNot Nothing Then
-                StartFileEvent.Invoke(SerialNative.ErrorMessages(SerialNative.FileIndex))
+                StartFileEvent.Invoke(SerialNative.FileList(SerialNative.FileIndex))
             End If
 
             'Calculate the number of blocks
@@ -173,7 +173,7 @@ REDOTHETRANSFER:
                 'we have a file sothis is not the usual pakcet
                 SerialNative.ReceiveBuffer(1) = 0
                 SerialNative.ReceiveBuffer(2) = 255
-                Dim FileName As String = SerialNative.ErrorMessages(SerialNative.FileIndex)
+                Dim FileName As String = SerialNative.FileList(SerialNative.FileIndex)
                 Dim nCnt As Integer
                 For nCnt = 1 To Len(FileName)
                     SerialNative.ReceiveBuffer(3 + nCnt - 1) = Asc(Mid(FileName, nCnt, 1))
@@ -188,7 +188,7 @@ REDOTHETRANSFER:
 
                 SerialNative.ReceiveBuffer(3 + Len(FileName) + Len(FileSizeText) + 1) = 0
 
-                TableBuilder.ResetRange(3 + Len(FileName) + 2 + Len(FileSizeText), 1024 - Len(FileName) - Len(FileSizeText) - 2)
+                TableBuilder.PadRange(3 + Len(FileName) + 2 + Len(FileSizeText), 1024 - Len(FileName) - Len(FileSizeText) - 2)
                 SerialNative.ComputeCrc16(3, SerialNative.XModemBlockSize, False)
 
                 SerialNative.ReceiveBuffer(3 + SerialNative.XModemBlockSize) = SerialNative.CrcHighByte
@@ -209,8 +209,8 @@ REDOTHETRANSFER:
                     If SerialNative.StopRequested = True Then GoTo PROC_EXIT
                     DataLength = SerialNative.GetInputQueueLength()
                     If DataLength >= 1 Then
-                        SerialNative.WriteBuffer(DataLength)
-                        If SerialNative.TxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then Exit Do
+                        SerialNative.FillRxBuffer(DataLength)
+                        If SerialNative.RxBuffer(DataLength - 1) = SerialNative.SingleByteToSend Then Exit Do
                     End If
                     If _retryOnTimeout Then
                         If SerialNative.TimeoutTicks / _timeoutTenths >= 6 Then GoTo PROC_ERR
@@ -261,7 +261,7 @@ SendNextPacket:
 
                     'Pad until we filled the entirebuffer
                     If DataLength < SerialNative.XModemBlockSize Then
-                        TableBuilder.ResetRange(3 + DataLength, SerialNative.XModemBlockSize - DataLength)
+                        TableBuilder.PadRange(3 + DataLength, SerialNative.XModemBlockSize - DataLength)
                     End If
 
                     If _activeProtocol = enumProtocol.pXModemChecksum Then
@@ -300,10 +300,10 @@ SendNextPacket:
                         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
                         DataLength = SerialNative.GetInputQueueLength()
                         If DataLength >= 1 Then
-                            SerialNative.WriteBuffer(DataLength)
+                            SerialNative.FillRxBuffer(DataLength)
 
                             'Look for an Ack
-                            If SerialNative.TxBuffer(0) = &H6 Then
+                            If SerialNative.RxBuffer(0) = &H6 Then
                                 _resendBlock = False
                                 SerialNative.PacketNumber = SerialNative.PacketNumber + 1
                                 SerialNative.TimeoutTicks = 0
@@ -312,16 +312,16 @@ SendNextPacket:
                                 _awaitingAck = False
                                 Exit Do
                                 'Is the other end waiting for us to resend ?
-                            ElseIf SerialNative.TxBuffer(0) = &H15 Or SerialNative.TxBuffer(0) = SerialNative.SingleByteToSend Then
+                            ElseIf SerialNative.RxBuffer(0) = &H15 Or SerialNative.RxBuffer(0) = SerialNative.SingleByteToSend Then
                                 _resendBlock = True
                                 If TryRetry() = False Then GoTo PROC_ERR
                                 SerialNative.TimeoutTicks = 0
                                 _awaitingAck = False
                                 Exit Do
-                            ElseIf SerialNative.TxBuffer(0) = &H18 Then
-                                SerialNative.WriteBuffer(5)
-                                If SerialNative.TxBuffer(0) = &H18 And SerialNative.TxBuffer(1) = &H18 And SerialNative.TxBuffer(2) = &H18 _
-                                            And SerialNative.TxBuffer(3) = &H18 And SerialNative.TxBuffer(4) = &H18 Then
+                            ElseIf SerialNative.RxBuffer(0) = &H18 Then
+                                SerialNative.FillRxBuffer(5)
+                                If SerialNative.RxBuffer(0) = &H18 And SerialNative.RxBuffer(1) = &H18 And SerialNative.RxBuffer(2) = &H18 _
+                                            And SerialNative.RxBuffer(3) = &H18 And SerialNative.RxBuffer(4) = &H18 Then
                                     'The other end dropped out
                                     GoTo PROC_ERR
                                 End If
@@ -362,10 +362,10 @@ SendEot:
             DataLength = SerialNative.GetInputQueueLength()
             If DataLength >= 1 Then
                 ' Only the reply byte is taken; a start byte right behind the ACK stays for WAITFORSTART.
-                SerialNative.WriteBuffer(1)
+                SerialNative.FillRxBuffer(1)
 
                 'Look for an Ack
-                If SerialNative.TxBuffer(0) = &H6 Then
+                If SerialNative.RxBuffer(0) = &H6 Then
                     SerialNative.TimeoutTicks = 0
                     _retryOnTimeout = False
                     _awaitingAck = False
@@ -395,7 +395,7 @@ SendEot:
         'Close the file
         CloseHandle(SerialNative.FileHandle)
         If FinishFileEvent IsNot Nothing Then
-            FinishFileEvent.Invoke(SerialNative.ErrorMessages(SerialNative.FileIndex))
+            FinishFileEvent.Invoke(SerialNative.FileList(SerialNative.FileIndex))
         End If
         If SerialNative.StopRequested = True Then GoTo PROC_EXIT
 
@@ -407,7 +407,7 @@ SendEot:
 
 ENDBATCH:
         If _activeProtocol = enumProtocol.pYModem Or _activeProtocol = enumProtocol.pYModemG Then
-            TableBuilder.InitializeTables()
+            TableBuilder.SendEndOfBatch()
         End If
 
         _awaitingAck = False

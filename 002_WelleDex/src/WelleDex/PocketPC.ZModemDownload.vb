@@ -97,10 +97,10 @@ reconnect:
 					If SerialNative.UseChecksum Then
 						reply = SerialPortDriver.ReadFrameWithChecksum()
 					Else
-						reply = SerialPortDriver.ReadRawFrame()
+						reply = SerialPortDriver.ReadPayloadFrame()
 					End If
 					If reply = 363 Then
-						SerialPortDriver.ParsePortName()
+						SerialPortDriver.ParseFileHeader()
 						' Keep the bare name for messages and events, because FileName gets the
 						' target folder prefixed below.
 						SerialNative.binaryReceiveFile = SerialNative.FilePath
@@ -154,7 +154,7 @@ reconnect:
 						If SerialNative.UseChecksum Then
 							reply = SerialPortDriver.ReadFrameWithChecksum()
 						Else
-							reply = SerialPortDriver.ReadRawFrame()
+							reply = SerialPortDriver.ReadPayloadFrame()
 						End If
 						If SerialNative.StopRequested Then
 							Me.ReleaseTransfer()
@@ -168,7 +168,7 @@ reconnect:
 							Me._awaitingAck = False
 							' Keep the start of this block before FileOffset moves past it.
 							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-							SerialPortDriver.StartWrite()
+							SerialPortDriver.WriteReceivedBlock()
 							' fileBytesReceived is reset only at a file header, so it is the byte total
 							' for the current file.
 							fileBytesReceived += SerialNative.ReceivedByteCount
@@ -179,7 +179,7 @@ reconnect:
 						ElseIf reply = 363 Then
 							Me._awaitingAck = False
 							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-							SerialPortDriver.StartWrite()
+							SerialPortDriver.WriteReceivedBlock()
 							fileBytesReceived += SerialNative.ReceivedByteCount
 							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
 							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()
@@ -190,7 +190,7 @@ reconnect:
 						ElseIf reply = 360 Then
 							Me._awaitingAck = False
 							SerialNative.OldBytesTransferred = SerialNative.BytesTransferred
-							SerialPortDriver.StartWrite()
+							SerialPortDriver.WriteReceivedBlock()
 							fileBytesReceived += SerialNative.ReceivedByteCount
 							SerialNative.BytesTransferred += SerialNative.ReceivedByteCount
 							If Not Me.OneBlockDoneEvent Is Nothing Then Me.OneBlockDoneEvent.Invoke()

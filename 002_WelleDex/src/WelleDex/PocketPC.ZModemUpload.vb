@@ -100,12 +100,12 @@ NextFile:
         SerialNative.TransmitCommand = 4
         SerialPortDriver.SplitWord(0)
         SerialNative.HeaderBytes(3) = 1
-        SerialPortDriver.SendIdentifyFrame()
+        SerialPortDriver.SendBinaryFrame()
         If Not SerialPortDriver.OpenPort(SerialNative.FileIndex) Then
-            RaiseEvent HasError(Messages.GetString(813) & SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent HasError(Messages.GetString(813) & SerialNative.FileList(SerialNative.FileIndex))
             GoTo XErr
         End If
-        RaiseEvent StartFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+        RaiseEvent StartFile(SerialNative.FileList(SerialNative.FileIndex))
         SerialNative.ConfirmCode = 107
         SerialNative.ClearReceiveQueue()
         SerialPortDriver.SendPayloadFrame()
@@ -156,7 +156,7 @@ ResumeAt:
             _currentOffset = _startOffset
             SerialNative.TransmitCommand = 10
             SerialPortDriver.SplitWord(_currentOffset)
-            SerialPortDriver.SendIdentifyFrame()
+            SerialPortDriver.SendBinaryFrame()
             SerialNative.BlockCount = 0
             _bytesSent = 0
             ' Moves the file position to the resume offset, counted from the start of the file.
@@ -256,7 +256,7 @@ SendBlock:
                                 _awaitingAck = False
                                 SerialNative.TransmitCommand = 10
                                 SerialPortDriver.SplitWord(_currentOffset)
-                                SerialPortDriver.SendIdentifyFrame()
+                                SerialPortDriver.SendBinaryFrame()
                                 GoTo SendBlock
                             End If
                             Sleep(100)
@@ -291,7 +291,7 @@ SendBlock:
         ' files are skipped.
         If SerialNative.ConfirmCode = 104 Then
             CloseHandle(SerialNative.FileHandle)
-            RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+            RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
             SerialNative.FileIndex += 1
             If SerialNative.FileIndex < SerialNative.FileCount Then
                 GoTo NextFile
@@ -303,7 +303,7 @@ FileAccepted:
         _retryOnTimeout = False
         _awaitingAck = False
         CloseHandle(SerialNative.FileHandle)
-        RaiseEvent FinishFile(SerialNative.ErrorMessages(SerialNative.FileIndex))
+        RaiseEvent FinishFile(SerialNative.FileList(SerialNative.FileIndex))
         SerialNative.FileIndex += 1
         If SerialNative.FileIndex < SerialNative.FileCount Then
             GoTo NextFile

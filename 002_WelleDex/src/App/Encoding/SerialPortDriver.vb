@@ -131,13 +131,13 @@ Module SerialPortDriver
             End If
 
             If BufferIndex < BufferLength Then
-                SerialNative.TxBuffer(0) = receiveCache(BufferIndex)
+                SerialNative.RxBuffer(0) = receiveCache(BufferIndex)
                 BufferIndex = BufferIndex + 1
-                If (SerialNative.TxBuffer(0) <> Xon) And _
-                    (SerialNative.TxBuffer(0) <> 19) And _
-                    (SerialNative.TxBuffer(0) <> 145) And _
-                    (SerialNative.TxBuffer(0) <> 147) Then
-                    result = SerialNative.TxBuffer(0)
+                If (SerialNative.RxBuffer(0) <> Xon) And _
+                    (SerialNative.RxBuffer(0) <> 19) And _
+                    (SerialNative.RxBuffer(0) <> 145) And _
+                    (SerialNative.RxBuffer(0) <> 147) Then
+                    result = SerialNative.RxBuffer(0)
                     GoTo done
                 End If
             End If
@@ -923,7 +923,7 @@ done:
             SerialNative.ReceivedByteCount = SerialNative.ReceivedByteCount + 1
         Loop
 
-        crcHighReceived = SerialNative.TxBuffer(0)
+        crcHighReceived = SerialNative.RxBuffer(0)
         result = value
 
 done:
@@ -1080,13 +1080,13 @@ done:
     End Function
 
     ''' <summary>
-    ''' Opens the file named by ErrorMessages(fileIndex) for reading (GENERIC_READ, no sharing,
+    ''' Opens the file named by FileList(fileIndex) for reading (GENERIC_READ, no sharing,
     ''' OPEN_EXISTING) and builds the transfer header in TransmitBuffer. Returns False when
     ''' CreateFile returns INVALID_HANDLE_VALUE (-1).
     ''' </summary>
     Friend Function OpenPort(ByVal fileIndex As Integer) As Boolean
 
-        SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(&H1) & SerialNative.ErrorMessages(fileIndex)
+        SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(&H1) & SerialNative.FileList(fileIndex)
 
         SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H80000000, 0, 0, 3, 128, 0)
         Dim index As Integer
@@ -1099,7 +1099,7 @@ done:
             SerialNative.FileSize = GetFileSize(SerialNative.FileHandle, fileSizeHigh)
             SerialNative.CurrentFileSize = SerialNative.FileSize
 
-            SerialNative.CurrentFileName = SerialNative.ErrorMessages(fileIndex)
+            SerialNative.CurrentFileName = SerialNative.FileList(fileIndex)
             SerialNative.BytesTransferred = 0
 
             ' This is the ceiling of size / 1024. Example: 2500 gives 3, 2048 gives 2 and 0 gives
@@ -1113,7 +1113,7 @@ done:
             ' The header is the name with A-Z lowercased and "\" turned into "/", then a NUL, the
             ' size in decimal and another NUL. Example: "Data\A.TXT" of 2500 bytes gives
             ' "data/a.txt" NUL "2500" NUL.
-            SerialNative.FilePath = SerialNative.ErrorMessages(fileIndex)
+            SerialNative.FilePath = SerialNative.FileList(fileIndex)
             For index = &H1 To Len(SerialNative.FilePath)
                 If (Asc(Mid(SerialNative.FilePath, index, 1)) >= Asc("A")) And (Asc(Mid(SerialNative.FilePath, index, 1)) <= Asc("Z")) Then
                     SerialNative.TransmitBuffer(SerialNative.BytesInTransmitBuffer) = Asc(Mid(SerialNative.FilePath, index, 1)) - Asc("A") + Asc("a")

@@ -86,10 +86,10 @@ Module SerialTransfer
 		ReDim SerialNative.ChunkBuffer(count - 1)
 		' 997 is ERROR_IO_PENDING; the wait is capped at 500 ms, GetOverlappedResult then gives
 		' the count read so far, and only bytesRead bytes are copied.
-		If ReadFileOverlapped(SerialNative.PortHandle, SerialNative.ChunkBuffer, count, bytesRead, SerialNative.SharedInstance) = 0 AndAlso GetLastError() = SerialNative.ErrorIoPending Then
+		If ReadFileOverlapped(SerialNative.PortHandle, SerialNative.ChunkBuffer, count, bytesRead, SerialNative.ReadOverlapped) = 0 AndAlso GetLastError() = SerialNative.ErrorIoPending Then
 			'Reading is pending, wait for completion
-			WaitForSingleObject(SerialNative.SharedInstance.EventHandle, 500)
-			GetOverlappedResult(SerialNative.PortHandle, SerialNative.SharedInstance, bytesRead, 0)
+			WaitForSingleObject(SerialNative.ReadOverlapped.EventHandle, 500)
+			GetOverlappedResult(SerialNative.PortHandle, SerialNative.ReadOverlapped, bytesRead, 0)
 		End If
 		Array.Copy(SerialNative.ChunkBuffer, 0, PacketBuffer, offset, bytesRead)
 		Sleep(10)
@@ -97,7 +97,7 @@ Module SerialTransfer
 	End Function
 
 	Friend Function TryReadByte() As Boolean
-		'reads the next byte from the port into TxBuffer(0), returns False after a timeout or on a stop
+		'reads the next byte from the port into RxBuffer(0), returns False after a timeout or on a stop
 		Dim retries As Integer
 		retries = 0
 		Do
@@ -115,7 +115,7 @@ Module SerialTransfer
 				End If
 			End If
 			If ReadPosition < BufferedCount Then
-				SerialNative.TxBuffer(0) = PacketBuffer(ReadPosition)
+				SerialNative.RxBuffer(0) = PacketBuffer(ReadPosition)
 				ReadPosition += 1
 				Return True
 			Else
@@ -356,66 +356,66 @@ Module SerialTransfer
 		' Bytes before the &H1 mark are discarded, so noise between packets is skipped.
 		Do
 			If Not TryReadByte() Then Return False
-		Loop Until (SerialNative.TxBuffer(0) = &H1)
+		Loop Until (SerialNative.RxBuffer(0) = &H1)
 		If Not TryReadByte() Then Return False
 		'check the header part
 		SerialNative.TransmitBuffer(0) = &H1	'Store HTYP
 		SerialNative.Checksum = 0	'checksum start
-		If ShiftDown32(SerialNative.TxBuffer(0)) = &H0 Then	'binary length check is always 0
+		If ShiftDown32(SerialNative.RxBuffer(0)) = &H0 Then	'binary length check is always 0
 			SerialNative.TransmitBuffer(1) = &H0
-			UpdateChecksum(SerialNative.TxBuffer(0))
+			UpdateChecksum(SerialNative.RxBuffer(0))
 			If Not TryReadByte() Then Return False
-			SerialNative.PacketSequence = ShiftDown32(SerialNative.TxBuffer(0))
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			headerSum = &H20 + SerialNative.TxBuffer(0)
-			SerialNative.TransmitBuffer(2) = ShiftDown32(SerialNative.TxBuffer(0))	'store sequence number
+			SerialNative.PacketSequence = ShiftDown32(SerialNative.RxBuffer(0))
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			headerSum = &H20 + SerialNative.RxBuffer(0)
+			SerialNative.TransmitBuffer(2) = ShiftDown32(SerialNative.RxBuffer(0))	'store sequence number
 			If Not TryReadByte() Then Return False
-			SerialNative.PacketType = SerialNative.TxBuffer(0)
-			UpdateChecksum(SerialNative.TxBuffer(0))
+			SerialNative.PacketType = SerialNative.RxBuffer(0)
+			UpdateChecksum(SerialNative.RxBuffer(0))
 			headerSum += SerialNative.PacketType
-			SerialNative.TransmitBuffer(3) = ShiftDown32(SerialNative.TxBuffer(0))	'store acknowledgement
+			SerialNative.TransmitBuffer(3) = ShiftDown32(SerialNative.RxBuffer(0))	'store acknowledgement
 			If Not TryReadByte() Then Return False
 			' The extended length is a base-95 pair: chars for 2 and 10 give 2 * 95 + 10 = 200,
 			' which counts the data and check chars, so the check chars are taken off.
-			SerialNative.DataLength = 95 * ShiftDown32(SerialNative.TxBuffer(0))
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			headerSum += SerialNative.TxBuffer(0)
-			SerialNative.TransmitBuffer(4) = ShiftDown32(SerialNative.TxBuffer(0))	'store data length
+			SerialNative.DataLength = 95 * ShiftDown32(SerialNative.RxBuffer(0))
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			headerSum += SerialNative.RxBuffer(0)
+			SerialNative.TransmitBuffer(4) = ShiftDown32(SerialNative.RxBuffer(0))	'store data length
 			If Not TryReadByte() Then Return False
-			SerialNative.DataLength = SerialNative.DataLength + ShiftDown32(SerialNative.TxBuffer(0)) - GetModeWidth() + 2
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			headerSum += SerialNative.TxBuffer(0)
+			SerialNative.DataLength = SerialNative.DataLength + ShiftDown32(SerialNative.RxBuffer(0)) - GetModeWidth() + 2
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			headerSum += SerialNative.RxBuffer(0)
 			' The type &H31 fold over the five header chars as sent, (sum + ShiftRight(sum, 6))
 			' And &H3F on the low 8 bits, then compared with the next char shifted down.
 			headerSum = (headerSum And &HFF) + SerialNative.ShiftRight(headerSum And &HFF, 6) And &H3F
-			SerialNative.TransmitBuffer(5) = ShiftDown32(SerialNative.TxBuffer(0))
+			SerialNative.TransmitBuffer(5) = ShiftDown32(SerialNative.RxBuffer(0))
 			If Not TryReadByte() Then Return False
-			If ShiftDown32(SerialNative.TxBuffer(0)) <> headerSum Then Return False
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			SerialNative.TransmitBuffer(6) = ShiftDown32(SerialNative.TxBuffer(0))	'header checksum
+			If ShiftDown32(SerialNative.RxBuffer(0)) <> headerSum Then Return False
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			SerialNative.TransmitBuffer(6) = ShiftDown32(SerialNative.RxBuffer(0))	'header checksum
 			DataIndex = 7
 		Else
 			' The short length char also counts sequence, type and check chars, so they are taken
 			' off; char &H70 means 80, leaving 77 data bytes with type &H31.
-			SerialNative.DataLength = ShiftDown32(SerialNative.TxBuffer(0)) - GetModeWidth()
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			SerialNative.TransmitBuffer(1) = ShiftDown32(SerialNative.TxBuffer(0))	'expanded length
+			SerialNative.DataLength = ShiftDown32(SerialNative.RxBuffer(0)) - GetModeWidth()
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			SerialNative.TransmitBuffer(1) = ShiftDown32(SerialNative.RxBuffer(0))	'expanded length
 			If Not TryReadByte() Then Return False
-			SerialNative.PacketSequence = ShiftDown32(SerialNative.TxBuffer(0))
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			SerialNative.TransmitBuffer(2) = ShiftDown32(SerialNative.TxBuffer(0))	'sequence number
+			SerialNative.PacketSequence = ShiftDown32(SerialNative.RxBuffer(0))
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			SerialNative.TransmitBuffer(2) = ShiftDown32(SerialNative.RxBuffer(0))	'sequence number
 			If Not TryReadByte() Then Return False
-			SerialNative.PacketType = SerialNative.TxBuffer(0)
-			UpdateChecksum(SerialNative.TxBuffer(0))
-			SerialNative.TransmitBuffer(3) = SerialNative.TxBuffer(0)
+			SerialNative.PacketType = SerialNative.RxBuffer(0)
+			UpdateChecksum(SerialNative.RxBuffer(0))
+			SerialNative.TransmitBuffer(3) = SerialNative.RxBuffer(0)
 			DataIndex = 4
 		End If
 		'the data and its terminating null must fit into the packet buffer
 		If SerialNative.DataLength < 0 OrElse DataIndex + SerialNative.DataLength >= SerialNative.TransmitBuffer.Length Then Return False
 		For index = 0 To SerialNative.DataLength - 1
 			If Not TryReadByte() Then Return False
-			SerialNative.TransmitBuffer(DataIndex + index) = SerialNative.TxBuffer(0)
-			UpdateChecksum(SerialNative.TxBuffer(0))
+			SerialNative.TransmitBuffer(DataIndex + index) = SerialNative.RxBuffer(0)
+			UpdateChecksum(SerialNative.RxBuffer(0))
 		Next
 
 		SerialNative.TransmitBuffer(DataIndex + SerialNative.DataLength) = &H0	'null terminate the data
@@ -430,21 +430,21 @@ Module SerialTransfer
 			SerialNative.Checksum = SerialNative.Checksum And &HFF
 			SerialNative.Checksum = (SerialNative.ShiftRight(SerialNative.Checksum, 6) + SerialNative.Checksum) And &H3F
 			If Not TryReadByte() Then Return False
-			If SerialNative.Checksum <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If SerialNative.Checksum <> ShiftDown32(SerialNative.RxBuffer(0)) Then Return False
 		ElseIf CheckType = &H32 Then
 			If Not TryReadByte() Then Return False
-			If (SerialNative.ShiftRight(SerialNative.Checksum, 6) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.ShiftRight(SerialNative.Checksum, 6) And &H3F) <> ShiftDown32(SerialNative.RxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
-			If (SerialNative.Checksum And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.Checksum And &H3F) <> ShiftDown32(SerialNative.RxBuffer(0)) Then Return False
 		ElseIf CheckType = &H33 Then
 			'checksum prog_reset
 			SerialNative.ComputeCrc16(0, DataIndex + SerialNative.DataLength, True)
 			If Not TryReadByte() Then Return False
-			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 12) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 12) And &H3F) <> ShiftDown32(SerialNative.RxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
-			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 6) And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.ShiftRight(SerialNative.Crc16Value, 6) And &H3F) <> ShiftDown32(SerialNative.RxBuffer(0)) Then Return False
 			If Not TryReadByte() Then Return False
-			If (SerialNative.Crc16Value And &H3F) <> ShiftDown32(SerialNative.TxBuffer(0)) Then Return False
+			If (SerialNative.Crc16Value And &H3F) <> ShiftDown32(SerialNative.RxBuffer(0)) Then Return False
 		End If
 		Return True
 	End Function 'ReceivePacket
@@ -773,9 +773,9 @@ Module SerialTransfer
 	End Sub
 
 	Friend Function OpenFileForTransfer(ByVal index As Integer) As Boolean
-		'opens the file named ErrorMessages(index) in the transfer directory for reading and
+		'opens the file named FileList(index) in the transfer directory for reading and
 		' builds the attribute packet with the file name and its length
-		SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.ErrorMessages(index)
+		SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(1) & SerialNative.FileList(index)
 		' GENERIC_READ, no sharing, OPEN_EXISTING, normal attributes; -1 is INVALID_HANDLE_VALUE.
 		SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericRead, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
 		If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then Return False
@@ -783,14 +783,14 @@ Module SerialTransfer
 		' Only the low 32 bits of the size are kept.
 		SerialNative.FileLength = GetFileSize(SerialNative.FileHandle, fileSizeHigh) 'read the length
 		SerialNative.CurrentFileSize = SerialNative.FileLength
-		SerialNative.CurrentFileName = SerialNative.ErrorMessages(index)
+		SerialNative.CurrentFileName = SerialNative.FileList(index)
 		SerialNative.BytesTransferred = 0	'file pointer
 		' Rounds up: 2500 bytes give 3 pages.
 		SerialNative.PageCount = SerialNative.FileLength \ 1024	'integral number of pages of 1024 bytes
 		If (SerialNative.FileLength Mod 1024) <> 0 Then SerialNative.PageCount += 1
 
 		SerialNative.EncodedLength = 0 'out pointer
-		SerialNative.FilePath = SerialNative.ErrorMessages(index)
+		SerialNative.FilePath = SerialNative.FileList(index)
 		Dim charIndex As Integer
 		'file name in lower case with forward slashes
 		For charIndex = 1 To Len(SerialNative.FilePath)
