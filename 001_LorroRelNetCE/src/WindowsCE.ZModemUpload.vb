@@ -124,7 +124,7 @@ LOOPTOSENDTHEWHOLEFILE:
         SerialNative.HeaderBytes(3) = 1
         SerialPortDriver.SendBinaryFrame()
 
-        If Not SerialPortDriver.OpenPort(SerialNative.FileIndex) Then
+        If Not SerialPortDriver.OpenFileToSend(SerialNative.FileIndex) Then
             RaiseEvent HasError("Non riesco a leggere il file passato dal doit " & SerialNative.FileList(SerialNative.FileIndex))
             GoTo ERRFINE
         End If

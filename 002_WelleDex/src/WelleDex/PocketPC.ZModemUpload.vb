@@ -101,7 +101,7 @@ NextFile:
         SerialPortDriver.SplitWord(0)
         SerialNative.HeaderBytes(3) = 1
         SerialPortDriver.SendBinaryFrame()
-        If Not SerialPortDriver.OpenPort(SerialNative.FileIndex) Then
+        If Not SerialPortDriver.OpenFileToSend(SerialNative.FileIndex) Then
             RaiseEvent HasError(Messages.GetString(813) & SerialNative.FileList(SerialNative.FileIndex))
             GoTo XErr
         End If

@@ -1084,15 +1084,15 @@ done:
     ''' OPEN_EXISTING) and builds the transfer header in TransmitBuffer. Returns False when
     ''' CreateFile returns INVALID_HANDLE_VALUE (-1).
     ''' </summary>
-    Friend Function OpenPort(ByVal fileIndex As Integer) As Boolean
+    Friend Function OpenFileToSend(ByVal fileIndex As Integer) As Boolean
 
         SerialNative.FilePath = SerialNative.WorkDir & Messages.GetString(&H1) & SerialNative.FileList(fileIndex)
 
-        SerialNative.FileHandle = CreateFile(SerialNative.FilePath, &H80000000, 0, 0, 3, 128, 0)
+        SerialNative.FileHandle = CreateFile(SerialNative.FilePath, SerialNative.GenericRead, 0, 0, SerialNative.OpenExisting, SerialNative.FileAttributeNormal, 0)
         Dim index As Integer
         Dim fileSizeHigh As Integer
-        If SerialNative.FileHandle = -1 Then
-            OpenPort = False
+        If SerialNative.FileHandle = SerialNative.InvalidHandleValue Then
+            OpenFileToSend = False
         Else
 
             ' Only the low 32 bits of the size are used; fileSizeHigh is ignored.
@@ -1140,13 +1140,13 @@ done:
             SerialNative.TransmitBuffer(SerialNative.BytesInTransmitBuffer) = &H0
             SerialNative.BytesInTransmitBuffer = SerialNative.BytesInTransmitBuffer + 1
 
-            OpenPort = True
+            OpenFileToSend = True
         End If
 
     End Function
 
     ''' <summary>
-    ''' Parses the header built by OpenPort from TransmitBuffer(0..ReceivedByteCount). ":" and "\"
+    ''' Parses the header built by OpenFileToSend from TransmitBuffer(0..ReceivedByteCount). ":" and "\"
     ''' are dropped from the name, and the name ends at the first NUL or space. Digits after that
     ''' build FileSize; the next NUL or space stops parsing, and other characters are skipped. A NUL
     ''' or space right after the name's terminator leaves FileSize at 0. Example: "data/a.txt" NUL
