@@ -198,7 +198,7 @@ reconnect:
 							reply = SerialPortDriver.ReceiveFrame()
 
 							If SerialNative.ReceivedCommand = 11 Then
-								Dim readed As Integer = SerialPortDriver.ComposeWord()
+								Dim endOffset As Integer = SerialPortDriver.ComposeWord()
 								CloseHandle(SerialNative.FileHandle)
 								If Not Me.FinishFileEvent Is Nothing Then Me.FinishFileEvent.Invoke(SerialNative.binaryReceiveFile)
 								SerialPortDriver.SplitWord(0)
